@@ -1,0 +1,17 @@
+Namespace GaldeLio.Common6
+    ''' <summary>
+    ''' The kind of a debug log entry. An entry is written only while its kind is switched on.
+    ''' </summary>
+    Public Enum DebugMode
+        Off
+        Trace
+    End Enum
+
+    ''' <summary>
+    ''' Marks a type whose texts are not to be translated.
+    ''' </summary>
+    <AttributeUsage(AttributeTargets.All, Inherited:=False)>
+    Public NotInheritable Class NotLocalizableAttribute
+        Inherits Attribute
+    End Class
+End Namespace

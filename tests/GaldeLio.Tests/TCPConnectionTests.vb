@@ -1,0 +1,74 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+Imports GaldeLio.MyriadPlayout6
+
+Public Class TCPConnectionTests
+
+    Private Shared Async Function WaitForAsync(condition As Func(Of Boolean)) As Task(Of Boolean)
+        Dim until = DateTime.UtcNow.AddSeconds(10)
+        While Not condition() AndAlso DateTime.UtcNow < until
+            Await Task.Delay(20)
+        End While
+        Return condition()
+    End Function
+
+    <Fact>
+    Public Async Function ReceivesServerInformationAndMessagesAndSends() As Task
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim connection As New TCPConnection(False) With {.MessageTerminator = vbCr}
+        Dim received As New List(Of String)
+        AddHandler connection.MessageReceived, Sub(sender, e)
+                                                    SyncLock received
+                                                        received.Add(e.MessageText)
+                                                    End SyncLock
+                                                End Sub
+        Try
+            connection.StartConnectionAsync("127.0.0.1", port, True)
+            Using server = Await listener.AcceptTcpClientAsync()
+                Dim stream = server.GetStream()
+                Dim hello = Encoding.ASCII.GetBytes("+CONNECTED Version=6.1.2" & vbCr & "STATUS OK" & vbCr)
+                Await stream.WriteAsync(hello, 0, hello.Length)
+
+                Assert.True(Await WaitForAsync(Function() received.Count >= 2))
+                Assert.Equal("Version=6.1.2", connection.ServerInformation)
+                Assert.Equal({"+CONNECTED Version=6.1.2", "STATUS OK"}, received.ToArray)
+                Assert.Equal(TCPConnection.StatusEnum.Connected, connection.Status)
+
+                Assert.True(Await connection.SendMessageAsync("PING", True, CancellationToken.None))
+                Dim buffer(15) As Byte
+                Dim count = Await stream.ReadAsync(buffer, 0, buffer.Length)
+                Assert.Equal("PING" & vbCr, Encoding.ASCII.GetString(buffer, 0, count))
+            End Using
+        Finally
+            connection.StopConnection()
+            listener.Stop()
+        End Try
+        Assert.Equal(TCPConnection.StatusEnum.Disconnected, connection.Status)
+    End Function
+
+    <Fact>
+    Public Async Function NothingListeningKeepsTryingAndSendsNothing() As Task
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+        Dim connection As New TCPConnection(False)
+        Dim attempts = 0
+        Dim disconnected = False
+        AddHandler connection.Connecting, Sub(sender, e) Interlocked.Increment(attempts)
+        AddHandler connection.Disconnected, Sub(sender, e) disconnected = True
+
+        connection.StartConnectionAsync("127.0.0.1", port, True)
+        Assert.True(Await WaitForAsync(Function() attempts >= 2))
+        Assert.Equal(TCPConnection.StatusEnum.Connecting, connection.Status)
+        Assert.False(Await connection.SendMessageAsync("PING", True, CancellationToken.None))
+
+        connection.StopConnection()
+        Assert.Equal(TCPConnection.StatusEnum.Disconnected, connection.Status)
+        Assert.False(disconnected)
+    End Function
+End Class
