@@ -5,6 +5,16 @@ Namespace GaldeLio.Common6
     Public Enum DebugMode
         Off
         Trace
+        eProc
+        Test
+        [On]
+        Informational
+        Debug
+        Methods
+        Grpc
+        Info
+        Information
+        detail
     End Enum
 
     ''' <summary>

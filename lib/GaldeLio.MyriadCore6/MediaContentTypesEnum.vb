@@ -1,0 +1,13 @@
+Namespace GaldeLio.MyriadCore6
+    ''' <summary>
+    ''' What a media item is. The custom select kinds stand for a choice that is made only when
+    ''' the item is about to play.
+    ''' </summary>
+    Public Enum MediaContentTypesEnum
+        eUnknown
+        eCustomSelectRotationFromPool
+        eCustomSelectRotationFromGroup
+        eCustomSelectRotationCollection
+        eCustomSelectTypeCollection
+    End Enum
+End Namespace

@@ -1,0 +1,59 @@
+Imports GaldeLio.MyriadCoreGrpc6
+Imports GaldeLio.SmoothStream6
+Imports Newtonsoft.Json
+
+Namespace GaldeLio.MyriadMediaEngineCore6.Connections.GrpcConnections
+    ''' <summary>
+    ''' Passes a player's actions, volumes and position notifications to a client's callback
+    ''' service, once that client is connected.
+    ''' </summary>
+    Public Class MediaPlayerHostGrpc
+        Implements IDisposable
+
+        Private ReadOnly _StationId As Integer
+        Private ReadOnly _IsPublic As Boolean
+        Private ReadOnly _Player As MediaPlayerBase
+
+        ''' <summary>Gives the callback client, or Nothing while there is none.</summary>
+        Public Property GetGrpcCallbackClientHandler As Func(Of MediaEngineCallback.MediaEngineCallbackClient)
+
+        Public Sub New(stationId As Integer, player As MediaPlayerBase, isPublic As Boolean)
+            _StationId = stationId
+            _Player = player
+            _IsPublic = isPublic
+            AddHandler player.ActionEvent, AddressOf Player_ActionEvent
+            AddHandler player.CurrentVolumeChangedEvent, AddressOf Player_CurrentVolumeChanged
+            AddHandler player.DefaultVolumeChangedEvent, AddressOf Player_DefaultVolumeChanged
+            AddHandler player.PositionNotificationEvent, AddressOf Player_PositionNotification
+        End Sub
+
+        Private ReadOnly Property Client As MediaEngineCallback.MediaEngineCallbackClient
+            Get
+                Return GetGrpcCallbackClientHandler?.Invoke
+            End Get
+        End Property
+
+        Private Sub Player_ActionEvent(sender As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs)
+            Client?.ActionAsync(New ActionRequest With {.PlayerReference = sender.Reference, .PlayerEventArgsJson = JsonConvert.SerializeObject(e)})
+        End Sub
+
+        Private Sub Player_CurrentVolumeChanged(sender As MediaPlayerBase, volume As Single)
+            Client?.CurrentVolumeChangedAsync(New VolumeRequest With {.PlayerReference = sender.Reference, .NewVolume = volume})
+        End Sub
+
+        Private Sub Player_DefaultVolumeChanged(sender As MediaPlayerBase, volume As Single)
+            Client?.DefaultVolumeChangedAsync(New VolumeRequest With {.PlayerReference = sender.Reference, .NewVolume = volume})
+        End Sub
+
+        Private Sub Player_PositionNotification(sender As MediaPlayerBase, notification As AudioPlayer.PositionNotification)
+            Client?.PositionNotificationAsync(New PositionNotificationRequest With {.PlayerReference = sender.Reference, .PositionNotificationJson = JsonConvert.SerializeObject(notification)})
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            RemoveHandler _Player.ActionEvent, AddressOf Player_ActionEvent
+            RemoveHandler _Player.CurrentVolumeChangedEvent, AddressOf Player_CurrentVolumeChanged
+            RemoveHandler _Player.DefaultVolumeChangedEvent, AddressOf Player_DefaultVolumeChanged
+            RemoveHandler _Player.PositionNotificationEvent, AddressOf Player_PositionNotification
+        End Sub
+    End Class
+End Namespace

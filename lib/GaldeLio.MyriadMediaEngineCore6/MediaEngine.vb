@@ -1,0 +1,133 @@
+Imports GaldeLio.Common6
+Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadMediaEngineCore6.PlayHistory
+Imports Newtonsoft.Json
+
+Namespace GaldeLio.MyriadMediaEngineCore6
+    ''' <summary>The settings of a profile's media engine, kept in MediaEngineSettings.json.</summary>
+    Public Class MediaEngineSettings
+        Public Enum LoadProfileAppTypeEnum
+            Host
+        End Enum
+
+        Public Property NumberPlayers As Integer = 4
+    End Class
+
+    ''' <summary>The players of an engine, by reference 1 to NumberPlayers.</summary>
+    Public Class MediaPlayersCollection
+        Public ReadOnly Property Players As New Dictionary(Of Integer, MediaPlayerBase)
+
+        Public ReadOnly Property NumberPlayers As Integer
+            Get
+                Return Players.Count
+            End Get
+        End Property
+
+        ''' <summary>The player whose list has the id and whose status is one of statusFlags.</summary>
+        Public Function GetPlayerByMediaId(mediaId As Integer, stationId As Integer, statusFlags As MediaPlayerState.StatusEnum) As MediaPlayerBase
+            Return Players.Values.FirstOrDefault(Function(p) p.MediaId.HasValue AndAlso p.MediaId.Value = mediaId AndAlso (p.State.Status And statusFlags) <> 0)
+        End Function
+
+        Public Function GetAvailablePlayerCount(statusFlags As MediaPlayerState.StatusEnum) As Integer
+            Return Players.Values.Where(Function(p) (p.State.Status And statusFlags) <> 0).Count
+        End Function
+
+        ''' <summary>The first player that holds nothing; every player plays every kind of item.</summary>
+        Public Function GetAvailablePlayer(contentType As MediaContentTypesEnum) As MediaPlayerBase
+            Return Players.Values.FirstOrDefault(Function(p) p.State.Status = MediaPlayerState.StatusEnum.eReady)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' The players of one profile, the items they played, and whether the fallback list plays.
+    ''' </summary>
+    Public Class MediaEngine
+        Public Enum PlayerTypeEnum
+            eStandard
+        End Enum
+
+        Public Class NewPlayLogsAvailableEventArgs
+            Inherits System.EventArgs
+            Public Property Count As Integer
+        End Class
+
+        Public Class FallbackStateChangedArgs
+            Inherits System.EventArgs
+            Public Property IsRunning As Boolean
+        End Class
+
+        Public Event NewPlayLogsAvailableEvent(sender As MediaEngine, e As NewPlayLogsAvailableEventArgs)
+        Public Event FallbackListStateChanged(sender As MediaEngine, e As FallbackStateChangedArgs)
+
+        Private ReadOnly _PlayLogs As New List(Of PlayLogItem)
+        Private _FallbackListIsRunning As Boolean
+
+        Public ReadOnly Property MediaPlayers As New MediaPlayersCollection
+        Public ReadOnly Property InstanceGuid As Guid = Guid.NewGuid
+        Public Property ProfileName As String = ""
+        Public Property Settings As MediaEngineSettings
+
+        ''' <summary>
+        ''' Reads the profile's settings (settingsFileName, or MediaEngineSettings.json in the
+        ''' profile's directory); a missing file gives the defaults. False without a profile name
+        ''' or when the file can't be read.
+        ''' </summary>
+        Public Function LoadProfile(appType As MediaEngineSettings.LoadProfileAppTypeEnum, profileName As String, settingsFileName As String, silentMode As Boolean) As Boolean
+            If String.IsNullOrEmpty(profileName) Then Return False
+            If settingsFileName = "" Then settingsFileName = IO.Path.Combine(MediaEngCoreShared.GetMyriadLocalFilesDirectory(profileName, MediaEngCoreShared.MyriadVersionEnum.Myriad6), "MediaEngineSettings.json")
+            Try
+                Settings = If(IO.File.Exists(settingsFileName), JsonConvert.DeserializeObject(Of MediaEngineSettings)(IO.File.ReadAllText(settingsFileName)), New MediaEngineSettings)
+            Catch ex As Exception
+                ReportError(String.Format(My.Resources.MediaResources.LoadingTheMediaEngineSettingsValueErrorText, settingsFileName), ex, silentMode)
+                Return False
+            End Try
+            Me.ProfileName = profileName
+            Return True
+        End Function
+
+        Public Function CreatePlayersAsync(playerType As PlayerTypeEnum, silentMode As Boolean) As Task(Of BooleanResult)
+            If Settings Is Nothing Then Return Task.FromResult(New BooleanResult(False, ReportError(My.Resources.MediaResources.CreatingMediaPlayersNoProfileErrorText, Nothing, silentMode)))
+            For reference = 1 To Settings.NumberPlayers
+                MediaPlayers.Players(reference) = New MediaPlayerBase(Me, reference)
+            Next
+            Return Task.FromResult(BooleanResult.TrueResult)
+        End Function
+
+        Public Function TerminatePlayersAsync() As Task
+            For Each player In MediaPlayers.Players.Values
+                player.Terminate()
+            Next
+            MediaPlayers.Players.Clear()
+            Return Task.CompletedTask
+        End Function
+
+        Public Property FallbackListIsRunning As Boolean
+            Get
+                Return _FallbackListIsRunning
+            End Get
+            Set(value As Boolean)
+                If _FallbackListIsRunning = value Then Return
+                _FallbackListIsRunning = value
+                RaiseEvent FallbackListStateChanged(Me, New FallbackStateChangedArgs With {.IsRunning = value})
+            End Set
+        End Property
+
+        Friend Sub AddPlayLog(player As MediaPlayerBase, item As MediaItem)
+            Dim count As Integer
+            SyncLock _PlayLogs
+                _PlayLogs.Add(New PlayLogItem With {.PlayerReference = player.Reference, .MediaId = item.MediaId, .Title = item.Title, .StartedUtc = DateTime.UtcNow})
+                count = _PlayLogs.Count
+            End SyncLock
+            RaiseEvent NewPlayLogsAvailableEvent(Me, New NewPlayLogsAvailableEventArgs With {.Count = count})
+        End Sub
+
+        ''' <summary>The items played since the logs were last cleared; clear empties the log.</summary>
+        Public Function GetPlayLogs(clear As Boolean) As List(Of PlayLogItem)
+            SyncLock _PlayLogs
+                Dim logs = _PlayLogs.ToList
+                If clear Then _PlayLogs.Clear()
+                Return logs
+            End SyncLock
+        End Function
+    End Class
+End Namespace

@@ -1,0 +1,49 @@
+Namespace GaldeLio.MyriadMediaEngineCore6
+    ''' <summary>What a player is doing: its status, the item and the loop that is active.</summary>
+    Public Class MediaPlayerState
+        <Flags>
+        Public Enum StatusEnum
+            eReady = 1
+            eOpening = 2
+            eCueing = 4
+            eCued = 8
+            ePlaying = 16
+            ePaused = 32
+            eAny = eReady Or eOpening Or eCueing Or eCued Or ePlaying Or ePaused
+        End Enum
+
+        Public Enum VolumeChangeReasonEnum
+            eNone
+            eFade
+            eUser
+        End Enum
+
+        Public Property Status As StatusEnum = StatusEnum.eReady
+        Public Property MediaItem As MediaItem
+        Public Property ActiveLoop As MediaTiming
+
+        ''' <summary>Something a player did, to whom it happened and who asked for it.</summary>
+        Public Class PlayerEventArgs
+            Inherits System.EventArgs
+
+            Public Enum ActionEnum
+                eOpened
+                eCued
+                ePlaying
+                ePaused
+                eItemChanged
+                eClosed
+            End Enum
+
+            Public Enum ActionSourceEnum
+                eNone
+                eUser
+                eAutomation
+            End Enum
+
+            Public Property Action As ActionEnum
+            Public Property MediaItem As MediaItem
+            Public Property ActionSource As ActionSourceEnum
+        End Class
+    End Class
+End Namespace
