@@ -357,7 +357,7 @@ Public Class SyncDatabase
                     cmd.Parameters.AddWithValue("@ID", id)
                     Dim affected As Integer = Await cmd.ExecuteNonQueryAsync()
                     If (affected = 0) Then
-                        cmd.CommandText = "INSERT INTO [t_changes] ([ID],[Filename],[ProviderType]) VALUES (@ID, @Filename, @ProviderType)"
+                        cmd.CommandText = "INSERT INTO [t_changes] ([ID],[Filename],[ProviderType]) VALUES (@ID, @Filename, @providerType)"
                         Await cmd.ExecuteNonQueryAsync()
                     End If
                 End Using
