@@ -5,6 +5,7 @@ Namespace GaldeLio.Common6
     Public Enum DebugMode
         Off
         Trace
+        Debug
     End Enum
 
     ''' <summary>

@@ -120,7 +120,7 @@ Public Class Application
 
 #Region "Time Since Last Statistics Claculation"
 
-        Private _TimeSinceLastStatisticsStopwatch As Diagnostics.Stopwatch
+        Private _TimeSinceLastStatisticsStopwatch As Stopwatch
         Private _LastDebugCleanupDateUtc As Date
 
         Private WithEvents _AppTimer As System.Timers.Timer

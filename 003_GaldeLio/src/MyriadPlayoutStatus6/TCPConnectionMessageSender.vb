@@ -97,7 +97,7 @@ Public Class TCPConnectionMessageSender
         Await Task.Delay(10)
         Try
             If _Message > "" Then
-                Dim result = Await sender.SendMessageAsync(_Message, _SilentMode)
+                Dim result = Await sender.SendMessageAsync(_Message, _SilentMode, CancellationToken.None)
                 If Not result Then
                     _SendResult = False
                 End If
