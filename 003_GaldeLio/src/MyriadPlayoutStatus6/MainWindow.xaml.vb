@@ -57,6 +57,8 @@ Public Class MainWindow
 
         ViewModel.ShutdownConnections()
         ViewModel.MyriadConnections.Clear()
+        ViewModel.ComparisonAssemblyVersion = Nothing
+        ViewModel.ComparisonAssemblyPath = Nothing
 
         ViewModel.GridMode = My.Settings.ViewGridMode
 
@@ -146,7 +148,7 @@ Public Class MainWindow
         My.Application.Settings.ComparisonAssemblyPath = ""
 
         Try
-            My.Settings.Save()
+            My.Application.Settings.WriteSettingsToFile()
         Catch ex As Exception
 
         End Try
