@@ -26,7 +26,9 @@ Public Class PlayoutStatusTests
         Dim connection = viewModel.MyriadConnections.Single
         Try
             viewModel.StartupConnectionsAsync()
-            Using server = Await listener.AcceptTcpClientAsync()
+            Dim accepting = listener.AcceptTcpClientAsync()
+            Assert.Same(accepting, Await Task.WhenAny(accepting, Task.Delay(10000)))
+            Using server = accepting.Result
                 Dim hello = Encoding.ASCII.GetBytes("+CONNECTED Version=6.1.2 Ready=1" & vbCr)
                 Await server.GetStream.WriteAsync(hello, 0, hello.Length)
 
