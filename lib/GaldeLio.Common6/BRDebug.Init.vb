@@ -41,7 +41,6 @@ Namespace GaldeLio.Common6
                 EnableDebugMode(level, True)
             End If
             SharedConfig.DebugMode = DebugMode
-            SharedConfig.DebugFileName = DebugFileName
         End Sub
 
         Public Sub EnterMethod2(Optional message As String = Nothing, <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "", <CallerLineNumber> Optional line As Integer = 0)

@@ -4,6 +4,5 @@ Namespace GaldeLio.Common6
     ''' </summary>
     Public Class DebugConfig
         Public Property DebugMode As DebugMode
-        Public Property DebugFileName As String
     End Class
 End Namespace
