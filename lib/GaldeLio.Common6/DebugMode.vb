@@ -6,6 +6,15 @@ Namespace GaldeLio.Common6
         Off
         Trace
         Debug
+        eProc
+        Test
+        [On]
+        Informational
+        Methods
+        Grpc
+        Info
+        Information
+        detail
     End Enum
 
     ''' <summary>

@@ -2,12 +2,13 @@ Imports System.Windows
 
 Namespace GaldeLio.Common6
     Partial Public Class Metrics
-        ''' <summary>Tracks how a dialog window is left: with OK or with Cancel.</summary>
+        ''' <summary>Tracks a window's opening and how the user left it: with OK or with Cancel.</summary>
         Public Class WindowWatcher
             Inherits ObjectWatcher
 
             Sub New(window As Window)
                 MyBase.New(window)
+                TrackEvent("Opened")
             End Sub
 
             Public Sub UserClickedOk()
