@@ -5,11 +5,11 @@ Namespace GaldeLio.Common6
     Public Enum DebugMode
         Off
         Trace
+        Debug
         eProc
         Test
         [On]
         Informational
-        Debug
         Methods
         Grpc
         Info

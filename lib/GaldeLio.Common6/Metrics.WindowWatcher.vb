@@ -1,12 +1,22 @@
+Imports System.Windows
+
 Namespace GaldeLio.Common6
     Partial Public Class Metrics
-        ''' <summary>Tracks a window's opening and how the user closed it.</summary>
+        ''' <summary>Tracks a window's opening and how the user left it: with OK or with Cancel.</summary>
         Public Class WindowWatcher
-            Private ReadOnly _Watcher As ObjectWatcher
+            Inherits ObjectWatcher
 
-            Sub New(window As System.Windows.Window)
-                _Watcher = New ObjectWatcher(window)
-                _Watcher.TrackEvent("Opened")
+            Sub New(window As Window)
+                MyBase.New(window)
+                TrackEvent("Opened")
+            End Sub
+
+            Public Sub UserClickedOk()
+                TrackEvent("UserClickedOk")
+            End Sub
+
+            Public Sub UserClickedCancel()
+                TrackEvent("UserClickedCancel")
             End Sub
         End Class
     End Class
