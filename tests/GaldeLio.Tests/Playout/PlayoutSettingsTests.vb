@@ -1,0 +1,83 @@
+Imports System.IO
+Imports GaldeLio.Common6
+Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadPlayout6
+
+Public Class PlayoutSettingsTests
+
+    Private Shared Sub WithNewProfile(test As Action(Of String))
+        Dim profileName = "Test" & Guid.NewGuid.ToString("N")
+        Try
+            test(profileName)
+        Finally
+            Dim folder = Profiles.GetLocalProfileDirectory(profileName, "")
+            If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ProfileXmlRoundTripKeepsMixerAndSmartInfoSettings()
+        WithNewProfile(
+            Sub(profileName)
+                Dim saved As New PlayoutSettings(LocationInfo.SoftwareTypeEnum.Playout)
+                Assert.True(saved.LoadProfile(profileName, True))
+                With saved.Mixer
+                    .MixerType = PlayoutSettings.MixerTypeEnum.DHD
+                    .Connection = "mixer.local:2008"
+                    .Settings = "channels=8"
+                    .Behaviour.RestorePreviewOnFaderClose = False
+                    .Behaviour.RecuePlayersOnButtonPress = True
+                    .Behaviour.RecuePreviewPlayersOnButtonPress = False
+                    .Behaviour.ForceUseFaderStart = True
+                    .Behaviour.IgnoreMixerEventsInAutoFade = True
+                End With
+                saved.SmartInfo.DownloadItemInformation = False
+                saved.SmartInfo.AlwaysLoadInformation = True
+                Assert.True(saved.SaveProfile())
+                Assert.True(saved.SaveProfile())
+
+                Dim loaded As New PlayoutSettings(LocationInfo.SoftwareTypeEnum.Playout)
+                Assert.True(loaded.LoadProfile(profileName, True))
+                With loaded.Mixer
+                    Assert.Equal(PlayoutSettings.MixerTypeEnum.DHD, .MixerType)
+                    Assert.Equal("mixer.local:2008", .Connection)
+                    Assert.Equal("channels=8", .Settings)
+                    Assert.False(.Behaviour.RestorePreviewOnFaderClose)
+                    Assert.True(.Behaviour.RecuePlayersOnButtonPress)
+                    Assert.False(.Behaviour.RecuePreviewPlayersOnButtonPress)
+                    Assert.True(.Behaviour.ForceUseFaderStart)
+                    Assert.True(.Behaviour.IgnoreMixerEventsInAutoFade)
+                End With
+                Assert.False(loaded.SmartInfo.DownloadItemInformation)
+                Assert.True(loaded.SmartInfo.AlwaysLoadInformation)
+                Assert.Equal(saved.Guid, loaded.Guid)
+
+                ' Saving twice rebuilds the mixer element instead of adding a second one.
+                Dim file = XDocument.Load(Path.Combine(Profiles.GetLocalProfileDirectory(profileName, ""), "PlayoutSettings.xml"))
+                Assert.Single(file.Root.Elements("mixer"))
+                Assert.Single(file.Root.Element("mixer").Elements("behaviour"))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub MissingValuesKeepDefaultsAndAnUnreadableFileFails()
+        WithNewProfile(
+            Sub(profileName)
+                Dim folder = Profiles.GetLocalProfileDirectory(profileName, "")
+                Directory.CreateDirectory(folder)
+                Dim fileName = Path.Combine(folder, "PlayoutSettings.xml")
+                File.WriteAllText(fileName, "<playoutSettings><mixer><mixerType>NoSuchMixer</mixerType></mixer></playoutSettings>")
+
+                Dim settings As New PlayoutSettings(LocationInfo.SoftwareTypeEnum.Playout)
+                Assert.True(settings.LoadProfile(profileName, True))
+                Assert.Equal(PlayoutSettings.MixerTypeEnum.None, settings.Mixer.MixerType)
+                Assert.True(settings.Mixer.Behaviour.RestorePreviewOnFaderClose)
+                Assert.True(settings.Mixer.Behaviour.RecuePreviewPlayersOnButtonPress)
+                Assert.True(settings.SmartInfo.DownloadItemInformation)
+                Assert.False(settings.SmartInfo.AlwaysLoadInformation)
+
+                File.WriteAllText(fileName, "<playoutSettings><mixer>")
+                Assert.False(New PlayoutSettings(LocationInfo.SoftwareTypeEnum.Playout).LoadProfile(profileName, True))
+            End Sub)
+    End Sub
+End Class
