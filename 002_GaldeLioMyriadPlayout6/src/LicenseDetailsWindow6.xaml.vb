@@ -18,13 +18,13 @@ Partial Class LicenseDetailsWindow
 
 	Private ReadOnly _WindowWatcher As New WindowWatcher(Me)
 
-	Private WithEvents _LicenseManager As LicenseManager
+	Private WithEvents _LicenseManager As Licensing6.LicenseManager
 
-	Public Property LicenseManager As LicenseManager
+	Public Property LicenseManager As Licensing6.LicenseManager
 		Get
 			Return _LicenseManager
 		End Get
-		Private Set(value As LicenseManager)
+		Private Set(value As Licensing6.LicenseManager)
 			' The null check comes first, so the first assignment always notifies and Equals is
 			' never called on Nothing.
 			If _LicenseManager Is Nothing OrElse Not _LicenseManager.Equals(value) Then
@@ -146,13 +146,13 @@ Partial Class LicenseDetailsWindow
 		NotifyPropertyChanged(NameOf(EvaluationTimeRemaining))
 	End Sub
 
-	Public Sub New(licenseManager As LicenseManager, appDetails As LicensedAppDetails)
+	Public Sub New(licenseManager As Licensing6.LicenseManager, appDetails As LicensedAppDetails)
 		InitializeComponent()
 		Me.LicenseManager = licenseManager
 		Me.AppDetails = appDetails
 	End Sub
 
-	Public Sub New(licenseManager As LicenseManager, appDetails As LicensedAppDetails, showLicenseKey As Boolean)
+	Public Sub New(licenseManager As Licensing6.LicenseManager, appDetails As LicensedAppDetails, showLicenseKey As Boolean)
 		InitializeComponent()
 		Me.ShowLicenseKey = showLicenseKey
 		Me.LicenseManager = licenseManager
