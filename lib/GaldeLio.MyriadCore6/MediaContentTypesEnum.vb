@@ -9,5 +9,6 @@ Namespace GaldeLio.MyriadCore6
         eCustomSelectRotationFromGroup
         eCustomSelectRotationCollection
         eCustomSelectTypeCollection
+        Audio
     End Enum
 End Namespace

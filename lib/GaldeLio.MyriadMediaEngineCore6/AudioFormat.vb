@@ -1,0 +1,11 @@
+Namespace GaldeLio.MyriadMediaEngineCore6
+    ''' <summary>The audio file formats media items are stored in; the name is the file extension.</summary>
+    Public Class AudioFormat
+        Public Enum FormatTypeEnum
+            wav = 0
+            MPEGAudio = 1
+            mp3 = MPEGAudio
+            rad = 2
+        End Enum
+    End Class
+End Namespace

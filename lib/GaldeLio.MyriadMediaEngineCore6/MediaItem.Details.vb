@@ -1,0 +1,68 @@
+Imports GaldeLio.MyriadCore6
+
+Namespace GaldeLio.MyriadMediaEngineCore6
+    ''' <summary>The details of a media item a Myriad database keeps: its file, descriptive fields, timing, notes, images and attributes.</summary>
+    Partial Public Class MediaItem
+        Public Property MediaLocation As String
+        Public Property ItemType As MediaItemTypes
+        Public Property IsSweeper As Boolean
+        Public Property ArtistNames As New List(Of String)
+        Public Property AlbumTitle As String
+        Public Property ItemDescription As String
+        Public Property FirstReleaseYear As Integer
+        Public Property ExternalReference As String
+        Public Property IntroEnd As TimeSpan
+        Public Property Extro As TimeSpan
+        Public Property HookStart As TimeSpan
+        Public Property HookEnd As TimeSpan
+        Public Property MediaTiming As MediaTiming
+        Public Property StartDateUtc As Date?
+        Public Property EndDateUtc As Date?
+        Public Property ISRC As String
+        Public Property Composer As String
+        Public Property Publisher As String
+        Public Property RecordLabel As String
+        Public Property RecordingNumber As String
+        Public Property CopyrightTitle As String
+        Public Property CopyrightCustom2 As String
+        Public Property SchedulingInhibited As Boolean
+        Public Property Ending As MediaEndingEnum
+        Public Property Attributes As New List(Of ItemAttribute)
+        Public Property Notes As New List(Of MediaNote)
+        Public Property HasNotes As Boolean
+        Public Property LastModifiedDateTime As Date
+        Public Property ContentExists As Boolean
+        Private _ImageLocations As New List(Of MediaImage)
+
+        ''' <summary>The item's length (its Duration).</summary>
+        Public Property TotalLength As TimeSpan
+            Get
+                Return Duration
+            End Get
+            Set(value As TimeSpan)
+                Duration = value
+            End Set
+        End Property
+
+        Public ReadOnly Property HasLength As Boolean
+            Get
+                Return Duration > TimeSpan.Zero
+            End Get
+        End Property
+
+        Public ReadOnly Property ImageLocations As List(Of MediaImage)
+            Get
+                Return _ImageLocations
+            End Get
+        End Property
+
+        Public Sub SetImageLocations(images As IEnumerable(Of MediaImage))
+            _ImageLocations = New List(Of MediaImage)(images)
+        End Sub
+
+        ''' <summary>Sets ContentExists from whether the item's file is there.</summary>
+        Public Sub CheckContentExists()
+            ContentExists = Not String.IsNullOrEmpty(MediaLocation) AndAlso IO.File.Exists(MediaLocation)
+        End Sub
+    End Class
+End Namespace
