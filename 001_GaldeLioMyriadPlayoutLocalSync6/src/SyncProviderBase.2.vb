@@ -8,7 +8,6 @@ Imports GaldeLio.Common.Logging
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadSyncCore6
 Imports GaldeLio.MyriadPlayoutLocalSync6.My.Resources
-Imports GaldeLio.MyriadPlayoutLocalSync6.My.Resources
 Imports System.IO
 Imports System.Data.SqlClient
 Imports System.Collections.Concurrent

@@ -24,12 +24,12 @@ Partial Public MustInherit Class SyncProviderBase
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
     End Sub
 
-    Public Event LogText(ByVal sender As Object, ByVal e As AppLogItemStruct)
+    Public Event LogText As LogTextEventHandler
 
-    Public Event ItemSynced(sender As Object, e As EventArgs)
-    Public Event ItemDeleted(sender As Object, e As EventArgs)
-    Public Event Started(sender As Object, e As EventArgs)
-    Public Event Stopped(sender As Object, e As EventArgs)
+    Public Event ItemSynced As ItemSyncedEventHandler
+    Public Event ItemDeleted As ItemDeletedEventHandler
+    Public Event Started As StartedEventHandler
+    Public Event Stopped As StoppedEventHandler
 
 #End Region
 

@@ -8,6 +8,8 @@ Namespace GaldeLio.Common6
             ePlayer
             Host
             Communications
+            MediaSync
+            App
         End Enum
 
         Public Property SourceType As SourceTypeEnum

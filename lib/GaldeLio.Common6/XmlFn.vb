@@ -5,7 +5,7 @@ Namespace GaldeLio.Common6
     ''' <summary>
     ''' Reads and writes settings held as elements of an XML document.
     ''' </summary>
-    Public NotInheritable Class XmlFn
+    Partial Public NotInheritable Class XmlFn
         Private Sub New()
         End Sub
 
