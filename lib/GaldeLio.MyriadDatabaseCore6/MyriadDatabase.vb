@@ -2,23 +2,166 @@ Imports System.Data.SqlClient
 
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>
-    ''' A Myriad 6 database on SQL Server: its settings, station attributes and media.
+    ''' A Myriad 6 database on SQL Server: its settings (table Settings), station attributes
+    ''' (StationAttributes), media (Media) and the computers using it (Locations). The tables are
+    ''' made by Databases.CreateDatabase.
     ''' </summary>
     Partial Public Class MyriadDatabase
         Public Property DatabaseName As String
         ''' <summary>The server connection string (no database).</summary>
         Public Property ServerConnectionString As String
         Public ReadOnly Property Media As MyriadMedia
+        Public ReadOnly Property FileLocations As SharedSettings.FileLocationsClass
+        Public Property DatabaseSettings As New DatabaseSettingsClass
+        Public Property DatabaseDescription As DatabaseDescription
+        Public Property LocationId As Integer
+        Public ReadOnly Property IsOpen As Boolean
+            Get
+                Return Not String.IsNullOrEmpty(DatabaseName)
+            End Get
+        End Property
 
         Public Sub New()
+            Me.New(Nothing, Nothing, Nothing)
+        End Sub
+
+        ''' <summary>owner and directoryDatabase are not used by this library.</summary>
+        Public Sub New(owner As Object, fileLocations As SharedSettings.FileLocationsClass, directoryDatabase As Object)
+            Me.FileLocations = If(fileLocations, New SharedSettings.FileLocationsClass)
             Media = New MyriadMedia(Me)
         End Sub
+
+        ''' <summary>The highest Media ID items may have.</summary>
+        Public ReadOnly Property MaxMediaId As Integer
+            Get
+                Return DatabaseSettings.Media.MaxMediaId
+            End Get
+        End Property
 
         ''' <summary>An open connection to this database.</summary>
         Public Async Function GetConnectionAsync() As Task(Of SqlConnection)
             Dim connection As New SqlConnection(New SqlConnectionStringBuilder(ServerConnectionString) With {.InitialCatalog = DatabaseName}.ConnectionString)
             Await connection.OpenAsync()
             Return connection
+        End Function
+
+        Public Function GetConnection() As SqlConnection
+            Dim connection As New SqlConnection(New SqlConnectionStringBuilder(ServerConnectionString) With {.InitialCatalog = DatabaseName}.ConnectionString)
+            connection.Open()
+            Return connection
+        End Function
+
+        ''' <summary>
+        ''' Opens the database on the server and, when asked, reads its settings and station
+        ''' attributes. False (reported unless silent) when it can't be reached or read.
+        ''' </summary>
+        Public Async Function OpenDatabaseAsync(databaseName As String, serverConnectionString As String, params As OpenDatabaseParams) As Task(Of Boolean)
+            Me.DatabaseName = databaseName
+            Me.ServerConnectionString = serverConnectionString
+            DatabaseDescription = New DatabaseDescription With {.Description = databaseName, .DBName = databaseName, .DBConnect = serverConnectionString, .DatabaseType = DatabaseDescription.DatabaseTypeEnum.MyriadDatabase}
+            Try
+                Using connection = Await GetConnectionAsync()
+                    If params Is Nothing OrElse params.ReadSettings Then
+                        DatabaseSettings = Await ReadDatabaseSettingsAsync(connection)
+                        Await CacheAllStationAttributesAsync()
+                    End If
+                End Using
+                Return True
+            Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is ArgumentException
+                ReportError($"opening the Myriad database '{databaseName}'", ex, params IsNot Nothing AndAlso params.SilentMode)
+                Me.DatabaseName = Nothing
+                Return False
+            End Try
+        End Function
+
+        Public Sub CloseDatabase()
+            SqlConnection.ClearAllPools()
+            DatabaseName = Nothing
+        End Sub
+
+        Private Shared Async Function ReadDatabaseSettingsAsync(connection As SqlConnection) As Task(Of DatabaseSettingsClass)
+            Dim settings As New DatabaseSettingsClass
+            Using command As New SqlCommand("SELECT SettingName, SettingValue FROM Settings", connection)
+                Using reader = Await command.ExecuteReaderAsync()
+                    While Await reader.ReadAsync()
+                        settings.Values(DatabaseMethods.SafeItem(reader, "SettingName", "")) = DatabaseMethods.SafeItem(Of String)(reader, "SettingValue", Nothing)
+                    End While
+                End Using
+            End Using
+            Return settings
+        End Function
+
+        ''' <summary>Writes every setting to the Settings table.</summary>
+        Public Async Function WriteDatabaseSettingsAsync(settings As DatabaseSettingsClass) As Task(Of Boolean)
+            Using connection = Await GetConnectionAsync()
+                For Each setting In settings.Values
+                    Using command As New SqlCommand("UPDATE Settings SET SettingValue = @Value WHERE SettingName = @Name; IF @@ROWCOUNT = 0 INSERT INTO Settings (SettingName, SettingValue) VALUES (@Name, @Value)", connection)
+                        command.Parameters.AddWithValue("@Name", setting.Key)
+                        command.Parameters.AddWithValue("@Value", If(CObj(setting.Value), DBNull.Value))
+                        Await command.ExecuteNonQueryAsync()
+                    End Using
+                Next
+            End Using
+            DatabaseSettings = settings
+            Return True
+        End Function
+
+        ''' <summary>True when the ID lies between 1 and the highest Media ID.</summary>
+        Public Function IsMediaIdValid(mediaId As Integer) As Boolean
+            Return mediaId >= 1 AndAlso mediaId <= MaxMediaId
+        End Function
+
+        ''' <summary>Whether the station's enabler code (setting Station.EnablerFeatures) switches the features on.</summary>
+        Public Function IsStationFeatureEnabledAsync(stationId As Integer, features As EnablerCodeFeaturesFlags) As Task(Of Boolean)
+            Dim enabled = CType(DatabaseSettings.ReadInteger(DatabaseSettingsClass.SettingName("Station.EnablerFeatures", stationId), 0), EnablerCodeFeaturesFlags)
+            Return Task.FromResult((enabled And features) = features)
+        End Function
+
+        ''' <summary>
+        ''' Finds or adds this computer and program in the Locations table; the result is its
+        ''' location ID (0 on failure).
+        ''' </summary>
+        Public Async Function RegisterLocationAsync(params As RegisterLocationParams) As Task(Of IntegerResult)
+            Try
+                Using connection = Await GetConnectionAsync()
+                    Using command As New SqlCommand("SELECT LocationId FROM Locations WHERE MachineName = @MachineName AND SoftwareType = @SoftwareType AND ProfileName = @ProfileName", connection)
+                        command.Parameters.AddWithValue("@MachineName", params.MachineName)
+                        command.Parameters.AddWithValue("@SoftwareType", CInt(params.SoftwareType))
+                        command.Parameters.AddWithValue("@ProfileName", If(params.ProfileName, ""))
+                        Dim existing = Await command.ExecuteScalarAsync()
+                        If existing IsNot Nothing AndAlso Not TypeOf existing Is DBNull Then
+                            command.CommandText = "UPDATE Locations SET Version = @Version, LastSeenUtc = SYSUTCDATETIME() WHERE LocationId = @LocationId"
+                            command.Parameters.AddWithValue("@Version", If(params.Version, ""))
+                            command.Parameters.AddWithValue("@LocationId", CInt(existing))
+                            Await command.ExecuteNonQueryAsync()
+                            LocationId = CInt(existing)
+                        Else
+                            command.CommandText = "INSERT INTO Locations (MachineName, SoftwareType, ProfileName, Version, Description, LastSeenUtc) OUTPUT INSERTED.LocationId VALUES (@MachineName, @SoftwareType, @ProfileName, @Version, @Description, SYSUTCDATETIME())"
+                            command.Parameters.AddWithValue("@Version", If(params.Version, ""))
+                            command.Parameters.AddWithValue("@Description", If(params.Description, ""))
+                            LocationId = CInt(Await command.ExecuteScalarAsync())
+                        End If
+                    End Using
+                End Using
+                Return New IntegerResult(LocationId)
+            Catch ex As SqlException
+                Return New IntegerResult(ex)
+            End Try
+        End Function
+
+        ''' <summary>The database's custom media fields (table MediaCustomFieldTypes).</summary>
+        Public Async Function ReadMediaCustomFieldTypesAsync() As Task(Of List(Of MediaCustomFieldType))
+            Dim result As New List(Of MediaCustomFieldType)
+            Using connection = Await GetConnectionAsync()
+                Using command As New SqlCommand("SELECT Id, Name FROM MediaCustomFieldTypes ORDER BY Name", connection)
+                    Using reader = Await command.ExecuteReaderAsync()
+                        While Await reader.ReadAsync()
+                            result.Add(New MediaCustomFieldType With {.Id = DatabaseMethods.SafeItem(reader, "Id", 0), .Name = DatabaseMethods.SafeItem(reader, "Name", "")})
+                        End While
+                    End Using
+                End Using
+            End Using
+            Return result
         End Function
     End Class
 End Namespace

@@ -1,4 +1,6 @@
 Imports System.Data.SQLite
+Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadMediaEngineCore6
 
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>
@@ -9,6 +11,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Public Class PlayItLiveDatabase
         Public ReadOnly Property DatabasePath As String
         Public ReadOnly Property MyriadDatabase As MyriadDatabase
+        ''' <summary>The Category attribute each track group was imported as, by group GUID.</summary>
+        Public ReadOnly Property GroupAttributes As New Dictionary(Of String, StationAttribute)(StringComparer.OrdinalIgnoreCase)
 
         Public Sub New(databasePath As String, myriadDatabase As MyriadDatabase)
             Me.DatabasePath = databasePath
@@ -74,8 +78,48 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 .ForceExternalReference = track.GUID
                 If track.IntroEnd > 0 Then .ForceIntroEnd = TimeSpan.FromSeconds(track.IntroEnd)
                 If track.SegueStart > 0 Then .ForceExtro = TimeSpan.FromSeconds(track.SegueStart)
+                .ForceItemType = MediaItemTypes.Song
+                If track.CueOut > track.CueIn Then .ForceMediaLength = New MediaTiming(TimeSpan.FromSeconds(track.CueIn), TimeSpan.FromSeconds(track.CueOut))
+                Dim attribute As StationAttribute = Nothing
+                If track.TrackGroupGUID IsNot Nothing AndAlso GroupAttributes.TryGetValue(track.TrackGroupGUID, attribute) Then .AddForceAttribute(attribute)
             End With
             Return params
+        End Function
+
+        ''' <summary>
+        ''' Makes each track group a Song Category of station 0 (one of the same name is reused) and
+        ''' fills GroupAttributes.
+        ''' </summary>
+        Public Async Function ImportAttributeNamesAsync() As Task
+            GroupAttributes.Clear()
+            For Each group In Await ReadGroupsAsync()
+                Dim attribute = MyriadDatabase.StationsAttributes(0).FirstOrDefault(Function(a) a.ItemType = MediaItemTypes.Song AndAlso a.AttributeType = AttributeTypeInfo.AttributesTypeEnum.Category AndAlso String.Equals(a.Description, group.Name, StringComparison.OrdinalIgnoreCase))
+                If attribute Is Nothing Then
+                    Dim number = NextAttributeNumber(MyriadDatabase, MediaItemTypes.Song, AttributeTypeInfo.AttributesTypeEnum.Category)
+                    attribute = New StationAttribute(0, MediaItemTypes.Song, AttributeTypeInfo.AttributesTypeEnum.Category, number, group.Name) With {.BackColor = MyriadDatabase.GetAttributeDefaultColor(MediaItemTypes.Song, AttributeTypeInfo.AttributesTypeEnum.Category, number)}
+                    If Not MyriadDatabase.WriteStationAttribute(attribute, True) Then Continue For
+                    Await MyriadDatabase.CacheAllStationAttributesAsync()
+                End If
+                GroupAttributes(group.GUID) = attribute
+            Next
+        End Function
+
+        ''' <summary>
+        ''' Imports every track (see ThirdPartyImport.ImportItemAsync): the number imported, or -1
+        ''' when the database holds no tracks. Cancelled through the progress' token.
+        ''' </summary>
+        Public Async Function ImportMediaItemsAsync(startId As Integer, endId As Integer, progress As ProgressClass, silentMode As Boolean) As Task(Of Integer)
+            Dim tracks = Await ReadTracksAsync()
+            If tracks.Count = 0 Then Return -1
+            progress?.AddAction("Importing PlayIt Live tracks")
+            Dim imported = 0
+            For index = 0 To tracks.Count - 1
+                If progress IsNot Nothing AndAlso progress.CancellationTokenSource.IsCancellationRequested Then Exit For
+                If Await ImportItemAsync(MyriadDatabase, 0, tracks(index).Filename, CreateImportParams(tracks(index)), startId, endId) Then imported += 1
+                If progress IsNot Nothing Then progress.CurrentActionProgress = 100 * (index + 1) / tracks.Count
+            Next
+            If progress IsNot Nothing Then progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Success
+            Return imported
         End Function
     End Class
 End Namespace

@@ -1,4 +1,6 @@
 Imports System.Data.SQLite
+Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadMediaEngineCore6
 
 Namespace GaldeLio.MyriadDatabaseCore6.ThirdParty.mAirList
     ''' <summary>
@@ -118,7 +120,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.ThirdParty.mAirList
             Dim collection As New AttributeMappingCollection
             collection.MediaFields.AddRange(StandardFieldNames.Select(Function(name, index) New MediaCustomFieldType With {.Id = -1 - index, .Name = name}))
             If customFields IsNot Nothing Then collection.MediaFields.AddRange(customFields)
-            If database IsNot Nothing Then collection.MediaAttributes.AddRange(Await database.ReadAllStationAttributesAsync())
+            If database IsNot Nothing Then collection.MediaAttributes.AddRange(database.StationsAttributes(0))
             For Each source In Await ReadSourceNamesAsync(includeFolders)
                 Dim mapping As New AttributeMapping With {.Source = source}
                 Dim field = collection.MediaFields.FirstOrDefault(Function(f) String.Equals(f.Name, source.Name, StringComparison.OrdinalIgnoreCase))
@@ -174,6 +176,14 @@ Namespace GaldeLio.MyriadDatabaseCore6.ThirdParty.mAirList
                     Case ImportModeEnum.ImportExternalID
                         If Not String.IsNullOrWhiteSpace(track.ExternalId) Then .ForceExternalReference = track.ExternalId
                 End Select
+                .ForceItemType = MediaItemTypes.Song
+                If track.CueOut > track.CueIn Then .ForceMediaLength = New MediaTiming(TimeSpan.FromSeconds(track.CueIn), TimeSpan.FromSeconds(track.CueOut))
+                For Each mapping In Mappings.Mappings.Where(Function(m) m.Destination.DestinationType = DestinationAttribute.DestinationTypeEnum.Attribute AndAlso m.Destination.MediaAttribute IsNot Nothing)
+                    Dim value As String = Nothing
+                    Dim carries = If(mapping.Source.IsFolder, track.Folders.Contains(mapping.Source.Name, StringComparer.OrdinalIgnoreCase),
+                                     track.Attributes.TryGetValue(mapping.Source.Name, value) AndAlso Not String.IsNullOrWhiteSpace(value) AndAlso value <> "0" AndAlso Not value.Equals("false", StringComparison.OrdinalIgnoreCase))
+                    If carries Then .AddForceAttribute(mapping.Destination.MediaAttribute)
+                Next
                 If track.RampEnd > track.CueIn Then .ForceIntroEnd = TimeSpan.FromSeconds(track.RampEnd - track.CueIn)
                 If track.FadeOut > track.CueIn Then .ForceExtro = TimeSpan.FromSeconds(track.FadeOut - track.CueIn)
                 For Each mapping In Mappings.Mappings.Where(Function(m) m.Destination.DestinationType = DestinationAttribute.DestinationTypeEnum.Field AndAlso m.Destination.MediaField IsNot Nothing)
@@ -193,6 +203,35 @@ Namespace GaldeLio.MyriadDatabaseCore6.ThirdParty.mAirList
                 Next
             End With
             Return params
+        End Function
+
+        ''' <summary>Writes the mapped destination attributes that the database lacks.</summary>
+        Public Async Function ImportAttributeNamesAsync() As Task
+            Dim existing = MyriadDatabase.StationsAttributes(0)
+            For Each attribute In Mappings.Mappings.Select(Function(m) m.Destination.MediaAttribute).Where(Function(a) a IsNot Nothing).Distinct
+                If Not existing.Any(Function(a) a.ItemType = attribute.ItemType AndAlso a.AttributeType = attribute.AttributeType AndAlso a.AttributeNumber = attribute.AttributeNumber) Then MyriadDatabase.WriteStationAttribute(attribute, True)
+            Next
+            Await MyriadDatabase.CacheAllStationAttributesAsync()
+        End Function
+
+        ''' <summary>
+        ''' Imports every item read by InitialiseAsync, its Media ID by the import mode: the number
+        ''' imported, or -1 when there are no items.
+        ''' </summary>
+        Public Async Function ImportMediaItemsAsync(startId As Integer, endId As Integer, progress As ProgressClass, importMode As ImportModeEnum, headersOnly As Boolean) As Task(Of Integer)
+            If Tracks Is Nothing Then Await InitialiseAsync()
+            If Tracks.Count = 0 Then Return -1
+            progress?.AddAction("Importing mAirList items")
+            Dim imported = 0
+            For index = 0 To Tracks.Count - 1
+                If progress IsNot Nothing AndAlso progress.CancellationTokenSource.IsCancellationRequested Then Exit For
+                Dim track = Tracks(index)
+                Dim mediaId = If(importMode = ImportModeEnum.ImportMediaIDs, track.Idx, 0)
+                If Await ImportItemAsync(MyriadDatabase, mediaId, track.Filename, CreateImportParams(track, importMode, headersOnly), startId, endId) Then imported += 1
+                If progress IsNot Nothing Then progress.CurrentActionProgress = 100 * (index + 1) / Tracks.Count
+            Next
+            If progress IsNot Nothing Then progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Success
+            Return imported
         End Function
     End Class
 End Namespace

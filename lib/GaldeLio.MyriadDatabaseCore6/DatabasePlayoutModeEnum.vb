@@ -1,0 +1,7 @@
+Namespace GaldeLio.MyriadDatabaseCore6
+    ''' <summary>Which playout system a Myriad database serves.</summary>
+    Public Enum DatabasePlayoutModeEnum
+        Myriad6 = 0
+        ThirdParty = 1
+    End Enum
+End Namespace

@@ -1,0 +1,18 @@
+Namespace GaldeLio.MyriadDatabaseCore6
+    ''' <summary>The computer and program RegisterLocationAsync records as a location.</summary>
+    Public Class RegisterLocationParams
+        Public Property MachineName As String
+        Public Property SoftwareType As LocationInfo.SoftwareTypeEnum
+        Public Property Version As String
+        Public Property Description As String
+        Public Property ProfileName As String
+
+        Public Sub New(machineName As String, softwareType As LocationInfo.SoftwareTypeEnum, version As String, description As String, profileName As String)
+            Me.MachineName = machineName
+            Me.SoftwareType = softwareType
+            Me.Version = version
+            Me.Description = description
+            Me.ProfileName = profileName
+        End Sub
+    End Class
+End Namespace
