@@ -10,6 +10,10 @@ Namespace GaldeLio.Common6
             Communications
             MediaSync
             App
+            Application
+            PlayoutONEImport
+            System
+            CBIS_ITEM
         End Enum
 
         Public Property SourceType As SourceTypeEnum

@@ -4,5 +4,6 @@ Namespace GaldeLio.Common6
     ''' </summary>
     Public Enum DebugIndent
         None
+        Indented
     End Enum
 End Namespace

@@ -15,6 +15,10 @@ Namespace GaldeLio.Common6
         Info
         Information
         detail
+        Standard
+        Warning
+        Normal
+        High
     End Enum
 
     ''' <summary>

@@ -5,8 +5,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Sub
 
         ''' <summary>Writes the settings to the database's Settings table.</summary>
-        Public Shared Function WriteDatabaseSettingsAsync(database As MyriadDatabase, settings As DatabaseSettingsClass) As Task(Of Boolean)
-            Return database.WriteDatabaseSettingsAsync(settings)
+        Public Shared Async Function WriteDatabaseSettingsAsync(database As MyriadDatabase, settings As DatabaseSettingsClass) As Task(Of BooleanResult)
+            Try
+                Return New BooleanResult(Await database.WriteDatabaseSettingsAsync(settings))
+            Catch ex As SqlClient.SqlException
+                ReportError("writing the database settings", ex, True)
+                Return New BooleanResult(False, ex)
+            End Try
         End Function
     End Class
 End Namespace

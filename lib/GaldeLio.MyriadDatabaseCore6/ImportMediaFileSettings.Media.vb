@@ -11,9 +11,16 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Public Property ForceNotes As List(Of MediaNote)
             Public Property ForceAttributes As List(Of ItemAttribute)
 
+            ''' <summary>Adds the attribute in the next free slot of its station and kind.</summary>
             Public Sub AddForceAttribute(attribute As StationAttribute)
+                Dim item = attribute.ToItemAttribute
+                If ForceAttributes IsNot Nothing Then item.AttributeIndex = ForceAttributes.Where(Function(a) a.StationId = item.StationId AndAlso a.AttributeType = item.AttributeType).Select(Function(a) a.AttributeIndex).DefaultIfEmpty(0).Max + 1
+                AddForceAttribute(item)
+            End Sub
+
+            Public Sub AddForceAttribute(attribute As ItemAttribute)
                 If ForceAttributes Is Nothing Then ForceAttributes = New List(Of ItemAttribute)
-                ForceAttributes.Add(attribute.ToItemAttribute)
+                ForceAttributes.Add(attribute)
             End Sub
         End Class
     End Class

@@ -102,7 +102,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Async Function DeleteStationAttributeAsync(attribute As StationAttribute, silentMode As Boolean) As Task(Of Boolean)
             Try
                 Using connection = Await GetConnectionAsync()
-                    Using command As New SqlCommand("DELETE FROM MediaAttributes WHERE StationId = @StationId AND AttributeType = @AttributeType AND AttributeIndex = @AttributeNumber AND MediaId IN (SELECT MediaId FROM Media WHERE ItemType = @ItemType); " &
+                    Using command As New SqlCommand("DELETE FROM MediaAttributes WHERE StationId = @StationId AND AttributeType = @AttributeType AND AttributeNumber = @AttributeNumber AND MediaId IN (SELECT MediaId FROM Media WHERE ItemType = @ItemType); " &
                                                     "DELETE FROM StationAttributes WHERE StationId = @StationId AND ItemType = @ItemType AND AttributeType = @AttributeType AND AttributeNumber = @AttributeNumber", connection)
                         command.Parameters.AddWithValue("@StationId", attribute.StationId)
                         command.Parameters.AddWithValue("@ItemType", CInt(attribute.ItemType))
@@ -122,7 +122,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Function ReadItemCountUsingStationAttribute(stationId As Integer, itemType As MediaItemTypes, attributeType As AttributeTypeInfo.AttributesTypeEnum, attributeNumber As Integer, silentMode As Boolean) As Integer
             Try
                 Using connection = GetConnection()
-                    Using command As New SqlCommand("SELECT COUNT(*) FROM MediaAttributes a INNER JOIN Media m ON m.MediaId = a.MediaId WHERE a.StationId = @StationId AND a.AttributeType = @AttributeType AND a.AttributeIndex = @AttributeNumber AND (@ItemType = -1 OR m.ItemType = @ItemType)", connection)
+                    Using command As New SqlCommand("SELECT COUNT(*) FROM MediaAttributes a INNER JOIN Media m ON m.MediaId = a.MediaId WHERE a.StationId = @StationId AND a.AttributeType = @AttributeType AND a.AttributeNumber = @AttributeNumber AND (@ItemType = -1 OR m.ItemType = @ItemType)", connection)
                         command.Parameters.AddWithValue("@StationId", stationId)
                         command.Parameters.AddWithValue("@ItemType", CInt(itemType))
                         command.Parameters.AddWithValue("@AttributeType", CInt(attributeType))

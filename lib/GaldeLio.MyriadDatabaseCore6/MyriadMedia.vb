@@ -165,7 +165,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>Writes the item (adding or replacing it) with the attributes it carries.</summary>
         Public Function WriteItem(item As MediaItem, additionalInfo As MediaItemAdditionalInfoEnum, flags As WriteMediaItemFlags) As Boolean
             Try
-                If item.LastModifiedDateTime = Date.MinValue Then item.LastModifiedDateTime = Date.UtcNow
+                If Not item.LastModifiedDateTime.HasValue Then item.LastModifiedDateTime = Date.UtcNow
                 Using connection = Database.GetConnection()
                     Using transaction = connection.BeginTransaction()
                         Using command As New SqlCommand("DELETE FROM MediaAttributes WHERE MediaId = @MediaId; DELETE FROM Media WHERE MediaId = @MediaId; " &
@@ -175,16 +175,17 @@ Namespace GaldeLio.MyriadDatabaseCore6
                             command.Parameters.AddWithValue("@Title", If(item.Title, ""))
                             command.Parameters.AddWithValue("@ExternalReference", If(CObj(item.ExternalReference), DBNull.Value))
                             command.Parameters.AddWithValue("@MediaLocation", If(item.MediaLocation, ""))
-                            command.Parameters.AddWithValue("@LastModifiedUtc", item.LastModifiedDateTime)
+                            command.Parameters.AddWithValue("@LastModifiedUtc", item.LastModifiedDateTime.Value)
                             command.Parameters.AddWithValue("@ItemData", JsonConvert.SerializeObject(item))
                             command.ExecuteNonQuery()
                         End Using
                         For Each attribute In item.Attributes
-                            Using command As New SqlCommand("INSERT INTO MediaAttributes (MediaId, StationId, AttributeType, AttributeIndex) VALUES (@MediaId, @StationId, @AttributeType, @AttributeIndex)", connection, transaction)
+                            Using command As New SqlCommand("INSERT INTO MediaAttributes (MediaId, StationId, AttributeType, AttributeIndex, AttributeNumber) VALUES (@MediaId, @StationId, @AttributeType, @AttributeIndex, @AttributeNumber)", connection, transaction)
                                 command.Parameters.AddWithValue("@MediaId", item.MediaId)
                                 command.Parameters.AddWithValue("@StationId", attribute.StationId)
                                 command.Parameters.AddWithValue("@AttributeType", CInt(attribute.AttributeType))
                                 command.Parameters.AddWithValue("@AttributeIndex", attribute.AttributeIndex)
+                                command.Parameters.AddWithValue("@AttributeNumber", attribute.AttributeNumber)
                                 command.ExecuteNonQuery()
                             End Using
                         Next

@@ -19,7 +19,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The attribute as a media item carries it.</summary>
         Public Function ToItemAttribute() As ItemAttribute
-            Return New ItemAttribute With {.StationId = StationId, .AttributeType = AttributeType, .AttributeIndex = AttributeNumber}
+            Return New ItemAttribute(StationId, AttributeType, 1, AttributeNumber)
         End Function
     End Class
 End Namespace

@@ -30,7 +30,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property Attributes As New List(Of ItemAttribute)
         Public Property Notes As New List(Of MediaNote)
         Public Property HasNotes As Boolean
-        Public Property LastModifiedDateTime As Date
+        Public Property LastModifiedDateTime As Date?
         Public Property ContentExists As Boolean
         Private _ImageLocations As New List(Of MediaImage)
 

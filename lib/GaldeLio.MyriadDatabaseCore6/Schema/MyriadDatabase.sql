@@ -2,8 +2,8 @@ CREATE TABLE Settings (SettingName NVARCHAR(200) NOT NULL PRIMARY KEY, SettingVa
 CREATE TABLE StationAttributes (StationId INT NOT NULL, ItemType INT NOT NULL, AttributeType INT NOT NULL, AttributeNumber INT NOT NULL, Description NVARCHAR(200) NOT NULL, BackColor INT NOT NULL DEFAULT 0, Aliases NVARCHAR(MAX) NULL, PRIMARY KEY (StationId, ItemType, AttributeType, AttributeNumber));
 CREATE TABLE Media (MediaId INT NOT NULL PRIMARY KEY, ItemType INT NOT NULL, Title NVARCHAR(400) NOT NULL, ExternalReference NVARCHAR(200) NULL, MediaLocation NVARCHAR(1000) NOT NULL, LastModifiedUtc DATETIME2 NOT NULL, ItemData NVARCHAR(MAX) NOT NULL);
 CREATE INDEX IX_Media_ExternalReference ON Media (ExternalReference);
-CREATE TABLE MediaAttributes (MediaId INT NOT NULL, StationId INT NOT NULL, AttributeType INT NOT NULL, AttributeIndex INT NOT NULL);
-CREATE INDEX IX_MediaAttributes_Attribute ON MediaAttributes (StationId, AttributeType, AttributeIndex);
+CREATE TABLE MediaAttributes (MediaId INT NOT NULL, StationId INT NOT NULL, AttributeType INT NOT NULL, AttributeIndex INT NOT NULL, AttributeNumber INT NOT NULL);
+CREATE INDEX IX_MediaAttributes_Attribute ON MediaAttributes (StationId, AttributeType, AttributeNumber);
 CREATE TABLE MediaCustomFieldTypes (Id INT IDENTITY(1,1) PRIMARY KEY, Name NVARCHAR(200) NOT NULL);
 CREATE TABLE Locations (LocationId INT IDENTITY(1,1) PRIMARY KEY, MachineName NVARCHAR(200) NOT NULL, SoftwareType INT NOT NULL, ProfileName NVARCHAR(200) NOT NULL, Version NVARCHAR(100) NOT NULL, Description NVARCHAR(400) NOT NULL, LastSeenUtc DATETIME2 NOT NULL);
 CREATE TABLE ArtistGroups (ArtistGroupId INT IDENTITY(1,1) PRIMARY KEY, ArtistGroupName NVARCHAR(400) NOT NULL, ItemStatus INT NOT NULL DEFAULT 0);

@@ -1,0 +1,9 @@
+Namespace GaldeLio.Common6
+    Partial Public Class Debug
+        ''' <summary>What BRDebug.EnterMethod returns and BRDebug.ExitMethod takes: the method's text and when it began.</summary>
+        Public Class MethodTokenType
+            Public Property Text As String
+            Public Property StartedUtc As Date = Date.UtcNow
+        End Class
+    End Class
+End Namespace
