@@ -23,7 +23,7 @@ Namespace GaldeLio.Common6
             ExitMethod2(mode, message, "", "", 0)
         End Sub
 
-        Public Sub Append(message As String, mode As DebugMode, indent As DebugIndent)
+        Public Sub Append(message As String, Optional mode As DebugMode = DebugMode.Standard, Optional indent As DebugIndent = DebugIndent.None)
             Append(message, mode)
         End Sub
     End Module

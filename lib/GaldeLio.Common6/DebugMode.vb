@@ -19,6 +19,7 @@ Namespace GaldeLio.Common6
         Warning
         Normal
         High
+        Detailed
     End Enum
 
     ''' <summary>

@@ -8,7 +8,7 @@ Namespace GaldeLio.Common6
     Public NotInheritable Class Profiles
         Private Const PROFILES_REGISTRY_KEY As String = "SOFTWARE\GaldeLio\Profiles"
 
-        Private Sub New()
+        Public Sub New()
         End Sub
 
         ''' <summary>The profile's local folder, or the named folder within it.</summary>

@@ -5,7 +5,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' The settings kept in a Myriad database's Settings table, by name (station 0) or by name and
     ''' station ("Name@Station").
     ''' </summary>
-    Public Class DatabaseSettingsClass
+    Partial Public Class DatabaseSettingsClass
         Public ReadOnly Property Values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Public ReadOnly Property Media As MediaSettings
 

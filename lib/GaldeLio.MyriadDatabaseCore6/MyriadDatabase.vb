@@ -93,6 +93,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>Writes every setting to the Settings table.</summary>
         Public Async Function WriteDatabaseSettingsAsync(settings As DatabaseSettingsClass) As Task(Of Boolean)
+            settings.StoreStationSettings()
             Using connection = Await GetConnectionAsync()
                 For Each setting In settings.Values
                     Using command As New SqlCommand("UPDATE Settings SET SettingValue = @Value WHERE SettingName = @Name; IF @@ROWCOUNT = 0 INSERT INTO Settings (SettingName, SettingValue) VALUES (@Name, @Value)", connection)
@@ -104,6 +105,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End Using
             DatabaseSettings = settings
             Return True
+        End Function
+
+        ''' <summary>The station's shared playout log, with its settings from the database settings.</summary>
+        Public Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As MyriadLog
+            Return New MyriadLog(stationId, DatabaseSettings.GetStationSettings(stationId))
         End Function
 
         ''' <summary>True when the ID lies between 1 and the highest Media ID.</summary>

@@ -38,6 +38,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Enum MyriadVersionEnum
             Myriad5
             Myriad6
+            Myriad6Utility
         End Enum
 
         Public Enum ResolveActualMediaToPlayOptionsEnum
@@ -50,7 +51,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             ForServer
         End Enum
 
-        Public Shared ReadOnly Property AppLog As New AppLogList
+        Public Shared ReadOnly Property AppLog As New AppLog
 
         ''' <summary>The profile's folder of local files for a Myriad version.</summary>
         Public Shared Function GetMyriadLocalFilesDirectory(profileName As String, version As MyriadVersionEnum) As String
