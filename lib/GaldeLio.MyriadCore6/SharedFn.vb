@@ -6,6 +6,8 @@ Namespace GaldeLio.MyriadCore6.Connections
 
         ''' <summary>The path under which the media engine host serves its hub.</summary>
         Public Const MediaEngineHostServiceBasePath As String = "MyriadEngineHost"
+        ''' <summary>The path under which the local media sync program serves its hub.</summary>
+        Public Const PlayoutLocalSyncServiceBasePath As String = "MyriadPlayoutLocalSync"
 
         ''' <summary>
         ''' The SignalR group of a station's media engine events; rapid names the group that also

@@ -1,0 +1,27 @@
+Namespace GaldeLio.MyriadDatabaseCore6.Notifications
+    ''' <summary>The programs whose notifications can be subscribed to.</summary>
+    Public Enum NotificationClassEnum
+        None = 0
+        Playout = 1
+    End Enum
+
+    ''' <summary>
+    ''' The notifications; each class has a block of a thousand values, and the round thousand
+    ''' stands for the class itself.
+    ''' </summary>
+    Public Enum NotificationTypeEnum
+        None = 0
+        Playout = 1000
+        <ComponentModel.Description("Media sync import failed")>
+        MediaSyncImportFailed = 1001
+        <ComponentModel.Description("Media sync import succeeded")>
+        MediaSyncImportSucceeded = 1002
+    End Enum
+
+    ''' <summary>What a notification says.</summary>
+    Public Class NotificationParams
+        Public Property Title As String
+        Public Property SimpleText As String
+        Public Property LongText As String
+    End Class
+End Namespace
