@@ -1,6 +1,8 @@
 Imports System.IO
 Imports System.Reflection
 Imports System.Threading
+Imports System.Runtime.CompilerServices
+Imports System.Security.Principal
 
 Namespace GaldeLio.Common6
     ''' <summary>
@@ -54,6 +56,16 @@ Namespace GaldeLio.Common6
             End If
             _SingleInstanceMutex = instanceMutex
             Return False
+        End Function
+
+        ''' <summary>The local name of the group that holds every user.</summary>
+        Public Function GetEveryoneSecurityGroupName() As String
+            Return New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing).Translate(GetType(NTAccount)).Value
+        End Function
+
+        <Extension>
+        Public Function HasItems(items As IEnumerable) As Boolean
+            Return items IsNot Nothing AndAlso items.GetEnumerator.MoveNext
         End Function
     End Module
 End Namespace

@@ -1,0 +1,14 @@
+Namespace GaldeLio.MyriadCore6
+    ''' <summary>
+    ''' What a media item is. The custom select kinds stand for a choice that is made only when
+    ''' the item is about to play.
+    ''' </summary>
+    Public Enum MediaContentTypesEnum
+        eUnknown
+        eCustomSelectRotationFromPool
+        eCustomSelectRotationFromGroup
+        eCustomSelectRotationCollection
+        eCustomSelectTypeCollection
+        Audio
+    End Enum
+End Namespace
