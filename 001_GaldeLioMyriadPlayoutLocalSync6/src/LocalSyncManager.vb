@@ -141,7 +141,7 @@ Public Class LocalSyncManager
                             Await _updateSQLiteCommand.ExecuteNonQueryAsync()
                         End Using
                     Catch ex As Exception
-                        DebugMode.Append($"Could not open Local Sync database: {ex.Message}")
+                        Append($"Could not open Local Sync database: {ex.Message}")
                     End Try
                 End Using
             End If
@@ -154,9 +154,9 @@ Public Class LocalSyncManager
         End Try
 
         If _result.Result = True Then
-            DebugMode.Append($"Invalidated Media Id {mediaId}")
+            Append($"Invalidated Media Id {mediaId}")
         Else
-            DebugMode.Append($"Failed to invalidate Media Id {mediaId}")
+            Append($"Failed to invalidate Media Id {mediaId}")
         End If
 
         Return _result

@@ -31,6 +31,7 @@ Namespace GaldeLio.Common6
             Return value >= minimum AndAlso value <= maximum
         End Function
 
+        <Runtime.CompilerServices.Extension>
         Public Function CheckFileExists(fileName As String) As Boolean
             Return Not String.IsNullOrWhiteSpace(fileName) AndAlso File.Exists(fileName)
         End Function

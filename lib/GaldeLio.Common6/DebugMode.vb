@@ -15,6 +15,9 @@ Namespace GaldeLio.Common6
         Info
         Information
         detail
+        Exception
+        [Error]
+        Verbose
     End Enum
 
     ''' <summary>

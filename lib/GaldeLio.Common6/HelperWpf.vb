@@ -7,7 +7,7 @@ Namespace GaldeLio.Common6
     ''' <summary>
     ''' Window helpers: culture for bindings, the title bar's control boxes and single windows.
     ''' </summary>
-    Public Module HelperWpf
+    Partial Public Module HelperWpf
         ''' <summary>WPF formats bound values as en-US unless Language is set to the user's culture.</summary>
         Public Sub SetFrameworkElementCulture(element As FrameworkElement)
             element.Language = XmlLanguage.GetLanguage(Globalization.CultureInfo.CurrentCulture.IetfLanguageTag)

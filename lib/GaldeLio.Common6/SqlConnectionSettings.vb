@@ -5,7 +5,7 @@ Namespace GaldeLio.Common6
     ''' How to reach a SQL Server: server\instance and the login. ConnectionString holds no
     ''' database; the Get*Connection methods open a connection to a named database.
     ''' </summary>
-    Public Class SqlConnectionSettings
+    Partial Public Class SqlConnectionSettings
         Public Enum AuthenticationModeEnum
             Windows
             UserPassword

@@ -5,10 +5,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' A Myriad 6 database on SQL Server: its settings, station attributes and media.
     ''' </summary>
     Partial Public Class MyriadDatabase
-        Public Property DatabaseName As String
         ''' <summary>The server connection string (no database).</summary>
         Public Property ServerConnectionString As String
-        Public ReadOnly Property Media As MyriadMedia
 
         Public Sub New()
             Media = New MyriadMedia(Me)

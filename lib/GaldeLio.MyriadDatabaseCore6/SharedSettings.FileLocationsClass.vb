@@ -11,7 +11,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Partial Public Class FileLocationsClass
             Public Property ProfileName As String = ""
             Public Property Data As String = ""
-            Public Property AdditionalMediaLocations As New List(Of String)
+            Public Property AdditionalMediaLocations As New List(Of AdditionalMediaLocation)
             Public Property IsLocalCacheEnabled As Boolean
             Public Property LocalCache As String = ""
             Public Property UseCustomDirectoryName As Boolean
@@ -32,7 +32,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
             Friend Sub LoadFromXml(xDoc As XDocument)
                 Data = ReadSettingFromXml(xDoc, "./fileLocations/data", "")
-                AdditionalMediaLocations = xDoc.Root.XPathSelectElements("./fileLocations/additionalMediaLocations/location").Select(Function(e) e.Value).ToList
+                AdditionalMediaLocations = xDoc.Root.XPathSelectElements("./fileLocations/additionalMediaLocations/location").Select(Function(e) AdditionalMediaLocation.FromXElement(e)).ToList
                 IsLocalCacheEnabled = ReadSettingFromXml(xDoc, "./fileLocations/isLocalCacheEnabled", False)
                 LocalCache = ReadSettingFromXml(xDoc, "./fileLocations/localCache", "")
                 UseCustomDirectoryName = ReadSettingFromXml(xDoc, "./fileLocations/useCustomDirectoryName", False)
@@ -43,7 +43,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Friend Sub StoreIntoXml(root As XElement)
                 root.Add(New XElement("fileLocations",
                     Data.ToXElement("data"),
-                    New XElement("additionalMediaLocations", AdditionalMediaLocations.Select(Function(l) l.ToXElement("location"))),
+                    New XElement("additionalMediaLocations", AdditionalMediaLocations.Select(Function(l) l.ToXElement())),
                     IsLocalCacheEnabled.ToXElement("isLocalCacheEnabled"),
                     LocalCache.ToXElement("localCache"),
                     UseCustomDirectoryName.ToXElement("useCustomDirectoryName"),

@@ -7,5 +7,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             mp3 = MPEGAudio
             rad = 2
         End Enum
+
+        Public Property FormatType As FormatTypeEnum
     End Class
 End Namespace

@@ -31,7 +31,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property Notes As New List(Of MediaNote)
         Public Property HasNotes As Boolean
         Public Property LastModifiedDateTime As Date
-        Public Property ContentExists As Boolean
+        Public Property ContentExists As ContentExistsEnum
+        Public Property AudioFormat As AudioFormat
         Private _ImageLocations As New List(Of MediaImage)
 
         ''' <summary>The item's length (its Duration).</summary>
@@ -62,7 +63,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         ''' <summary>Sets ContentExists from whether the item's file is there.</summary>
         Public Sub CheckContentExists()
-            ContentExists = Not String.IsNullOrEmpty(MediaLocation) AndAlso IO.File.Exists(MediaLocation)
+            ContentExists = If(Not String.IsNullOrEmpty(MediaLocation) AndAlso IO.File.Exists(MediaLocation), ContentExistsEnum.OK, ContentExistsEnum.No)
         End Sub
     End Class
 End Namespace

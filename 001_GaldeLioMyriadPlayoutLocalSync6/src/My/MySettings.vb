@@ -31,7 +31,7 @@ Namespace My
         End Property
     End Class
 
-    <HideModuleName>
+    <Global.Microsoft.VisualBasic.HideModuleName>
     Friend Module MySettingsProperty
         Friend ReadOnly Property Settings As MySettings
             Get

@@ -2,9 +2,9 @@ Namespace My
     ''' <summary>
     ''' My.Application (this program's Application) and My.Computer for a WPF program.
     ''' </summary>
-    <HideModuleName>
+    <Global.Microsoft.VisualBasic.HideModuleName>
     Friend Module MyWpfExtension
-        Private ReadOnly _Computer As New Devices.Computer
+        Private ReadOnly _Computer As New Global.Microsoft.VisualBasic.Devices.Computer
 
         Friend ReadOnly Property Application As Application
             Get
@@ -12,7 +12,7 @@ Namespace My
             End Get
         End Property
 
-        Friend ReadOnly Property Computer As Devices.Computer
+        Friend ReadOnly Property Computer As Global.Microsoft.VisualBasic.Devices.Computer
             Get
                 Return _Computer
             End Get
@@ -21,6 +21,8 @@ Namespace My
 End Namespace
 
 Partial Class Application
+    Inherits Windows.Application
+
     ''' <summary>Title, product name and version of this program's assembly.</summary>
-    Friend ReadOnly Property Info As New ApplicationServices.AssemblyInfo(Reflection.Assembly.GetExecutingAssembly)
+    Friend ReadOnly Property Info As New Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Reflection.Assembly.GetExecutingAssembly)
 End Class
