@@ -20,6 +20,9 @@ Namespace GaldeLio.Common6
         Normal
         High
         Detailed
+        Exception
+        [Error]
+        Verbose
     End Enum
 
     ''' <summary>

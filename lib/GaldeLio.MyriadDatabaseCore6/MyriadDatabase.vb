@@ -7,35 +7,29 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' made by Databases.CreateDatabase.
     ''' </summary>
     Partial Public Class MyriadDatabase
-        Public Property DatabaseName As String
         ''' <summary>The server connection string (no database).</summary>
         Public Property ServerConnectionString As String
-        Public ReadOnly Property Media As MyriadMedia
-        Public ReadOnly Property FileLocations As SharedSettings.FileLocationsClass
-        Public Property DatabaseSettings As New DatabaseSettingsClass
         Public Property DatabaseDescription As DatabaseDescription
-        Public Property LocationId As Integer
+        Public Property DatabaseSettings As New DatabaseSettingsClass
+
+        Public Sub New()
+            Media = New MyriadMedia(Me)
+        End Sub
+
         Public ReadOnly Property IsOpen As Boolean
             Get
                 Return Not String.IsNullOrEmpty(DatabaseName)
             End Get
         End Property
 
-        Public Sub New()
-            Me.New(Nothing, Nothing, Nothing)
-        End Sub
-
-        ''' <summary>owner and directoryDatabase are not used by this library.</summary>
-        Public Sub New(owner As Object, fileLocations As SharedSettings.FileLocationsClass, directoryDatabase As Object)
-            Me.FileLocations = If(fileLocations, New SharedSettings.FileLocationsClass)
-            Media = New MyriadMedia(Me)
-        End Sub
-
-        ''' <summary>The highest Media ID items may have.</summary>
-        Public ReadOnly Property MaxMediaId As Integer
+        ''' <summary>The highest Media ID items may have (database setting Media.MaxMediaId).</summary>
+        Public Property MaxMediaId As Integer
             Get
                 Return DatabaseSettings.Media.MaxMediaId
             End Get
+            Set(value As Integer)
+                DatabaseSettings.Media.MaxMediaId = value
+            End Set
         End Property
 
         ''' <summary>An open connection to this database.</summary>
@@ -61,11 +55,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
             DatabaseDescription = New DatabaseDescription With {.Description = databaseName, .DBName = databaseName, .DBConnect = serverConnectionString, .DatabaseType = DatabaseDescription.DatabaseTypeEnum.MyriadDatabase}
             Try
                 Using connection = Await GetConnectionAsync()
-                    If params Is Nothing OrElse params.ReadSettings Then
-                        DatabaseSettings = Await ReadDatabaseSettingsAsync(connection)
-                        Await CacheAllStationAttributesAsync()
-                    End If
+                    DatabaseSettings = Await ReadDatabaseSettingsAsync(connection)
                 End Using
+                Await CacheAllStationAttributesAsync()
+                _NotificationManager = New Notifications.NotificationManager(Me)
                 Return True
             Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is ArgumentException
                 ReportError($"opening the Myriad database '{databaseName}'", ex, params IsNot Nothing AndAlso params.SilentMode)
@@ -73,11 +66,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 Return False
             End Try
         End Function
-
-        Public Sub CloseDatabase()
-            SqlConnection.ClearAllPools()
-            DatabaseName = Nothing
-        End Sub
 
         Private Shared Async Function ReadDatabaseSettingsAsync(connection As SqlConnection) As Task(Of DatabaseSettingsClass)
             Dim settings As New DatabaseSettingsClass

@@ -11,38 +11,21 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' item's files are in FileLocations.Media, named after its Media ID.
     ''' </summary>
     Partial Public Class MyriadMedia
-        Public Enum WriteMediaItemFlags
-            None = 0
-        End Enum
-
         Public Enum WriteArtistGroupFlags
             None = 0
         End Enum
 
-        ''' <summary>The outcome of ImportMediaFileAsync.</summary>
-        Public Class ImportMediaFileResult
-            Public Property Success As Boolean
-            Public Property FailureReason As String
-            Public Property MediaItem As MediaItem
-        End Class
-
-        Public ReadOnly Property Database As MyriadDatabase
+        Public Property Database As MyriadDatabase
 
         Public Sub New(database As MyriadDatabase)
             Me.Database = database
         End Sub
 
 #Region " File names "
-        ''' <summary>The item's files without extension: the Media folder and the ID as six digits.</summary>
+        ''' <summary>The item's files without extension (its media folder and file title); "" for an invalid ID or no data folder.</summary>
         Public Function GetMediaItemBaseFilename(mediaId As Integer, locationType As DataLocations.LocationTypeEnum) As String
             If Not Database.IsMediaIdValid(mediaId) OrElse String.IsNullOrEmpty(Database.FileLocations.Data) Then Return ""
-            Return Path.Combine(Database.FileLocations.Media, mediaId.ToString("000000", Globalization.CultureInfo.InvariantCulture))
-        End Function
-
-        ''' <summary>The item's audio file in the given format.</summary>
-        Public Function GetItemFilename(mediaId As Integer, formatType As AudioFormat.FormatTypeEnum) As String
-            Dim baseName = GetMediaItemBaseFilename(mediaId, DataLocations.LocationTypeEnum.PrimaryLocation)
-            Return If(baseName = "", "", baseName & "." & formatType.ToString.ToLowerInvariant.Replace("mpegaudio", "mp3"))
+            Return Path.Combine(Database.FileLocations.GetMediaItemBaseLocation(mediaId, locationType), GetMediaItemFileTitle(mediaId))
         End Function
 
         ''' <summary>The item's image number index (from 1), or one of its thumbnails.</summary>
@@ -169,10 +152,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 Using connection = Database.GetConnection()
                     Using transaction = connection.BeginTransaction()
                         Using command As New SqlCommand("DELETE FROM MediaAttributes WHERE MediaId = @MediaId; DELETE FROM Media WHERE MediaId = @MediaId; " &
-                                                        "INSERT INTO Media (MediaId, ItemType, Title, ExternalReference, MediaLocation, LastModifiedUtc, ItemData) VALUES (@MediaId, @ItemType, @Title, @ExternalReference, @MediaLocation, @LastModifiedUtc, @ItemData)", connection, transaction)
+                                                        "INSERT INTO Media (MediaId, ItemType, Title, DurationMs, AudioFormat, ExternalReference, MediaLocation, LastModifiedUtc, ItemData) VALUES (@MediaId, @ItemType, @Title, @DurationMs, @AudioFormat, @ExternalReference, @MediaLocation, @LastModifiedUtc, @ItemData)", connection, transaction)
                             command.Parameters.AddWithValue("@MediaId", item.MediaId)
                             command.Parameters.AddWithValue("@ItemType", CInt(item.ItemType))
                             command.Parameters.AddWithValue("@Title", If(item.Title, ""))
+                            command.Parameters.AddWithValue("@DurationMs", CLng(item.TotalLength.TotalMilliseconds))
+                            command.Parameters.AddWithValue("@AudioFormat", CInt(If(item.AudioFormat?.FormatType, AudioFormat.FormatTypeEnum.mp3)))
                             command.Parameters.AddWithValue("@ExternalReference", If(CObj(item.ExternalReference), DBNull.Value))
                             command.Parameters.AddWithValue("@MediaLocation", If(item.MediaLocation, ""))
                             command.Parameters.AddWithValue("@LastModifiedUtc", item.LastModifiedDateTime.Value)
@@ -195,28 +180,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 Return True
             Catch ex As SqlException
                 ReportError($"writing media item {item.MediaId}", ex, True)
-                Return False
-            End Try
-        End Function
-
-        ''' <summary>Deletes the item and its files.</summary>
-        Public Async Function DeleteItemAsync(mediaId As Integer, owner As Object, silentMode As Boolean) As Task(Of Boolean)
-            Try
-                Using connection = Await Database.GetConnectionAsync()
-                    Using command As New SqlCommand("DELETE FROM MediaAttributes WHERE MediaId = @MediaId; DELETE FROM Media WHERE MediaId = @MediaId", connection)
-                        command.Parameters.AddWithValue("@MediaId", mediaId)
-                        Await command.ExecuteNonQueryAsync()
-                    End Using
-                End Using
-                Dim baseName = GetMediaItemBaseFilename(mediaId, DataLocations.LocationTypeEnum.PrimaryLocation)
-                If baseName <> "" AndAlso Directory.Exists(Path.GetDirectoryName(baseName)) Then
-                    For Each file In Directory.GetFiles(Path.GetDirectoryName(baseName), Path.GetFileName(baseName) & ".*").Concat(Directory.GetFiles(Path.GetDirectoryName(baseName), Path.GetFileName(baseName) & "_*"))
-                        IO.File.Delete(file)
-                    Next
-                End If
-                Return True
-            Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
-                ReportError($"deleting media item {mediaId}", ex, silentMode)
                 Return False
             End Try
         End Function

@@ -1,6 +1,6 @@
 CREATE TABLE Settings (SettingName NVARCHAR(200) NOT NULL PRIMARY KEY, SettingValue NVARCHAR(MAX) NULL);
 CREATE TABLE StationAttributes (StationId INT NOT NULL, ItemType INT NOT NULL, AttributeType INT NOT NULL, AttributeNumber INT NOT NULL, Description NVARCHAR(200) NOT NULL, BackColor INT NOT NULL DEFAULT 0, Aliases NVARCHAR(MAX) NULL, PRIMARY KEY (StationId, ItemType, AttributeType, AttributeNumber));
-CREATE TABLE Media (MediaId INT NOT NULL PRIMARY KEY, ItemType INT NOT NULL, Title NVARCHAR(400) NOT NULL, ExternalReference NVARCHAR(200) NULL, MediaLocation NVARCHAR(1000) NOT NULL, LastModifiedUtc DATETIME2 NOT NULL, ItemData NVARCHAR(MAX) NOT NULL);
+CREATE TABLE Media (MediaId INT NOT NULL PRIMARY KEY, ItemType INT NOT NULL, Title NVARCHAR(400) NOT NULL, DurationMs BIGINT NOT NULL, AudioFormat INT NOT NULL, ExternalReference NVARCHAR(200) NULL, MediaLocation NVARCHAR(1000) NOT NULL, LastModifiedUtc DATETIME2 NOT NULL, ItemData NVARCHAR(MAX) NOT NULL);
 CREATE INDEX IX_Media_ExternalReference ON Media (ExternalReference);
 CREATE TABLE MediaAttributes (MediaId INT NOT NULL, StationId INT NOT NULL, AttributeType INT NOT NULL, AttributeIndex INT NOT NULL, AttributeNumber INT NOT NULL);
 CREATE INDEX IX_MediaAttributes_Attribute ON MediaAttributes (StationId, AttributeType, AttributeNumber);
