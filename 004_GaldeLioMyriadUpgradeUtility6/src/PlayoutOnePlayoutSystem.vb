@@ -228,10 +228,10 @@ Public Class PlayoutOnePlayoutSystem
         info.CategoryMappings.Clear()
 
         Using waitCur As New WaitCursor()
-            AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Reading existing Station Attributes")
+            MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Reading existing Station Attributes")
             info.Progress?.AddAction($"Importing Category Names")
             Dim attributes As List(Of StationAttribute) = Await My.Application.MyriadDatabase.ReadStationAttributesAsync(0, -1, AttributeTypeInfo.AttributesTypeEnum.audiocategories, False)
-            AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Importing PlayoutONE Categories")
+            MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Importing PlayoutONE Categories")
 
             Try
 
@@ -256,7 +256,7 @@ ORDER BY Category.[Order]"
                             info.Progress.CurrentActionProgress = 100
                             info.Progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Neutral
                         End If
-                        AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Could not import PlayoutONE Categories from older P1 systems")
+                        MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Could not import PlayoutONE Categories from older P1 systems")
                         Return True
                     End If
 
@@ -333,7 +333,7 @@ ORDER BY Category.[Order]"
                     info.Progress.CurrentActionProgress = 100
                     info.Progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Success
                 End If
-                AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Imported and mapped {info.CategoryMappings.Count} PlayoutONE Categories")
+                MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Imported and mapped {info.CategoryMappings.Count} PlayoutONE Categories")
 
             Catch ex As Exception
                 waitCur.DisableCursorOverride = True
@@ -390,7 +390,7 @@ Do you want to continue?", GetApplicationTitle(), MessageBoxButton.YesNo, Messag
         Using waitCur As New WaitCursor()
 
 
-            AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Reading existing Station Attributes")
+            MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Reading existing Station Attributes")
             Dim stationAttributes As List(Of StationAttribute) = Await My.Application.MyriadDatabase.ReadStationAttributesAsync(0, -1, AttributeTypeInfo.AttributesTypeEnum.audiocategories, False)
 
             Try
@@ -513,7 +513,7 @@ LEFT OUTER JOIN Category AS AltCategory ON Audio.[Alt Category] = AltCategory.ID
                                                 Exit Do
                                             End If
                                             mediaFolder = folderResult
-                                            AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Changed audio search folder to : '{mediaFolder}'")
+                                            MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Changed audio search folder to : '{mediaFolder}'")
                                             Dim lookFilename = Path.Combine(folderResult, Path.GetFileName(filename))
                                             If CheckFileExists(lookFilename) = False Then
                                                 ' Any answer but Cancel keeps the new folder and
@@ -727,7 +727,7 @@ Do you want the Upgrade tool to continue importing files it can find in that fol
                         Metrics.GetPropertiesFromPairsArray("importedCount",
                         successCount), Nothing)
 
-                AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Imported {successCount} PlayoutONE audio items")
+                MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.PlayoutONEImport, "PlayoutONEImport", $"Imported {successCount} PlayoutONE audio items")
                 Return successCount
 
             Catch ex As Exception

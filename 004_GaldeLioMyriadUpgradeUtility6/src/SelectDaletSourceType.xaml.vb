@@ -161,7 +161,7 @@ Public Class SelectDaletSourceType
     Private Sub Me_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' WPF defaults Language to en-US, so bound numbers and dates would ignore the user's
         ' culture without this.
-        Me.Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Me.Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
     End Sub
 #End Region
 

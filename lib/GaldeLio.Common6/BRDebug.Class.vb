@@ -10,12 +10,12 @@ Namespace GaldeLio.Common6
             End Get
         End Property
 
-        Public Shared Function EnterMethod(text As String) As Debug.MethodTokenType
+        Public Shared Function EnterMethod(text As String) As Global.GaldeLio.Debug.MethodTokenType
             ___BRDebug.Append("> " & text)
-            Return New Debug.MethodTokenType With {.Text = text}
+            Return New Global.GaldeLio.Debug.MethodTokenType With {.Text = text}
         End Function
 
-        Public Shared Sub ExitMethod(token As Debug.MethodTokenType)
+        Public Shared Sub ExitMethod(token As Global.GaldeLio.Debug.MethodTokenType)
             ___BRDebug.Append($"< {token?.Text} ({(Date.UtcNow - If(token?.StartedUtc, Date.UtcNow)).TotalMilliseconds:0} ms)")
         End Sub
 

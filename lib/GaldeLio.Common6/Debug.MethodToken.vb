@@ -1,4 +1,4 @@
-Namespace GaldeLio.Common6
+Namespace GaldeLio
     Partial Public Class Debug
         ''' <summary>What BRDebug.EnterMethod returns and BRDebug.ExitMethod takes: the method's text and when it began.</summary>
         Public Class MethodTokenType

@@ -1,0 +1,29 @@
+Imports System.Windows
+Imports System.Windows.Controls
+Imports GaldeLio.MyriadMediaEngineCore6
+
+Namespace GaldeLio.MyriadDatabaseCore6.UI
+    ''' <summary>The media wall: every media item of the database, by Media ID.</summary>
+    Public Class MediaBrowserWindow
+        Inherits Window
+
+        Private ReadOnly _Grid As New DataGrid With {.IsReadOnly = True, .AutoGenerateColumns = False}
+
+        Public Sub New(database As MyriadDatabase, selectedMediaId As Integer)
+            Title = $"MediaWall - {database.DatabaseName}"
+            Width = 720
+            Height = 520
+            WindowStartupLocation = WindowStartupLocation.CenterOwner
+            For Each column In {NameOf(MediaItem.MediaId), NameOf(MediaItem.Title), NameOf(MediaItem.ItemType), NameOf(MediaItem.TotalLength), NameOf(MediaItem.ExternalReference)}
+                _Grid.Columns.Add(New DataGridTextColumn With {.Header = column, .Binding = New Data.Binding(column)})
+            Next
+            Content = _Grid
+            AddHandler Loaded, Async Sub()
+                                   Dim items = Await database.Media.ReadItemsRangeAsync(1, database.MaxMediaId, 0, 0, False, MediaItemAdditionalInfoEnum.None, MediaItemExtraInfoEnum.None, False)
+                                   _Grid.ItemsSource = items
+                                   _Grid.SelectedItem = items.FirstOrDefault(Function(i) i.MediaId = selectedMediaId)
+                                   If _Grid.SelectedItem IsNot Nothing Then _Grid.ScrollIntoView(_Grid.SelectedItem)
+                               End Sub
+        End Sub
+    End Class
+End Namespace
