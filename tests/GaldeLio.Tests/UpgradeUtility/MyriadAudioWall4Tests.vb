@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Text
 Imports GaldeLio.MyriadDatabaseCore6.LegacyMyriad4
+Imports GaldeLio.MyriadMediaEngineCore6
 
 Public Class MyriadAudioWall4Tests
 
@@ -47,6 +48,39 @@ Public Class MyriadAudioWall4Tests
             Assert.Equal(9000, cart.Classic.IntroEnd)
         Finally
             File.Delete(path)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CartAndInfFileFillTheMediaItem()
+        Dim path = WriteCart(True)
+        Dim inf = IO.Path.ChangeExtension(path, "inf")
+        Try
+            Dim item As New MediaItem
+            Assert.True(MyriadAudioWall4.FillMediaFromCart(MyriadAudioWall4.GetCartFromFile(path), item, True))
+            Assert.Equal("Cart Title", item.Title)
+            Assert.Equal({"Cart Artist"}, item.ArtistNames.ToArray)
+            Assert.Equal(TimeSpan.FromMilliseconds(185000), item.TotalLength)
+            Assert.Equal(TimeSpan.FromMilliseconds(180000), item.Extro)
+            Assert.Equal(12, item.Attributes.Single.AttributeNumber)
+            Assert.Equal("Album", item.AlbumTitle)
+
+            Dim classicOnly As New MediaItem
+            Assert.True(MyriadAudioWall4.FillMediaFromCart(MyriadAudioWall4.GetCartFromFile(path), classicOnly, False))
+            Assert.Equal(3, classicOnly.Attributes.Single.AttributeNumber)
+            Assert.Null(classicOnly.AlbumTitle)
+            Assert.False(MyriadAudioWall4.FillMediaFromCart(MyriadAudioWall4.GetCartFromFile(path & ".missing"), New MediaItem, True))
+
+            File.WriteAllLines(inf, {"[Info]", "Title=Better Title", "Artist=One / Two", "Year=1987", "Composer=", "ISRC=GBXXX0000001"})
+            MyriadAudioWall4.FillMediaFromInfFile(inf, item)
+            Assert.Equal("Better Title", item.Title)
+            Assert.Equal({"One", "Two"}, item.ArtistNames.ToArray)
+            Assert.Equal(1987, item.FirstReleaseYear)
+            Assert.Null(item.Composer)
+            Assert.Equal("GBXXX0000001", item.ISRC)
+        Finally
+            File.Delete(path)
+            File.Delete(inf)
         End Try
     End Sub
 

@@ -1,5 +1,6 @@
 Imports System.Data.SQLite
 Imports System.IO
+Imports GaldeLio
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.ThirdParty.mAirList
 
@@ -56,6 +57,13 @@ Public Class mAirListDatabaseTests
                 Assert.Null(.Settings.ForceComposer)
             End With
             Assert.Null(database.CreateImportParams(eight, mAirListDatabase.ImportModeEnum.ImportMediaIDs, False).Settings.ForceExternalReference)
+
+            With database.Mappings.Mappings(2).Destination
+                .DestinationType = DestinationAttribute.DestinationTypeEnum.Attribute
+                .MediaAttribute = New StationAttribute(0, MyriadCore6.MediaItemTypes.Song, MyriadMediaEngineCore6.AttributeTypeInfo.AttributesTypeEnum.Category, 4, "Gold")
+            End With
+            Assert.Equal(4, database.CreateImportParams(seven, mAirListDatabase.ImportModeEnum.ImportMediaIDs, False).Settings.ForceAttributes.Single.AttributeNumber)
+            Assert.Null(database.CreateImportParams(eight, mAirListDatabase.ImportModeEnum.ImportMediaIDs, False).Settings.ForceAttributes)
         Finally
             SQLiteConnection.ClearAllPools()
             File.Delete(path)
