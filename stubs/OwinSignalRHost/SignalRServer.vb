@@ -125,15 +125,13 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
         Private Async Function ConnectAsync(connectionToken As String, connectionData As String, reconnected As Boolean) As Task(Of ServerConnection)
             Dim connection As New ServerConnection With {.Id = connectionToken}
             For Each hub In JArray.Parse(If(connectionData, "[]"))
-                connection.HubNames.Add(CStr(hub("name")))
+                connection.HubNames.Add(CStr(CType(hub, JObject).GetValue("name", StringComparison.OrdinalIgnoreCase)))
             Next
             SyncLock _Lock
                 _Connections(connection.Id) = connection
                 If _DisconnectTimer Is Nothing Then _DisconnectTimer = New Timer(AddressOf DropSilentConnections, Nothing, 5000, 5000)
             End SyncLock
-            For Each hubName In connection.HubNames
-                Await RunHubAsync(connection, hubName, Function(hub) If(reconnected, hub.OnReconnected, hub.OnConnected))
-            Next
+            Await RaiseConnectionEventAsync(connection, Function(hub) If(reconnected, hub.OnReconnected, hub.OnConnected))
             Return connection
         End Function
 
@@ -141,9 +139,8 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
             SyncLock _Lock
                 If Not _Connections.Remove(connection.Id) Then Return
             End SyncLock
-            For Each hubName In connection.HubNames
-                Await RunHubAsync(connection, hubName, Function(hub) hub.OnDisconnected(stopCalled))
-            Next
+            connection.MessagesWaiting.Release()
+            Await RaiseConnectionEventAsync(connection, Function(hub) hub.OnDisconnected(stopCalled))
         End Function
 
         ''' <summary>Connections that have not polled within the disconnect timeout are dropped.</summary>
@@ -192,6 +189,17 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
                 Dim inner = If(TypeOf ex Is TargetInvocationException, ex.InnerException, ex)
                 Return New With {.I = callId, .E = inner.Message}
             End Try
+        End Function
+
+        ''' <summary>Raises a connection event on each hub; a hub's failure is logged, not passed on.</summary>
+        Private Async Function RaiseConnectionEventAsync(connection As ServerConnection, work As Func(Of Hub, Task)) As Task
+            For Each hubName In connection.HubNames
+                Try
+                    Await RunHubAsync(connection, hubName, work)
+                Catch ex As Exception
+                    Diagnostics.Trace.WriteLine($"SignalR {hubName} connection event failed: {ex}")
+                End Try
+            Next
         End Function
 
         ''' <summary>Makes an instance of the named hub for the connection and runs work on it.</summary>

@@ -7,7 +7,6 @@ Imports System.Net.Sockets
 Imports System.Threading
 Imports GaldeLio.MyriadMediaEngineHost6.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
-Imports GaldeLio.MyriadMediaEngineHost6.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6.Connections
 Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
@@ -95,7 +94,7 @@ Public Class WebServiceHost
                 runas.Verb = "runas"
                 Using netshProcess As Process = Process.Start(runas)
                     While Not netshProcess.HasExited()
-                        Threading.Thread.Sleep(100)
+                        Thread.Sleep(100)
                     End While
                 End Using
 
@@ -108,7 +107,7 @@ Public Class WebServiceHost
                     netshInfo.Verb = "runas"
                     Using netsh As Process = Process.Start(netshInfo)
                         While Not netsh.HasExited()
-                            Threading.Thread.Sleep(100)
+                            Thread.Sleep(100)
                         End While
                     End Using
                 Catch ex3 As Exception

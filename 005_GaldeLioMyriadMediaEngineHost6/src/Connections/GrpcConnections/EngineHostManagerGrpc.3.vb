@@ -7,7 +7,7 @@ Imports GaldeLio.MyriadMediaEngineCore6.MediaEngCoreShared
 
 Namespace Connections.GrpcConnections
 Partial Public Class EngineHostManagerGrpc
-    Inherits MediaEngine.MediaEngineBase
+    Inherits MyriadCoreGrpc6.MediaEngine.MediaEngineBase
 
 #Region "Media Engine"
 
@@ -16,27 +16,27 @@ Partial Public Class EngineHostManagerGrpc
     ''' Either failure is thrown as an RpcException, not returned as a False result.
     ''' </summary>
     Public Overrides Async Function ReCue(request As PlayerBasicRequest, context As ServerCallContext) As Task(Of GBooleanResult)
-        DebugMode.EnterMethod($"Player: {request?.PlayerReference}")
+        ___BRDebug.EnterMethod($"Player: {request?.PlayerReference}")
 
         ' Checked before the player lookup, so a client that is not signed in learns nothing about
         ' which player references exist.
         If Not _IsAuthenticated Then
             ' Every exit path closes the EnterMethod trace before it leaves, including the throws.
-            DebugMode.ExitMethod("not logged in")
+            ___BRDebug.ExitMethod("not logged in")
             Throw New RpcException(New Status(StatusCode.Unauthenticated, Localisation.My.Resources.GeneralResources.NotLoggedInText))
         End If
 
         Dim req = request
         Dim player = GetMyMediaPlayer(req.PlayerReference)
         If player Is Nothing Then
-            DebugMode.ExitMethod($"Player not found {req.PlayerReference}")
+            ___BRDebug.ExitMethod($"Player not found {req.PlayerReference}")
             ' An unknown player reference is reported as OutOfRange.
             Throw New RpcException(New Status(StatusCode.OutOfRange, MyriadMediaEngineCore6.My.Resources.MediaEngineResources.PlayerNotFoundText))
         End If
 
         Dim result As Boolean = Await player.ReCueAsync(req.ActionSource)
 
-        DebugMode.ExitMethod($"Result:{result}")
+        ___BRDebug.ExitMethod($"Result:{result}")
         Return New GBooleanResult() With {.Result = result}
 
     End Function
@@ -46,17 +46,17 @@ Partial Public Class EngineHostManagerGrpc
     ''' ExceptionMessage with Result left False. It is not thrown as an RpcException.
     ''' </summary>
     Public Overrides Async Function PlayItem(request As PlayerItemRequest, context As ServerCallContext) As Task(Of GBooleanResult)
-        DebugMode.EnterMethod($"Player: {request?.PlayerReference}, Info: {request?.MediaItemJson}, itemParams: {request?.ItemParamsJson}")
+        ___BRDebug.EnterMethod($"Player: {request?.PlayerReference}, Info: {request?.MediaItemJson}, itemParams: {request?.ItemParamsJson}")
 
         If Not _IsAuthenticated Then
-            DebugMode.ExitMethod("not logged in")
+            ___BRDebug.ExitMethod("not logged in")
             Throw New RpcException(New Status(StatusCode.Unauthenticated, Localisation.My.Resources.GeneralResources.NotLoggedInText))
         End If
 
         Dim req = request
         Dim player = GetMyMediaPlayer(req.PlayerReference)
         If player Is Nothing Then
-            DebugMode.ExitMethod($"Player not found {req.PlayerReference}")
+            ___BRDebug.ExitMethod($"Player not found {req.PlayerReference}")
             Throw New RpcException(New Status(StatusCode.OutOfRange, MyriadMediaEngineCore6.My.Resources.MediaEngineResources.PlayerNotFoundText))
         End If
 
@@ -70,11 +70,11 @@ Partial Public Class EngineHostManagerGrpc
 
             Dim result As Boolean = Await player.PlayItemAsync(mediaItem, itemParams)
 
-            DebugMode.ExitMethod($"Result:{result}")
+            ___BRDebug.ExitMethod($"Result:{result}")
             Return New GBooleanResult() With {.Result = result}
 
         Catch ex As Exception
-            DebugMode.ExitMethod("Failed")
+            ___BRDebug.ExitMethod("Failed")
             Return New GBooleanResult() With {.ExceptionMessage = ReportError(MyriadMediaEngineCore6.My.Resources.MediaResources.ProcessingThePlayItemRequestText, ex, True)}
 
         End Try
@@ -82,46 +82,46 @@ Partial Public Class EngineHostManagerGrpc
     End Function
 
     Public Overrides Async Function Play(request As PlayerBasicRequest, context As ServerCallContext) As Task(Of GBooleanResult)
-        DebugMode.EnterMethod($"Player: {request?.PlayerReference}")
+        ___BRDebug.EnterMethod($"Player: {request?.PlayerReference}")
 
         If Not _IsAuthenticated Then
-            DebugMode.ExitMethod("not logged in")
+            ___BRDebug.ExitMethod("not logged in")
             Throw New RpcException(New Status(StatusCode.Unauthenticated, Localisation.My.Resources.GeneralResources.NotLoggedInText))
         End If
 
         Dim req = request
         Dim player = GetMyMediaPlayer(req.PlayerReference)
         If player Is Nothing Then
-            DebugMode.ExitMethod($"Player not found {req.PlayerReference}")
+            ___BRDebug.ExitMethod($"Player not found {req.PlayerReference}")
             Throw New RpcException(New Status(StatusCode.OutOfRange, MyriadMediaEngineCore6.My.Resources.MediaEngineResources.PlayerNotFoundText))
         End If
 
         ' The result is whatever the player reports. A False result is not treated as an error.
         Dim result As Boolean = Await player.PlayAsync(req.ActionSource)
 
-        DebugMode.ExitMethod($"Result:{result}")
+        ___BRDebug.ExitMethod($"Result:{result}")
         Return New GBooleanResult() With {.Result = result}
 
     End Function
 
     Public Overrides Async Function Pause(request As PlayerBasicRequest, context As ServerCallContext) As Task(Of GBooleanResult)
-        DebugMode.EnterMethod($"Player: {request?.PlayerReference}")
+        ___BRDebug.EnterMethod($"Player: {request?.PlayerReference}")
 
         If Not _IsAuthenticated Then
-            DebugMode.ExitMethod("not logged in")
+            ___BRDebug.ExitMethod("not logged in")
             Throw New RpcException(New Status(StatusCode.Unauthenticated, Localisation.My.Resources.GeneralResources.NotLoggedInText))
         End If
 
         Dim req = request
         Dim player = GetMyMediaPlayer(req.PlayerReference)
         If player Is Nothing Then
-            DebugMode.ExitMethod($"Player not found {req.PlayerReference}")
+            ___BRDebug.ExitMethod($"Player not found {req.PlayerReference}")
             Throw New RpcException(New Status(StatusCode.OutOfRange, MyriadMediaEngineCore6.My.Resources.MediaEngineResources.PlayerNotFoundText))
         End If
 
         Dim result As Boolean = Await player.PauseAsync(req.ActionSource)
 
-        DebugMode.ExitMethod($"Result:{result}")
+        ___BRDebug.ExitMethod($"Result:{result}")
         Return New GBooleanResult() With {.Result = result}
 
     End Function

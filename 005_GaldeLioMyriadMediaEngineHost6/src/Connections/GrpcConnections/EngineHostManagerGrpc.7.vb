@@ -5,7 +5,7 @@ Imports GaldeLio.MyriadMediaEngineHost6.My.Resources
 Imports GaldeLio.MyriadCoreGrpc6
 Imports GaldeLio.MyriadCoreGrpc6.MediaEngine
 Imports GaldeLio.MyriadMediaEngineCore6
-Imports GaldeLio.MyriadMediaEngineHost6.My.Resources
+Imports MediaEngine = GaldeLio.MyriadMediaEngineCore6.MediaEngine
 Imports GaldeLio.MyriadMediaEngineCore6.EventArgs
 Imports GaldeLio.MyriadMediaEngineHost6.Utilities
 Imports GaldeLio.SmoothStream6

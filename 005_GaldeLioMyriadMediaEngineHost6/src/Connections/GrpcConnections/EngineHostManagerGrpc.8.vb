@@ -8,7 +8,6 @@ Imports GaldeLio.MyriadCoreGrpc6.MediaEngine
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadMediaEngineCore6.MediaEngineUtils
 Imports GaldeLio.MyriadMediaEngineHost6.My.Resources
-Imports GaldeLio.MyriadMediaEngineHost6.My.Resources
 Imports GaldeLio.SmoothStream6
 Imports GaldeLio.Common6
 

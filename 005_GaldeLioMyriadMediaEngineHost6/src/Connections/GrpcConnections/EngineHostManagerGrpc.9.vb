@@ -2,7 +2,6 @@ Option Strict On
 Imports Grpc.Core
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadMediaEngineHost6.My.Resources
-Imports GaldeLio.MyriadMediaEngineHost6.My.Resources
 
 
 Namespace Connections.GrpcConnections

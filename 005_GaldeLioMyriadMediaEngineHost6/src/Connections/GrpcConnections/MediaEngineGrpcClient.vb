@@ -1,6 +1,7 @@
 Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCoreGrpc6
 Imports GaldeLio.MyriadMediaEngineCore6
+Imports MediaEngine = GaldeLio.MyriadMediaEngineCore6.MediaEngine
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.GrpcConnections
 Imports Grpc.Core
 
@@ -68,7 +69,7 @@ Namespace Connections.GrpcConnections
 
       _Engine = engine
 
-      Dim IsPublic As Boolean = request.Regularity = SetupCallbackRequest.Types.RegularityEnum.REGULARITY_ENUM_PUBLIC
+      Dim IsPublic As Boolean = request.Regularity = SetupCallbackRequest.Types.RegularityEnum.Public
       _SubscribeRequest = request
       _ResponseStream = responseStream
       _Context = context

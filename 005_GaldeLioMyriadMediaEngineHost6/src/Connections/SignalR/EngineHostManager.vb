@@ -13,7 +13,6 @@ Imports GaldeLio.MyriadMediaEngineCore6.Connections.EngineHost
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 Imports GaldeLio.MyriadMediaEngineHost6.My.Resources
 Imports GaldeLio.Localisation
-Imports GaldeLio.MyriadMediaEngineHost6.My.Resources
 Namespace Connections.SignalR
     Public Class EngineHostManager
         Inherits EngineManagerBase(Of IEngineHostManagerCallback)
