@@ -3,19 +3,10 @@ Imports GaldeLio.MyriadCore6
 Imports Grpc.Core
 
 Namespace GaldeLio.MyriadMediaEngineCore6
-    ''' <summary>The engine's activity log: the latest entries, and an event for each new one.</summary>
+    ''' <summary>The engine's activity log, written to the debug log.</summary>
     Public Class AppLogList
-        Private Const MaximumItems As Integer = 1000
-        Public ReadOnly Property Items As New List(Of AppLogItemStruct)
-        Public Event ItemAdded(item As AppLogItemStruct)
-
         Public Sub Add(item As AppLogItemStruct)
-            SyncLock Items
-                Items.Add(item)
-                If Items.Count > MaximumItems Then Items.RemoveAt(0)
-            End SyncLock
             Append("AppLog " & item.ToString)
-            RaiseEvent ItemAdded(item)
         End Sub
 
         Public Sub Add(sourceType As AppLogItemStruct.SourceTypeEnum, info As String, details As String)

@@ -17,12 +17,6 @@ Namespace GaldeLio.SmoothStream6
         Public Property FileName As String
         Public Property Volume As Single = 1
 
-        Public ReadOnly Property IsPlaying As Boolean
-            Get
-                Return _Clock.IsRunning
-            End Get
-        End Property
-
         Public Property Position As TimeSpan
             Get
                 Return _StartPosition + _Clock.Elapsed

@@ -68,7 +68,8 @@ Public Class MediaEngineHostTests
             Assert.Equal(StatusCode.OutOfRange, wrongPlayer.StatusCode)
         Finally
             channel.ShutdownAsync().Wait()
-            server.ShutdownAsync().Wait()
+            ' Not awaited: under Mono the server's shutdown can take seconds to finish.
+            server.ShutdownAsync()
         End Try
     End Function
 
