@@ -2,8 +2,8 @@ Imports GaldeLio.MyriadMediaEngineHost6.Connections
 
 ''' <summary>
 ''' The host's start: the profile (/Profile=Name, else Profile1) gives the settings and the
-''' engine, whose players are then served over SignalR and gRPC; at exit the listeners close and
-''' the engine ends.
+''' engine, whose players are then served over SignalR and gRPC, and the host's log items go to
+''' the engine's log; at exit the listeners close and the engine ends.
 ''' </summary>
 Class Application
     Public ReadOnly Property EngineHostSettings As New EngineHostSettings
@@ -13,6 +13,7 @@ Class Application
     Private Async Sub Application_Startup(sender As Object, e As StartupEventArgs) Handles Me.Startup
         Dim profileName As String = GetStringSection2(Environment.CommandLine, "/Profile", "=", False, " ", True)
         If profileName = "" Then profileName = "Profile1"
+        AddHandler MediaEngineServer.LogHistoryItemEvent, AddressOf MyriadMediaEngineCore6.MediaEngCoreShared.AppLog.Add
 
         If Not EngineHostSettings.LoadProfile(profileName, False) OrElse Not MediaEngineServer.LoadProfile(profileName, False) Then
             Shutdown(-1)

@@ -1,4 +1,6 @@
+Imports GaldeLio.Common6
 Imports GaldeLio.MyriadCoreGrpc6
+Imports Grpc.Core
 Imports GaldeLio.SmoothStream6
 Imports Newtonsoft.Json
 
@@ -27,26 +29,31 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.GrpcConnections
             AddHandler player.PositionNotificationEvent, AddressOf Player_PositionNotification
         End Sub
 
-        Private ReadOnly Property Client As MediaEngineCallback.MediaEngineCallbackClient
-            Get
-                Return GetGrpcCallbackClientHandler?.Invoke
-            End Get
-        End Property
+        ''' <summary>Calls the client, in the order of the player's events; a failed call is logged.</summary>
+        Private Sub Send(callback As Action(Of MediaEngineCallback.MediaEngineCallbackClient))
+            Dim client = GetGrpcCallbackClientHandler?.Invoke
+            If client Is Nothing Then Return
+            Try
+                callback(client)
+            Catch ex As RpcException
+                ReportError("calling back the media engine client", ex, True)
+            End Try
+        End Sub
 
         Private Sub Player_ActionEvent(sender As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs)
-            Client?.ActionAsync(New ActionRequest With {.PlayerReference = sender.Reference, .PlayerEventArgsJson = JsonConvert.SerializeObject(e)})
+            Send(Sub(client) client.Action(New ActionRequest With {.PlayerReference = sender.Reference, .PlayerEventArgsJson = JsonConvert.SerializeObject(e)}))
         End Sub
 
         Private Sub Player_CurrentVolumeChanged(sender As MediaPlayerBase, volume As Single)
-            Client?.CurrentVolumeChangedAsync(New VolumeRequest With {.PlayerReference = sender.Reference, .NewVolume = volume})
+            Send(Sub(client) client.CurrentVolumeChanged(New VolumeRequest With {.PlayerReference = sender.Reference, .NewVolume = volume}))
         End Sub
 
         Private Sub Player_DefaultVolumeChanged(sender As MediaPlayerBase, volume As Single)
-            Client?.DefaultVolumeChangedAsync(New VolumeRequest With {.PlayerReference = sender.Reference, .NewVolume = volume})
+            Send(Sub(client) client.DefaultVolumeChanged(New VolumeRequest With {.PlayerReference = sender.Reference, .NewVolume = volume}))
         End Sub
 
         Private Sub Player_PositionNotification(sender As MediaPlayerBase, notification As AudioPlayer.PositionNotification)
-            Client?.PositionNotificationAsync(New PositionNotificationRequest With {.PlayerReference = sender.Reference, .PositionNotificationJson = JsonConvert.SerializeObject(notification)})
+            Send(Sub(client) client.PositionNotification(New PositionNotificationRequest With {.PlayerReference = sender.Reference, .PositionNotificationJson = JsonConvert.SerializeObject(notification)}))
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

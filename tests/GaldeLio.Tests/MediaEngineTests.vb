@@ -1,0 +1,103 @@
+Imports GaldeLio.MyriadCoreGrpc6
+Imports GaldeLio.MyriadMediaEngineCore6
+Imports GaldeLio.MyriadMediaEngineCore6.Connections.GrpcConnections
+Imports Grpc.Core
+Imports Newtonsoft.Json
+Imports Action = GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.PlayerEventArgs.ActionEnum
+Imports Engine = GaldeLio.MyriadMediaEngineCore6.MediaEngine
+Imports PlayerStatus = GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.StatusEnum
+
+''' <summary>The engine's players: lists, pauses, fades, and their events passed on over gRPC.</summary>
+Public Class MediaEngineTests
+    Private Shared Async Function CreatePlayerAsync() As Task(Of MediaPlayerBase)
+        Dim created As New Engine
+        Assert.True(created.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Host, "EngineTest", "", True))
+        Await created.CreatePlayersAsync(Engine.PlayerTypeEnum.eStandard, True)
+        Return created.MediaPlayers.Players(1)
+    End Function
+
+    Private Shared Function Entry(mediaId As Integer, Optional isPause As Boolean = False) As MediaListItem
+        Return New MediaListItem With {.IsPause = isPause, .MediaItem = If(isPause, Nothing, New MediaItem With {.MediaId = mediaId, .Duration = TimeSpan.FromMilliseconds(200)})}
+    End Function
+
+    Private Shared Async Function WaitForAsync(condition As Func(Of Boolean)) As Task
+        For i = 1 To 100
+            If condition() Then Return
+            Await Task.Delay(20)
+        Next
+    End Function
+
+    <Fact>
+    Public Async Function PlayerPlaysTheListOnStopsAtAPauseAndClosesAtItsEnd() As Task
+        Dim player = Await CreatePlayerAsync()
+        Dim actions As New List(Of Action)
+        AddHandler player.ActionEvent, Sub(sender, e)
+                                           SyncLock actions
+                                               actions.Add(e.Action)
+                                           End SyncLock
+                                       End Sub
+        Dim list As New MediaList With {.MediaId = 5}
+        list.AddRange({Entry(1), Entry(2), Entry(0, True), Entry(3)})
+
+        Assert.True(Await player.CueListAsync(list, Nothing))
+        Assert.True(Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eNone))
+        Await WaitForAsync(Function() player.State.MediaItem.MediaId = 3)
+        Assert.Equal(PlayerStatus.eCued, player.State.Status)
+
+        Assert.True(Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eNone))
+        Await WaitForAsync(Function() player.State.Status = PlayerStatus.eReady)
+        Assert.Equal(PlayerStatus.eReady, player.State.Status)
+        Assert.Equal({Action.eOpened, Action.eCued, Action.ePlaying, Action.eItemChanged, Action.ePlaying, Action.eCued, Action.ePlaying, Action.eClosed}, actions.ToArray)
+    End Function
+
+    <Fact>
+    Public Async Function FadeToMovesTheVolumeAndFadeClosesThePlayer() As Task
+        Dim player = Await CreatePlayerAsync()
+        Await player.PlayItemAsync(New MediaItem With {.MediaId = 1, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
+
+        Assert.True(Await player.FadeToAsync(TimeSpan.Zero, TimeSpan.FromMilliseconds(100), 0.5F, MediaPlayerState.VolumeChangeReasonEnum.eFade))
+        Await WaitForAsync(Function() player.CurrentVolume = 0.5F)
+        Assert.Equal(0.5F, player.CurrentVolume)
+
+        Assert.True(Await player.FadeAsync(TimeSpan.Zero, TimeSpan.FromMilliseconds(100), True, MediaPlayerState.VolumeChangeReasonEnum.eFade))
+        Await WaitForAsync(Function() player.State.Status = PlayerStatus.eReady)
+        Assert.Equal(0F, player.CurrentVolume)
+        Assert.Equal(PlayerStatus.eReady, player.State.Status)
+    End Function
+
+    ''' <summary>Records what the engine host calls back, as a playout client's callback service would.</summary>
+    Private Class CallbackRecorder
+        Inherits MediaEngineCallback.MediaEngineCallbackBase
+
+        Public ReadOnly Actions As New Concurrent.ConcurrentQueue(Of ActionRequest)
+
+        Public Overrides Function Action(request As ActionRequest, context As ServerCallContext) As Task(Of GBooleanResult)
+            Actions.Enqueue(request)
+            Return Task.FromResult(New GBooleanResult With {.Result = True})
+        End Function
+    End Class
+
+    <Fact>
+    Public Async Function PlayerHostPassesThePlayersActionsToTheCallbackClient() As Task
+        Dim player = Await CreatePlayerAsync()
+        Dim recorder As New CallbackRecorder
+        Dim server As New Server
+        server.Services.Add(MediaEngineCallback.BindService(recorder))
+        Dim port = server.Ports.Add(New ServerPort("127.0.0.1", 0, ServerCredentials.Insecure))
+        server.Start()
+        Dim channel As New Channel("127.0.0.1", port, ChannelCredentials.Insecure)
+        Dim client As New MediaEngineCallback.MediaEngineCallbackClient(channel)
+        Using host As New MediaPlayerHostGrpc(-1, player, True) With {.GetGrpcCallbackClientHandler = Function() client}
+            Await player.CueItemAsync(New MediaItem With {.MediaId = 8, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
+            Await WaitForAsync(Function() recorder.Actions.Count >= 2)
+        End Using
+        channel.ShutdownAsync().Wait()
+        server.ShutdownAsync()
+
+        Dim cued = recorder.Actions.Last
+        Assert.Equal(1, cued.PlayerReference)
+        Dim args = JsonConvert.DeserializeObject(Of MediaPlayerState.PlayerEventArgs)(cued.PlayerEventArgsJson)
+        Assert.Equal(Action.eCued, args.Action)
+        Assert.Equal(8, args.MediaItem.MediaId)
+    End Function
+End Class
