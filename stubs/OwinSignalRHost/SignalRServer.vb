@@ -125,15 +125,13 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
         Private Async Function ConnectAsync(connectionToken As String, connectionData As String, reconnected As Boolean) As Task(Of ServerConnection)
             Dim connection As New ServerConnection With {.Id = connectionToken}
             For Each hub In JArray.Parse(If(connectionData, "[]"))
-                connection.HubNames.Add(CStr(hub("name")))
+                connection.HubNames.Add(CStr(CType(hub, JObject).GetValue("name", StringComparison.OrdinalIgnoreCase)))
             Next
             SyncLock _Lock
                 _Connections(connection.Id) = connection
                 If _DisconnectTimer Is Nothing Then _DisconnectTimer = New Timer(AddressOf DropSilentConnections, Nothing, 5000, 5000)
             End SyncLock
-            For Each hubName In connection.HubNames
-                Await RunHubAsync(connection, hubName, Function(hub) If(reconnected, hub.OnReconnected, hub.OnConnected))
-            Next
+            Await RaiseConnectionEventAsync(connection, Function(hub) If(reconnected, hub.OnReconnected, hub.OnConnected))
             Return connection
         End Function
 
@@ -141,9 +139,8 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
             SyncLock _Lock
                 If Not _Connections.Remove(connection.Id) Then Return
             End SyncLock
-            For Each hubName In connection.HubNames
-                Await RunHubAsync(connection, hubName, Function(hub) hub.OnDisconnected(stopCalled))
-            Next
+            connection.MessagesWaiting.Release()
+            Await RaiseConnectionEventAsync(connection, Function(hub) hub.OnDisconnected(stopCalled))
         End Function
 
         ''' <summary>Connections that have not polled within the disconnect timeout are dropped.</summary>
@@ -194,6 +191,17 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
             End Try
         End Function
 
+        ''' <summary>Raises a connection event on each hub; a hub's failure is logged, not passed on.</summary>
+        Private Async Function RaiseConnectionEventAsync(connection As ServerConnection, work As Func(Of Hub, Task)) As Task
+            For Each hubName In connection.HubNames
+                Try
+                    Await RunHubAsync(connection, hubName, work)
+                Catch ex As Exception
+                    Diagnostics.Trace.WriteLine($"SignalR {hubName} connection event failed: {ex}")
+                End Try
+            Next
+        End Function
+
         ''' <summary>Makes an instance of the named hub for the connection and runs work on it.</summary>
         Private Async Function RunHubAsync(connection As ServerConnection, hubName As String, work As Func(Of Hub, Task)) As Task
             Dim hubType = AppDomain.CurrentDomain.GetAssemblies.Where(Function(a) Not a.IsDynamic).
@@ -204,7 +212,14 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
                                    Return ex.Types.Where(Function(t) t IsNot Nothing).ToArray
                                End Try
                            End Function).
-                First(Function(t) GetType(Hub).IsAssignableFrom(t) AndAlso Not t.IsAbstract AndAlso String.Equals(t.Name, hubName, StringComparison.OrdinalIgnoreCase))
+                First(Function(t)
+                          ' A type whose members need an assembly that is not here (WPF under Mono) is no hub.
+                          Try
+                              Return String.Equals(t.Name, hubName, StringComparison.OrdinalIgnoreCase) AndAlso GetType(Hub).IsAssignableFrom(t) AndAlso Not t.IsAbstract
+                          Catch ex As Exception
+                              Return False
+                          End Try
+                      End Function)
             Using hub = CType(Activator.CreateInstance(hubType), Hub)
                 hub.Context = New HubCallerContext(connection.Id)
                 Dim context = Activator.CreateInstance(GetType(HubContext(Of )).MakeGenericType(GetHubClientType(hubType)), hubType.Name, connection.Id)
