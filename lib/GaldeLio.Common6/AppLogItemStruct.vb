@@ -8,6 +8,12 @@ Namespace GaldeLio.Common6
             ePlayer
             Host
             Communications
+            MediaSync
+            App
+            Application
+            PlayoutONEImport
+            System
+            CBIS_ITEM
         End Enum
 
         Public Property SourceType As SourceTypeEnum
