@@ -10,6 +10,7 @@ Partial Public Class Application
         MainMenuLogin
         MainWindowButtonClick
         RemoveSvcCall
+        AutoStartup = Startup
     End Enum
 
     Friend Enum LogoutReasonEnum

@@ -207,7 +207,7 @@ Partial Public Class Application
         LogItemViewModel.DefaultTextColor = MediaItem.DefaultTextColor
     End Sub
 
-    Protected Friend Sub NotifyPropertyChanged(ByVal propName As String)
+    Protected Friend Sub NotifyPropertyChanged(<Runtime.CompilerServices.CallerMemberName> Optional ByVal propName As String = "")
         RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propName))
     End Sub
 
@@ -444,7 +444,7 @@ Partial Public Class Application
                     ' message box call has returned.
                     Dispatcher.InvokeAsync(
                     Sub()
-                        PromptForLogin(True)
+                        PromptForLogin(LoginReasonEnum.MainMenuLogin, True)
                     End Sub)
                 End Sub)
         End If

@@ -18,8 +18,8 @@ Partial Public Class Application
     Inherits System.Windows.Application
     Implements IAppCallback, INotifyPropertyChanged
 
-    Private WithEvents _LicenseManager As LicenseManager
-    Friend ReadOnly Property LicenseManager As LicenseManager
+    Private WithEvents _LicenseManager As Licensing6.LicenseManager
+    Friend ReadOnly Property LicenseManager As Licensing6.LicenseManager
         Get
             Return _LicenseManager
         End Get

@@ -26,7 +26,7 @@ Partial Public Class Application
 	Inherits System.Windows.Application
 	Implements IAppCallback, INotifyPropertyChanged
 
-	Private Sub _LicenseManager_EvaluationLicenseRunExpired(sender As LicenseManager, e As LicenseManager.EvaluationLicenseRunExpiredParams) Handles _LicenseManager.EvaluationLicenseRunExpired
+	Private Sub _LicenseManager_EvaluationLicenseRunExpired(sender As Licensing6.LicenseManager, e As Licensing6.LicenseManager.EvaluationLicenseRunExpiredParams) Handles _LicenseManager.EvaluationLicenseRunExpired
 		' The check avoids queueing work onto a dispatcher that is gone or already shutting
 		' down, since the dialog and Shutdown would then never run.
 		If Application.Current?.Dispatcher Is Nothing OrElse Application.Current.Dispatcher.HasShutdownStarted Then
@@ -45,7 +45,7 @@ Partial Public Class Application
 			End Sub)
 	End Sub
 
-	Private Sub _LicenseManager_LicenseExpiryPeriodicUpdate(sender As Object, e As LicenseManager.LicenseExpiryPeriodicUpdateEventArgs) Handles _LicenseManager.LicenseExpiryPeriodicUpdate
+	Private Sub _LicenseManager_LicenseExpiryPeriodicUpdate(sender As Object, e As Licensing6.LicenseManager.LicenseExpiryPeriodicUpdateEventArgs) Handles _LicenseManager.LicenseExpiryPeriodicUpdate
 		If e IsNot Nothing Then
 			Select Case e.LicenseType
 				Case LicenseTypeEnum.SiteLicense

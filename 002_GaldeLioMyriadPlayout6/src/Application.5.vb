@@ -22,10 +22,10 @@ Partial Public Class Application
 
         Debug.EnterMethod()
 
-        Application.IsLoginProcessActive = True
-        Application.AppMetrics.TrackEvent("PromptForLogin", Common6.Metrics.GetPropertiesFromPairsArray("reason", reason.ToString), Nothing)
+        Me.IsLoginProcessActive = True
+        Me.AppMetrics.TrackEvent("PromptForLogin", Common6.Metrics.GetPropertiesFromPairsArray("reason", reason.ToString), Nothing)
 
-        Dim directoryDb = Application.DirectoryDatabase
+        Dim directoryDb = Me.DirectoryDatabase
         Dim doLogout As Boolean = False
 
         ' A Nothing name compares equal to "", so this runs only for a non-empty forced name.
@@ -34,10 +34,10 @@ Partial Public Class Application
         ' still runs.
         If forceLoginUsername > "" Then
             Try
-                Dim contact = Await directoryDb.ReadContactAsync(forceLoginUsername, Application.CmdLineSilent)
+                Dim contact = Await directoryDb.ReadContactAsync(forceLoginUsername, Me.CmdLineSilent)
 
                 If contact IsNot Nothing Then
-                    doLogout = directoryDb.LoginContact(contact, Application.CmdLineSilent)
+                    doLogout = directoryDb.LoginContact(contact, Me.CmdLineSilent)
                 End If
             Catch ex As Exception
                 If Not silentMode Then
@@ -60,11 +60,11 @@ Partial Public Class Application
                 ' only when the settings allow it.
                 If reason = LoginReasonEnum.Startup Then
 
-                    useCurentWindowsUserName = Application.PlayoutSettings.Directory.AttemptAutoLoginOnStartup
+                    useCurentWindowsUserName = Me.PlayoutSettings.Directory.AttemptAutoLoginOnStartup
 
                 End If
 
-                If Application.PlayoutSettings.Directory.RememberLastLoginName Then
+                If Me.PlayoutSettings.Directory.RememberLastLoginName Then
 
                     userNameToStart = My.Settings.LastLoginName
 
@@ -84,8 +84,8 @@ Partial Public Class Application
                 End Try
 
                 ' A False result means the login was not completed, so nothing below runs.
-                If Await DirectoryUIMethods.LoginAsync(directoryDb, Application?.MainWindow, useCurentWindowsUserName, userNameToStart, silentMode) = False Then
-                    Application.IsLoginProcessActive = False
+                If Await DirectoryUIMethods.LoginAsync(directoryDb, Me.MainWindow, useCurentWindowsUserName, userNameToStart, silentMode) = False Then
+                    Me.IsLoginProcessActive = False
                     Return False
                 End If
 
@@ -106,7 +106,7 @@ Partial Public Class Application
                         If String.IsNullOrWhiteSpace(otpKey) _
                                     AndAlso MessageBox.Show(DatabaseResources.SysAdminSetupExtraSecurityNeedOneTimePinText,
                                         GetApplicationTitle(), MessageBoxButton.YesNo, MessageBoxImage.Information, MessageBoxResult.Yes) = MessageBoxResult.Yes Then
-                            Await DirectoryUIMethods.ShowManageContactOTPAsync(directoryDb, Application.MainWindow, directoryDb.CurrentUser.Reference)
+                            Await DirectoryUIMethods.ShowManageContactOTPAsync(directoryDb, Me.MainWindow, directoryDb.CurrentUser.Reference)
                         End If
                     Catch ex As Exception
 
@@ -115,7 +115,7 @@ Partial Public Class Application
                 End If
 
             Catch ex As Exception
-                Application.IsLoginProcessActive = False
+                Me.IsLoginProcessActive = False
                 Debug.ExitMethod("Failed")
                 Return False
             End Try
@@ -181,12 +181,12 @@ Partial Public Class Application
         'we don't need to save the user at this point
 
         'load preferences
-        Dim userPreferences As Preferences = Preferences.LoadUserPreferences(myriadUser.LoginName, Application.SharedSettings.FileLocations.Users, Application.CmdLineSilent)
+        Dim userPreferences As Preferences = Preferences.LoadUserPreferences(myriadUser.LoginName, Me.SharedSettings.FileLocations.Users, Me.CmdLineSilent)
 
         ' Without preferences the login is refused and False is returned.
         If userPreferences Is Nothing Then
             'failed to load user preferences for this user
-            Application.IsLoginProcessActive = False
+            Me.IsLoginProcessActive = False
             Debug.ExitMethod("failed to Preferences.LoadUserPreferences")
 
             Return False
@@ -228,7 +228,7 @@ Partial Public Class Application
 
                         ' Access to the database is checked first. Only then is access to the
                         ' currently open stations checked.
-                        Dim databaseName As String = Application.MyriadDatabase.DatabaseName
+                        Dim databaseName As String = Me.MyriadDatabase.DatabaseName
 
                         'check if myria user can access this database
                         If Not .CanUserAccessDatabase(databaseName) Then
@@ -252,7 +252,7 @@ Partial Public Class Application
                             End If
 
                             'immediately logout
-                            Await Application.DirectoryDatabase.LogoutAsync()
+                            Await Me.DirectoryDatabase.LogoutAsync()
                             Debug.ExitMethod("User does not have access to the Myriad Database")
 
                             Return False
@@ -260,13 +260,13 @@ Partial Public Class Application
                         End If
 
                         'must always check after logging them in 
-                        If Application.ActiveStations.Count > 0 Then
+                        If Me.ActiveStations.Count > 0 Then
 
                             ' Login is allowed when at least one open station is accessible.
                             ' With no open stations this check is skipped.
                             Dim hasAccess As Boolean = False
 
-                            For Each stationId As Integer In Application.ActiveStations.Keys
+                            For Each stationId As Integer In Me.ActiveStations.Keys
                                 If .CanUserAccessStation(databaseName, stationId) Then
                                     hasAccess = True
                                 End If
@@ -292,7 +292,7 @@ Partial Public Class Application
 
                                 AddEventToDirectoryAsync(eventItem)
 
-                                Await Application.DirectoryDatabase.LogoutAsync()
+                                Await Me.DirectoryDatabase.LogoutAsync()
                                 Debug.ExitMethod("User does not have access to any of the open stations")
 
                                 Return False
@@ -306,7 +306,7 @@ Partial Public Class Application
         End If
 
         'establish the current theme of the application on the dictionaries loaded - then redraw all windows
-        TelerikMethods.SetTheme(myriadUser.Preferences.General.PlayoutTheme, Application.Resources.MergedDictionaries)
+        TelerikMethods.SetTheme(myriadUser.Preferences.General.PlayoutTheme, Me.Resources.MergedDictionaries)
 
         ' SetTheme only swaps the merged dictionaries; UpdateTheme redraws the windows with
         ' them.
@@ -411,7 +411,7 @@ Partial Public Class Application
 
         ' CurrentUser must be set before ProcessCurrentUserChangeAsync and the window updates,
         ' which read it.
-        Application.CurrentUser = myriadUser
+        Me.CurrentUser = myriadUser
 
         Await ProcessCurrentUserChangeAsync(reason)
 
@@ -419,20 +419,20 @@ Partial Public Class Application
 
         'Update all of the windows with the new user preferences
 
-        Application.AllMainWindows.ToList().ForEach(Sub(w) w.ProcessUserLogin(Application.CurrentUser))
+        Me.AllMainWindows.ToList().ForEach(Sub(w) w.ProcessUserLogin(Me.CurrentUser))
 
         ' Message boxes are re-enabled only when not running command-line silent.
-        If Not Application.CmdLineSilent Then
+        If Not Me.CmdLineSilent Then
 
             'reset the message box display flag
-            Application.SuppressApplicationMessageBoxes = False
+            Me.SuppressApplicationMessageBoxes = False
 
         End If
 
         ' The count is incremented atomically and only on a completed login.
         System.Threading.Interlocked.Increment(LoginCount)
 
-        Application.IsLoginProcessActive = False
+        Me.IsLoginProcessActive = False
 
         Debug.ExitMethod("Completed")
 

@@ -128,7 +128,7 @@ Partial Public Class Application
                     If CType(.Qae, QaeBase)?.QaeState IsNot Nothing AndAlso CType(.Qae, QaeBase).QaeState.Mode <> QaeModeEnum.Disconnected Then
                         'noop
                     Else
-                        Await CloseStationAsync(activeStationInfo, CloseStationReasonEnum.UserLogout)
+                        Await CloseStationAsync(activeStationInfo, CloseStationReasonEnum.UserLogout, False)
                     End If
                 End With
             Next

@@ -40,7 +40,6 @@ Partial Public Class Application
     Friend Const LICENSE_PRODUCTID As Integer = 10105
     Friend Const APPLICATION_SOFTWARETYPE As LocationInfo.SoftwareTypeEnum = LocationInfo.SoftwareTypeEnum.Playout
     Private Const PLAYOUT6_RAYGUN_APIKEY As String = "YOUR_RAYGUN_API_KEY"
-    Private Const LIDETAILS As String = "YOUR_LICENSE_DETAILS"
 
     Public Sub New()
     End Sub

@@ -293,6 +293,10 @@ Partial Public Class Application
     End Property
 
     Friend ReadOnly Property AllMainWindows As List(Of IMainWindowBasic)
+        Get
+            Return _AllMainWindows
+        End Get
+    End Property
 
 #End Region
 

@@ -143,7 +143,7 @@ Partial Class SetupWizard
     ''' <summary>
     ''' IsBusy also blocks closing the wizard while the server list is refined.
     ''' </summary>
-    Private Async Sub TestSqlServerConnection()
+    Private Async Sub RefineSqlServerInstancesAsync()
         IsBusy = True
 
         'filter out the rubbish from the list of known servers

@@ -41,22 +41,5 @@ Partial Friend Class SetupWizard
         End If
     End Sub
 
-#Region "Installation Location"
-
-    ''' <summary>
-    ''' Represents an installation location option.
-    ''' </summary>
-    Class DriveInformation
-
-        Property DriveInfo As DriveInfo
-
-        ''' <summary>
-        ''' Unlike DriveInfo, this is not read from the drive; whatever builds the option list has
-        ''' to set it.
-        ''' </summary>
-        Property IsLargest As Boolean
-    End Class
-
-#End Region
 
 End Class
