@@ -5,16 +5,20 @@ Namespace GaldeLio.Common6
     Public Enum DebugMode
         Off
         Trace
+        Debug
         eProc
         Test
         [On]
         Informational
-        Debug
         Methods
         Grpc
         Info
         Information
         detail
+        Standard
+        Warning
+        Normal
+        High
     End Enum
 
     ''' <summary>
