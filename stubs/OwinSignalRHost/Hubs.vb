@@ -60,6 +60,7 @@ Namespace Microsoft.AspNet.SignalR
     Public Interface IHubCallerConnectionContext(Of T)
         Inherits IHubConnectionContext(Of T)
         ReadOnly Property Caller As T
+        ReadOnly Property Others As T
     End Interface
 
     Public Interface IHubContext(Of T)
@@ -143,6 +144,12 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
         Public ReadOnly Property Caller As T Implements IHubCallerConnectionContext(Of T).Caller
             Get
                 Return Client(_CallerId)
+            End Get
+        End Property
+
+        Public ReadOnly Property Others As T Implements IHubCallerConnectionContext(Of T).Others
+            Get
+                Return Proxy(Function(c) c.Id <> _CallerId)
             End Get
         End Property
 
