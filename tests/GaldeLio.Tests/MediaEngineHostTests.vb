@@ -83,6 +83,16 @@ Public Class MediaEngineHostTests
     End Function
 
     <Fact>
+    Public Async Function GrpcMuteOfPlayerZeroMutesEveryPlayer() As Task
+        Await WithGrpcClientAsync(
+            Async Function(playerEngine, client)
+                Assert.True((Await client.MuteAsync(New MuteRequest With {.PlayerReference = 0, .DurationSeconds = 0.1})).Result)
+                Await Task.Delay(300)
+                Assert.All(playerEngine.MediaPlayers.Players.Values, Sub(p) Assert.Equal(0F, p.OutputVolume))
+            End Function)
+    End Function
+
+    <Fact>
     Public Async Function GrpcCueWithUnreadableItemAnswersWithTheErrorAndCuesNothing() As Task
         Await WithGrpcClientAsync(
             Async Function(playerEngine, client)

@@ -65,6 +65,23 @@ Public Class MediaEngineTests
         Assert.Equal(PlayerStatus.eReady, player.State.Status)
     End Function
 
+    <Fact>
+    Public Async Function PositionNotificationsAndVolumeChangesHappenWhenThePositionPassesThem() As Task
+        Dim player = Await CreatePlayerAsync()
+        Dim notified As New List(Of String)
+        AddHandler player.PositionNotificationEvent, Sub(sender, n) notified.Add(n.UserData)
+        Await player.CueItemAsync(New MediaItem With {.MediaId = 1, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
+        Await player.AddPositionNotificationAsync(New SmoothStream6.AudioPlayer.PositionNotification With {.Reference = 1, .Position = TimeSpan.FromMilliseconds(100), .UserData = "intro"})
+        Await player.AddPositionNotificationAsync(New SmoothStream6.AudioPlayer.PositionNotification With {.Reference = 2, .Position = TimeSpan.FromSeconds(30), .UserData = "later"})
+        Await player.AddOrUpdateVolumeChangeAsync(New VolumeChange With {.Reference = 1, .Position = TimeSpan.FromMilliseconds(150), .Volume = 0.3F})
+
+        Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eNone)
+        Await WaitForAsync(Function() player.CurrentVolume = 0.3F)
+
+        Assert.Equal({"intro"}, notified.ToArray)
+        Assert.Equal(0.3F, player.CurrentVolume)
+    End Function
+
     ''' <summary>Records what the engine host calls back, as a playout client's callback service would.</summary>
     Private Class CallbackRecorder
         Inherits MediaEngineCallback.MediaEngineCallbackBase
