@@ -15,6 +15,16 @@ Namespace GaldeLio.Common6
             EnterMethod2(mode, message, "", "", 0)
         End Sub
 
+        ''' <summary>Writes the entry line and returns what ExitMethod(token) takes to log the time spent.</summary>
+        Public Function EnterMethod(text As String) As Debug.MethodTokenType
+            EnterMethod2(DebugMode.Trace, text, "", "", 0)
+            Return New Debug.MethodTokenType With {.Text = text}
+        End Function
+
+        Public Sub ExitMethod(token As Debug.MethodTokenType)
+            ExitMethod2(DebugMode.Trace, $"{token?.Text} ({(Date.UtcNow - If(token?.StartedUtc, Date.UtcNow)).TotalMilliseconds:0} ms)", "", "", 0)
+        End Sub
+
         Public Sub ExitMethod(Optional message As String = "")
             ExitMethod2(DebugMode.Trace, message, "", "", 0)
         End Sub

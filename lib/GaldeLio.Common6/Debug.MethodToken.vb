@@ -1,6 +1,6 @@
 Namespace GaldeLio
     Partial Public Class Debug
-        ''' <summary>What BRDebug.EnterMethod returns and BRDebug.ExitMethod takes: the method's text and when it began.</summary>
+        ''' <summary>What ___BRDebug.EnterMethod(text) returns and ___BRDebug.ExitMethod(token) takes: the method's text and when it began.</summary>
         Public Class MethodTokenType
             Public Property Text As String
             Public Property StartedUtc As Date = Date.UtcNow
