@@ -251,6 +251,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
                         Return result
                     End If
                     item.MediaLocation = baseName & Path.GetExtension(audioFile).ToLowerInvariant
+                    Dim format As AudioFormat.FormatTypeEnum
+                    If [Enum].TryParse(Path.GetExtension(audioFile).TrimStart("."c), True, format) Then item.AudioFormat = New AudioFormat With {.FormatType = format}
                     Directory.CreateDirectory(Path.GetDirectoryName(item.MediaLocation))
                     Using source = IO.File.OpenRead(audioFile), target = IO.File.Create(item.MediaLocation)
                         Await source.CopyToAsync(target)
