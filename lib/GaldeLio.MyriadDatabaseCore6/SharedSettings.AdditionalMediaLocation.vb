@@ -11,8 +11,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
             Public Shared Function FromXElement(element As XElement) As AdditionalMediaLocation
                 Return New AdditionalMediaLocation With {
-                    .StartMediaId = ReadSettingFromXml(element, "@startMediaId", 0),
-                    .EndMediaId = ReadSettingFromXml(element, "@endMediaId", 0),
+                    .StartMediaId = CInt(If(element.Attribute("startMediaId")?.Value, "0")),
+                    .EndMediaId = CInt(If(element.Attribute("endMediaId")?.Value, "0")),
                     .Path = element.Value}
             End Function
 

@@ -19,7 +19,7 @@ Public Class SharedSettingsTests
             Assert.Equal(SharedSettings.LoadSettingsResultEnum.Failed, saved.ValidateSettings(SharedSettings.LoadProfileReportingLevelFlags.None, False))
             With saved.FileLocations
                 .Data = dataFolder
-                .AdditionalMediaLocations = New List(Of String) From {Path.Combine(dataFolder, "More")}
+                .AdditionalMediaLocations = New List(Of SharedSettings.AdditionalMediaLocation) From {New SharedSettings.AdditionalMediaLocation With {.StartMediaId = 1000, .EndMediaId = 1999, .Path = Path.Combine(dataFolder, "More")}}
                 .IsLocalCacheEnabled = True
                 .LocalCache = Path.Combine(dataFolder, "NoCache")
                 .SqlConnectionSettings.ConnectionString = "Data Source=sqlhost\MYRIAD;User ID=myriad;Password=secret"
@@ -31,7 +31,7 @@ Public Class SharedSettingsTests
             With loaded.FileLocations
                 Assert.Equal(dataFolder, .Data)
                 Assert.Equal(Path.Combine(dataFolder, "Media"), .Media)
-                Assert.Equal({Path.Combine(dataFolder, "More")}, .AdditionalMediaLocations)
+                Assert.Equal(Path.Combine(dataFolder, "More"), .GetMediaItemBaseLocation(1999, MyriadCore6.DataLocations.LocationTypeEnum.Local))
                 Assert.True(.IsLocalCacheEnabled)
                 Assert.Equal("sqlhost\MYRIAD", .SqlConnectionSettings.ServerNameInstance)
                 Assert.Equal(SqlConnectionSettings.AuthenticationModeEnum.UserPassword, .SqlConnectionSettings.AuthenticationMode)
