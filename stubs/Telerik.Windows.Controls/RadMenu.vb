@@ -2,5 +2,7 @@
 Namespace Telerik.Windows.Controls
     Public Class RadMenu
         Inherits Menu
+
+        Public Property IsFocusable As Boolean = True
     End Class
 End Namespace
