@@ -18,6 +18,10 @@ Namespace GaldeLio.Common6
         Exception
         [Error]
         Verbose
+        Standard
+        Warning
+        Normal
+        High
     End Enum
 
     ''' <summary>

@@ -1,13 +1,10 @@
 Namespace GaldeLio.MyriadCore6
-    ''' <summary>Where a media item's files are looked for.</summary>
-    Public NotInheritable Class DataLocations
-        Private Sub New()
-        End Sub
-
+    ''' <summary>Where a file of a media item is looked for.</summary>
+    Public Class DataLocations
         Public Enum LocationTypeEnum
-            Local = 0
+            PrimaryLocation = 0
+            Local = PrimaryLocation
             Cloud = 1
-            PrimaryLocation = 2
         End Enum
     End Class
 End Namespace

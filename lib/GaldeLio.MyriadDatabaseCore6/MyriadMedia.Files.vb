@@ -9,18 +9,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Sub New()
         End Sub
 
-        ''' <summary>The title every file of a media item starts with: its id in eight digits, e.g. "00001234".</summary>
-        Public Shared Function GetMediaItemFileTitle(mediaId As Integer) As String
-            Return mediaId.ToString("00000000", Globalization.CultureInfo.InvariantCulture)
-        End Function
-
         Public Function IsMediaIdValid(mediaId As Integer) As Boolean
-            Return mediaId > 0 AndAlso mediaId <= Database.MaxMediaId
+            Return Database.IsMediaIdValid(mediaId)
         End Function
 
-        ''' <summary>The item's audio file, e.g. "...\Media\00001234.mp3".</summary>
-        Public Function GetItemFilename(mediaId As Integer, formatType As AudioFormat.FormatTypeEnum) As String
-            Return Path.Combine(Database.FileLocations.GetMediaItemBaseLocation(mediaId, DataLocations.LocationTypeEnum.Local), GetMediaItemFileTitle(mediaId) & "." & formatType.ToString)
+        ''' <summary>The title every file of a media item starts with: its id in six digits, e.g. "001234".</summary>
+        Public Shared Function GetMediaItemFileTitle(mediaId As Integer) As String
+            Return mediaId.ToString("000000", Globalization.CultureInfo.InvariantCulture)
         End Function
 
         ''' <summary>Every file of the item in its media folder and the folders below it (images, previews).</summary>
@@ -54,17 +49,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
                     For i = 0 To mediaIds.Count - 1
                         command.Parameters.AddWithValue(names(i), mediaIds(i))
                     Next
-                    command.CommandText = $"SELECT MediaId, Title, ItemType, DurationMs, AudioFormat, LastModifiedUtc FROM Media WHERE MediaId IN ({String.Join(",", names)})"
+                    command.CommandText = $"SELECT MediaId, ItemData FROM Media WHERE MediaId IN ({String.Join(",", names)})"
                     Using reader = Await command.ExecuteReaderAsync()
                         While Await reader.ReadAsync()
-                            Dim item As New MediaItem With {
-                                .MediaId = SafeItem(reader, "MediaId", 0),
-                                .Title = SafeItem(reader, "Title", ""),
-                                .ItemType = CType(SafeItem(reader, "ItemType", 0), MediaItemTypes),
-                                .TotalLength = TimeSpan.FromMilliseconds(SafeItem(reader, "DurationMs", 0)),
-                                .AudioFormat = New AudioFormat With {.FormatType = CType(SafeItem(reader, "AudioFormat", 0), AudioFormat.FormatTypeEnum)},
-                                .LastModifiedDateTime = SafeItem(reader, "LastModifiedUtc", Date.MinValue)}
-                            item.MediaLocation = GetItemFilename(item.MediaId, item.AudioFormat.FormatType)
+                            Dim item = ReadItemRow(reader)
+                            If item.AudioFormat IsNot Nothing Then item.MediaLocation = GetItemFilename(item.MediaId, item.AudioFormat.FormatType)
                             If includeDeleted OrElse item.TotalLength >= TimeSpan.Zero Then items.Add(item)
                         End While
                     End Using
@@ -78,10 +67,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>The item, or Nothing when the database has none of that id.</summary>
         Public Async Function ReadItemStatusAsync(mediaId As Integer, includeDeleted As Boolean) As Task(Of MediaItem)
             Return (Await ReadItemsAsync(New List(Of Integer) From {mediaId}, 0, includeDeleted, MediaItemAdditionalInfoEnum.None)).Result?.FirstOrDefault
-        End Function
-
-        Public Async Function DeleteItemAsync(mediaId As Integer, owner As Object, silentMode As Boolean) As Task(Of Boolean)
-            Return (Await DeleteItemAsync(mediaId, owner, New Media.DeleteItemParams(WriteMediaItemFlags.None))).Result
         End Function
 
         ''' <summary>Deletes the item's row, and its files when the flags say so.</summary>
