@@ -15,13 +15,14 @@ Namespace GaldeLio.Common6
         Info
         Information
         detail
-        Exception
-        [Error]
-        Verbose
         Standard
         Warning
         Normal
         High
+        Detailed
+        Exception
+        [Error]
+        Verbose
     End Enum
 
     ''' <summary>

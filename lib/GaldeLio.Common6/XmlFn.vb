@@ -17,10 +17,11 @@ Namespace GaldeLio.Common6
         Public Function ReadSettingFromXml(Of T)(node As XNode, path As String, defaultValue As T) As T
             Dim context As XNode = If(TypeOf node Is XDocument, DirectCast(node, XDocument).Root, node)
             If context Is Nothing Then Return defaultValue
-            Dim element = context.XPathSelectElement(path)
-            If element Is Nothing Then Return defaultValue
+            Dim found = TryCast(context.XPathEvaluate(path), IEnumerable)?.Cast(Of XObject).FirstOrDefault
+            Dim text = If(TryCast(found, XElement)?.Value, TryCast(found, XAttribute)?.Value)
+            If text Is Nothing Then Return defaultValue
             Try
-                Return DirectCast(FromXmlText(element.Value, If(Nullable.GetUnderlyingType(GetType(T)), GetType(T))), T)
+                Return DirectCast(FromXmlText(text, If(Nullable.GetUnderlyingType(GetType(T)), GetType(T))), T)
             Catch ex As Exception
                 Return defaultValue
             End Try

@@ -41,6 +41,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Public Property CompressionLevel As IO.Compression.CompressionLevel = IO.Compression.CompressionLevel.Optimal
             Public Property Progress As ProgressClass
         End Class
+
+        ''' <summary>The outcome of importing a media item: the item, or why it failed.</summary>
+        Public Class ImportMediaFileResult
+            Public Property Success As Boolean
+            Public Property FailureReason As String = ""
+            Public Property MediaItem As MyriadMediaEngineCore6.MediaItem
+        End Class
     End Class
 End Namespace
 
