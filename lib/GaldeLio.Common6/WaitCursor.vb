@@ -1,11 +1,14 @@
 Imports System.Windows.Input
 
 Namespace GaldeLio.Common6
-    ''' <summary>Shows the wait cursor until disposed, then the cursor shown before.</summary>
+    ''' <summary>
+    ''' Shows the wait cursor until disposed, then the cursor shown before. The cursor is held as an
+    ''' Object so that the library's types load where WPF is missing.
+    ''' </summary>
     Public Class WaitCursor
         Implements IDisposable
 
-        Private ReadOnly _PreviousCursor As Cursor
+        Private ReadOnly _PreviousCursor As Object
 
         Public Sub New()
             _PreviousCursor = Mouse.OverrideCursor
@@ -13,7 +16,7 @@ Namespace GaldeLio.Common6
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            Mouse.OverrideCursor = _PreviousCursor
+            Mouse.OverrideCursor = CType(_PreviousCursor, Cursor)
         End Sub
     End Class
 End Namespace

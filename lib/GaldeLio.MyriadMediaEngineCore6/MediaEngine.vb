@@ -8,6 +8,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     Public Class MediaEngineSettings
         Public Enum LoadProfileAppTypeEnum
             Host
+            Playout
         End Enum
 
         Public Property NumberPlayers As Integer = 4
@@ -41,9 +42,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>
     ''' The players of one profile, the items they played, and whether the fallback list plays.
     ''' </summary>
-    Public Class MediaEngine
+    Partial Public Class MediaEngine
         Public Enum PlayerTypeEnum
             eStandard
+            Remote
         End Enum
 
         Public Class NewPlayLogsAvailableEventArgs
@@ -87,6 +89,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         Public Function CreatePlayersAsync(playerType As PlayerTypeEnum, silentMode As Boolean) As Task(Of BooleanResult)
             If Settings Is Nothing Then Return Task.FromResult(New BooleanResult(False, ReportError(My.Resources.MediaResources.CreatingMediaPlayersNoProfileErrorText, Nothing, silentMode)))
+            If playerType = PlayerTypeEnum.Remote Then Return CreateRemotePlayersAsync(silentMode)
             For reference = 1 To Settings.NumberPlayers
                 MediaPlayers.Players(reference) = New MediaPlayerBase(Me, reference)
             Next
@@ -98,7 +101,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 player.Terminate()
             Next
             MediaPlayers.Players.Clear()
-            Return Task.CompletedTask
+            Return If(_RemoteMediaEngineClient?.DisconnectAsync(), Task.CompletedTask)
         End Function
 
         Public Property FallbackListIsRunning As Boolean

@@ -14,7 +14,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     ''' item through an AudioPlayer, stops at pauses, and closes at its end. Its volume is the
     ''' current volume, ducked and muted, changed by fades and by the volume changes of the item.
     ''' </summary>
-    Public Class MediaPlayerBase
+    Partial Public Class MediaPlayerBase
         Inherits MediaDeviceBase
 
         ''' <summary>How the item is to be played; nothing is set yet.</summary>
@@ -113,7 +113,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return Task.FromResult(Cue(list, Nothing))
         End Function
 
-        Public Function CueItemAsync(item As MediaItem, params As ItemParams) As Task(Of Boolean)
+        Public Overridable Function CueItemAsync(item As MediaItem, params As ItemParams) As Task(Of Boolean)
             Return Task.FromResult(Cue(ListOf(item), Nothing))
         End Function
 
@@ -173,7 +173,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return True
         End Function
 
-        Public Function PlayAsync(source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function PlayAsync(source As ActionSourceEnum) As Task(Of Boolean)
             SyncLock _Lock
                 If (State.Status And (StatusEnum.eCued Or StatusEnum.ePaused)) = 0 Then Return Task.FromResult(False)
                 If State.Status = StatusEnum.eCued Then _Engine?.AddPlayLog(Me, State.MediaItem)
@@ -186,7 +186,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return Task.FromResult(True)
         End Function
 
-        Public Function PauseAsync(source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function PauseAsync(source As ActionSourceEnum) As Task(Of Boolean)
             SyncLock _Lock
                 If State.Status <> StatusEnum.ePlaying Then Return Task.FromResult(False)
                 StopTicker()
@@ -209,7 +209,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return Task.FromResult(True)
         End Function
 
-        Public Function CloseAsync(source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function CloseAsync(source As ActionSourceEnum) As Task(Of Boolean)
             Return Task.FromResult(Close(source))
         End Function
 

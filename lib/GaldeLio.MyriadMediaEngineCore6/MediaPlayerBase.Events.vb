@@ -1,0 +1,15 @@
+Imports GaldeLio.MyriadMediaEngineCore6.MediaPlayerState
+Imports GaldeLio.SmoothStream6
+
+Namespace GaldeLio.MyriadMediaEngineCore6
+    Partial Public Class MediaPlayerBase
+        ''' <summary>Lets a player whose work is done elsewhere (a remote player) report what happened.</summary>
+        Protected Sub RaiseActionEvent(e As PlayerEventArgs)
+            RaiseEvent ActionEvent(Me, e)
+        End Sub
+
+        Protected Sub RaisePositionNotificationEvent(notification As AudioPlayer.PositionNotification)
+            RaiseEvent PositionNotificationEvent(Me, notification)
+        End Sub
+    End Class
+End Namespace
