@@ -15,12 +15,12 @@ Public Class EngineCallbackHostGrpc
 
 #Region "Ctor/Init"
 
-    Private _Engine As MediaEngine
+    Private _Engine As MyriadMediaEngineCore6.MediaEngine
 
     ''' <summary>
     ''' The per-player callbacks tolerate a Nothing engine. The engine-wide ones below do not.
     ''' </summary>
-    Public Sub New(engine As MediaEngine)
+    Public Sub New(engine As MyriadMediaEngineCore6.MediaEngine)
         _Engine = engine
     End Sub
 #End Region
@@ -34,7 +34,7 @@ Public Class EngineCallbackHostGrpc
         Using _BRDebug.EnterMethod($"{request.PlayerReference}:{request.MediaItemJson}")
 
             Try
-                Dim player As Connections.MediaPlayerRemote = Nothing
+                Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 
                 ' If _Engine or RemoteMediaEngineClient is Nothing, the null-conditional chain
                 ' yields Nothing and If treats it as False, so the reply is "player not
@@ -63,7 +63,7 @@ Public Class EngineCallbackHostGrpc
         Using _BRDebug.EnterMethod($"{request.PlayerReference}:{request.InfoJson}")
 
             Try
-                Dim player As Connections.MediaPlayerRemote = Nothing
+                Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 
                 If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
                     player.ItemCued(JsonConvert.DeserializeObject(Of ItemCuedEventArgs)(request.InfoJson))
@@ -84,7 +84,7 @@ Public Class EngineCallbackHostGrpc
         Using _BRDebug.EnterMethod($"{request.PlayerReference}:{request.PlayerEventArgsJson}")
 
             Try
-                Dim player As Connections.MediaPlayerRemote = Nothing
+                Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 
                 If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
                     Dim eventArgs = JsonConvert.DeserializeObject(Of PlayerEventArgs)(request.PlayerEventArgsJson)
@@ -109,7 +109,7 @@ Public Class EngineCallbackHostGrpc
         Using _BRDebug.EnterMethod($"{request.PlayerReference}:{request.PlayerEventArgsJson}")
 
             Try
-                Dim player As Connections.MediaPlayerRemote = Nothing
+                Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 
                 If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
                     Dim eventArgs As PlayerEventArgs = JsonConvert.DeserializeObject(Of PlayerEventArgs)(request.PlayerEventArgsJson)
@@ -118,7 +118,7 @@ Public Class EngineCallbackHostGrpc
                     ' as PlayerListItemChangedEventArgs and passed on in place of the base
                     ' args. If that second read fails or gives Nothing, the base args are kept
                     ' and the action still goes through.
-                    If eventArgs.Action = PlayerActions.ItemChanged Then
+                    If eventArgs.Action = PlayerEventArgs.ActionEnum.eItemChanged Then
                         Try
                             Dim eventArgs2 As PlayerListItemChangedEventArgs = JsonConvert.DeserializeObject(Of PlayerListItemChangedEventArgs)(request.PlayerEventArgsJson)
 
@@ -144,7 +144,7 @@ Public Class EngineCallbackHostGrpc
     Public Overrides Function CurrentVolumeChanged(request As MyriadCoreGrpc6.VolumeRequest, context As Grpc.Core.ServerCallContext) As Task(Of GBooleanResult)
 
         Try
-            Dim player As Connections.MediaPlayerRemote = Nothing
+            Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 
             If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
                 ' The player takes the volume as Single, so NewVolume is narrowed with CSng.
@@ -166,7 +166,7 @@ Public Class EngineCallbackHostGrpc
     Public Overrides Function DefaultVolumeChanged(request As MyriadCoreGrpc6.VolumeRequest, context As Grpc.Core.ServerCallContext) As Task(Of GBooleanResult)
 
         Try
-            Dim player As Connections.MediaPlayerRemote = Nothing
+            Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 
             If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
                 player.DefaultVolumeChanged(CSng(request.NewVolume))
@@ -184,7 +184,7 @@ Public Class EngineCallbackHostGrpc
     Public Overrides Function PositionLevelsChanged(request As MyriadCoreGrpc6.PositionLevelsChangedRequest, context As Grpc.Core.ServerCallContext) As Task(Of GBooleanResult)
 
         Try
-            Dim player As Connections.MediaPlayerRemote = Nothing
+            Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 
             If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
                 player.PositionLevelsChanged(JsonConvert.DeserializeObject(Of PositionLevelChangedEventArgs)(request.PositionLevelsJson))
@@ -204,12 +204,12 @@ Public Class EngineCallbackHostGrpc
         Using _BRDebug.EnterMethod($"{request.PlayerReference}:{request.PositionNotificationJson}")
 
             Try
-                Dim player As Connections.MediaPlayerRemote = Nothing
+                Dim player As MyriadMediaEngineCore6.Connections.MediaPlayerRemote = Nothing
 
                 If _Engine?.RemoteMediaEngineClient?.RemoteMediaPlayers.Players.TryGetValue(request.PlayerReference, player) Then
                     ' As with the volume callbacks, success returns a default result with
                     ' Result unset.
-                    player.PositionNotification(JsonConvert.DeserializeObject(Of SmoothStream6.AudioPlayer.PositionNotifyEventArgs)(request.PositionNotificationJson))
+                    player.PositionNotification(JsonConvert.DeserializeObject(Of SmoothStream6.AudioPlayer.PositionNotification)(request.PositionNotificationJson))
                     Return Task.FromResult(New GBooleanResult)
                 Else
                     Return Task.FromResult(New GBooleanResult With {.ExceptionMessage = MyriadMediaEngineCore6.My.Resources.MediaEngineResources.PlayerNotFoundText})
