@@ -16,9 +16,6 @@ Imports System.Windows.Media.Imaging
 Imports System.Windows.Media
 Imports GaldeLio.MyriadDatabaseCore6.SharedSettings
 Imports GaldeLio.MyriadPlayoutLocalSync6.My.Resources
-Imports GaldeLio.MyriadPlayoutLocalSync6.My.Resources
-Imports GaldeLio.MyriadPlayoutLocalSync6.My.Resources
-Imports GaldeLio.MyriadPlayoutLocalSync6.My.Resources
 Imports Office2019Palette = Telerik.Windows.Controls.Office2019Palette
 
 Partial Public Class Application
@@ -69,39 +66,39 @@ Partial Public Class Application
         Select Case TelerikMethods.Current.Theme
             Case TelerikMethods.ThemeEnum.Light
                 Dim darkText = Color.FromArgb(255, 64, 64, 64)
-                Windows.Application.Current.Resources("MainWindowBackgroundDarkColor") = darkText
-                Windows.Application.Current.Resources("MainWindowBackgroundDarkBrush") = New SolidColorBrush(darkText)
+                System.Windows.Application.Current.Resources("MainWindowBackgroundDarkColor") = darkText
+                System.Windows.Application.Current.Resources("MainWindowBackgroundDarkBrush") = New SolidColorBrush(darkText)
             Case TelerikMethods.ThemeEnum.Dark
-                Windows.Application.Current.Resources("MainWindowBackgroundDarkColor") = Office2019Palette.Palette.MainBackgroundColor
-                Windows.Application.Current.Resources("MainWindowBackgroundDarkBrush") = New SolidColorBrush(Office2019Palette.Palette.MainBackgroundColor)
-                Windows.Application.Current.Resources("MainWindowForegroundColor") = Office2019Palette.Palette.MainForegroundColor
-                Windows.Application.Current.Resources("MainWindowForegroundBrush") = New SolidColorBrush(Office2019Palette.Palette.MainForegroundColor)
+                System.Windows.Application.Current.Resources("MainWindowBackgroundDarkColor") = Office2019Palette.Palette.MainBackgroundColor
+                System.Windows.Application.Current.Resources("MainWindowBackgroundDarkBrush") = New SolidColorBrush(Office2019Palette.Palette.MainBackgroundColor)
+                System.Windows.Application.Current.Resources("MainWindowForegroundColor") = Office2019Palette.Palette.MainForegroundColor
+                System.Windows.Application.Current.Resources("MainWindowForegroundBrush") = New SolidColorBrush(Office2019Palette.Palette.MainForegroundColor)
 
                 Dim tabBackColor = Office2019Palette.Palette.AlternativeBackgroundColor
                 Dim tabBackBrush = New SolidColorBrush(tabBackColor)
-                Windows.Application.Current.Resources("MainWindowTabBackgroundColor") = tabBackColor
-                Windows.Application.Current.Resources("MainWindowTabBackgroundBrush") = tabBackBrush
+                System.Windows.Application.Current.Resources("MainWindowTabBackgroundColor") = tabBackColor
+                System.Windows.Application.Current.Resources("MainWindowTabBackgroundBrush") = tabBackBrush
 
                 Dim tabForegroundColor = Colors.White
-                Windows.Application.Current.Resources("MainWindowTabForegroundColor") = tabForegroundColor
-                Windows.Application.Current.Resources("MainWindowTabForegroundBrush") = New SolidColorBrush(tabForegroundColor)
+                System.Windows.Application.Current.Resources("MainWindowTabForegroundColor") = tabForegroundColor
+                System.Windows.Application.Current.Resources("MainWindowTabForegroundBrush") = New SolidColorBrush(tabForegroundColor)
 
                 'TabStrip
-                Windows.Application.Current.Resources("TabStripHeaderSelectedColor") = tabBackColor
-                Windows.Application.Current.Resources("TabStripHeaderSelectedBrush") = tabBackBrush
-                Windows.Application.Current.Resources("TabStripHeaderFocusBrush") = tabBackBrush
+                System.Windows.Application.Current.Resources("TabStripHeaderSelectedColor") = tabBackColor
+                System.Windows.Application.Current.Resources("TabStripHeaderSelectedBrush") = tabBackBrush
+                System.Windows.Application.Current.Resources("TabStripHeaderFocusBrush") = tabBackBrush
 
                 Dim headerColor = Color.FromArgb(255, 32, 32, 32)
                 Dim headerBrush = New SolidColorBrush(headerColor)
-                Windows.Application.Current.Resources("TabStripHeaderColor") = tabBackColor
-                Windows.Application.Current.Resources("TabStripHeaderBrush") = headerBrush
+                System.Windows.Application.Current.Resources("TabStripHeaderColor") = tabBackColor
+                System.Windows.Application.Current.Resources("TabStripHeaderBrush") = headerBrush
 
                 Dim tabStripTextColor = Color.FromArgb(255, 255, 255, 255)
-                Windows.Application.Current.Resources("TabStripTextColor") = tabStripTextColor
-                Windows.Application.Current.Resources("TabStripTextBrush") = New SolidColorBrush(tabStripTextColor)
+                System.Windows.Application.Current.Resources("TabStripTextColor") = tabStripTextColor
+                System.Windows.Application.Current.Resources("TabStripTextBrush") = New SolidColorBrush(tabStripTextColor)
 
                 Dim keyboardFocusBrush = New SolidColorBrush(Office2019Palette.Palette.AccentBackgroundColor)
-                Windows.Application.Current.Resources("TabStripKeyboardFocusBrush") = keyboardFocusBrush
+                System.Windows.Application.Current.Resources("TabStripKeyboardFocusBrush") = keyboardFocusBrush
 
                 MediaItem.DefaultBackColor = Office2019Palette.Palette.AlternativeBackgroundColor
                 MediaItem.DefaultTextColor = Office2019Palette.Palette.MainForegroundColor
@@ -314,7 +311,7 @@ Partial Public Class Application
         MainWindow = New MainWindow(SyncAppContext.Current)
 
         'Minimised Play
-        If SyncAppContext.Current.SyncEngine.Settings.StartMinimised Then
+        If SyncAppContext.Current.SyncEngine.Settings.StartMinimised OrElse Environment.CommandLine.IndexOf("/minimised", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
             MainWindow.WindowState = System.Windows.WindowState.Minimized
         End If
 
@@ -353,7 +350,7 @@ Partial Public Class Application
 
         'Load profile name
         MainSplash.SetCurrentAction(GeneralResources.SelectingProfileEllipsisText)
-        Dim profileName = GetStringSection(Environment.CommandLine, "/Profile", "=", False, " ", True)
+        Dim profileName = GetStringSection2(Environment.CommandLine, "/Profile", "=", False, " ", True)
         If profileName = "" Then
 
             If Not Profiles.IsMultiProfilesEnabled Then

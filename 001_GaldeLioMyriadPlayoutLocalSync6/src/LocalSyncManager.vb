@@ -76,7 +76,7 @@ Public Class LocalSyncManager
             Return _result
         End If
 
-        If SyncAppContext.Current.SyncEngine.SyncProvider.ProviderType <> SyncProvidersEnum.None Then
+        If SyncAppContext.Current.SyncEngine.SyncProvider.ProviderType = SyncProvidersEnum.None Then
             Return _result
         End If
 

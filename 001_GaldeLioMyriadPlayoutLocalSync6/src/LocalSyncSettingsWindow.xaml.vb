@@ -295,7 +295,7 @@ Public Class LocalSyncSettingsWindow
     Private Sub Me_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' WPF formats bound values as en-US unless Language is set, so this applies the current
         ' culture.
-        Language = System.Windows.Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         RemoveWindowControlBoxes(Me)
     End Sub
 

@@ -38,7 +38,7 @@ Partial Public Class MainWindow
         ___BRDebug.EnterMethod()
         ' WPF formats bound dates and numbers as en-US unless Language is set, so match it to the
         ' current culture.
-        Language = System.Windows.Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
 
 
         With SyncAppContext.Current

@@ -266,6 +266,7 @@ Public Class SyncEngine
 
         'Load the sync settings at start of the listening thread 
         Dim loaded As Boolean = Await Settings.LoadProfileAsync(SyncAppContext.Current.SharedSettings.ProfileName, True, silentMode)
+        If loaded Then SyncProvider = Settings.SyncProvider
 
         ___BRDebug.ExitMethod2()
 

@@ -151,7 +151,7 @@ Public Class SyncReportWindow
 		End Try
 		' This runs even after an error, so the grid shows the rows read before the failure, or
 		' none. A new collection is always assigned, so the setter always notifies.
-		ReportItems = New ObjectModel.ObservableCollection(Of MediaSyncReportItem)(reportItems)
+		Me.ReportItems = New ObjectModel.ObservableCollection(Of MediaSyncReportItem)(reportItems)
 	End Sub
 
 End Class

@@ -27,10 +27,6 @@ Namespace GaldeLio.Common6
             Return If(trimResult, result.Trim, result)
         End Function
 
-        Public Function IsInRange(value As Double, minimum As Double, maximum As Double) As Boolean
-            Return value >= minimum AndAlso value <= maximum
-        End Function
-
         <Runtime.CompilerServices.Extension>
         Public Function CheckFileExists(fileName As String) As Boolean
             Return Not String.IsNullOrWhiteSpace(fileName) AndAlso File.Exists(fileName)

@@ -9,6 +9,7 @@ Namespace GaldeLio.Common6
             MyriadDatabase = 1
             Station4Database = 2
             Myriad6 = MyriadDatabase
+            All = -1
         End Enum
 
         Public Property Description As String

@@ -1,5 +1,14 @@
+Imports System.IO
+Imports System.Runtime.CompilerServices
+
 Namespace GaldeLio.Common6
     Partial Public Module ModGeneral
+        ''' <summary>True when value lies from minimum to maximum, both included.</summary>
+        <Extension>
+        Public Function IsInRange(value As Double, minimum As Double, maximum As Double) As Boolean
+            Return value >= minimum AndAlso value <= maximum
+        End Function
+
         Public Function Min(a As Integer, b As Integer) As Integer
             Return Math.Min(a, b)
         End Function

@@ -1,6 +1,6 @@
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>Database work shared by the Myriad programs.</summary>
-    Public NotInheritable Class DbCoreShared
+    Partial Public NotInheritable Class DbCoreShared
         Private Sub New()
         End Sub
 

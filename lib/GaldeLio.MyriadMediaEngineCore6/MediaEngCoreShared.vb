@@ -39,6 +39,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Myriad5
             Myriad6
             Myriad6Utility
+            Version6 = Myriad6
         End Enum
 
         Public Enum ResolveActualMediaToPlayOptionsEnum

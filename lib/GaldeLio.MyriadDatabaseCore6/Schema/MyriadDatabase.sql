@@ -7,4 +7,7 @@ CREATE INDEX IX_MediaAttributes_Attribute ON MediaAttributes (StationId, Attribu
 CREATE TABLE MediaCustomFieldTypes (Id INT IDENTITY(1,1) PRIMARY KEY, Name NVARCHAR(200) NOT NULL);
 CREATE TABLE Locations (LocationId INT IDENTITY(1,1) PRIMARY KEY, MachineName NVARCHAR(200) NOT NULL, SoftwareType INT NOT NULL, ProfileName NVARCHAR(200) NOT NULL, Version NVARCHAR(100) NOT NULL, Description NVARCHAR(400) NOT NULL, LastSeenUtc DATETIME2 NOT NULL);
 CREATE TABLE ArtistGroups (ArtistGroupId INT IDENTITY(1,1) PRIMARY KEY, ArtistGroupName NVARCHAR(400) NOT NULL, ItemStatus INT NOT NULL DEFAULT 0);
+CREATE TABLE DeletedMedia (MediaId INT NOT NULL, DeletedDateUtc DATETIME2 NOT NULL);
+CREATE TABLE NotificationSubscriptions (NotificationType INT NOT NULL, NotificationReference NVARCHAR(200) NULL, ChannelReference NVARCHAR(200) NOT NULL, Recipients NVARCHAR(MAX) NOT NULL);
+CREATE TABLE NotificationQueue (NotificationId INT IDENTITY(1,1) PRIMARY KEY, NotificationType INT NOT NULL, Recipients NVARCHAR(MAX) NOT NULL, Title NVARCHAR(400) NOT NULL, SimpleText NVARCHAR(MAX) NOT NULL, LongText NVARCHAR(MAX) NOT NULL, CreatedUtc DATETIME2 NOT NULL);
 INSERT INTO Settings (SettingName, SettingValue) VALUES ('Database.Type', @DatabaseType);
