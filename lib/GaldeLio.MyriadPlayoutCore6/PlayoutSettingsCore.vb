@@ -32,10 +32,39 @@ Namespace GaldeLio.MyriadPlayoutCore6
         ''' <summary>Identifies this profile's playout to the media engine; made once and kept in the file.</summary>
         Public Property Guid As Guid = Guid.NewGuid
         Public ReadOnly Property Startup As New StartupSettings
+        Public ReadOnly Property Directory As New DirectorySettings
+        ''' <summary>The database and station opened last, for the next start.</summary>
+        Public Property LastDatabase As String = ""
+        Public Property LastStationId As Integer
+        Public Property MultiStationEnabled As Boolean
+
+        ''' <summary>
+        ''' Which station opens at the start. The default (0) opens the only enabled station, or asks.
+        ''' </summary>
+        Public Enum OpenOnStartupEnum
+            NeverOpen = 1
+            OpendDefinedStation = 2
+        End Enum
 
         Public Class StartupSettings
             Public Property AutoOpenDatabase As Boolean
             Public Property InitialDatabase As String = ""
+            Public Property AutoOpenStation As OpenOnStartupEnum
+            Public Property InitialStationId As Integer
+            ''' <summary>The screens the windows use, when these are set; else from screen 1 on, all of them.</summary>
+            Public Property UseFirstScreen As Boolean
+            Public Property FirstScreen As Integer = 1
+            Public Property UseNumberOfScreens As Boolean
+            Public Property NumberOfScreens As Integer = 1
+        End Class
+
+        ''' <summary>How users log in and out.</summary>
+        Public Class DirectorySettings
+            Public Property AttemptAutoLoginOnStartup As Boolean
+            Public Property RememberLastLoginName As Boolean = True
+            Public Property OnlyLoggedInUsersCanQuit As Boolean
+            Public Property CloseStationOnLogout As Boolean
+            Public Property AllowCustomisation As Boolean = True
         End Class
 
         Private ReadOnly Property SettingsFilename As String
@@ -78,7 +107,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 End If
                 If xDoc?.Root Is Nothing Then xDoc = New XDocument(New XElement(ROOT_ELEMENT))
                 If Not StoreSettingsIntoXML(xDoc.Root) Then Return False
-                Directory.CreateDirectory(Path.GetDirectoryName(SettingsFilename))
+                IO.Directory.CreateDirectory(Path.GetDirectoryName(SettingsFilename))
                 xDoc.Save(SettingsFilename)
                 Return True
             Catch ex As Exception
@@ -91,18 +120,50 @@ Namespace GaldeLio.MyriadPlayoutCore6
             If xDoc Is Nothing Then Return False
             Dim guidText As String = ReadSettingFromXml(xDoc, "./guid", "")
             If Not Guid.TryParse(guidText, Me.Guid) Then Me.Guid = Guid.NewGuid
-            Startup.AutoOpenDatabase = ReadSettingFromXml(xDoc, "./startup/autoOpenDatabase", False)
-            Startup.InitialDatabase = ReadSettingFromXml(xDoc, "./startup/initialDatabase", "")
+            With Startup
+                .AutoOpenDatabase = ReadSettingFromXml(xDoc, "./startup/autoOpenDatabase", False)
+                .InitialDatabase = ReadSettingFromXml(xDoc, "./startup/initialDatabase", "")
+                .AutoOpenStation = ReadSettingFromXml(xDoc, "./startup/autoOpenStation", CType(0, OpenOnStartupEnum))
+                .InitialStationId = ReadSettingFromXml(xDoc, "./startup/initialStationId", 0)
+                .UseFirstScreen = ReadSettingFromXml(xDoc, "./startup/useFirstScreen", False)
+                .FirstScreen = ReadSettingFromXml(xDoc, "./startup/firstScreen", 1)
+                .UseNumberOfScreens = ReadSettingFromXml(xDoc, "./startup/useNumberOfScreens", False)
+                .NumberOfScreens = ReadSettingFromXml(xDoc, "./startup/numberOfScreens", 1)
+            End With
+            With Directory
+                .AttemptAutoLoginOnStartup = ReadSettingFromXml(xDoc, "./directory/attemptAutoLoginOnStartup", False)
+                .RememberLastLoginName = ReadSettingFromXml(xDoc, "./directory/rememberLastLoginName", True)
+                .OnlyLoggedInUsersCanQuit = ReadSettingFromXml(xDoc, "./directory/onlyLoggedInUsersCanQuit", False)
+                .CloseStationOnLogout = ReadSettingFromXml(xDoc, "./directory/closeStationOnLogout", False)
+                .AllowCustomisation = ReadSettingFromXml(xDoc, "./directory/allowCustomisation", True)
+            End With
+            LastDatabase = ReadSettingFromXml(xDoc, "./lastDatabase", "")
+            LastStationId = ReadSettingFromXml(xDoc, "./lastStationId", 0)
+            MultiStationEnabled = ReadSettingFromXml(xDoc, "./multiStationEnabled", False)
             Return True
         End Function
 
         Protected Overridable Function StoreSettingsIntoXML(xml As XElement) As Boolean
             If xml Is Nothing Then Return False
             GetOrCreateElement(xml, "guid").Value = Guid.ToString
-            Dim startupElement = GetOrCreateElement(xml, "startup")
-            startupElement.RemoveAll()
-            startupElement.Add(Startup.AutoOpenDatabase.ToXElement("autoOpenDatabase"))
-            startupElement.Add(Startup.InitialDatabase.ToXElement("initialDatabase"))
+            With Startup
+                Dim startupElement = GetOrCreateElement(xml, "startup")
+                startupElement.RemoveAll()
+                startupElement.Add(.AutoOpenDatabase.ToXElement("autoOpenDatabase"), .InitialDatabase.ToXElement("initialDatabase"),
+                                   .AutoOpenStation.ToXElement("autoOpenStation"), .InitialStationId.ToXElement("initialStationId"),
+                                   .UseFirstScreen.ToXElement("useFirstScreen"), .FirstScreen.ToXElement("firstScreen"),
+                                   .UseNumberOfScreens.ToXElement("useNumberOfScreens"), .NumberOfScreens.ToXElement("numberOfScreens"))
+            End With
+            With Directory
+                Dim directoryElement = GetOrCreateElement(xml, "directory")
+                directoryElement.RemoveAll()
+                directoryElement.Add(.AttemptAutoLoginOnStartup.ToXElement("attemptAutoLoginOnStartup"), .RememberLastLoginName.ToXElement("rememberLastLoginName"),
+                                     .OnlyLoggedInUsersCanQuit.ToXElement("onlyLoggedInUsersCanQuit"), .CloseStationOnLogout.ToXElement("closeStationOnLogout"),
+                                     .AllowCustomisation.ToXElement("allowCustomisation"))
+            End With
+            For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled")}
+                GetOrCreateElement(xml, element.Name).Value = element.Value
+            Next
             Return True
         End Function
 

@@ -212,7 +212,7 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
                                    Return ex.Types.Where(Function(t) t IsNot Nothing).ToArray
                                End Try
                            End Function).
-                First(Function(t) GetType(Hub).IsAssignableFrom(t) AndAlso Not t.IsAbstract AndAlso String.Equals(t.Name, hubName, StringComparison.OrdinalIgnoreCase))
+                First(Function(t) String.Equals(t.Name, hubName, StringComparison.OrdinalIgnoreCase) AndAlso GetType(Hub).IsAssignableFrom(t) AndAlso Not t.IsAbstract)
             Using hub = CType(Activator.CreateInstance(hubType), Hub)
                 hub.Context = New HubCallerContext(connection.Id)
                 Dim context = Activator.CreateInstance(GetType(HubContext(Of )).MakeGenericType(GetHubClientType(hubType)), hubType.Name, connection.Id)

@@ -33,6 +33,10 @@ Public Class PlayoutSettingsTests
                 End With
                 saved.SmartInfo.DownloadItemInformation = False
                 saved.SmartInfo.AlwaysLoadInformation = True
+                saved.Startup.AutoOpenStation = PlayoutSettings.OpenOnStartupEnum.OpendDefinedStation
+                saved.Startup.InitialStationId = 5
+                saved.LastDatabase = "Myriad6"
+                saved.Directory.RememberLastLoginName = False
                 Assert.True(saved.SaveProfile())
                 Assert.True(saved.SaveProfile())
 
@@ -51,6 +55,10 @@ Public Class PlayoutSettingsTests
                 Assert.False(loaded.SmartInfo.DownloadItemInformation)
                 Assert.True(loaded.SmartInfo.AlwaysLoadInformation)
                 Assert.Equal(saved.Guid, loaded.Guid)
+                Assert.Equal(PlayoutSettings.OpenOnStartupEnum.OpendDefinedStation, loaded.Startup.AutoOpenStation)
+                Assert.Equal(5, loaded.Startup.InitialStationId)
+                Assert.Equal("Myriad6", loaded.LastDatabase)
+                Assert.False(loaded.Directory.RememberLastLoginName)
 
                 ' Saving twice rebuilds the mixer element instead of adding a second one.
                 Dim file = XDocument.Load(Path.Combine(Profiles.GetLocalProfileDirectory(profileName, ""), "PlayoutSettings.xml"))
