@@ -212,7 +212,14 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
                                    Return ex.Types.Where(Function(t) t IsNot Nothing).ToArray
                                End Try
                            End Function).
-                First(Function(t) String.Equals(t.Name, hubName, StringComparison.OrdinalIgnoreCase) AndAlso GetType(Hub).IsAssignableFrom(t) AndAlso Not t.IsAbstract)
+                First(Function(t)
+                          ' A type whose members need an assembly that is not here (WPF under Mono) is no hub.
+                          Try
+                              Return String.Equals(t.Name, hubName, StringComparison.OrdinalIgnoreCase) AndAlso GetType(Hub).IsAssignableFrom(t) AndAlso Not t.IsAbstract
+                          Catch ex As Exception
+                              Return False
+                          End Try
+                      End Function)
             Using hub = CType(Activator.CreateInstance(hubType), Hub)
                 hub.Context = New HubCallerContext(connection.Id)
                 Dim context = Activator.CreateInstance(GetType(HubContext(Of )).MakeGenericType(GetHubClientType(hubType)), hubType.Name, connection.Id)

@@ -47,7 +47,8 @@ Public Class TCPConnectionTests
             connection.StopConnection()
             listener.Stop()
         End Try
-        Assert.Equal(TCPConnection.StatusEnum.Disconnected, connection.Status)
+        ' The read loop may be closing the same connection on its own thread when the server goes.
+        Assert.True(Await WaitForAsync(Function() connection.Status = TCPConnection.StatusEnum.Disconnected))
     End Function
 
     <Fact>
