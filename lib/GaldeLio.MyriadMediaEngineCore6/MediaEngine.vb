@@ -46,6 +46,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Enum PlayerTypeEnum
             eStandard
             Remote
+            None
+            NAudio
+            Local
         End Enum
 
         Public Class NewPlayLogsAvailableEventArgs

@@ -37,6 +37,8 @@ Public Class PlayoutSettingsTests
                 saved.Startup.InitialStationId = 5
                 saved.LastDatabase = "Myriad6"
                 saved.Directory.RememberLastLoginName = False
+                saved.MediaEngineConnection.MediaEngineType = GaldeLio.MyriadMediaEngineCore6.MediaEngine.PlayerTypeEnum.Remote
+                saved.MediaEngineConnection.RemoteEngineHostAddress = "enginehost:9181"
                 Assert.True(saved.SaveProfile())
                 Assert.True(saved.SaveProfile())
 
@@ -59,6 +61,8 @@ Public Class PlayoutSettingsTests
                 Assert.Equal(5, loaded.Startup.InitialStationId)
                 Assert.Equal("Myriad6", loaded.LastDatabase)
                 Assert.False(loaded.Directory.RememberLastLoginName)
+                Assert.Equal(GaldeLio.MyriadMediaEngineCore6.MediaEngine.PlayerTypeEnum.Remote, loaded.MediaEngineConnection.MediaEngineType)
+                Assert.Equal("enginehost:9181", loaded.MediaEngineConnection.RemoteEngineHostAddress)
 
                 ' Saving twice rebuilds the mixer element instead of adding a second one.
                 Dim file = XDocument.Load(Path.Combine(Profiles.GetLocalProfileDirectory(profileName, ""), "PlayoutSettings.xml"))
