@@ -7,7 +7,6 @@ Imports GaldeLio.Localisation
 Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.UI
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.UI

@@ -21,7 +21,6 @@ Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Hardware
 Imports GaldeLio.MyriadPlayoutCore6.Library
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.UI
 Imports Microsoft.AspNet.SignalR.Client
 Imports Newtonsoft.Json

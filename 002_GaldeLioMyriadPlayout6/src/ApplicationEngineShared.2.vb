@@ -5,7 +5,6 @@ Imports GaldeLio.Common6
 Imports GaldeLio.Common6.UI
 Imports GaldeLio.Directory6
 Imports GaldeLio.MyriadCore6
-Imports GaldeLio.MyriadCoreGrpc6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.UI
 Imports GaldeLio.MyriadMediaEngineCore6

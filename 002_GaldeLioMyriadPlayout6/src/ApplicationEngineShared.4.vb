@@ -8,13 +8,11 @@ Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.AzureMethods
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.SmartInfo
 Imports GaldeLio.MyriadDatabaseCore6.UI
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Hardware
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.UI.AutoPlayer
 
 Partial Public Class Application

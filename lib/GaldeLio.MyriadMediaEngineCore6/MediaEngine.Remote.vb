@@ -11,6 +11,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property RemoteCallbackPort As Integer = 9182
         Public ReadOnly Property RemoteMediaEngineClient As MediaEngineRemote
 
+        ''' <summary>The engine has connected to its remote host and taken its players.</summary>
+        Public Event EngineConnectedEvent(mediaEngine As MediaEngine, engineType As PlayerTypeEnum)
+        Public Event EngineMediaPlayersConfigurationUpdatedEvent(sender As MediaEngine, e As EventArgs)
+
+        Friend Sub OnRemoteMediaPlayersConfigurationUpdated()
+            RaiseEvent EngineMediaPlayersConfigurationUpdatedEvent(Me, EventArgs.Empty)
+        End Sub
+
         ''' <summary>Connects to the remote engine and takes its players as this engine's.</summary>
         Private Async Function CreateRemotePlayersAsync(silentMode As Boolean) As Task(Of BooleanResult)
             If RemoteEngineType <> MediaEngineRemote.EngineTypeEnum.Grpc Then
@@ -23,6 +31,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 Return connected
             End If
             _RemoteMediaEngineClient = client
+            RaiseEvent EngineConnectedEvent(Me, PlayerTypeEnum.Remote)
             Return connected
         End Function
 

@@ -24,6 +24,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         Public Event ServerTerminating(sender As MediaEngineRemote, e As EventArgs)
         Public Event SettingsChanged(sender As MediaEngineRemote, settings As MediaEngineSettings)
+        ''' <summary>The host's players or their settings have changed.</summary>
+        Public Event MediaPlayersConfigurationUpdatedEvent(sender As MediaEngineRemote, e As EventArgs)
 
         Private Const DEFAULT_HOST_PORT As Integer = 9181
         Private ReadOnly _Engine As MediaEngine
@@ -38,6 +40,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public ReadOnly Property RemoteMediaPlayers As New RemoteMediaPlayersCollection
         ''' <summary>Whether the host plays its fallback list, as it last called back.</summary>
         Public Property FallbackMediaListIsRunning As Boolean
+        Public ReadOnly Property RemoteMachineName As String
+        Public ReadOnly Property RemoteApplicationInformation As GetApplicationInformationResult
+        ''' <summary>The host program's version; Nothing when the host can't tell it.</summary>
+        Public ReadOnly Property InstanceVersion As GetVersionResponse
 
         ''' <summary>
         ''' Reads the host's players and their states, makes a remote player for each, and asks the
@@ -58,6 +64,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                     RemoteMediaPlayers.Players(playerReference) = player
                     _Engine.MediaPlayers.Players(playerReference) = player
                 Next
+                _RemoteMachineName = (Await _Client.GetMachineNameAsync(New NoArgs)).Result
+                _RemoteApplicationInformation = Await _Client.GetApplicationInformationAsync(New NoArgs)
+                Try
+                    _InstanceVersion = Await _Client.GetApplicationVersionAsync(New NoArgs)
+                Catch ex As RpcException
+                    Append($"The remote media engine's version could not be read: {ex.Status.Detail}")
+                End Try
                 Dim unused = ReceiveCallbackEventsAsync(callbackPort)
                 Return BooleanResult.TrueResult
             Catch ex As Exception
@@ -88,6 +101,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Sub TriggerSettingsChangedEvent(settings As MediaEngineSettings)
             _Engine.Settings = settings
             RaiseEvent SettingsChanged(Me, settings)
+            RaiseEvent MediaPlayersConfigurationUpdatedEvent(Me, EventArgs.Empty)
+            _Engine.OnRemoteMediaPlayersConfigurationUpdated()
         End Sub
 
         ''' <summary>Takes the items the host played since it was last asked into the engine's play logs.</summary>

@@ -24,9 +24,13 @@ Public Class RemoteMediaEngineTests
         server.Start()
 
         Dim playoutEngine As New Engine With {.RemoteEngineType = MediaEngineRemote.EngineTypeEnum.Grpc, .RemoteEngineAddress = $"127.0.0.1:{port}"}
+        Dim connectedType As Engine.PlayerTypeEnum? = Nothing
+        AddHandler playoutEngine.EngineConnectedEvent, Sub(sender, engineType) connectedType = engineType
         Try
             Assert.True(playoutEngine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Playout, "RemoteEngineTest", "", True))
             Assert.True((Await playoutEngine.CreatePlayersAsync(Engine.PlayerTypeEnum.Remote, True)).Result)
+            Assert.Equal(Engine.PlayerTypeEnum.Remote, connectedType)
+            Assert.Equal(Environment.MachineName, playoutEngine.RemoteMediaEngineClient.RemoteMachineName)
 
             Assert.Equal(4, playoutEngine.MediaPlayers.Players.Count)
             Assert.IsType(Of MediaPlayerRemote)(playoutEngine.MediaPlayers.Players(1))
