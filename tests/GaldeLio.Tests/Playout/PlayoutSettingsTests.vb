@@ -33,6 +33,12 @@ Public Class PlayoutSettingsTests
                 End With
                 saved.SmartInfo.DownloadItemInformation = False
                 saved.SmartInfo.AlwaysLoadInformation = True
+                saved.Startup.AutoOpenStation = PlayoutSettings.OpenOnStartupEnum.OpendDefinedStation
+                saved.Startup.InitialStationId = 5
+                saved.LastDatabase = "Myriad6"
+                saved.Directory.RememberLastLoginName = False
+                saved.MediaEngineConnection.MediaEngineType = GaldeLio.MyriadMediaEngineCore6.MediaEngine.PlayerTypeEnum.Remote
+                saved.MediaEngineConnection.RemoteEngineHostAddress = "enginehost:9181"
                 Assert.True(saved.SaveProfile())
                 Assert.True(saved.SaveProfile())
 
@@ -51,6 +57,12 @@ Public Class PlayoutSettingsTests
                 Assert.False(loaded.SmartInfo.DownloadItemInformation)
                 Assert.True(loaded.SmartInfo.AlwaysLoadInformation)
                 Assert.Equal(saved.Guid, loaded.Guid)
+                Assert.Equal(PlayoutSettings.OpenOnStartupEnum.OpendDefinedStation, loaded.Startup.AutoOpenStation)
+                Assert.Equal(5, loaded.Startup.InitialStationId)
+                Assert.Equal("Myriad6", loaded.LastDatabase)
+                Assert.False(loaded.Directory.RememberLastLoginName)
+                Assert.Equal(GaldeLio.MyriadMediaEngineCore6.MediaEngine.PlayerTypeEnum.Remote, loaded.MediaEngineConnection.MediaEngineType)
+                Assert.Equal("enginehost:9181", loaded.MediaEngineConnection.RemoteEngineHostAddress)
 
                 ' Saving twice rebuilds the mixer element instead of adding a second one.
                 Dim file = XDocument.Load(Path.Combine(Profiles.GetLocalProfileDirectory(profileName, ""), "PlayoutSettings.xml"))
