@@ -17,7 +17,7 @@ Namespace GaldeLio.MyriadSyncCore6
 
         Public Sub New(mediaId As Integer)
             Me.MediaId = mediaId
-            FileTitle = mediaId.ToString(Globalization.CultureInfo.InvariantCulture)
+            FileTitle = MyriadDatabaseCore6.MyriadMedia.GetMediaItemFileTitle(mediaId)
             Filename = FileTitle
             IsEdited = True
         End Sub
