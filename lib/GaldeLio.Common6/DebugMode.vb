@@ -19,6 +19,10 @@ Namespace GaldeLio.Common6
         Warning
         Normal
         High
+        Detailed
+        Exception
+        [Error]
+        Verbose
     End Enum
 
     ''' <summary>

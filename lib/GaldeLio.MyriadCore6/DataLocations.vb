@@ -1,10 +1,13 @@
 Namespace GaldeLio.MyriadCore6
-    ''' <summary>Where a file of a media item is looked for.</summary>
-    Public Class DataLocations
+    ''' <summary>Where a media item's files are looked for.</summary>
+    Public NotInheritable Class DataLocations
+        Private Sub New()
+        End Sub
+
         Public Enum LocationTypeEnum
-            PrimaryLocation = 0
-            Local = PrimaryLocation
+            Local = 0
             Cloud = 1
+            PrimaryLocation = 2
         End Enum
     End Class
 End Namespace
