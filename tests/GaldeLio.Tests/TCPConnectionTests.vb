@@ -42,6 +42,9 @@ Public Class TCPConnectionTests
                 Dim buffer(15) As Byte
                 Dim count = Await stream.ReadAsync(buffer, 0, buffer.Length)
                 Assert.Equal("PING" & vbCr, Encoding.ASCII.GetString(buffer, 0, count))
+                ' Stopped while the server still holds the link, so the client does not reconnect
+                ' to the listener when the server side closes.
+                connection.StopConnection()
             End Using
         Finally
             connection.StopConnection()
