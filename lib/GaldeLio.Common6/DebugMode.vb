@@ -23,6 +23,15 @@ Namespace GaldeLio.Common6
         Exception
         [Error]
         Verbose
+        Commands
+        Console
+        PlayoutCore
+        Minimal
+        Connections
+        OCP
+        Auto
+        Enter
+        Failed
     End Enum
 
     ''' <summary>

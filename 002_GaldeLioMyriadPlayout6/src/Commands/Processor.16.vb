@@ -133,10 +133,10 @@ Namespace Commands
 
             vDebugString = "Creating command task"
             ___BRDebug.Append(vDebugString, DebugMode.Trace, DebugIndent.None)
-            ' The base PerformCommand is synchronous. Task.Run moves it onto a thread-pool thread
-            ' so the caller's thread is not held while it runs.
+            ' PerformCommand starts the command; Task.Run keeps even that start off the caller's
+            ' thread, and the result comes once the command has completed.
             Dim t As PerformResult = Await Task.Run(Function()
-                                                        Return MyBase.PerformCommand(commandText, commandCaption, source, sourceReference)
+                                                        Return PerformCommand(commandText, commandCaption, source, sourceReference).WaitUntilCompletedAsync()
                                                     End Function)
 
 

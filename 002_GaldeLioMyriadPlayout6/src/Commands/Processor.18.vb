@@ -6,7 +6,6 @@ Imports GaldeLio.Common6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Commands
-Imports GaldeLio.MyriadPlayout6.My.Resources
 
 Namespace Commands
 

@@ -2,7 +2,6 @@ Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Commands
 Imports GaldeLio.MyriadPlayoutCore6.UI
-Imports GaldeLio.MyriadPlayout6.My.Resources
 
 Namespace Commands
 Partial Public Class Processor

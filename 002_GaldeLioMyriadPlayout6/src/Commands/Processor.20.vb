@@ -21,10 +21,10 @@ Partial Public Class Processor
     ''' new exit.
     ''' </summary>
     Public Overrides Async Function HandleLegacyCommandAsync(commandLine As String, commandCaption As String, reason As String) As Task(Of PerformResult)
-        DebugMode.EnterMethod()
+        BRDebug.EnterMethod()
 
         If String.IsNullOrWhiteSpace(commandLine) Then
-            DebugMode.ExitMethod("failed, no commandLine")
+            BRDebug.ExitMethod("failed, no commandLine")
             Return New PerformResult(PerformResult.ResultEnum.NoCommandline, CommandResources.LegacyCommandNoCommandLineText)
         End If
 
@@ -39,89 +39,89 @@ Partial Public Class Processor
             ' "LOG ITEM " and "LOG VIEW " need their trailing space.
             If commandLine.StartsWith("LOG GO", StringComparison.InvariantCultureIgnoreCase) Then
                 Dim result As Boolean = Await qaeInstance.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.LegacyCommand).ConfigureAwait(False)
-                DebugMode.ExitMethod("result: {0}", result.ToString)
+                BRDebug.ExitMethod("result: {0}", result.ToString)
                 Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Fail))
 
             ElseIf commandLine.StartsWith("LOG DUMPCURRENT", StringComparison.InvariantCultureIgnoreCase) _
               OrElse commandLine.StartsWith("DASHBOARD DUMPCURRENT", StringComparison.InvariantCultureIgnoreCase) Then
                 If qaeInstance.QaeState Is Nothing OrElse Not qaeInstance.QaeState.IsRunning Then
-                    DebugMode.ExitMethod("QAE is not running")
+                    BRDebug.ExitMethod("QAE is not running")
                     Return New PerformResult(PerformResult.ResultEnum.AutomateNotRunning, CommandResources.QaeNotRunningText)
                 ElseIf qaeInstance.ActiveItems.ItemsCount <= 0 Then
-                    DebugMode.ExitMethod("failed, nothing currently in qae")
+                    BRDebug.ExitMethod("failed, nothing currently in qae")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeCurrentlyEmptyText)
                 End If
                 ' Index 0 is the current item, 1 is next and 2 is later. The range check rejects
                 ' an index at or beyond ItemsCount.
                 Dim itemIndex As Integer = 0
                 If Not itemIndex.IsInRange(0, qaeInstance.ActiveItems.ItemsCount - 1) Then
-                    DebugMode.ExitMethod("failed, no current item")
+                    BRDebug.ExitMethod("failed, no current item")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.NotValidQaeItemindexText)
                 End If
                 ' A missing log item, or Reference 0, marks an item that cannot be dumped. This is
                 ' checked before DumpItemAsync is called.
                 If qaeInstance.ActiveItems.QaeItems(itemIndex).LogItem Is Nothing _
                 OrElse qaeInstance.ActiveItems.QaeItems(itemIndex).LogItem.Reference = 0 Then
-                    DebugMode.ExitMethod("failed, not a dumpable item")
+                    BRDebug.ExitMethod("failed, not a dumpable item")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeItemNotDumpableText)
                 End If
                 Dim result As Boolean = Await qaeInstance.DumpItemAsync(itemIndex, QaeBase.DumpTypeEnum.Normal, True).ConfigureAwait(False)
 
-                DebugMode.ExitMethod("result: {0}", result.ToString)
+                BRDebug.ExitMethod("result: {0}", result.ToString)
                 Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Fail))
 
             ElseIf commandLine.StartsWith("LOG DUMPNEXT", StringComparison.InvariantCultureIgnoreCase) _
               OrElse commandLine.StartsWith("DASHBOARD DUMPNEXT", StringComparison.InvariantCultureIgnoreCase) Then
                 If qaeInstance.QaeState Is Nothing OrElse Not qaeInstance.QaeState.IsRunning Then
-                    DebugMode.ExitMethod("QAE is not running")
+                    BRDebug.ExitMethod("QAE is not running")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeNotRunningText)
                 ElseIf qaeInstance.ActiveItems.ItemsCount <= 0 Then
-                    DebugMode.ExitMethod("failed, nothing currently in qae")
+                    BRDebug.ExitMethod("failed, nothing currently in qae")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeCurrentlyEmptyText)
                 End If
                 Dim itemIndex As Integer = 1
                 If Not itemIndex.IsInRange(0, qaeInstance.ActiveItems.ItemsCount - 1) Then
-                    DebugMode.ExitMethod("failed, no next item")
+                    BRDebug.ExitMethod("failed, no next item")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeNoNextItemText)
                 End If
                 If qaeInstance.ActiveItems.QaeItems(itemIndex).LogItem Is Nothing _
                 OrElse qaeInstance.ActiveItems.QaeItems(itemIndex).LogItem.Reference = 0 Then
-                    DebugMode.ExitMethod("failed, not a dumpable item")
+                    BRDebug.ExitMethod("failed, not a dumpable item")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeItemNotDumpableText)
                 End If
                 Dim result As Boolean = Await qaeInstance.DumpItemAsync(itemIndex, QaeBase.DumpTypeEnum.Normal, True).ConfigureAwait(False)
 
-                DebugMode.ExitMethod("result: {0}", result.ToString)
+                BRDebug.ExitMethod("result: {0}", result.ToString)
                 Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Fail))
 
             ElseIf commandLine.StartsWith("LOG DUMPLATER", StringComparison.InvariantCultureIgnoreCase) _
               OrElse commandLine.StartsWith("DASHBOARD DUMPLATER", StringComparison.InvariantCultureIgnoreCase) Then
                 If qaeInstance.QaeState Is Nothing OrElse Not qaeInstance.QaeState.IsRunning Then
-                    DebugMode.ExitMethod("QAE is not running")
+                    BRDebug.ExitMethod("QAE is not running")
                     Return New PerformResult(PerformResult.ResultEnum.AutomateNotRunning, CommandResources.QaeNotRunningText)
                 ElseIf qaeInstance.ActiveItems.ItemsCount <= 0 Then
-                    DebugMode.ExitMethod("failed, nothing currently in qae")
+                    BRDebug.ExitMethod("failed, nothing currently in qae")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeCurrentlyEmptyText)
                 End If
                 ' With only two items in the engine, DUMPLATER fails here with QaeNoLaterItemText.
                 Dim itemIndex As Integer = 2
                 If Not itemIndex.IsInRange(0, qaeInstance.ActiveItems.ItemsCount - 1) Then
-                    DebugMode.ExitMethod("failed, no later item")
+                    BRDebug.ExitMethod("failed, no later item")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeNoLaterItemText)
                 End If
                 If qaeInstance.ActiveItems.QaeItems(itemIndex).LogItem Is Nothing _
                 OrElse qaeInstance.ActiveItems.QaeItems(itemIndex).LogItem.Reference = 0 Then
-                    DebugMode.ExitMethod("failed, not a dumpable item")
+                    BRDebug.ExitMethod("failed, not a dumpable item")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeItemNotDumpableText)
                 End If
                 Dim result As Boolean = Await qaeInstance.DumpItemAsync(itemIndex, QaeBase.DumpTypeEnum.Normal, True).ConfigureAwait(False)
 
-                DebugMode.ExitMethod("result: {0}", result.ToString)
+                BRDebug.ExitMethod("result: {0}", result.ToString)
                 Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Fail))
 
             ElseIf commandLine.StartsWith("LOG PRECUE", StringComparison.InvariantCultureIgnoreCase) Then
                 If qaeInstance.QaeState Is Nothing OrElse Not qaeInstance.QaeState.IsRunning Then
-                    DebugMode.ExitMethod("QAE is not running")
+                    BRDebug.ExitMethod("QAE is not running")
                     Return New PerformResult(PerformResult.ResultEnum.AutomateNotRunning, CommandResources.QaeNotRunningText)
                 End If
 
@@ -130,33 +130,33 @@ Partial Public Class Processor
                 Dim result As Boolean = True
                 Await qaeInstance.CheckEnoughMediaItemsFullyCuedAsync(True).ConfigureAwait(False)
 
-                DebugMode.ExitMethod("result: {0}", result.ToString)
+                BRDebug.ExitMethod("result: {0}", result.ToString)
                 Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Fail))
 
             ElseIf commandLine.StartsWith("LOG TOGGLEENDING", StringComparison.InvariantCultureIgnoreCase) Then
                 If qaeInstance.QaeState Is Nothing OrElse Not qaeInstance.QaeState.IsRunning Then
-                    DebugMode.ExitMethod("QAE is not running")
+                    BRDebug.ExitMethod("QAE is not running")
                     Return New PerformResult(PerformResult.ResultEnum.AutomateNotRunning, CommandResources.QaeNotRunningText)
                 ElseIf qaeInstance.ActiveItems.ItemsCount <= 0 Then
-                    DebugMode.ExitMethod("failed, nothing currently in qae")
+                    BRDebug.ExitMethod("failed, nothing currently in qae")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeCurrentlyEmptyText)
                 End If
                 Dim itemIndex As Integer = 0
                 If Not itemIndex.IsInRange(0, qaeInstance.ActiveItems.ItemsCount - 1) Then
-                    DebugMode.ExitMethod("failed, no current item")
+                    BRDebug.ExitMethod("failed, no current item")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeNoCurrentItemText)
                 End If
                 ' Only items with a chain type can have their ending toggled. The command gets the
                 ' item object, not its index.
                 If qaeInstance.ActiveItems.QaeItems(itemIndex).LogItem Is Nothing OrElse qaeInstance.ActiveItems.QaeItems(itemIndex).HasChainType = False Then
-                    DebugMode.ExitMethod("failed, not a toggleable item")
+                    BRDebug.ExitMethod("failed, not a toggleable item")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.QaeItemNotToggleableText)
                 End If
                 Dim result As Boolean = True
 
                 qaeInstance.ToggleItemChainTypeCommand.Execute(qaeInstance.ActiveItems.QaeItems(itemIndex))
 
-                DebugMode.ExitMethod("result: {0}", result.ToString)
+                BRDebug.ExitMethod("result: {0}", result.ToString)
                 Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Fail))
 
             ElseIf commandLine.StartsWith("LOG ITEM ", StringComparison.InvariantCultureIgnoreCase) Then
@@ -164,7 +164,7 @@ Partial Public Class Processor
                 Dim result As Boolean = False
                 Dim foundLogView As LogView = CType(My.Application.GetFirstViewTileOfType(Of LogView), LogView)
                 If foundLogView Is Nothing Then
-                    DebugMode.ExitMethod("failed, no Log View available")
+                    BRDebug.ExitMethod("failed, no Log View available")
                     Return New PerformResult(PerformResult.ResultEnum.PublishingCmdFailed, CommandResources.NoLogViewAvailableText)
                 End If
                 Dim lvm As LogView = foundLogView
@@ -188,12 +188,12 @@ Partial Public Class Processor
                         foundLogView.ToggleItemChainTypeCommand.Execute(lvm.VisibleLogViewItems?.HighlitItem)
                         result = True
                     Case LegacyLogItemCommandEnum.Unknown
-                        DebugMode.ExitMethod("failed, unknown LOG ITEM command")
+                        BRDebug.ExitMethod("failed, unknown LOG ITEM command")
                         Return New PerformResult(PerformResult.ResultEnum.PublishingCmdFailed, String.Format(CommandResources.UnknownLogItemCommandColon0Text, commandLine))
                 End Select
                 lvm = Nothing
 
-                DebugMode.ExitMethod("result: {0}", result.ToString)
+                BRDebug.ExitMethod("result: {0}", result.ToString)
                 Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Fail))
 
             ElseIf commandLine.StartsWith("LOG VIEW ", StringComparison.InvariantCultureIgnoreCase) Then
@@ -201,7 +201,7 @@ Partial Public Class Processor
                 Dim result As Boolean = False
                 Dim foundLogView As LogView = CType(My.Application.GetFirstViewTileOfType(Of LogView), LogView)
                 If foundLogView Is Nothing Then
-                    DebugMode.ExitMethod("failed, no Log View available")
+                    BRDebug.ExitMethod("failed, no Log View available")
                     Return New PerformResult(PerformResult.ResultEnum.PublishingCmdFailed, CommandResources.NoLogViewAvailableText)
                 End If
                 Dim foundCommand As LegacyLogViewCommandEnum = LegacyLogViewCommandEnum.Unknown
@@ -232,10 +232,10 @@ Partial Public Class Processor
                         foundLogView.ScrollItemDownCommand.Execute()
                         result = True
                     Case LegacyLogViewCommandEnum.Unknown
-                        DebugMode.ExitMethod("failed, unknown LOG VIEW command")
+                        BRDebug.ExitMethod("failed, unknown LOG VIEW command")
                         Return New PerformResult(PerformResult.ResultEnum.PublishingCmdFailed, String.Format(CommandResources.UnknownLogViewCommandColon0Text, commandLine))
                 End Select
-                DebugMode.ExitMethod("result: {0}", result.ToString)
+                BRDebug.ExitMethod("result: {0}", result.ToString)
                 Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Fail))
 
             End If
@@ -252,14 +252,14 @@ Partial Public Class Processor
             ' ParametersRequired.
             Dim index As Integer = strCommand.IndexOf(" ", StringComparison.CurrentCultureIgnoreCase)
             If index <= 0 Then
-                DebugMode.ExitMethod("failed, legacy command did not have any parameters")
+                BRDebug.ExitMethod("failed, legacy command did not have any parameters")
                 Return New PerformResult(PerformResult.ResultEnum.ParametersRequired, CommandResources.FailedLegacyCommandDidNotHaveAnyParametersText)
             End If
             ' strParams keeps the space after the verb, for example " 2,Force". The first
             ' comma-separated field is the player index and the second is the verb's argument.
             strParams = strCommand.Substring(index)
             If (strParams <= "") Then
-                DebugMode.ExitMethod("failed, legacy command did not have a playerIndex")
+                BRDebug.ExitMethod("failed, legacy command did not have a playerIndex")
                 Return New PerformResult(PerformResult.ResultEnum.ParametersRequired, FavouritesResources.CmdFailedLegacyCommandDidNotHavePlayerIndexText)
             End If
             parts = strParams.Split(","c)
@@ -270,24 +270,24 @@ Partial Public Class Processor
             ' Players are numbered from 1 to NumberPlayers. The same number is used directly to
             ' index Players.
             If playerIndex.IsInRange(1, mediaEngineInstance.MediaPlayers.NumberPlayers) = False Then
-                DebugMode.ExitMethod("failed, invalid playerIndex:{0}", playerIndex.ToString)
+                BRDebug.ExitMethod("failed, invalid playerIndex:{0}", playerIndex.ToString)
                 Return New PerformResult(PerformResult.ResultEnum.ParametersRequired, String.Format(CommandResources.PlayerInvalidPlayerIndexColonText, playerIndex.ToString))
             End If
             Dim player As MediaPlayerBase = mediaEngineInstance.MediaPlayers.Players(playerIndex)
             If strCommand.StartsWith("CLOSE ", StringComparison.InvariantCultureIgnoreCase) _
             Or strCommand.StartsWith("EJECT ", StringComparison.InvariantCultureIgnoreCase) Then
                 If Await player.CloseAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Remote).ConfigureAwait(False) Then
-                    DebugMode.ExitMethod("success")
+                    BRDebug.ExitMethod("success")
                     Return New PerformResult(PerformResult.ResultEnum.Success)
                 Else
-                    DebugMode.ExitMethod("failed")
+                    BRDebug.ExitMethod("failed")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.PlayerFailedToCloseText)
                 End If
             ElseIf strCommand.StartsWith("PREVIEWMODE ", StringComparison.InvariantCultureIgnoreCase) Then
                 ' PREVIEWMODE needs both a player index and a mode, as in "PLAYER PREVIEWMODE
                 ' 2,Force".
                 If parts.Count < 2 Then
-                    DebugMode.ExitMethod("failed, missing parameters")
+                    BRDebug.ExitMethod("failed, missing parameters")
                     Return New PerformResult(PerformResult.ResultEnum.AutomateNotRunning, CommandResources.ParametersRequiredPlayerindexPreviewmodeRequestForceClearText)
                 End If
                 Dim result As PlayerPreviewMode = Nothing
@@ -297,13 +297,13 @@ Partial Public Class Processor
                 [Enum].TryParse(parts(1), True, result)
                 Select Case result
                     Case PlayerPreviewMode.Unknown
-                        DebugMode.ExitMethod("failed, couldn't understand previewMode")
+                        BRDebug.ExitMethod("failed, couldn't understand previewMode")
                         Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.CouldNotParsePreviewModeText)
                     ' Clear drops both the pending request and the active preview state.
                     Case PlayerPreviewMode.Clear
                         player.RequestPreviewMode = False
                         player.PreviewMode = False
-                        DebugMode.ExitMethod("success")
+                        BRDebug.ExitMethod("success")
                         Return New PerformResult(PerformResult.ResultEnum.Success)
                     Case PlayerPreviewMode.RequestToEnter
                         player.RequestPreviewMode = True
@@ -312,20 +312,20 @@ Partial Public Class Processor
                         If player.State.Status = MediaPlayerState.StatusEnum.Idle And Not player.PreviewMode Then
                             player.PreviewMode = True
                         End If
-                        DebugMode.ExitMethod("success")
+                        BRDebug.ExitMethod("success")
                         Return New PerformResult(PerformResult.ResultEnum.Success)
                     ' Force enters preview mode at once, whatever the player is doing.
                     Case PlayerPreviewMode.Force
                         player.RequestPreviewMode = True
                         player.PreviewMode = True
-                        DebugMode.ExitMethod("success")
+                        BRDebug.ExitMethod("success")
                         Return New PerformResult(PerformResult.ResultEnum.Success)
                 End Select
             End If
 
             ' now do the rest, where everything needs the player aimed at an existing player, so we'll check it for content
             If player.MediaId = 0 Then
-                DebugMode.ExitMethod("failed, player empty:{0}", playerIndex.ToString)
+                BRDebug.ExitMethod("failed, player empty:{0}", playerIndex.ToString)
                 ' this command can only work if there is any content loaded
                 Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.PlayerEmptyText)
             End If
@@ -334,10 +334,10 @@ Partial Public Class Processor
 
                 Dim result As Boolean = Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Remote).ConfigureAwait(False)
                 If result Then
-                    DebugMode.ExitMethod("success")
+                    BRDebug.ExitMethod("success")
                     Return New PerformResult(PerformResult.ResultEnum.Success)
                 Else
-                    DebugMode.ExitMethod("failed")
+                    BRDebug.ExitMethod("failed")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.PlayerFailedToPlayText)
                 End If
 
@@ -346,10 +346,10 @@ Partial Public Class Processor
 
                 Dim result As Boolean = Await player.ReCueAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Remote).ConfigureAwait(False)
                 If result Then
-                    DebugMode.ExitMethod("success")
+                    BRDebug.ExitMethod("success")
                     Return New PerformResult(PerformResult.ResultEnum.Success)
                 Else
-                    DebugMode.ExitMethod("failed")
+                    BRDebug.ExitMethod("failed")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.PlayerFailedToRecueText)
                 End If
 
@@ -357,10 +357,10 @@ Partial Public Class Processor
 
                 Dim result As Boolean = Await player.PauseAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Remote).ConfigureAwait(False)
                 If result Then
-                    DebugMode.ExitMethod("success")
+                    BRDebug.ExitMethod("success")
                     Return New PerformResult(PerformResult.ResultEnum.Success)
                 Else
-                    DebugMode.ExitMethod("failed")
+                    BRDebug.ExitMethod("failed")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.PlayerFailedToPauseText)
                 End If
 
@@ -368,10 +368,10 @@ Partial Public Class Processor
 
                 Dim result As Boolean = Await player.PlayPauseAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.Remote).ConfigureAwait(False)
                 If result Then
-                    DebugMode.ExitMethod("success")
+                    BRDebug.ExitMethod("success")
                     Return New PerformResult(PerformResult.ResultEnum.Success)
                 Else
-                    DebugMode.ExitMethod("failed")
+                    BRDebug.ExitMethod("failed")
                     Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.PlayerFailedToPlayPauseText)
                 End If
 
@@ -389,7 +389,7 @@ Partial Public Class Processor
             Dim strCommand As String = commandLine.Substring(iIC + 1)
             Dim index As Integer = strCommand.IndexOf(" ", StringComparison.CurrentCultureIgnoreCase)
             If index <= 0 Then
-                DebugMode.ExitMethod("failed, legacy command did not have any parameters")
+                BRDebug.ExitMethod("failed, legacy command did not have any parameters")
                 Return New PerformResult(PerformResult.ResultEnum.ParametersRequired, CommandResources.FailedLegacyCommandDidNotHaveAnyParametersText)
             End If
             Dim foundCommand As LegacyICCommandEnum = LegacyICCommandEnum.Unknown
@@ -397,7 +397,7 @@ Partial Public Class Processor
             [Enum].TryParse(Of LegacyICCommandEnum)(strCommand.Substring(0, index), True, foundCommand)
             Dim strParams As String = strCommand.Substring(index + 1)
             If (strParams <= "") Then
-                DebugMode.ExitMethod("failed, legacy command did not have a playerIndex")
+                BRDebug.ExitMethod("failed, legacy command did not have a playerIndex")
                 Return New PerformResult(PerformResult.ResultEnum.ParametersRequired, CommandResources.FailedLegacyCommandDidNotHaveFavouriteIndexText)
             End If
             Dim parts() As String = strParams.Split(","c)
@@ -408,7 +408,7 @@ Partial Public Class Processor
             ' an unknown verb with a bad index is reported as an invalid index, not as an unknown
             ' IC command.
             If favouriteIndex.IsInRange(1, 400) = False Then
-                DebugMode.ExitMethod("failed, invalid favouriteIndex:{0}", favouriteIndex.ToString)
+                BRDebug.ExitMethod("failed, invalid favouriteIndex:{0}", favouriteIndex.ToString)
                 Return New PerformResult(PerformResult.ResultEnum.ParametersRequired, String.Format(FavouritesResources.InvalidFavouriteindexColonText, favouriteIndex))
             End If
             Select Case foundCommand
@@ -417,35 +417,35 @@ Partial Public Class Processor
                     ' Second, tighter check against the current set. For example, with 48
                     ' favourites, "IC PLAY 60" passes the 1..400 check but fails here.
                     If favouriteIndex.IsInRange(1, favourites.CurrentSet.FavouritesList.Count) = False Then
-                        DebugMode.ExitMethod("failed, invalid favouriteIndex:{0}", favouriteIndex.ToString)
+                        BRDebug.ExitMethod("failed, invalid favouriteIndex:{0}", favouriteIndex.ToString)
                         Return New PerformResult(PerformResult.ResultEnum.ParametersRequired, String.Format(CommandResources.PlayerInvalidPlayerIndexColonText, favouriteIndex))
                     ElseIf foundCommand = LegacyICCommandEnum.Play Then
                         ' Play reports success once the favourite is fired. No outcome from firing
                         ' is checked.
                         favourites.FireFavouriteByIndex(favouriteIndex)
-                        DebugMode.ExitMethod("success")
+                        BRDebug.ExitMethod("success")
                         Return New PerformResult(PerformResult.ResultEnum.Success)
                     Else
                         ' Cue returns the player it loaded the favourite into. Nothing means the
                         ' cue failed.
                         Dim cuedPlayer As MediaPlayerBase = Await favourites.CueFavouriteByIndexAsync(favouriteIndex, True).ConfigureAwait(False)
                         If cuedPlayer IsNot Nothing Then
-                            DebugMode.ExitMethod("success")
+                            BRDebug.ExitMethod("success")
                             Return New PerformResult(PerformResult.ResultEnum.Success)
                         Else
-                            DebugMode.ExitMethod("failed")
+                            BRDebug.ExitMethod("failed")
                             Return New PerformResult(PerformResult.ResultEnum.Fail, CommandResources.PlayerFailedToPlayText)
                         End If
                     End If
                 Case Else
-                    DebugMode.ExitMethod("failed, unknown IC command")
+                    BRDebug.ExitMethod("failed, unknown IC command")
                     Return New PerformResult(PerformResult.ResultEnum.PublishingCmdFailed, String.Format(CommandResources.InvalidIcCommandColonText, commandLine))
             End Select
         End If
 
         ' Reached by any command that matched no prefix, or that matched PLAYER with an unknown
         ' verb.
-        DebugMode.ExitMethod("failed, unknown command")
+        BRDebug.ExitMethod("failed, unknown command")
         Return New PerformResult(PerformResult.ResultEnum.PublishingCmdFailed, String.Format(CommandResources.InvalidCommandColonText, commandLine))
     End Function
 

@@ -43,7 +43,7 @@ Namespace Commands
         End Enum
 
 #Region "Running Commands"
-        Private Function PerformMediaItemCommand(ByVal verb As String, ByVal primaryUniqueIdString As String, ByVal source As MyriadPlayoutCore6.Commands.ProcessorBase.CommandSourceEnum, ByVal iSourceReference As Integer) As MyriadPlayoutCore6.Commands.PerformResult
+        Private Overloads Function PerformMediaItemCommand(ByVal verb As String, ByVal primaryUniqueIdString As String, ByVal source As MyriadPlayoutCore6.Commands.ProcessorBase.CommandSourceEnum, ByVal iSourceReference As Integer) As MyriadPlayoutCore6.Commands.PerformResult
             Dim oExecutioner As MyriadPlayoutCore6.Commands.ExecutionerBase = PerformCommand(verb, primaryUniqueIdString, source, iSourceReference)
             ' A Nothing executioner means the command never started. It is reported as Rejected,
             ' not thrown.
@@ -132,7 +132,7 @@ Namespace Commands
 
 #Region "Segue Editor View Commands"
 
-        Private Function HandleSegEditViewCommand(ByVal iActiveStation As ActiveStationInfo, ByVal cViewCommandType As MyriadPlayoutCore6.Commands.ProcessorBase.SegEditViewCommandTypeEnum, ByVal sSource As String) As MyriadPlayoutCore6.Commands.PerformResult
+        Private Overloads Function HandleSegEditViewCommand(ByVal iActiveStation As ActiveStationInfo, ByVal cViewCommandType As MyriadPlayoutCore6.Commands.ProcessorBase.SegEditViewCommandTypeEnum, ByVal sSource As String) As MyriadPlayoutCore6.Commands.PerformResult
             ' Looks for an open segue editor window bound to this station by StationId. If several
             ' match, the first one found is used.
             Dim cSEW As SegueEditorWindow = CType(My.Application.Windows.Cast(Of Object).Where(Function(w)

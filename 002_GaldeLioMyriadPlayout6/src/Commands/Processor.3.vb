@@ -7,14 +7,11 @@ Imports GaldeLio.Common6
 Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.AzureMethods
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.MyriadLog
 Imports GaldeLio.MyriadDatabaseCore6.StationSettings
 Imports GaldeLio.MyriadMediaEngineCore6
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Commands
-Imports GaldeLio.MyriadPlayout6.My.Resources
 
 #End Region
 

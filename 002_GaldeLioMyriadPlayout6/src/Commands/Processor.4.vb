@@ -7,9 +7,6 @@ Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6.Commands
 Imports GaldeLio.MyriadPlayout6.My.Resources
-Imports GaldeLio.MyriadPlayout6.My.Resources
-Imports GaldeLio.MyriadPlayout6.My.Resources
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayout6.My.Resources.CommandInfoResources
 
 #End Region 'Imports

@@ -9,7 +9,6 @@ Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6.Commands
 Imports GaldeLio.MyriadPlayoutCore6.Connections
-Imports GaldeLio.MyriadPlayout6.My.Resources
 
 Namespace Commands
 Partial Public Class Processor

@@ -496,7 +496,7 @@ Namespace Commands
             ' result.
             Task.Run(
                 Function()
-                    Return commandInfo.Executioner.Execute
+                    Return commandInfo.Executioner.Execute(commandInfo.CommandText, commandInfo.CommandCaption, commandInfo.Source, commandInfo.SourceReference)
                 End Function)
 
             ___BRDebug.ExitMethod2(DebugMode.Detail, "")

@@ -102,10 +102,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
         ''' <summary>The command text as it was given, before #if resolution.</summary>
         Public CommandText As String
 
-        Public Sub New(result As ResultEnum, Optional resultMessage As String = Nothing, Optional returnValue As Object = Nothing)
-            Me.Result = result
+        ''' <param name="result">The command's return value; the handlers name it so.</param>
+        Public Sub New(resultCode As ResultEnum, Optional resultMessage As String = Nothing, Optional result As Object = Nothing)
+            Me.Result = resultCode
             Me.ResultMessage = resultMessage
-            Me.ReturnValue = returnValue
+            Me.ReturnValue = result
         End Sub
 
         Public ReadOnly Property IsSuccess As Boolean

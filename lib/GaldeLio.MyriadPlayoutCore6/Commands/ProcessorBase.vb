@@ -338,6 +338,9 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
 
         Public ReadOnly MetricsWatcher As New Metrics.ObjectWatcher(Me)
 
+        ''' <summary>The kind the processor's debug lines are written with.</summary>
+        Public Property DebugMode As DebugMode = DebugMode.Commands
+
         Protected Sub NotifyPropertyChanged(propertyName As String)
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
         End Sub

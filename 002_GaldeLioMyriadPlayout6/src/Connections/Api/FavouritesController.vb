@@ -49,11 +49,11 @@ Public Class FavouritesController
     <Authorize>
     <AuthorizeByApiKey(NeedsWritePermission:=False)>
     Public Function GetCurrentSet() As ObjectResult(Of FavouritesSet)
-        DebugMode.EnterMethod()
+        BRDebug.EnterMethod()
         ' Counters are keyed by category "RESTCount" and the action name, so renaming an action
         ' starts a new counter.
         SharedInstance.SharedMetrics.IncrementCounterValue("RESTCount", "GetCurrentSet")
-        DebugMode.ExitMethod()
+        BRDebug.ExitMethod()
 
         ' If Favourites or CurrentSet is Nothing, this returns a result wrapping Nothing with no
         ' message, unlike the other actions, which explain why.
@@ -69,33 +69,33 @@ Public Class FavouritesController
     <Authorize>
     <AuthorizeByApiKey(NeedsWritePermission:=False)>
     Public Function GetSetsList(setsType As FavouritesTypeEnum) As ObjectResult(Of FavouritesSetList)
-        DebugMode.EnterMethod()
+        BRDebug.EnterMethod()
         SharedInstance.SharedMetrics.IncrementCounterValue("RESTCount", "GetSetsList")
         ' Each call counts twice: once in the total and once under the set type, for example
         ' "GetSetsList.Shared".
         SharedInstance.SharedMetrics.IncrementCounterValue("RESTCount", $"GetSetsList.{setsType.ToString}")
 
         If My.Application.Favourites Is Nothing Then
-            DebugMode.ExitMethod("no Favourites model")
+            BRDebug.ExitMethod("no Favourites model")
             Return New ObjectResult(Of FavouritesSetList)(Nothing, My.Resources.FavouritesResources.FavouritesAreNotAvailableText)
         End If
 
         With My.Application.Favourites
             Select Case setsType
                 Case FavouritesTypeEnum.Personal
-                    DebugMode.ExitMethod("Returning Personal Sets")
+                    BRDebug.ExitMethod("Returning Personal Sets")
                     Return New ObjectResult(Of FavouritesSetList)(.PersonalSets)
                 Case FavouritesTypeEnum.Shared
-                    DebugMode.ExitMethod("Returning Shared Sets")
+                    BRDebug.ExitMethod("Returning Shared Sets")
                     Return New ObjectResult(Of FavouritesSetList)(.SharedSets)
                 Case FavouritesTypeEnum.Network
-                    DebugMode.ExitMethod("Returning Network Sets")
+                    BRDebug.ExitMethod("Returning Network Sets")
                     Return New ObjectResult(Of FavouritesSetList)(.NetworkSets)
             End Select
         End With
 
         ' Reached only when setsType matches none of the three cases above.
-        DebugMode.ExitMethod("Unknown Set Type")
+        BRDebug.ExitMethod("Unknown Set Type")
         Return New ObjectResult(Of FavouritesSetList)(Nothing, My.Resources.PlayoutStringResources.UnknownSetTypeErrorText)
     End Function
 
@@ -109,12 +109,12 @@ Public Class FavouritesController
     <Authorize>
     <AuthorizeByApiKey(NeedsWritePermission:=False)>
     Public Async Function GetSet(setsType As FavouritesTypeEnum, title As String) As Task(Of ObjectResult(Of FavouritesSet))
-        DebugMode.EnterMethod()
+        BRDebug.EnterMethod()
         SharedInstance.SharedMetrics.IncrementCounterValue("RESTCount", "GetSet")
         SharedInstance.SharedMetrics.IncrementCounterValue("RESTCount", $"GetSet.{setsType.ToString}")
 
         If My.Application.Favourites Is Nothing Then
-            DebugMode.ExitMethod("no Favourites model")
+            BRDebug.ExitMethod("no Favourites model")
             Return New ObjectResult(Of FavouritesSet)(Nothing, My.Resources.FavouritesResources.FavouritesAreNotAvailableText)
         End If
         With My.Application.Favourites
@@ -130,12 +130,12 @@ Public Class FavouritesController
                 Case FavouritesTypeEnum.Network
                     ' Network sets can be absent, so this returns a message instead of searching.
                     If .NetworkSets Is Nothing Then
-                        DebugMode.ExitMethod("No Network Sets")
+                        BRDebug.ExitMethod("No Network Sets")
                         Return New ObjectResult(Of FavouritesSet)(Nothing, My.Resources.GeneralResources.NoNetworkSetsText)
                     End If
                     shortSetItem = .NetworkSets.Items.FirstOrDefault(Function(s) s.Title.Equals(title, StringComparison.InvariantCultureIgnoreCase))
                 Case Else
-                    DebugMode.ExitMethod("Unknown Set Type")
+                    BRDebug.ExitMethod("Unknown Set Type")
                     Return New ObjectResult(Of FavouritesSet)(Nothing, My.Resources.GeneralResources.UnknownSetTypeText)
             End Select
 
@@ -148,7 +148,7 @@ Public Class FavouritesController
             ' favourites model's database and station.
             Dim set1 As New FavouritesSet(setsType, .MyriadDatabase, .StationId)
             Await set1.LoadFromFileAsync(shortSetItem.Filename)
-            DebugMode.ExitMethod("Returning  Sets")
+            BRDebug.ExitMethod("Returning  Sets")
             Return New ObjectResult(Of FavouritesSet)(set1)
         End With
 
@@ -165,10 +165,10 @@ Public Class FavouritesController
     <Authorize>
     <AuthorizeByApiKey(NeedsWritePermission:=True)>
     Public Async Function PlayItem(favouriteIndex As Integer, mediaId As Integer, playMode As FavouritesPreferences.PlayModeEnum) As Task(Of IntegerResult)
-        DebugMode.EnterMethod()
+        BRDebug.EnterMethod()
 
         If My.Application.Favourites Is Nothing Then
-            DebugMode.ExitMethod("no Favourites model")
+            BRDebug.ExitMethod("no Favourites model")
             Return New IntegerResult(0, My.Resources.FavouritesResources.FavouritesAreNotAvailableText)
         End If
 
@@ -200,7 +200,7 @@ Public Class FavouritesController
                 ' alone passes mediaId 0 here.
                 Dim mediaItem As MediaItem = .MyriadDatabase.Media.ReadItem(mediaId, True)
                 If mediaItem Is Nothing Then
-                    DebugMode.ExitMethod("mediaItem not found")
+                    BRDebug.ExitMethod("mediaItem not found")
                     Return New IntegerResult(0, My.Resources.DatabaseResources.MediaItemNotFoundText)
                 End If
                 ' FavouritesTypeEnum.None marks an item that belongs to no set. The caller's index
@@ -209,10 +209,10 @@ Public Class FavouritesController
             End If
             Dim player As MediaPlayerBase = Await .PlayFavouriteAsync(favouriteItemVM, playMode, True)
             If player Is Nothing Then
-                DebugMode.ExitMethod("failed to play")
+                BRDebug.ExitMethod("failed to play")
                 Return New IntegerResult(0, My.Resources.PlayoutStringResources.FailedToPlayInPlayerText)
             End If
-            DebugMode.ExitMethod("played in " & player.Reference)
+            BRDebug.ExitMethod("played in " & player.Reference)
             ' On success the player's Reference is returned. Every failure returns 0 together with
             ' a message.
             Return New IntegerResult(player.Reference)
@@ -230,13 +230,13 @@ Public Class FavouritesController
     <Authorize>
     <AuthorizeByApiKey(NeedsWritePermission:=True)>
     Public Async Function CueItem(favouriteIndex As Integer, mediaId As Integer, playMode As FavouritesPreferences.PlayModeEnum) As Task(Of IntegerResult)
-        DebugMode.EnterMethod()
+        BRDebug.EnterMethod()
         SharedInstance.SharedMetrics.IncrementCounterValue("RESTCount", "CueItem")
         ' Counted per play mode as well as in the total.
         SharedInstance.SharedMetrics.IncrementCounterValue("RESTCount", $"CueItem.{playMode.ToString}")
 
         If My.Application.Favourites Is Nothing Then
-            DebugMode.ExitMethod("no Favourites model")
+            BRDebug.ExitMethod("no Favourites model")
             Return New IntegerResult(0, My.Resources.FavouritesResources.FavouritesAreNotAvailableText)
         End If
 
@@ -265,17 +265,17 @@ Public Class FavouritesController
                 ' favourites model's database.
                 Dim mediaItem As MediaItem = My.Application.MyriadDatabase.Media.ReadItem(mediaId, True)
                 If mediaItem Is Nothing Then
-                    DebugMode.ExitMethod("mediaItem not found")
+                    BRDebug.ExitMethod("mediaItem not found")
                     Return New IntegerResult(0, My.Resources.PlayoutStringResources.MediaitemNotFoundText)
                 End If
                 favouriteItemVM = New FavouriteItemViewModel(favouriteIndex, FavouritesTypeEnum.None, mediaItem)
             End If
             Dim player As MediaPlayerBase = Await .CueFavouriteAsync(favouriteItemVM, playMode, True)
             If player Is Nothing Then
-                DebugMode.ExitMethod("failed to Cue")
+                BRDebug.ExitMethod("failed to Cue")
                 Return New IntegerResult(0, My.Resources.PlayoutStringResources.FailedToCueText)
             End If
-            DebugMode.ExitMethod("played in " & player.Reference)
+            BRDebug.ExitMethod("played in " & player.Reference)
             ' As in PlayItem, success returns the player's Reference and failures return 0 with a
             ' message.
             Return New IntegerResult(player.Reference)

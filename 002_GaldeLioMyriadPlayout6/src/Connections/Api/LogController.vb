@@ -8,7 +8,6 @@ Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.Connections
 Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayout6.Connections
 
 

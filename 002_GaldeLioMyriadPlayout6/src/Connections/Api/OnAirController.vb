@@ -16,7 +16,6 @@ Imports GaldeLio.MyriadPlayoutCore6.Commands
 Imports GaldeLio.MyriadPlayoutCore6.Connections
 Imports System.Net.Http
 Imports GaldeLio.MyriadPlayout6.My.Resources
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports Newtonsoft.Json
 Namespace Connections.Api
 

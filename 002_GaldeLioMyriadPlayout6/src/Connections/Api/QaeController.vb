@@ -6,7 +6,6 @@ Imports GaldeLio.MyriadDatabaseCore6.DbCoreShared
 Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayout6.Connections.Api.RestApiHelpers
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.QnxtAudioEngine
 
 Namespace Connections.Api

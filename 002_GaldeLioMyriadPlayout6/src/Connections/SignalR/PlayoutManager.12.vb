@@ -8,13 +8,11 @@ Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.Multimedia6
 Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadDatabaseCore6.Extensions
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.OnAirControl
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6.Connections
 Imports GaldeLio.MyriadPlayoutCore6.Connections.MyriadNetwork
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Splits
 Imports GaldeLio.MyriadPlayoutCore6.Stations
 Imports GaldeLio.Publishing6.ContentProfilers

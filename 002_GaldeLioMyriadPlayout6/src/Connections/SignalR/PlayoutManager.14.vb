@@ -3,10 +3,8 @@ Imports GaldeLio.Common6.Extensions
 Imports GaldeLio.Common6.IO
 Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6.Splits
 Imports GaldeLio.MyriadCore6.Splits

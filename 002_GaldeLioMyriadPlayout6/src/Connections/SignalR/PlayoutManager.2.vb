@@ -7,7 +7,6 @@ Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadAXWrappers
 Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 Imports GaldeLio.MyriadMediaEngineCore6.History
@@ -17,7 +16,6 @@ Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayout6.My
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Splits
 Imports GaldeLio.Publishing6.BugsNet
 Imports Microsoft.AspNet.SignalR

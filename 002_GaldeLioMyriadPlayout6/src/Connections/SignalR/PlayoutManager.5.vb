@@ -6,10 +6,8 @@ Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.DbCoreShared
 Imports GaldeLio.MyriadDatabaseCore6.IQae
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.QaeBaseItem
 
 Namespace Connections.SignalR

@@ -8,11 +8,9 @@ Imports GaldeLio.MyriadCore6.Models
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.Events
 Imports GaldeLio.MyriadDatabaseCore6.ILog
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Player
 Imports Newtonsoft.Json
 
