@@ -304,7 +304,7 @@ Public Class AEQMixer
 		___BRDebug.EnterMethod()
 
 		If Me._TcpConnection IsNot Nothing Then
-			If Me._TcpConnection.Status <> TCPConnection.TCPConnectionStatusEnum.Disconnected Then
+			If Me._TcpConnection.Status <> TCPConnection.StatusEnum.Disconnected Then
 				Me._TcpConnection.StopConnection()
 			End If
 
@@ -498,7 +498,7 @@ Public Class AEQMixer
 			If disposing Then
 
 				If Me._TcpConnection IsNot Nothing Then
-					If Me._TcpConnection.Status <> TCPConnection.TCPConnectionStatusEnum.Disconnected Then
+					If Me._TcpConnection.Status <> TCPConnection.StatusEnum.Disconnected Then
 						Try
 							Me._TcpConnection.StopConnection()
 						Catch ex As Exception

@@ -66,7 +66,7 @@ Public Class AxiaMixer
 			' FirstMyriadChannel is 1, so the index equals the player reference. Player 3 gives
 			' index 3, and player 16 gives 16, which falls outside 0 to 15 and is skipped.
 			Dim channelIndex As Integer = FirstMyriadChannel + .Reference - 1
-			If ModGeneral.IsInRange(channelIndex, 0, NumberChannels - 1) Then
+			If IsInRange(channelIndex, 0, NumberChannels - 1) Then
 				Select Case e.Action
 					Case 0
 						' pre-fade HHHHH LHHH
@@ -154,7 +154,7 @@ Public Class AxiaMixer
 			Try
 				Await _TcpConnection.SendMessageAsync(message, True, Nothing).ConfigureAwait(False)
 			Catch ex As Exception
-				___DortaNex.ReportError("sending a string to the Axia Mixer", ex, True)
+				___BRDebug.ReportError("sending a string to the Axia Mixer", ex, True)
 			End Try
 		Catch ex As InvalidOperationException
 			' ignore
@@ -167,7 +167,7 @@ Public Class AxiaMixer
 		EnterMethod()
 
 		If _TcpConnection IsNot Nothing Then
-			If _TcpConnection.Status <> TcpConnectionStatusEnum.Unconnected Then
+			If _TcpConnection.Status <> TCPConnection.StatusEnum.Disconnected Then
 				_TcpConnection.StopConnection()
 			End If
 			' With the connection cleared, later SendToMixer calls do nothing, so the channel
@@ -236,7 +236,7 @@ Public Class AxiaMixer
             ' Any parse or index failure below is swallowed, so a malformed GPO line is dropped
             ' without effect.
             Dim location As Integer = 0
-            Dim channel As Integer = Convert.ToInt32(ParseLine(message, 5, " ", location, True, True))
+            Dim channel As Integer = Convert.ToInt32(ParseLine(message, 4, " ", location, True, True))
             ' Channel numbers from the console index ChannelStates and Players directly, matching
             ' the index used when sending.
             If IsInRange(channel, 1, _MediaEngine.MediaPlayers.NumberPlayers) Then
@@ -317,7 +317,7 @@ Public Class AxiaMixer
 		EnterMethod2()
 		Await Task.CompletedTask
 		' Messages are split on CR LF, and line feeds are kept in the received text.
-		_TcpConnection = New TCPConnection(___DortaNex.DebugMode = DebugMode.DetailedDebug) With {.MessageTerminator = vbNewLine, .StripLineFeeds = False}
+		_TcpConnection = New TCPConnection(___BRDebug.DebugMode = DebugMode.DetailedDebug) With {.MessageTerminator = vbNewLine, .StripLineFeeds = False}
 		' Not awaited, so success is returned before the connection outcome is known.
 		_TcpConnection.StartConnectionAsync(ConnectionSettings, 93, False)
 

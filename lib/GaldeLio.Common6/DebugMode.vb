@@ -23,6 +23,7 @@ Namespace GaldeLio.Common6
         Exception
         [Error]
         Verbose
+        DetailedDebug
     End Enum
 
     ''' <summary>

@@ -43,6 +43,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Sub New(engine As MediaEngine, reference As Integer)
             _Engine = engine
             Me.Reference = reference
+            If engine IsNot Nothing Then AddHandler ActionEvent, AddressOf engine.OnPlayerAction
         End Sub
 
         Public ReadOnly Property State As New MediaPlayerState

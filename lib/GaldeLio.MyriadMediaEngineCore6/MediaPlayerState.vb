@@ -10,6 +10,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             ePlaying = 16
             ePaused = 32
             eAny = eReady Or eOpening Or eCueing Or eCued Or ePlaying Or ePaused
+            Playing = ePlaying
         End Enum
 
         Public Enum VolumeChangeReasonEnum
@@ -33,6 +34,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 ePaused
                 eItemChanged
                 eClosed
+                [Stop] = ePaused
             End Enum
 
             Public Enum ActionSourceEnum
@@ -44,6 +46,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Public Property Action As ActionEnum
             Public Property MediaItem As MediaItem
             Public Property ActionSource As ActionSourceEnum
+            ''' <summary>The new value an action sets (a volume, or 1/0 for a preview switched on/off).</summary>
+            Public Property NewValue As Integer
         End Class
     End Class
 End Namespace
