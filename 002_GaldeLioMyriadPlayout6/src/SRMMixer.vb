@@ -370,26 +370,26 @@ Public Class SRMMixer
                 ' is tried.
                 .PortName = ConnectionSettings  '   ensure the port number is correctly set here, if not then an exception will be thrown.
             Catch ex As Exception
-                Dim errorReportingId As String = ReportError(, $"setting the connection to the SRM to use {ConnectionSettings}", ex)
+                Dim errorReportingId As String = ReportError($"setting the connection to the SRM to use {ConnectionSettings}", ex)
                 _ExitMethod("failed")
                 Return New BooleanResult(errorReportingId, ex)
             End Try
             Try
                 .Open()
             Catch ex As UnauthorizedAccessException
-                Dim errorReportingId As String = ReportError(, $"opening the connection to the SRM because the connection is already in use by another application", ex)
+                Dim errorReportingId As String = ReportError($"opening the connection to the SRM because the connection is already in use by another application", ex)
                 _ExitMethod("failed")
                 Return New BooleanResult(errorReportingId, ex)
             Catch ex As ArgumentOutOfRangeException
-                Dim errorReportingId As String = ReportError(, $"opening the connection to the SRM because the configuration is not valid", ex)
+                Dim errorReportingId As String = ReportError($"opening the connection to the SRM because the configuration is not valid", ex)
                 _ExitMethod("failed")
                 Return New BooleanResult(errorReportingId, ex)
             Catch ex As ArgumentException
-                Dim errorReportingId As String = ReportError(, $"opening the connection to the SRM because the COM Port specified cannot be found", ex)
+                Dim errorReportingId As String = ReportError($"opening the connection to the SRM because the COM Port specified cannot be found", ex)
                 _ExitMethod("failed")
                 Return New BooleanResult(errorReportingId, ex)
             Catch ex As Exception
-                Dim errorReportingId As String = ReportError(, $"opening the connection to the SRM", ex)
+                Dim errorReportingId As String = ReportError($"opening the connection to the SRM", ex)
                 _ExitMethod("failed")
                 Return New BooleanResult(errorReportingId, ex)
             End Try

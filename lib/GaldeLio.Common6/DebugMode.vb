@@ -24,6 +24,8 @@ Namespace GaldeLio.Common6
         [Error]
         Verbose
         DetailedDebug
+        NoWrite
+        Hardware
     End Enum
 
     ''' <summary>

@@ -35,6 +35,24 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 eItemChanged
                 eClosed
                 [Stop] = ePaused
+                Stopped = ePaused
+                Pause = ePaused
+                PauseAudio = ePaused
+                StopAudio = ePaused
+                StopCommand = ePaused
+                StopAndFadeOut = ePaused
+                Play = ePlaying
+                PlayAudio = ePlaying
+                Start = ePlaying
+                FadeToPlayCommand = ePlaying
+                Playing = ePlaying
+                Paused = ePaused
+                PlayerInitialise = eOpened
+                PlayerLoad = eCued
+                PlayerLoadCd = eCued
+                MediaLoad = eItemChanged
+                Complete = eClosed
+                PlayerClosed = eClosed
             End Enum
 
             Public Enum ActionSourceEnum

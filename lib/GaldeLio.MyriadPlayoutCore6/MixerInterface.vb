@@ -14,6 +14,28 @@ Namespace GaldeLio.MyriadPlayoutCore6
     ''' </summary>
     Partial Public MustInherit Class MixerInterface
         Inherits OtherDeviceBase
+        Implements ComponentModel.INotifyPropertyChanged
+
+        Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+
+        Protected Sub NotifyPropertyChanged(propertyName As String)
+            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(propertyName))
+        End Sub
+
+        ' The console's trace lines, named by the mixer type.
+        Protected Function _EnterMethod(<Runtime.CompilerServices.CallerMemberName> Optional methodName As String = "") As String
+            Dim text = $"{MixerType}.{methodName}"
+            Append($"> {text}")
+            Return text
+        End Function
+
+        Protected Sub _ExitMethod(result As String, <Runtime.CompilerServices.CallerMemberName> Optional methodName As String = "")
+            Append($"< {MixerType}.{methodName} {result}")
+        End Sub
+
+        Protected Sub _Append(text As String)
+            Append($"{MixerType}: {text}")
+        End Sub
 
         ''' <summary>What the playout knows of one console channel.</summary>
         Public Class ChannelState
@@ -59,6 +81,14 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 Ending
             End Enum
 
+            Public Sub New()
+            End Sub
+
+            Public Sub New(name As String)
+                Me.Name = name
+            End Sub
+
+            Public Property Name As String = ""
             Public Property FaderState As FaderStateFlags
             Public Property LedColor As LedColorEnum
             Public Property FaderStateRecieved As Boolean
@@ -67,7 +97,6 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         Protected WithEvents _MediaEngine As MediaEngine
         Protected ReadOnly _HardwareManager As HardwareManager
-        Private ReadOnly _ChannelStates As New List(Of ChannelState)
 
         Public Sub New(mediaEngine As MediaEngine, hardwareManager As HardwareManager)
             _MediaEngine = mediaEngine
@@ -80,9 +109,16 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public MustOverride ReadOnly Property FirstMyriadChannel As Short
         Public MustOverride ReadOnly Property NumberMyriadChannels As Short
         Public MustOverride ReadOnly Property MixerType As String
-        Protected MustOverride Sub SendLEDColor(index As Integer, value As ChannelState.LedColorEnum)
         Public MustOverride Function StartConnectionAsync(isReconnecting As Boolean) As Task(Of BooleanResult)
         Public MustOverride Function StopConnectionAsync() As Task
+
+        ''' <summary>Sends a channel's LED colour to the console; a console whose lamps the playout doesn't drive does nothing.</summary>
+        Protected Overridable Sub SendLEDColor(index As Integer, value As ChannelState.LedColorEnum)
+        End Sub
+
+        ''' <summary>A console without status lamps of its own shows nothing.</summary>
+        Protected Overrides Sub SetStatusDisplayLine(line As StatusDisplayLine, newState As HardCoreClient6.HardwareLineStateEnum, pulseDuration As TimeSpan)
+        End Sub
 
         ''' <summary>The console's address (host, host:port or serial port), from the profile's mixer settings.</summary>
         Public Overridable Property ConnectionSettings As String = ""
@@ -105,25 +141,15 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public Overridable ReadOnly Property HasZeroLevelIndicator As Boolean = False
         Public Overridable Property ZeroLevelIndicator As Double
 
-        ''' <summary>One state per channel, made on first use.</summary>
-        Public ReadOnly Property ChannelStates As List(Of ChannelState)
-            Get
-                SyncLock _ChannelStates
-                    While _ChannelStates.Count < NumberChannels
-                        _ChannelStates.Add(New ChannelState)
-                    End While
-                End SyncLock
-                Return _ChannelStates
-            End Get
-        End Property
+        ''' <summary>One state per channel; Initialise makes those a console hasn't made itself.</summary>
+        Public ReadOnly Property ChannelStates As New List(Of ChannelState)
 
         ''' <summary>Makes the channel states; called once the settings are given, before StartConnectionAsync.</summary>
         Public Overridable Sub Initialise()
-            SyncLock _ChannelStates
-                _ChannelStates.Clear()
-            End SyncLock
             Name = MixerType
-            Dim unused = ChannelStates
+            While ChannelStates.Count < NumberChannels
+                ChannelStates.Add(New ChannelState)
+            End While
         End Sub
 
         ''' <summary>The player of a channel, or Nothing for a microphone or unused channel.</summary>
@@ -201,20 +227,16 @@ Namespace GaldeLio.MyriadPlayoutCore6
             End If
         End Sub
 
-        ''' <summary>Remote start line of a channel: plays its player.</summary>
+        ''' <summary>The channel's second line (GPI) is off; kept as its SignalOn state.</summary>
         Public Sub FaderLine1(index As Integer)
-            Dim player = GetChannelPlayer(index)
-            If player IsNot Nothing AndAlso (player.State.Status And (StatusEnum.eCued Or StatusEnum.ePaused)) <> 0 Then
-                Dim started = player.PlayAsync(PlayerEventArgs.ActionSourceEnum.eUser)
-            End If
+            If index < 0 OrElse index >= NumberChannels Then Return
+            ChannelStates(index).FaderState = ChannelStates(index).FaderState And Not ChannelState.FaderStateFlags.SignalOn
         End Sub
 
-        ''' <summary>Remote stop line of a channel: pauses its playing player.</summary>
+        ''' <summary>The channel's second line (GPI) is on.</summary>
         Public Sub FaderLine2(index As Integer)
-            Dim player = GetChannelPlayer(index)
-            If player IsNot Nothing AndAlso player.State.Status = StatusEnum.ePlaying Then
-                Dim paused = player.PauseAsync(PlayerEventArgs.ActionSourceEnum.eUser)
-            End If
+            If index < 0 OrElse index >= NumberChannels Then Return
+            ChannelStates(index).FaderState = ChannelStates(index).FaderState Or ChannelState.FaderStateFlags.SignalOn
         End Sub
 
         ''' <summary>The console reported the state of channel index.</summary>

@@ -525,7 +525,7 @@ Class DRAirenceMixer
                 ' VB string comparison treats Nothing as empty. A null or empty error therefore
                 ' skips reporting, and FailMessage stays empty.
                 If strError > "" Then
-                    strFinalError = ___BRDebug.ReportError("opening the connection to the D&R Airence mixer", strError, True)
+                    strFinalError = ___BRDebug.ReportError("opening the connection to the D&R Airence mixer: " & strError, Nothing, True)
                 End If
 
                 Return New BooleanResult(False) With {.FailMessage = strFinalError}

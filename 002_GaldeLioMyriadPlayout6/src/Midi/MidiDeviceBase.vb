@@ -66,7 +66,23 @@ Public MustInherit Class MidiDeviceBase
         End If
     End Sub
 
-    Public MustOverride Function StartupAsync(device As MidiManager.SupportedMidiDevice, silentMode As Boolean) As Task(Of Boolean)
+    Public MustOverride Overloads Function StartupAsync(device As MidiManager.SupportedMidiDevice, silentMode As Boolean) As Task(Of Boolean)
+
+    ''' <summary>Opens the device's MIDI ports (those given, else by its indexes), listens to its input and sets up its buttons.</summary>
+    Protected Overloads Async Function StartupAsync(device As MidiManager.SupportedMidiDevice, silentMode As Boolean, midiIn As MidiIn, midiOut As MidiOut) As Task(Of Boolean)
+        Try
+            _Device = device
+            _MidiIn = If(midiIn, New MidiIn(device.InDeviceIndex))
+            _MidiOut = If(midiOut, New MidiOut(device.OutDeviceIndex))
+            AddHandler _MidiIn.MessageReceived, AddressOf MidiInDeviceMessageReceived
+            _MidiIn.Start()
+            Await SetupButtonsAsync(True)
+            Return True
+        Catch ex As Exception
+            ReportError($"opening the MIDI device {device?.InDeviceInfo.ProductName}", ex, silentMode)
+            Return False
+        End Try
+    End Function
     Public MustOverride Function ShutdownAsync() As Task
 
     Protected MustOverride Sub MidiInDeviceMessageReceived(sender As Object, e As MidiInMessageEventArgs)

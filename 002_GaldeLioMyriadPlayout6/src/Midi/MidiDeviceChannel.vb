@@ -87,7 +87,7 @@ Namespace Midi
 					End If
 
 					If _HasLCD Then
-						Await _ParentDevice.SetLcdDisplayASync(_Channel, 2, If(sender?.State?.MediaItem?.ItemTitle, ""))
+						Await _ParentDevice.SetLcdDisplayASync(_Channel, 2, If(sender?.State?.MediaItem?.Title, ""))
 					End If
 
 				Case ActionEnum.Pause, ActionEnum.Stop, ActionEnum.StopAndFadeOut

@@ -64,4 +64,29 @@ Public Class MixerTests
             listener.Stop()
         End Try
     End Function
+
+    <Fact>
+    Public Async Function SrmIdentityRepliesAndChannelButtonsStartAndStopItsPlayer() As Task
+        Dim engine = Await CreateEngineAsync()
+        Dim player = engine.MediaPlayers.Players(1)
+        Await player.CueItemAsync(New MediaItem With {.MediaId = 3, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
+        Dim mixer As New SRMMixer(engine, New HardwareManager)
+        mixer.Initialise()
+
+        For Each reply In {"SER:0042", "UID:A1B2", "VER:3.11", ""}
+            mixer.MessageFromMixer(reply)
+        Next
+        Assert.Equal({"0042", "A1B2", "3.11"}, {mixer.MixerSerialNumber, mixer.MixerUID, mixer.MixerFWVersion})
+
+        ' Channel 5 is the first player channel; its button plays the cued item, then pauses it.
+        mixer.MessageFromMixer("#15")
+        Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying))
+        mixer.MessageFromMixer("#15")
+        Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePaused))
+        ' A fader opened on the console doesn't start this console's players; mic live follows #6.
+        mixer.MessageFromMixer("#25")
+        mixer.MessageFromMixer("#62")
+        Assert.Equal(PlayerStatus.ePaused, player.State.Status)
+        Assert.True(mixer.MicLiveActive)
+    End Function
 End Class

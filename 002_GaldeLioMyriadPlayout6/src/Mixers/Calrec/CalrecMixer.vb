@@ -5,11 +5,9 @@ Imports GaldeLio.HardCoreClient6
 Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Hardware
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports Newtonsoft.Json
 
 Namespace Mixers.Calrec
