@@ -62,7 +62,13 @@ Namespace GaldeLio.Common6
         Public Function ReportError(owner As Object, text As String, ex As Exception, Optional silentMode As Boolean = False, Optional logOnly As Boolean = False) As String
             Dim message = If(ex Is Nothing, text, If(String.IsNullOrEmpty(text), ex.Message, $"{text}: {ex.Message}"))
             Append("ERROR " & message & If(ex Is Nothing, "", Environment.NewLine & ex.ToString))
-            If Not silentMode AndAlso Not logOnly Then ShowError(owner, message)
+            If Not silentMode AndAlso Not logOnly Then
+                Try
+                    ShowError(owner, message)
+                Catch ex2 As Exception
+                    ' Without WPF (Mono) ShowError can't even load; the error stays in the log.
+                End Try
+            End If
             Return message
         End Function
 
