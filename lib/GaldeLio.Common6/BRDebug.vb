@@ -63,10 +63,10 @@ Namespace GaldeLio.Common6
             Dim message = If(ex Is Nothing, text, If(String.IsNullOrEmpty(text), ex.Message, $"{text}: {ex.Message}"))
             Append("ERROR " & message & If(ex Is Nothing, "", Environment.NewLine & ex.ToString))
             If Not silentMode AndAlso Not logOnly Then
+                ' Where WPF can't be loaded (no display), ShowError fails as it is compiled: the error stays logged.
                 Try
                     ShowError(owner, message)
-                Catch ex2 As Exception
-                    ' Without WPF (Mono) ShowError can't even load; the error stays in the log.
+                Catch loadException As Exception
                 End Try
             End If
             Return message
