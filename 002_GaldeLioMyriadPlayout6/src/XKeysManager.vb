@@ -47,7 +47,7 @@ Public Class XKeysManager
     End Property
 
     Public Sub Shutdown(hardwareManager As HardwareManager)
-        Using New MethodTracer
+        Using _BRDebug.EnterMethod()
             ' While this is set, StartupAsync returns False without enumerating.
             _ShuttingDown = True
             For Each PIEDevice In _XKeyDevices
@@ -65,11 +65,11 @@ Public Class XKeysManager
     Private _ShuttingDown As Boolean
 
     Public Async Function StartupAsync(hardwareManager As HardwareManager) As Task(Of Boolean)
-        Using New MethodTracer
+        Using _BRDebug.EnterMethod()
             'First check if we are processing Shutdown
             If _ShuttingDown Then
                 'yup, OK bail out
-                Logging.TraceLine("XKeysManager: Shutting down, not starting up, so exiting")
+                _BRDebug.Append("XKeysManager: Shutting down, not starting up, so exiting")
                 Return False
             End If
 
@@ -148,7 +148,7 @@ Public Class XKeysManager
                 _MetricsWatcher.TrackEvent("Startup", _properties, _metrics)
                 _MetricsWatcher.TrackException(ex, "XKeys Startup", _properties, _metrics)
 
-                Logging.ReportError("enumerating the list of Pie Devices", ex)
+                _BRDebug.ReportError("enumerating the list of Pie Devices", ex, False)
                 Return False
             End Try
         End Using

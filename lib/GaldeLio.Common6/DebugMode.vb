@@ -26,6 +26,7 @@ Namespace GaldeLio.Common6
         DetailedDebug
         NoWrite
         Hardware
+        MethodEnterExit
     End Enum
 
     ''' <summary>

@@ -11,5 +11,6 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
         Sub DoJog(jog As JogDirection)
         Sub DoShuttleStart(shuttleAmount As Integer)
         Sub DoShuttleChanged(shuttleAmount As Integer)
+        Sub DoShuttleFinish()
     End Interface
 End Namespace
