@@ -89,4 +89,69 @@ Public Class MixerTests
         Assert.Equal(PlayerStatus.ePaused, player.State.Status)
         Assert.True(mixer.MicLiveActive)
     End Function
+
+    ''' <summary>A CSCP frame as a console sends it: SOH, length, size, command and data, checksum.</summary>
+    Private Shared Function CscpFrame(ParamArray commandAndData() As Byte) As Byte()
+        Dim checksum = CByte((-commandAndData.Sum(Function(b) CInt(b))) And &HFF)
+        Return {CByte(&HF1), CByte(commandAndData.Length), CByte(0)}.Concat(commandAndData).Concat({checksum}).ToArray
+    End Function
+
+    ''' <summary>Reads the next CSCP frame's command and data from the playout.</summary>
+    Private Shared Async Function ReadCscpFrameAsync(stream As NetworkStream) As Task(Of Byte())
+        Dim one(0) As Byte
+        Do
+            Await stream.ReadAsync(one, 0, 1)
+        Loop Until one(0) = &HF1
+        Dim header(1) As Byte
+        Await stream.ReadAsync(header, 0, 2)
+        Dim body(header(0)) As Byte
+        Dim offset = 0
+        While offset < body.Length
+            offset += Await stream.ReadAsync(body, offset, body.Length - offset)
+        End While
+        Return body.Take(header(0)).ToArray
+    End Function
+
+    <Fact>
+    Public Async Function CalrecFaderLevelWithChannelOnStartsThePlayerAndWritesReachTheConsole() As Task
+        Dim engine = Await CreateEngineAsync()
+        Dim player = engine.MediaPlayers.Players(1)
+        Await player.CueItemAsync(New MediaItem With {.MediaId = 9, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim mixer As New Mixers.Calrec.CalrecMixer(engine, New HardwareManager) With {
+            .ConnectionSettings = $"{{""Host"":""127.0.0.1"",""Port"":{port},""MicChannelIdentifiers"":[{{""Identifier"":""0""}}],""MyriadChannelIdentifiers"":[{{""Identifier"":""6""}}]}}"}
+        mixer.Behaviour.ForceUseFaderStart = True
+        Try
+            mixer.Initialise()
+            Assert.True((Await mixer.StartConnectionAsync(False)).Result)
+            Using console = Await listener.AcceptTcpClientAsync()
+                Dim stream = console.GetStream
+                ' On its first connection the playout switches its player channel (fader 6) off.
+                Dim frame As Byte()
+                Do
+                    frame = Await ReadCscpFrameAsync(stream)
+                Loop Until frame.SequenceEqual(New Byte() {&H80, 1, 0, 6, 0})
+
+                For Each sent In {CscpFrame(&H80, 1, 0, 6, 1), CscpFrame(&H80, 0, 0, 6, 2, 0)}
+                    Await stream.WriteAsync(sent, 0, sent.Length)
+                Next
+                Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying))
+                Dim closed = CscpFrame(&H80, 0, 0, 6, 0, 0)
+                Await stream.WriteAsync(closed, 0, closed.Length)
+                Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePaused))
+
+                Assert.True((Await mixer.WriteMyriadChannelOnOffAsync(1, True)).Result)
+                Do
+                    frame = Await ReadCscpFrameAsync(stream)
+                Loop Until frame(0) = &H80
+                Assert.Equal(New Byte() {&H80, 1, 0, 6, 1}, frame)
+                Assert.False((Await mixer.WriteMyriadChannelOnOffAsync(2, True)).Result)
+            End Using
+        Finally
+            mixer.StopConnectionAsync().Wait()
+            listener.Stop()
+        End Try
+    End Function
 End Class
