@@ -281,7 +281,7 @@ Public Class AEQMixer
 			Me.StartUdpClient(2001) 'AEQ traffic is via UDP, we can get local broadcasts on a specific port. The messages are used to fire favourites
 		End If
 
-		Me._TcpConnection = New TCPConnection(___BRDebug.DebugMode = Global.DebugMode.Debug) With {.ReadBufferSize = 1}
+		Me._TcpConnection = New TCPConnection(___BRDebug.DebugMode = DebugMode.Debug) With {.ReadBufferSize = 1}
 		Me._TcpConnection.StartConnectionAsync(Me.ConnectionSettings, 2600, False)
 
 

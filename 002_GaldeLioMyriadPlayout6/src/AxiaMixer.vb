@@ -66,7 +66,7 @@ Public Class AxiaMixer
 			' FirstMyriadChannel is 1, so the index equals the player reference. Player 3 gives
 			' index 3, and player 16 gives 16, which falls outside 0 to 15 and is skipped.
 			Dim channelIndex As Integer = FirstMyriadChannel + .Reference - 1
-			If IsInRange(channelIndex, 0, NumberChannels - 1) Then
+			If ModGeneral.IsInRange(channelIndex, 0, NumberChannels - 1) Then
 				Select Case e.Action
 					Case 0
 						' pre-fade HHHHH LHHH

@@ -18,7 +18,7 @@ Namespace GaldeLio.HardCoreClient6
         Flashing = Flash
         OnFlash = Flash
         Active = [On]
-        Executing = [On]
+        Executing = 14
         DisplayOFF = Off
         DisplayON = [On]
         DisplayRED = [On]

@@ -53,6 +53,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 MediaLoad = eItemChanged
                 Complete = eClosed
                 PlayerClosed = eClosed
+                StoppedWithoutClosing = ePaused
+                PausedAtEnd = ePaused
+                ResumeCue = eCued
             End Enum
 
             Public Enum ActionSourceEnum

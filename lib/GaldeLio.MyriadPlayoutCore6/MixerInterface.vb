@@ -18,7 +18,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
 
-        Protected Sub NotifyPropertyChanged(propertyName As String)
+        Protected Sub NotifyPropertyChanged(<Runtime.CompilerServices.CallerMemberName> Optional propertyName As String = "")
             RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(propertyName))
         End Sub
 

@@ -37,7 +37,7 @@ Namespace Midi
                 'Process the up to 2 LED LCD display lines allocated to the button
                 With line
                     'Confirm parameters
-                    If Not IsInRange(.DisplayReference, 0, 1) Then Exit Sub
+                    If Not ModGeneral.IsInRange(.DisplayReference, 0, 1) Then Exit Sub
                     atem = TryCast(.DeviceLine, MidiButton)
                     If atem Is Nothing Then Exit Sub
                     'Set the status and cast to the correct object type so we can acces the NoteNumber property
@@ -293,7 +293,7 @@ Namespace Midi
                 End Try
             ElseIf TypeOf e.MidiEvent Is NoteEvent Then
                 'Midi button press
-            ElseIf TypeOf e.MidiEvent Is PitchWheelChangeEvent AndAlso IsInRange(e.MidiEvent.Channel, 1, _MidiDeviceChannels.Count) Then
+            ElseIf TypeOf e.MidiEvent Is PitchWheelChangeEvent AndAlso ModGeneral.IsInRange(e.MidiEvent.Channel, 1, _MidiDeviceChannels.Count) Then
                 '***** Pitch Wheel/Fader *****
                 _MidiDeviceChannels(e.MidiEvent.Channel - 1).FaderPositionChanged(e.MidiEvent)
             End If

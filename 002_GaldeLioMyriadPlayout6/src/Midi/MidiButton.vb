@@ -38,7 +38,7 @@ Public Class MidiButton
     Public Overrides Function GetState(displayReference As Integer) As HardwareLineStateEnum
         ' Only references accepted by IsInRange with bounds 0 and 1 read LedStates. All others
         ' return -1 converted to the enum.
-        If IsInRange(displayReference, 0, 1) Then
+        If ModGeneral.IsInRange(displayReference, 0, 1) Then
             Return LedStates(displayReference)
         Else
             Return -1
