@@ -56,7 +56,7 @@ Namespace Mixers.Wheatstone
                     _FirstMyriadChannel = CShort(FirstMicChannel + NumberMicChannels)
                     _NumberMyriadChannels = CShort(_ConnectionSettings.SlioChannels.Count)
                     If _NumberMyriadChannels > _MediaEngine.MediaPlayers.NumberPlayers Then
-                        _NumberMyriadChannels = CShort(MediaEngine.MediaPlayers.NumberPlayers)
+                        _NumberMyriadChannels = CShort(_MediaEngine.MediaPlayers.NumberPlayers)
                     End If
 
                     ' now tell anything that is connected that the settings have changed
@@ -560,7 +560,7 @@ Namespace Mixers.Wheatstone
 
                 response = Nothing
 
-                Await _TcpConnection.SendMessageAsync(message, True)
+                Await _TcpConnection.SendMessageAsync(message, True, Nothing)
 
                 ' The queue is polled every 100 ms for up to 5 seconds. No response in that time
                 ' gives a result with no list.
@@ -618,7 +618,7 @@ Namespace Mixers.Wheatstone
                 If _TcpConnection.Status <> TCPConnection.StatusEnum.Connected Then
                     Return New BooleanResult() With {.FailMessage = MyriadPlayoutCore6.My.Resources.PlayoutStringResources.TcpConnectionNotActiveText}
                 End If
-                Return New BooleanResult(Await _TcpConnection.SendMessageAsync(message, True))
+                Return New BooleanResult(Await _TcpConnection.SendMessageAsync(message, True, Nothing))
 
             Catch ex As Exception
                 Dim failMessage As String = ReportError("sending a message to the Wheatstone console", ex, True, False)
