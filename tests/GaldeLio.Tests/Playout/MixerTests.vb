@@ -1,0 +1,157 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports GaldeLio.MyriadMediaEngineCore6
+Imports GaldeLio.MyriadPlayout6
+Imports GaldeLio.MyriadPlayoutCore6.Hardware
+Imports PlayerStatus = GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.StatusEnum
+
+''' <summary>The consoles the playout follows, each against a listener on this machine.</summary>
+Public Class MixerTests
+    Private Shared Async Function CreateEngineAsync() As Task(Of MediaEngine)
+        Dim engine As New MediaEngine With {.Settings = New MediaEngineSettings}
+        Await engine.CreatePlayersAsync(MediaEngine.PlayerTypeEnum.eStandard, True)
+        Return engine
+    End Function
+
+    Private Shared Async Function WaitForAsync(condition As Func(Of Boolean)) As Task(Of Boolean)
+        Dim until = DateTime.UtcNow.AddSeconds(10)
+        While Not condition() AndAlso DateTime.UtcNow < until
+            Await Task.Delay(20)
+        End While
+        Return condition()
+    End Function
+
+    ''' <summary>Reads lines from the console's side of the link until one satisfies found.</summary>
+    Private Shared Async Function ReadUntilAsync(reader As StreamReader, found As Func(Of String, Boolean)) As Task(Of List(Of String))
+        Dim lines As New List(Of String)
+        Do
+            Dim reading = reader.ReadLineAsync()
+            If Await Task.WhenAny(reading, Task.Delay(10000)) IsNot reading OrElse reading.Result Is Nothing Then Return lines
+            Dim line = reading.Result
+            lines.Add(line)
+            If found(line) Then Return lines
+        Loop
+    End Function
+
+    <Fact>
+    Public Async Function AxiaGpoOpensAndClosesTheFaderOfAPlayerAndLampsFollow() As Task
+        Dim engine = Await CreateEngineAsync()
+        Dim player = engine.MediaPlayers.Players(2)
+        Await player.CueItemAsync(New MediaItem With {.MediaId = 7, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
+        Dim listener As New TcpListener(IPAddress.Loopback, 93)
+        listener.Start()
+        Dim mixer As New AxiaMixer(engine, New HardwareManager) With {.ConnectionSettings = "127.0.0.1"}
+        Try
+            mixer.Initialise()
+            Assert.True((Await mixer.StartConnectionAsync(False)).Result)
+            Using console = Await listener.AcceptTcpClientAsync()
+                Dim reader As New StreamReader(console.GetStream)
+                Dim writer As New StreamWriter(console.GetStream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                Assert.Contains("LOGIN", Await ReadUntilAsync(reader, Function(l) l = "LOGIN"))
+                Await writer.WriteLineAsync("VER LWRP:1.4")
+                Await writer.WriteLineAsync("GPO 2 HHHLH")
+
+                Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying))
+                Assert.Equal("LWRP:1.4", mixer.MixerFWVersion)
+
+                Await writer.WriteLineAsync("GPO 2 HHHHL")
+                Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePaused))
+                Assert.Contains("GPI 2 LHxxL", Await ReadUntilAsync(reader, Function(l) l = "GPI 2 LHxxL"))
+            End Using
+        Finally
+            mixer.StopConnectionAsync().Wait()
+            listener.Stop()
+        End Try
+    End Function
+
+    <Fact>
+    Public Async Function SrmIdentityRepliesAndChannelButtonsStartAndStopItsPlayer() As Task
+        Dim engine = Await CreateEngineAsync()
+        Dim player = engine.MediaPlayers.Players(1)
+        Await player.CueItemAsync(New MediaItem With {.MediaId = 3, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
+        Dim mixer As New SRMMixer(engine, New HardwareManager)
+        mixer.Initialise()
+
+        For Each reply In {"SER:0042", "UID:A1B2", "VER:3.11", ""}
+            mixer.MessageFromMixer(reply)
+        Next
+        Assert.Equal({"0042", "A1B2", "3.11"}, {mixer.MixerSerialNumber, mixer.MixerUID, mixer.MixerFWVersion})
+
+        ' Channel 5 is the first player channel; its button plays the cued item, then pauses it.
+        mixer.MessageFromMixer("#15")
+        Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying))
+        mixer.MessageFromMixer("#15")
+        Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePaused))
+        ' A fader opened on the console doesn't start this console's players; mic live follows #6.
+        mixer.MessageFromMixer("#25")
+        mixer.MessageFromMixer("#62")
+        Assert.Equal(PlayerStatus.ePaused, player.State.Status)
+        Assert.True(mixer.MicLiveActive)
+    End Function
+
+    ''' <summary>A CSCP frame as a console sends it: SOH, length, size, command and data, checksum.</summary>
+    Private Shared Function CscpFrame(ParamArray commandAndData() As Byte) As Byte()
+        Dim checksum = CByte((-commandAndData.Sum(Function(b) CInt(b))) And &HFF)
+        Return {CByte(&HF1), CByte(commandAndData.Length), CByte(0)}.Concat(commandAndData).Concat({checksum}).ToArray
+    End Function
+
+    ''' <summary>Reads the next CSCP frame's command and data from the playout.</summary>
+    Private Shared Async Function ReadCscpFrameAsync(stream As NetworkStream) As Task(Of Byte())
+        Dim one(0) As Byte
+        Do
+            Await stream.ReadAsync(one, 0, 1)
+        Loop Until one(0) = &HF1
+        Dim header(1) As Byte
+        Await stream.ReadAsync(header, 0, 2)
+        Dim body(header(0)) As Byte
+        Dim offset = 0
+        While offset < body.Length
+            offset += Await stream.ReadAsync(body, offset, body.Length - offset)
+        End While
+        Return body.Take(header(0)).ToArray
+    End Function
+
+    <Fact>
+    Public Async Function CalrecFaderLevelWithChannelOnStartsThePlayerAndWritesReachTheConsole() As Task
+        Dim engine = Await CreateEngineAsync()
+        Dim player = engine.MediaPlayers.Players(1)
+        Await player.CueItemAsync(New MediaItem With {.MediaId = 9, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim mixer As New Mixers.Calrec.CalrecMixer(engine, New HardwareManager) With {
+            .ConnectionSettings = $"{{""Host"":""127.0.0.1"",""Port"":{port},""MicChannelIdentifiers"":[{{""Identifier"":""0""}}],""MyriadChannelIdentifiers"":[{{""Identifier"":""6""}}]}}"}
+        mixer.Behaviour.ForceUseFaderStart = True
+        Try
+            mixer.Initialise()
+            Assert.True((Await mixer.StartConnectionAsync(False)).Result)
+            Using console = Await listener.AcceptTcpClientAsync()
+                Dim stream = console.GetStream
+                ' On its first connection the playout switches its player channel (fader 6) off.
+                Dim frame As Byte()
+                Do
+                    frame = Await ReadCscpFrameAsync(stream)
+                Loop Until frame.SequenceEqual(New Byte() {&H80, 1, 0, 6, 0})
+
+                For Each sent In {CscpFrame(&H80, 1, 0, 6, 1), CscpFrame(&H80, 0, 0, 6, 2, 0)}
+                    Await stream.WriteAsync(sent, 0, sent.Length)
+                Next
+                Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying))
+                Dim closed = CscpFrame(&H80, 0, 0, 6, 0, 0)
+                Await stream.WriteAsync(closed, 0, closed.Length)
+                Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePaused))
+
+                Assert.True((Await mixer.WriteMyriadChannelOnOffAsync(1, True)).Result)
+                Do
+                    frame = Await ReadCscpFrameAsync(stream)
+                Loop Until frame(0) = &H80
+                Assert.Equal(New Byte() {&H80, 1, 0, 6, 1}, frame)
+                Assert.False((Await mixer.WriteMyriadChannelOnOffAsync(2, True)).Result)
+            End Using
+        Finally
+            mixer.StopConnectionAsync().Wait()
+            listener.Stop()
+        End Try
+    End Function
+End Class
