@@ -4,7 +4,7 @@ Imports System.ComponentModel.DataAnnotations
 Imports System.Collections.ObjectModel
 Imports System.Xml.Linq
 Imports System.Windows
-Imports <xmlns="http://schemas.playout.example/myriad/2016/windowLayout">
+Imports <xmlns="http://schemas.galdelio.com/myriad/2016/windowLayout">
 
 
 Namespace Layouts
