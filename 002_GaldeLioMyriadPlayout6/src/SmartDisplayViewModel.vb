@@ -212,7 +212,7 @@ Public Class SmartDisplayViewModel
     Public Function GetXml() As XElement
         Dim x As New XElement(XName.Get("smartDisplaySettings"))
 
-        x.Add(ToXElement(Me.LockToStationId, XName.Get("lockToStationId")))
+        x.Add(XmlFn.ToXElement(Me.LockToStationId, XName.Get("lockToStationId")))
 
         ' XElement.Add ignores Nothing, so an unset colour writes no element at all. SetXml reads
         ' that absence back as Nothing.
