@@ -62,6 +62,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 eNone
                 eUser
                 eAutomation
+                Unknown
             End Enum
 
             Public Property Action As ActionEnum
