@@ -37,7 +37,7 @@ Public Class AppNotificationTests
         Assert.True(GaldeLio.MyriadPlayout6.DesktopAppShared.WriteUserTilePreferences(file, written))
         Dim read = GaldeLio.MyriadPlayout6.DesktopAppShared.ReadUserTilePreferences(file)
 
-        Assert.Equal(300, DirectCast(read("LogWindow"), LogWindowPreferences).LastPosition.Width)
+        Assert.Equal(300.0, DirectCast(read("LogWindow"), LogWindowPreferences).LastPosition.Width)
         Assert.True(DirectCast(read("MediaReportWindow.MediaLibraryView"), MediaLibraryTilePreferences).AutoShowSmartInfo)
         Assert.Null(GaldeLio.MyriadPlayout6.DesktopAppShared.ReadUserTilePreferences(file & ".missing"))
     End Sub

@@ -1,0 +1,5 @@
+Namespace GaldeLio.MyriadDatabaseCore6
+    Partial Public Class DatabaseSettingsClass
+        Public Property SmartInfo As New SmartInfo.SmartInfoSettings
+    End Class
+End Namespace
