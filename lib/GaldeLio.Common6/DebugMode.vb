@@ -36,6 +36,9 @@ Namespace GaldeLio.Common6
         NoWrite
         Hardware
         MethodEnterExit
+        Startup
+        Unusual
+        Automatic
     End Enum
 
     ''' <summary>

@@ -33,6 +33,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public Property Guid As Guid = Guid.NewGuid
         Public ReadOnly Property Startup As New StartupSettings
         Public ReadOnly Property Directory As New DirectorySettings
+        Public ReadOnly Property Updates As New Common6.Updates.UpdatesSettingsContainer
         ''' <summary>The database and station opened last, for the next start.</summary>
         Public Property LastDatabase As String = ""
         Public Property LastStationId As Integer
@@ -140,6 +141,14 @@ Namespace GaldeLio.MyriadPlayoutCore6
             LastDatabase = ReadSettingFromXml(xDoc, "./lastDatabase", "")
             LastStationId = ReadSettingFromXml(xDoc, "./lastStationId", 0)
             MultiStationEnabled = ReadSettingFromXml(xDoc, "./multiStationEnabled", False)
+            With Updates
+                .IsSettingsConfigured = xDoc.Root?.Element("updates") IsNot Nothing
+                .Settings.IsEnabled = ReadSettingFromXml(xDoc, "./updates/isEnabled", False)
+                .Settings.CheckFrequency = ReadSettingFromXml(xDoc, "./updates/checkFrequency", Common6.Updates.CheckFrequencyEnum.Monthly)
+                .Settings.IncludeAlpha = ReadSettingFromXml(xDoc, "./updates/includeAlpha", False)
+                .Settings.IncludeBeta = ReadSettingFromXml(xDoc, "./updates/includeBeta", False)
+                .Settings.AppCastBaseUrl = ReadSettingFromXml(xDoc, "./updates/appCastBaseUrl", "")
+            End With
             Return True
         End Function
 
@@ -160,6 +169,13 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 directoryElement.Add(.AttemptAutoLoginOnStartup.ToXElement("attemptAutoLoginOnStartup"), .RememberLastLoginName.ToXElement("rememberLastLoginName"),
                                      .OnlyLoggedInUsersCanQuit.ToXElement("onlyLoggedInUsersCanQuit"), .CloseStationOnLogout.ToXElement("closeStationOnLogout"),
                                      .AllowCustomisation.ToXElement("allowCustomisation"))
+            End With
+            With Updates.Settings
+                Dim updatesElement = GetOrCreateElement(xml, "updates")
+                updatesElement.RemoveAll()
+                updatesElement.Add(.IsEnabled.ToXElement("isEnabled"), .CheckFrequency.ToXElement("checkFrequency"), .IncludeAlpha.ToXElement("includeAlpha"),
+                                   .IncludeBeta.ToXElement("includeBeta"), .AppCastBaseUrl.ToXElement("appCastBaseUrl"))
+                Updates.IsSettingsConfigured = True
             End With
             For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled")}
                 GetOrCreateElement(xml, element.Name).Value = element.Value

@@ -15,6 +15,14 @@ Namespace NetSparkleUpdater
         End Sub
 
         Public ReadOnly Property Status As UpdateStatus
+        ''' <summary>The versions the feed offers; none, as there is no feed.</summary>
+        Public ReadOnly Property Updates As New List(Of AppCastItem)
+    End Class
+
+    ''' <summary>A version offered by the feed, and its channel (alpha, beta, or none for a release).</summary>
+    Public Class AppCastItem
+        Public Property Version As String
+        Public Property Channel As String
     End Class
 
     Public Class SparkleUpdater
