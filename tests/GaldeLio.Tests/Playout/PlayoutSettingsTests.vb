@@ -92,4 +92,25 @@ Public Class PlayoutSettingsTests
                 Assert.False(New PlayoutSettings(LocationInfo.SoftwareTypeEnum.Playout).LoadProfile(profileName, True))
             End Sub)
     End Sub
+    ''' <summary>Update settings: not configured in a new profile (the start then sets them up), kept once saved.</summary>
+    <Fact>
+    Public Sub UpdateSettingsAreConfiguredOnceSaved()
+        WithNewProfile(
+            Sub(profileName)
+                Dim saved As New PlayoutSettings(LocationInfo.SoftwareTypeEnum.Playout)
+                Assert.True(saved.LoadProfile(profileName, True))
+                Assert.False(saved.Updates.IsSettingsConfigured)
+                saved.Updates.Settings.IsEnabled = True
+                saved.Updates.Settings.CheckFrequency = GaldeLio.Common6.Updates.CheckFrequencyEnum.Daily
+                saved.Updates.Settings.IncludeBeta = True
+                Assert.True(saved.SaveProfile())
+
+                Dim loaded As New PlayoutSettings(LocationInfo.SoftwareTypeEnum.Playout)
+                Assert.True(loaded.LoadProfile(profileName, True))
+                Assert.True(loaded.Updates.IsSettingsConfigured)
+                Assert.True(loaded.Updates.Settings.IsEnabled)
+                Assert.Equal(GaldeLio.Common6.Updates.CheckFrequencyEnum.Daily, loaded.Updates.Settings.CheckFrequency)
+                Assert.EndsWith("/beta.xml", loaded.Updates.Settings.GetAppCastUrl("00000000-0000-0000-0000-000000000000"))
+            End Sub)
+    End Sub
 End Class
