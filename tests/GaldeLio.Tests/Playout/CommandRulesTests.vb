@@ -5,6 +5,7 @@ Imports System.Web.Http.Controllers
 Imports GaldeLio.MyriadDatabaseCore6.Connections
 Imports GaldeLio.MyriadPlayoutCore6.Commands
 
+<Collection("ApiKeys")>
 Public Class CommandRulesTests
 
     ''' <summary>Values with "(" are commands: their return value takes part in the condition.</summary>

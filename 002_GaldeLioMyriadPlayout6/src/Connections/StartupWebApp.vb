@@ -1,0 +1,57 @@
+Imports System.Net.Http
+Imports System.Security.Claims
+Imports System.Threading
+Imports System.Web.Http
+Imports System.Web.Http.Dispatcher
+Imports Microsoft.AspNet.SignalR
+Imports Newtonsoft.Json
+Imports Owin
+
+Namespace Connections
+
+    ''' <summary>
+    ''' Configures the web service the WebServiceHost starts: the REST API (api/{controller}/{action})
+    ''' and the SignalR hubs (PlayoutManager).
+    ''' </summary>
+    Public Class StartupWebApp
+
+        Public Sub Configuration(app As IAppBuilder)
+
+            Dim serializer As JsonSerializer = DirectCast(GlobalHost.DependencyResolver.GetService(GetType(JsonSerializer)), JsonSerializer)
+            serializer.TypeNameHandling = TypeNameHandling.Auto
+            GlobalHost.DependencyResolver.Register(GetType(JsonSerializer), Function() serializer)
+
+            Dim config As New HttpConfiguration()
+            config.Routes.MapHttpRoute("MyriadPlayoutApi", "api/{controller}/{action}")
+            ' Every caller counts as signed in for <Authorize>; AuthorizeByApiKey decides who passes.
+            config.MessageHandlers.Add(New ApiCallerAuthenticationHandler())
+            ' The API is this program's controllers (Connections.Api).
+            config.Services.Replace(GetType(IAssembliesResolver), New ProgramAssembliesResolver())
+            app.UseWebApi(config)
+
+            app.UseCors(Microsoft.Owin.Cors.CorsOptions.AllowAll)
+            app.MapSignalR("", New HubConfiguration())
+
+        End Sub
+
+
+        Private Class ProgramAssembliesResolver
+            Implements IAssembliesResolver
+
+            Public Function GetAssemblies() As ICollection(Of Reflection.Assembly) Implements IAssembliesResolver.GetAssemblies
+                Return {GetType(StartupWebApp).Assembly}
+            End Function
+        End Class
+
+        Private Class ApiCallerAuthenticationHandler
+            Inherits DelegatingHandler
+
+            Protected Overrides Function SendAsync(request As HttpRequestMessage, cancellationToken As CancellationToken) As Task(Of HttpResponseMessage)
+                request.GetRequestContext().Principal = New ClaimsPrincipal(New ClaimsIdentity("ApiKey"))
+                Return MyBase.SendAsync(request, cancellationToken)
+            End Function
+        End Class
+
+    End Class
+
+End Namespace
