@@ -42,6 +42,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             NoIpAddress = fail
             ResourceNotFound = fail
             NotFound = fail
+            NoSuchMethod = fail
+            SpecifiedLocationNotFound = fail
             RejectedNonExistent = fail
             Rejected = fail
             InvalidComparison = fail

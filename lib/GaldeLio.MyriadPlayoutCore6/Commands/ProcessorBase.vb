@@ -322,6 +322,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             IsMyriadLiveOrLocal
             IsUserOrGroup
             Question
+            Notification
+            [Error]
         End Enum
 
         ''' <summary>The verbs of each area, in the order GetAvailableCommandsText lists them.</summary>
