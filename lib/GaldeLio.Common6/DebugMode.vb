@@ -32,6 +32,10 @@ Namespace GaldeLio.Common6
         Auto
         Enter
         Failed
+        DetailedDebug
+        NoWrite
+        Hardware
+        MethodEnterExit
     End Enum
 
     ''' <summary>

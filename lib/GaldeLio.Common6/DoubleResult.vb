@@ -1,30 +1,18 @@
 Namespace GaldeLio.Common6
-    ''' <summary>A Double outcome.</summary>
+    ''' <summary>A Double outcome, or why there is none.</summary>
     Public Class DoubleResult
-        Inherits VoidResult
-
-        Public Property Result As Double
+        Inherits ObjectResult(Of Double)
 
         Public Sub New()
         End Sub
 
-        Public Sub New(result As Double, Optional failMessage As String = Nothing)
-            MyBase.New(failMessage)
-            Me.Result = result
+        Public Sub New(value As Double)
+            MyBase.New(value)
         End Sub
 
         Public Sub New(failMessage As String, ex As Exception)
             MyBase.New(ex)
             Me.FailMessage = failMessage
         End Sub
-    End Class
-
-    Partial Public Class BooleanResult
-        ''' <summary>True when the outcome is True.</summary>
-        Public ReadOnly Property IsSuccess As Boolean
-            Get
-                Return Result
-            End Get
-        End Property
     End Class
 End Namespace

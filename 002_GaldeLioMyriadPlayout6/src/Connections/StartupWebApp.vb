@@ -26,7 +26,7 @@ Namespace Connections
             ' Every caller counts as signed in for <Authorize>; AuthorizeByApiKey decides who passes.
             config.MessageHandlers.Add(New ApiCallerAuthenticationHandler())
             ' The API is this program's controllers (Connections.Api).
-            config.Services.Replace(GetType(IAssembliesResolver), New ProgramAssembliesResolver())
+            config.Services.Replace(GetType(IHttpControllerTypeResolver), New ProgramControllerTypeResolver())
             app.UseWebApi(config)
 
             app.UseCors(Microsoft.Owin.Cors.CorsOptions.AllowAll)
@@ -35,11 +35,18 @@ Namespace Connections
         End Sub
 
 
-        Private Class ProgramAssembliesResolver
-            Implements IAssembliesResolver
+        ''' <summary>The controllers of Connections.Api, found by name alone.</summary>
+        Private Class ProgramControllerTypeResolver
+            Implements IHttpControllerTypeResolver
 
-            Public Function GetAssemblies() As ICollection(Of Reflection.Assembly) Implements IAssembliesResolver.GetAssemblies
-                Return {GetType(StartupWebApp).Assembly}
+            Public Function GetControllerTypes(assembliesResolver As IAssembliesResolver) As ICollection(Of Type) Implements IHttpControllerTypeResolver.GetControllerTypes
+                Dim types As Type()
+                Try
+                    types = GetType(StartupWebApp).Assembly.GetTypes()
+                Catch ex As Reflection.ReflectionTypeLoadException
+                    types = ex.Types
+                End Try
+                Return types.Where(Function(t) t IsNot Nothing AndAlso t.Namespace = GetType(Api.SystemController).Namespace AndAlso t.Name.EndsWith("Controller")).ToList()
             End Function
         End Class
 

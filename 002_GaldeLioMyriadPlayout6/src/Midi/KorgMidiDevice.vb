@@ -301,6 +301,7 @@ Namespace Midi
         End Sub
 
         Public Overrides Async Function StartupAsync(device As MidiManager.SupportedMidiDevice, silentMode As Boolean) As Task(Of Boolean)
+            Return Await StartupAsync(device, silentMode, Nothing, Nothing)
         End Function
 
         'Used to shutdown the Midi device
