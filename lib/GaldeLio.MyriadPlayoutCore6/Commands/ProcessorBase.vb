@@ -7,7 +7,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
     ''' command text to its result, and the handler of each area. A handler that the program does
     ''' not override answers that the command is not known.
     ''' </summary>
-    Public MustInherit Class ProcessorBase
+    Partial Public MustInherit Class ProcessorBase
         Implements INotifyPropertyChanged
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
