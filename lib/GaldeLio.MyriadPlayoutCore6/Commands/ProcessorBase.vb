@@ -392,6 +392,10 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             Return String.Join(vbCrLf, lines)
         End Function
 
+        Public Shared Function GetValidHWLineStatesString() As String
+            Return String.Join(", ", [Enum].GetNames(GetType(HardCoreClient6.HardwareLineStateEnum)))
+        End Function
+
         Public Shared Function GetValidDateIntervalString() As String
             Return String.Join(", ", [Enum].GetNames(GetType(DateInterval)))
         End Function
