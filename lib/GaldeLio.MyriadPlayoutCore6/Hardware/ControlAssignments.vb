@@ -11,12 +11,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             ToggleSolo
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(action As ActionEnum, Optional playerReference As Integer = -1)
-            MyBase.New(action, playerReference)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.Player, action, playerReference)
         End Sub
 
         Public Property Action As ActionEnum
@@ -38,12 +34,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             SelectRecorder
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(action As ActionEnum)
-            MyBase.New(action, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.Recorder, action, -1)
         End Sub
 
         Public Property Action As ActionEnum
@@ -63,12 +55,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             LogOut
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(action As ActionEnum)
-            MyBase.New(action, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.LogControl, action, -1)
         End Sub
 
         Public Property Action As ActionEnum
@@ -91,12 +79,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             Up
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(action As ActionEnum)
-            MyBase.New(action, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.SegmentEditor, action, -1)
         End Sub
 
         Public Property Action As ActionEnum
@@ -115,12 +99,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             [Set]
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(action As ActionEnum, Optional dashboardReference As Integer = -1)
-            MyBase.New(action, dashboardReference)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.DashboardView, action, dashboardReference)
         End Sub
 
         Public Property Action As ActionEnum
@@ -148,12 +128,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             Up
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(action As ActionEnum)
-            MyBase.New(action, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.QaeControl, action, -1)
         End Sub
 
         Public Property Action As ActionEnum
@@ -174,12 +150,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             SwitchToList
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(action As ActionEnum)
-            MyBase.New(action, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.MediaView, action, -1)
         End Sub
 
         Public Property Action As ActionEnum
@@ -202,12 +174,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             TrackInfo
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(action As ActionEnum)
-            MyBase.New(action, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.FromMediaEditor, action, -1)
         End Sub
 
         Public Property Action As ActionEnum

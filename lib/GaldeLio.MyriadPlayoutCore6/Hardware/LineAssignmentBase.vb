@@ -6,9 +6,17 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
     ''' </summary>
     Public MustInherit Class LineAssignmentBase
         Protected Sub New(value As Integer, reference As Integer)
+            Me.New(HardwareManagerBase.LineAssignmentTypeEnum.None, value, reference)
+        End Sub
+
+        Protected Sub New(assignmentType As HardwareManagerBase.LineAssignmentTypeEnum, value As Integer, reference As Integer)
+            Me.AssignmentType = assignmentType
             Me.Value = value
             Me.Reference = reference
         End Sub
+
+        ''' <summary>Which part of the program runs the action (the program selects on it).</summary>
+        Public ReadOnly Property AssignmentType As HardwareManagerBase.LineAssignmentTypeEnum
 
         Public Property Value As Integer
         Public Property Reference As Integer

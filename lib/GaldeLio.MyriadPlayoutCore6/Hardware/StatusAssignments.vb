@@ -12,10 +12,6 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             StatusChip
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(display As DisplayEnum, Optional playerReference As Integer = -1)
             MyBase.New(display, playerReference)
         End Sub
@@ -66,10 +62,6 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             StatusAlert
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(display As DisplayEnum)
             MyBase.New(display, -1)
         End Sub
@@ -92,10 +84,6 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             PlayerNameTop
             StatusChip
         End Enum
-
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
 
         Public Sub New(display As DisplayEnum, Optional favouriteReference As Integer = -1)
             MyBase.New(display, favouriteReference)
@@ -129,10 +117,6 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             StatusUp
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(display As DisplayEnum, Optional qaeReference As Integer = -1)
             MyBase.New(display, qaeReference)
         End Sub
@@ -153,10 +137,6 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             Status
         End Enum
 
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
-
         Public Sub New(display As DisplayEnum)
             MyBase.New(display, -1)
         End Sub
@@ -176,10 +156,6 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         Public Enum DisplayEnum
             IsPlayoutOnAirController
         End Enum
-
-        Public Sub New()
-            MyBase.New(0, -1)
-        End Sub
 
         Public Sub New(display As DisplayEnum)
             MyBase.New(display, -1)
