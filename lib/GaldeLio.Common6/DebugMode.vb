@@ -36,6 +36,9 @@ Namespace GaldeLio.Common6
         NoWrite
         Hardware
         MethodEnterExit
+        Mixers
+        dbgNone
+        dbgHardware
     End Enum
 
     ''' <summary>

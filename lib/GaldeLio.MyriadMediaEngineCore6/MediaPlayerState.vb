@@ -56,6 +56,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 StoppedWithoutClosing = ePaused
                 PausedAtEnd = ePaused
                 ResumeCue = eCued
+                ActionStop = eClosed
+                ActionPause = ePaused
             End Enum
 
             Public Enum ActionSourceEnum

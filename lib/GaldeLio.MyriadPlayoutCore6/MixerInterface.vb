@@ -64,6 +64,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 Off
                 LedOff = Off
                 Black = Off
+                BlackLED = Off
                 Red
                 Green
                 Yellow

@@ -4,14 +4,11 @@ Imports GaldeLio.Common6.UI
 Imports GaldeLio.HardCoreClient6
 Imports GaldeLio.Localisation
 Imports GaldeLio.MyriadPlayout6.My.Resources
-Imports GaldeLio.MyriadCoreGrpc6
 Imports GaldeLio.MyriadDatabaseCore6
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Hardware
 Imports GaldeLio.MyriadPlayoutCore6.MixerInterface.ChannelState.LedColorEnum
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.UI
 Imports Lawo.EmberPlusSharp.Model
 Imports Lawo.EmberPlusSharp.S101
