@@ -264,8 +264,9 @@ Namespace Lawo.EmberPlusSharp.Model
             Else
                 Dim name = identifier.Replace(" ", "_")
                 Const flags = BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase
-                Dim propertyInfo = parent.GetType.GetProperty(name, flags)
-                Dim fieldInfo = If(propertyInfo Is Nothing, parent.GetType.GetField(name, flags), Nothing)
+                Dim named = parent.GetType.GetMembers(BindingFlags.Public Or BindingFlags.Instance).FirstOrDefault(Function(m) m.GetCustomAttribute(Of ElementAttribute)?.Identifier = identifier)
+                Dim propertyInfo = If(TryCast(named, PropertyInfo), If(named Is Nothing, parent.GetType.GetProperty(name, flags), Nothing))
+                Dim fieldInfo = If(propertyInfo Is Nothing, If(TryCast(named, FieldInfo), parent.GetType.GetField(name, flags)), Nothing)
                 Dim memberType = If(propertyInfo?.PropertyType, fieldInfo?.FieldType)
                 If memberType Is Nothing OrElse Not GetType(Element).IsAssignableFrom(memberType) Then Return Nothing
                 created = CType(Activator.CreateInstance(memberType), Element)
@@ -308,5 +309,16 @@ Namespace Lawo.EmberPlusSharp.Model
         Public Sub Dispose() Implements IDisposable.Dispose
             StopReading()
         End Sub
+    End Class
+End Namespace
+
+Namespace Lawo.EmberPlusSharp.Model
+    ''' <summary>Names the provider element a property stands for, where the property's name differs.</summary>
+    <AttributeUsage(AttributeTargets.Property Or AttributeTargets.Field)>
+    Public NotInheritable Class ElementAttribute
+        Inherits Attribute
+
+        Public Property Identifier As String
+        Public Property IsOptional As Boolean
     End Class
 End Namespace
