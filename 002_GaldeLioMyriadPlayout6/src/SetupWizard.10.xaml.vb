@@ -93,7 +93,7 @@ Partial Class SetupWizard
         If Args.Cancel Then
             Return
         End If
-        CurrentPage = (From p In Pages Where p.PageType = OldPage.PageType).FirstOrDefault
+        CurrentPage = (From p In Pages Where p.PageType = Args.DestinationPage).FirstOrDefault
         UpdatePageStatuses(OldPage, CurrentPage, Args.IsForward)
         Await OnEnteredPageAsync(Args)
     End Sub
@@ -105,7 +105,7 @@ Partial Class SetupWizard
         If Args.Cancel Then
             Return
         End If
-        CurrentPage = (From p In Pages Where p.PageType = OldPage.PageType).FirstOrDefault
+        CurrentPage = (From p In Pages Where p.PageType = Args.DestinationPage).FirstOrDefault
         UpdatePageStatuses(OldPage, CurrentPage, Args.IsForward)
         Await OnEnteredPageAsync(Args)
 

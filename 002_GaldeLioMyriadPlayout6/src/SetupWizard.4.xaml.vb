@@ -4,7 +4,6 @@ Imports GaldeLio.Common6
 Imports GaldeLio.Common6.UI
 Imports GaldeLio.Localisation
 Imports GaldeLio.MyriadPlayout6.My.Resources
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.Stations
 Imports GaldeLio.MyriadDatabaseCore6.UI
 
