@@ -1,5 +1,14 @@
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>The user logged in to a Myriad program; the tiles and windows are handed the current one.</summary>
     Public Class MyriadUser
+        Public Property Preferences As Preferences
+        Public Property MyriadPermissions As New MyriadPermissions
+
+        ''' <summary>Raised when the user has changed the preferences, so that open views apply them.</summary>
+        Public Event PreferencesCustomised As EventHandler
+
+        Public Sub TriggerPreferencesCustomised(e As EventArgs)
+            RaiseEvent PreferencesCustomised(Me, e)
+        End Sub
     End Class
 End Namespace
