@@ -23,6 +23,19 @@ Namespace GaldeLio.Common6
         Exception
         [Error]
         Verbose
+        Commands
+        Console
+        PlayoutCore
+        Minimal
+        Connections
+        OCP
+        Auto
+        Enter
+        Failed
+        DetailedDebug
+        NoWrite
+        Hardware
+        MethodEnterExit
     End Enum
 
     ''' <summary>
