@@ -183,7 +183,7 @@ Partial Public Class SimpleMixerView
 
         ' WPF elements default to en-US; this makes bindings format numbers and dates in the
         ' user's culture.
-        Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
 
         ___BRDebug.ExitMethod()
     End Sub

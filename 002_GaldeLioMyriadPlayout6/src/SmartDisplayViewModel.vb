@@ -991,12 +991,12 @@ Public Class SmartDisplayViewModel
         End Get
     End Property
 
-    Private _Image As BitmapImage
-    Public Property Image As BitmapImage
+    Private _Image As ImageSource
+    Public Property Image As ImageSource
         Get
             Return Me._Image
         End Get
-        Set(value As BitmapImage)
+        Set(value As ImageSource)
             If Me._Image Is Nothing OrElse Not Me._Image.Equals(value) Then
                 Me._Image = value
                 NotifyPropertyChanged("Image")

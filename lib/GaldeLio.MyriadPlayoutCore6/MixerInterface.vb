@@ -53,6 +53,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 MicOn = 16
                 MIC_ON = MicOn
                 MachineOn = 32
+                MicLiveActive = 64
             End Enum
 
             Public Enum FaderStateEnum
@@ -126,7 +127,18 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public Property MixerSerialNumber As String = ""
         Public Property MixerUID As String = ""
         Public Property MixerFWVersion As String = ""
+        ''' <summary>A microphone channel is live; its followers hear of each change (MicLiveActiveChangeEvent).</summary>
         Public Property MicLiveActive As Boolean
+            Get
+                Return _MicLiveActive
+            End Get
+            Set(value As Boolean)
+                If _MicLiveActive = value Then Return
+                _MicLiveActive = value
+                RaiseEvent MicLiveActiveChangeEvent(Me, New MicLiveActiveChangeEventArgs(value))
+            End Set
+        End Property
+        Private _MicLiveActive As Boolean
 
         ''' <summary>A channel button starts (or stops) its player.</summary>
         Protected Overridable ReadOnly Property UseChannelButtonsAsTrigger As Boolean = False
@@ -179,6 +191,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             state.FaderState = If(isLive, ChannelState.FaderStateFlags.Open, ChannelState.FaderStateFlags.None) Or
                 If(faderAboveMinimum, ChannelState.FaderStateFlags.FaderAboveMinimum, ChannelState.FaderStateFlags.None)
             state.FaderStateRecieved = True
+            NotifyChannelFaderStateChange(index)
             If Not isLive OrElse wasLive Then Return
             UpdateMicLive()
             If Not UsesFaderStart Then Return
@@ -200,6 +213,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Dim wasLive = (state.FaderState And ChannelState.FaderStateFlags.Open) <> 0
             state.FaderState = If(faderAboveMinimum, ChannelState.FaderStateFlags.FaderAboveMinimum, ChannelState.FaderStateFlags.None)
             state.FaderStateRecieved = True
+            NotifyChannelFaderStateChange(index)
             If Not wasLive Then Return
             UpdateMicLive()
             If Not UsesFaderStart Then Return
@@ -246,6 +260,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 .FaderState = newState
                 .FaderStateRecieved = True
             End With
+            NotifyChannelFaderStateChange(index)
         End Sub
 
         ''' <summary>Sets a channel's LED, sending it to the console when it changes.</summary>
