@@ -359,11 +359,11 @@ Partial Public Class EncoderView
         End If
     End Sub
 
-    Public Sub RestartTile() Implements IViewTile.RestartTile, IViewTileStation.RestartTile
+    Public Sub RestartTile() Implements IViewTile.RestartTile
         DoStartup()
     End Sub
 
-    Public Sub StartTile() Implements IViewTile.StartTile, IViewTileStation.StartTile
+    Public Sub StartTile() Implements IViewTile.StartTile
         ' The guard makes repeated StartTile calls connect only once. RestartTile reconnects
         ' regardless of this flag.
         If Not _IsStarted Then
@@ -372,7 +372,7 @@ Partial Public Class EncoderView
         End If
     End Sub
 
-    Public Sub StopTile(unloading As Boolean) Implements IViewTile.StopTile, IViewTileStation.StopTile
+    Public Sub StopTile(unloading As Boolean) Implements IViewTile.StopTile
         If _IsStarted Then
             _IsStarted = False
             ' StationId is left unchanged, so a later StartTile reconnects to the same station

@@ -22,20 +22,20 @@ Partial Public Class SmartDisplayView
         RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(propName))
     End Sub
 
-    Public Property CurrentUser As MyriadUser Implements IViewTile.CurrentUser, IViewTileDatabase.CurrentUser
+    Public Property CurrentUser As MyriadUser Implements IViewTile.CurrentUser
 
     Public Property SharedSettings As SharedSettings Implements IViewTile.SharedSettings
 
     Public ReadOnly Property MetricsWatcher As ViewWatcher = New ViewWatcher(Me) Implements IViewTile.MetricsWatcher
-    Public ReadOnly Property HasRibbon As Boolean = False
+    Public ReadOnly Property HasRibbon As Boolean = False Implements IViewTile.HasRibbon
 
     ''' <summary>
     ''' If true, the ribbon is currently minimised (ie you can see the ribbon buttons).
     ''' If false, then the ribbon is maximised (ie you see the ribbon headings, but not the buttons)
     ''' </summary>
-    Public Property IsRibbonMinimised() As Boolean Implements IViewTile.IsRibbonMinimised, IViewTileDatabase.IsRibbonMinimised
+    Public Property IsRibbonMinimised() As Boolean Implements IViewTile.IsRibbonMinimised
 
-    Public Overridable ReadOnly Property TileTitle As String = "SmartDisplay" Implements IViewTile.TileTitle, IViewTileDatabase.TileTitle, IViewTileHardware.TileTitle
+    Public Overridable ReadOnly Property TileTitle As String = "SmartDisplay" Implements IViewTile.TileTitle
 
     Public Sub ProcessUserLoggingOut() Implements IViewTile.ProcessUserLoggingOut
 
@@ -48,7 +48,7 @@ Partial Public Class SmartDisplayView
     ''' The MyriadDatabase should only be set to the output of an attach request to the MyriadDatabaseManager.
     ''' </summary>
     ''' <returns></returns>
-    Public Property MyriadDatabase As MyriadDatabase Implements IViewTile.MyriadDatabase, IViewTileDatabase.MyriadDatabase
+    Public Property MyriadDatabase As MyriadDatabase Implements IViewTileDatabase.MyriadDatabase
         Get
             Return _ViewModel?.MyriadDatabase
         End Get
@@ -58,7 +58,7 @@ Partial Public Class SmartDisplayView
         End Set
     End Property
 
-    Public Property AppCallback As IAppCallback Implements IViewTile.AppCallback, IViewTileDatabase.AppCallback
+    Public Property AppCallback As IAppCallback Implements IViewTileDatabase.AppCallback
 
     ''' <summary>
     ''' Will get or set the currently associated Hardware Manager instance for this tile.
