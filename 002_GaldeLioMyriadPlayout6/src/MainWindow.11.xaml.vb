@@ -15,9 +15,7 @@ Imports GaldeLio.MyriadDatabaseCore6.Elements
 Imports GaldeLio.MyriadDatabaseCore6.Elements.Histories
 Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.UI
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports Telerik.Windows
 Imports Telerik.Windows.Controls
 Imports Telerik.Windows.Controls.RibbonView

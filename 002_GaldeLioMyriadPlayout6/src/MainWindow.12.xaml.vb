@@ -9,7 +9,6 @@ Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadMediaEditorCore6.ViewModels
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.DatabaseBase
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.UserDataClasses
 Imports GaldeLio.MyriadPlayoutCore6.UserDataClasses.Database
 Imports GaldeLio.MyriadPlayoutCore6.UserDataClasses.Database.PlayoutDatabase

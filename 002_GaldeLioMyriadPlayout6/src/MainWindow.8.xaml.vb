@@ -32,7 +32,6 @@ Imports GaldeLio.MyriadPlayout6.ViewModels
 Imports GaldeLio.MyriadPlayout6.Views
 Imports GaldeLio.MyriadPlayout6.Views.SideView
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Qae
 Imports GaldeLio.MyriadPlayoutCore6.Trigger
 Imports Telerik.Windows.Controls
