@@ -39,6 +39,9 @@ Namespace GaldeLio.Common6
         Startup
         Unusual
         Automatic
+        Mixers
+        dbgNone
+        dbgHardware
     End Enum
 
     ''' <summary>

@@ -7,7 +7,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
     ''' command text to its result, and the handler of each area. A handler that the program does
     ''' not override answers that the command is not known.
     ''' </summary>
-    Public MustInherit Class ProcessorBase
+    Partial Public MustInherit Class ProcessorBase
         Implements INotifyPropertyChanged
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
@@ -322,6 +322,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             IsMyriadLiveOrLocal
             IsUserOrGroup
             Question
+            Notification
+            [Error]
         End Enum
 
         ''' <summary>The verbs of each area, in the order GetAvailableCommandsText lists them.</summary>
@@ -388,6 +390,10 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             lines.Add($"{AreaEnum.Commands}.StopOnFail")
             lines.Add($"{AreaEnum.Commands}.IgnoreFails")
             Return String.Join(vbCrLf, lines)
+        End Function
+
+        Public Shared Function GetValidHWLineStatesString() As String
+            Return String.Join(", ", [Enum].GetNames(GetType(HardCoreClient6.HardwareLineStateEnum)))
         End Function
 
         Public Shared Function GetValidDateIntervalString() As String

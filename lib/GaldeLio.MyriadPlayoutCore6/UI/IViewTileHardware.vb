@@ -2,7 +2,7 @@ Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6.Hardware
 
 Namespace GaldeLio.MyriadPlayoutCore6.UI
-    ''' <summary>A tile that follows the hardware lines: the program hands it the hardware manager.</summary>
+    ''' <summary>A tile that follows hardware lines; the program hands it the hardware manager.</summary>
     Public Interface IViewTileHardware
         Inherits IViewTile
 
