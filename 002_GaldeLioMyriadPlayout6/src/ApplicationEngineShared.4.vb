@@ -148,7 +148,7 @@ Partial Public Class Application
         End If
 
         SetMainSplashAction(GeneralResources.SelectingProfileEllipsisText)
-        Dim selectedProfile As String = ModGeneral.GetStringSection2(Environment.CommandLine, "/Profile", "=", False, " ", True)
+        Dim selectedProfile As String = GetStringSection2(Environment.CommandLine, "/Profile", "=", False, " ", True)
         ' Silent command-line runs also suppress application message boxes from here on.
         If CmdLineSilent Then
             SuppressApplicationMessageBoxes = True
@@ -259,7 +259,7 @@ Partial Public Class Application
         ' /remoteengine forces the remote player type even without a host value. A host given
         ' on the command line replaces the configured host only when it is non-empty.
         If Environment.CommandLine.IndexOf("/remoteengine", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
-            Dim commandLineHost As String = ModGeneral.GetStringSection2(Environment.CommandLine, "/RemoteEngine", "=", False, " ", True)
+            Dim commandLineHost As String = GetStringSection2(Environment.CommandLine, "/RemoteEngine", "=", False, " ", True)
             If commandLineHost > "" Then
                 remoteEngineHost = commandLineHost
             End If
@@ -332,7 +332,7 @@ Partial Public Class Application
             Dim lastDatabase As String = _PlayoutSettings.LastDatabase
             Dim databaseName As String = ""
             Dim skipDatabaseCheck As Boolean = False
-            Dim commandLineDatabase As String = ModGeneral.GetStringSection2(Environment.CommandLine, "/Database", "=", False, " ", True)
+            Dim commandLineDatabase As String = GetStringSection2(Environment.CommandLine, "/Database", "=", False, " ", True)
             ' Order of preference is the /Database argument, then the last database if the
             ' previous run was marked running, then the startup database if AutoOpenDatabase
             ' is set, and finally the picker. A /Database name that does not exist goes

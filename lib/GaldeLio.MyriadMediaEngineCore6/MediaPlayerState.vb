@@ -11,6 +11,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             ePaused = 32
             eAny = eReady Or eOpening Or eCueing Or eCued Or ePlaying Or ePaused
             Playing = ePlaying
+            Unknown = 0
+            IsUnborn = 0
+            Zero = 0
         End Enum
 
         Public Enum VolumeChangeReasonEnum
@@ -65,6 +68,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 eUser
                 eAutomation
                 Unknown
+                UserInterface
+                HardwareInput
             End Enum
 
             Public Property Action As ActionEnum
