@@ -5,6 +5,14 @@ Namespace GaldeLio.Common6
             Append(message, DebugMode.Trace)
         End Sub
 
+        Public Sub DebugMethod(Optional message As String = "")
+            EnterMethod2(DebugMode.Trace, message, "", "", 0)
+        End Sub
+
+        Public Sub DebugAppend(message As String)
+            Append(message, DebugMode.Trace)
+        End Sub
+
         Public Sub DebugEnterMethod(Optional message As String = "")
             EnterMethod2(DebugMode.Trace, message, "", "", 0)
         End Sub
