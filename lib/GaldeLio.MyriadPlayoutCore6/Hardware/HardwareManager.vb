@@ -6,7 +6,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
     ''' Holds the control surfaces (mixers, X-keys, MIDI controllers): hands their key actions on as
     ''' OtherDeviceLineEvent and sets the status lines they show.
     ''' </summary>
-    Public Class HardwareManager
+    Partial Public Class HardwareManager
         Inherits HardwareManagerBase
 
         Public Property MediaEngine As MediaEngine

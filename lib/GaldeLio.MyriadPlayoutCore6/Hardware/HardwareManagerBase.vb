@@ -1,6 +1,6 @@
 Namespace GaldeLio.MyriadPlayoutCore6.Hardware
     ''' <summary>The hardware lines and devices of the program, and the events their actions raise.</summary>
-    Public MustInherit Class HardwareManagerBase
+    Partial Public MustInherit Class HardwareManagerBase
         ''' <summary>What a line or key is assigned to.</summary>
         Public Enum LineAssignmentTypeEnum
             None

@@ -19,6 +19,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         Public ReadOnly Property AssignmentType As HardwareManagerBase.LineAssignmentTypeEnum
 
         Public Property Value As Integer
+        ''' <summary>The action runs when the line clears as well as when it comes on.</summary>
+        Public Property HasClearAction As Boolean
         Public Property Reference As Integer
 
         Public Overrides Function ToString() As String
