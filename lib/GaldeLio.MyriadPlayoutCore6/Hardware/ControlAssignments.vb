@@ -1,5 +1,5 @@
 Namespace GaldeLio.MyriadPlayoutCore6.Hardware
-    ' The actions a device key triggers; the program runs them on HardwareManager.OtherDeviceLineEvent.
+    ' The actions a line or device key triggers; the program runs them on HardwareManager's LineEvent and OtherDeviceLineEvent.
 
     Public Class PlayerControl
         Inherits LineAssignmentBase
@@ -9,6 +9,16 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             SelectPlayer
             TogglePfl
             ToggleSolo
+            CueFromStart
+            FastForward
+            Pause
+            [Play]
+            PlayPause
+            Preview
+            Rewind
+            ShowInPlayPopup
+            [Stop]
+            TogglePreview
         End Enum
 
         Public Sub New(action As ActionEnum, Optional playerReference As Integer = -1)
@@ -32,6 +42,10 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             RecPlay
             Record
             SelectRecorder
+            Abandon
+            Pause
+            [Resume]
+            SaveStop
         End Enum
 
         Public Sub New(action As ActionEnum)
@@ -53,6 +67,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         Public Enum ActionEnum
             LogIn
             LogOut
+            JumpToNow
+            SoftDeleteRestoreItem
         End Enum
 
         Public Sub New(action As ActionEnum)
@@ -77,6 +93,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             StartStop
             ToggleEdit
             Up
+            AudioSourceRelease
+            FadeNow
         End Enum
 
         Public Sub New(action As ActionEnum)
@@ -97,6 +115,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         Inherits LineAssignmentBase
         Public Enum ActionEnum
             [Set]
+            ClearException
         End Enum
 
         Public Sub New(action As ActionEnum, Optional dashboardReference As Integer = -1)
@@ -126,6 +145,15 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             SetHung
             Unlock
             Up
+            DisableAuto
+            Dub
+            EnableAuto
+            EnableFreeze
+            Go
+            StartNow
+            ToggleAuto
+            ToggleFreeze
+            TogglePlayPause
         End Enum
 
         Public Sub New(action As ActionEnum)
@@ -148,6 +176,9 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             EnterSelection
             SelectButtonLeft
             SwitchToList
+            Hook
+            [Play]
+            [Stop]
         End Enum
 
         Public Sub New(action As ActionEnum)
@@ -172,10 +203,89 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             StartStop
             ToneGen
             TrackInfo
+            MarkExtroStart
+            MarkHookEnd
+            MarkHookStart
+            MarkInEnd
+            MarkInStart
+            [Play]
+            PlayHook
         End Enum
 
         Public Sub New(action As ActionEnum)
             MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.FromMediaEditor, action, -1)
+        End Sub
+
+        Public Property Action As ActionEnum
+            Get
+                Return CType(Value, ActionEnum)
+            End Get
+            Set(value As ActionEnum)
+                Me.Value = value
+            End Set
+        End Property
+    End Class
+
+    Public Class OACControl
+        Inherits LineAssignmentBase
+        Public Enum ActionEnum
+            Disable
+            DisableNowPlaying
+            Enable
+            EnableNowPlaying
+            LatchingEnableNowPlaying
+            LatchingRequestReleaseControl
+            ReleaseControl
+            RequestControl
+        End Enum
+
+        Public Sub New(action As ActionEnum)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.OACControl, action, -1)
+        End Sub
+
+        Public Property Action As ActionEnum
+            Get
+                Return CType(Value, ActionEnum)
+            End Get
+            Set(value As ActionEnum)
+                Me.Value = value
+            End Set
+        End Property
+    End Class
+
+    Public Class MyriadNetworkControl
+        Inherits LineAssignmentBase
+        Public Enum ActionEnum
+            OutgoingBreakStart
+            OutgoingBreakEnd
+        End Enum
+
+        Public Sub New(action As ActionEnum)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.MyriadNetworkControl, action, -1)
+        End Sub
+
+        Public Property Action As ActionEnum
+            Get
+                Return CType(Value, ActionEnum)
+            End Get
+            Set(value As ActionEnum)
+                Me.Value = value
+            End Set
+        End Property
+    End Class
+
+    Public Class OtherControl
+        Inherits LineAssignmentBase
+        Public Enum ActionEnum
+            ReleaseLoops
+        End Enum
+
+        Public Sub New()
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.Other, 0, -1)
+        End Sub
+
+        Public Sub New(action As ActionEnum)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.Other, action, -1)
         End Sub
 
         Public Property Action As ActionEnum
@@ -205,5 +315,73 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
                 Reference = value
             End Set
         End Property
+    End Class
+End Namespace
+Namespace GaldeLio.MyriadPlayoutCore6.Hardware
+    ''' <summary>Selects the layout LayoutIndex (from 1).</summary>
+    Public Class LayoutControl
+        Inherits LineAssignmentBase
+
+        Public Sub New(layoutIndex As Integer)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.Layout, 0, layoutIndex)
+        End Sub
+
+        Public ReadOnly Property LayoutIndex As Integer
+            Get
+                Return Reference
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>Plays, cues or stops the media item MediaId in the player that holds it (or loads it).</summary>
+    Public Class MediaItemControl
+        Inherits LineAssignmentBase
+        Public Enum ActionEnum
+            CueFromStart
+            FastForward
+            Pause
+            [Play]
+            PlayPause
+            Preview
+            Rewind
+            [Stop]
+            TogglePreview
+        End Enum
+
+        Public Sub New(action As ActionEnum, mediaId As Integer)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.MediaItem, action, mediaId)
+        End Sub
+
+        Public ReadOnly Property Action As ActionEnum
+            Get
+                Return CType(Value, ActionEnum)
+            End Get
+        End Property
+
+        Public ReadOnly Property MediaId As Integer
+            Get
+                Return Reference
+            End Get
+        End Property
+
+        Public ReadOnly Property IsValid As Boolean
+            Get
+                Return MediaId > 0
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>Runs CommandText when the line comes on and ClearedCommandText when it clears.</summary>
+    Public Class CommandProcessorControl
+        Inherits LineAssignmentBase
+
+        Public Sub New()
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.CommandProcessor, 0, -1)
+            HasClearAction = True
+        End Sub
+
+        Public Property CommandText As String = ""
+        Public Property ClearedCommandText As String = ""
+        Public Property UseLegacyCommandFormat As Boolean
     End Class
 End Namespace

@@ -1,5 +1,5 @@
 Namespace GaldeLio.MyriadPlayoutCore6.Hardware
-    ' The statuses a device line shows; HardwareManager.SetHardwareStatusLines sets the lines that show one.
+    ' The statuses a line or device lamp shows; HardwareManager.SetHardwareStatusLines sets the device lines that show one.
 
     Public Class PlayerStatus
         Inherits LineAssignmentBase
@@ -13,7 +13,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         End Enum
 
         Public Sub New(display As DisplayEnum, Optional playerReference As Integer = -1)
-            MyBase.New(display, playerReference)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.Player, display, playerReference)
         End Sub
 
         Public Property Display As DisplayEnum
@@ -36,11 +36,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         End Enum
 
         Public Sub New()
-            MyBase.New(0, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.Recorder, 0, -1)
         End Sub
 
         Public Sub New(display As DisplayEnum)
-            MyBase.New(display, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.Recorder, display, -1)
         End Sub
 
         Public Property Display As DisplayEnum
@@ -55,15 +55,22 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
 
     Public Class SegEditorStatus
         Inherits LineAssignmentBase
+        ' The segue editor's states, as display values the program sets lines with.
+        Public Const Playing As Integer = DisplayEnum.Playing, DoneComplete As Integer = DisplayEnum.DoneComplete,
+                     Reserved As Integer = DisplayEnum.Reserved, Fault As Integer = DisplayEnum.Fault
         Public Enum DisplayEnum
             ButtonReserved
             SegmentTimingText
             Status
             StatusAlert
+            Playing
+            DoneComplete
+            Reserved
+            Fault
         End Enum
 
         Public Sub New(display As DisplayEnum)
-            MyBase.New(display, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.SegmentEditor, display, -1)
         End Sub
 
         Public Property Display As DisplayEnum
@@ -86,7 +93,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         End Enum
 
         Public Sub New(display As DisplayEnum, Optional favouriteReference As Integer = -1)
-            MyBase.New(display, favouriteReference)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.None, display, favouriteReference)
         End Sub
 
         Public Property Display As DisplayEnum
@@ -115,10 +122,17 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             StatusLower
             StatusOverride
             StatusUp
+            QaeModeAuto
+            QaeModeManual
+            QaeModeOff
+            QaeStatusClose
+            QaeStatusOpen
+            QaeStatusPostExtro
+            QaeStatusStop
         End Enum
 
         Public Sub New(display As DisplayEnum, Optional qaeReference As Integer = -1)
-            MyBase.New(display, qaeReference)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.QaeController, display, qaeReference)
         End Sub
 
         Public Property Display As DisplayEnum
@@ -138,7 +152,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         End Enum
 
         Public Sub New(display As DisplayEnum)
-            MyBase.New(display, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.FromMediaEditor, display, -1)
         End Sub
 
         Public Property Display As DisplayEnum
@@ -155,10 +169,54 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         Inherits LineAssignmentBase
         Public Enum DisplayEnum
             IsPlayoutOnAirController
+            Primary
+            Secondary
         End Enum
 
         Public Sub New(display As DisplayEnum)
-            MyBase.New(display, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.OnAirControl, display, -1)
+        End Sub
+
+        Public Property Display As DisplayEnum
+            Get
+                Return CType(Value, DisplayEnum)
+            End Get
+            Set(value As DisplayEnum)
+                Me.Value = value
+            End Set
+        End Property
+    End Class
+
+    Public Class OCPStatus
+        Inherits LineAssignmentBase
+        Public Enum DisplayEnum
+            Connected
+            Disconnected
+        End Enum
+
+        Public Sub New(display As DisplayEnum)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.OCPStatus, display, -1)
+        End Sub
+
+        Public Property Display As DisplayEnum
+            Get
+                Return CType(Value, DisplayEnum)
+            End Get
+            Set(value As DisplayEnum)
+                Me.Value = value
+            End Set
+        End Property
+    End Class
+
+    Public Class MyriadNetworkStatus
+        Inherits LineAssignmentBase
+        Public Enum DisplayEnum
+            Connected
+            Disconnected
+        End Enum
+
+        Public Sub New(display As DisplayEnum)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.MyriadNetworkStatus, display, -1)
         End Sub
 
         Public Property Display As DisplayEnum
