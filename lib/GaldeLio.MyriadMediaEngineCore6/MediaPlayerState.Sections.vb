@@ -23,6 +23,11 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             WaitB
         End Enum
 
+        Partial Public Class PlayerEventArgs
+            ''' <summary>The new value an action sets (a volume, or 1/0 for a preview switched on/off).</summary>
+            Public Property NewValue As Integer
+        End Class
+
         Public Property CurrentSection As CurrentSectionEnum
         ''' <summary>A close has been asked for and the player hasn't reported it yet.</summary>
         Public Property ClosingInProgress As Boolean

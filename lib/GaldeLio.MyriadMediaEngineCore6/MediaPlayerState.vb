@@ -69,8 +69,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Public Property Action As ActionEnum
             Public Property MediaItem As MediaItem
             Public Property ActionSource As ActionSourceEnum
-            ''' <summary>The new value an action sets (a volume, or 1/0 for a preview switched on/off).</summary>
-            Public Property NewValue As Integer
         End Class
     End Class
 End Namespace
