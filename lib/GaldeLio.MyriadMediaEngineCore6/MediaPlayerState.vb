@@ -64,6 +64,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 eNone
                 eUser
                 eAutomation
+                Unknown
             End Enum
 
             Public Property Action As ActionEnum
