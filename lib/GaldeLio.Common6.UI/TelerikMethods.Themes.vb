@@ -7,6 +7,7 @@ Namespace GaldeLio.Common6.UI
             Light
             Dark
             MyriadGreen
+            Windows8Touch
         End Enum
 
         Public Property Theme As ThemeEnum

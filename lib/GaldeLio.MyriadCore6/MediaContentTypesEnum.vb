@@ -10,5 +10,8 @@ Namespace GaldeLio.MyriadCore6
         eCustomSelectRotationCollection
         eCustomSelectTypeCollection
         Audio
+        Command
+        Floor
+        Voicetracking
     End Enum
 End Namespace

@@ -9,6 +9,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Enum LoadProfileAppTypeEnum
             Host
             Playout
+            MultiStation
         End Enum
 
         Public Property NumberPlayers As Integer = 4
@@ -49,6 +50,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             None
             NAudio
             Local
+            MediaList
         End Enum
 
         Public Class NewPlayLogsAvailableEventArgs

@@ -14,6 +14,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Unknown = 0
             IsUnborn = 0
             Zero = 0
+            None = 0
+            Closing = 64
+            [Error] = 128
+            OutOfSyncError = 256
         End Enum
 
         Public Enum VolumeChangeReasonEnum
@@ -61,6 +65,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 ResumeCue = eCued
                 ActionStop = eClosed
                 ActionPause = ePaused
+                Ended = eClosed
+                OnPlayEnded = eClosed
+                OnPositionNotification = 6
             End Enum
 
             Public Enum ActionSourceEnum
@@ -70,6 +77,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 Unknown
                 UserInterface
                 HardwareInput
+                None = eNone
             End Enum
 
             Public Property Action As ActionEnum

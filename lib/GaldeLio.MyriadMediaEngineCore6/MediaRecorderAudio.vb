@@ -15,6 +15,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Public Enum ActionSourceEnum
                 RecorderUI
                 Command
+                HardwareInput
+                User
             End Enum
 
             Public Property Action As ActionEnum

@@ -16,6 +16,9 @@ Namespace GaldeLio.MyriadDatabaseCore6.Notifications
         MediaSyncImportFailed = 1001
         <ComponentModel.Description("Media sync import succeeded")>
         MediaSyncImportSucceeded = 1002
+        LicenseExpiryWarning = 1003
+        StationAutoRestartPublic = 1004
+        StationAutomationPassedReminderPublic = 1005
     End Enum
 
     ''' <summary>What a notification says.</summary>
