@@ -66,7 +66,7 @@ Partial Public Class Application
 
             With sharedMediaEngine
 
-                If remoteMediaEngineAddress > "" AndAlso remoteMediaEngineAddress.IndexOf($":{ModGeneral.ToInvariantString(9180)}", StringComparison.InvariantCultureIgnoreCase) > 0 Then
+                If remoteMediaEngineAddress > "" AndAlso remoteMediaEngineAddress.IndexOf($":{ToInvariantString(9180)}", StringComparison.InvariantCultureIgnoreCase) > 0 Then
                     .RemoteEngineType = MediaEngineRemote.EngineTypeEnum.SignalR
                 Else
                     .RemoteEngineType = MediaEngineRemote.EngineTypeEnum.Grpc
