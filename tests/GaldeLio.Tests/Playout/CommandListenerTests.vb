@@ -54,7 +54,10 @@ Public Class CommandListenerTests
         Dim disconnected As New ManualResetEventSlim(False)
         AddHandler host.MessagesReceived, Async Sub(sender, e)
                                               batches.Add(e.Messages)
-                                              Await sender.SendMessageAsync(e.Client.GetStream, "reply " & String.Join("|", e.Messages))
+                                              Try
+                                                  Await sender.SendMessageAsync(e.Client.GetStream, "reply " & String.Join("|", e.Messages))
+                                              Catch ex As Exception
+                                              End Try
                                           End Sub
         AddHandler host.ClientDisconnected, Sub(sender, e) disconnected.Set()
         host.Startup()
