@@ -25,6 +25,7 @@ Partial Friend Class MainWindow : Inherits Window : Implements INotifyPropertyCh
 
         ' This call is required by the designer.
         InitializeComponent()
+        CreateCommands()
     End Sub
 #End Region
 

@@ -158,8 +158,7 @@ Partial Friend Class MainWindow
     ' alone.
     If station Is Nothing Then Exit Sub
 
-    DispatchService.Invoke(Sub()
-                           End Sub)
+    DispatchService.Invoke(Sub() ActiveStations.Add(CreateMainWindowActiveStation(station)))
 
     ' Quick-access key bindings are only enabled while a user is logged in. Opening a station
     ' while logged out skips them, but the title is still refreshed.
