@@ -115,9 +115,12 @@ Partial Friend Class SetupWizard
           End If
         End Using
 
+        ' The named database, new or found, is the one set up from here on.
+        SelectedDatabase = New DatabaseDescription With {.Description = sDatabaseName, .DBName = sDatabaseName, .DBConnect = SQLConnectionSettings.ConnectionString, .DatabaseType = DatabaseDescription.DatabaseTypeEnum.MyriadDatabase}
+
       End If
 
-      ' Setup stops here unless SelectedDatabase is set, even right after a database was created.
+      ' Setup stops here unless a database was selected or named.
       If Me.SelectedDatabase Is Nothing Then
         pDatabase.Success = ProgressItem.SuccessEnum.Failed
         MessageBox.Show(SetupWizardResources.YouHaveNotSelectedADatabaseText, GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)

@@ -92,13 +92,13 @@ Partial Class SetupWizard
                 If ScheduleWithThirdParty Then
                     ' The two flags are combined, so playout takes metadata from the source files
                     ' and still allows it to be edited.
-                    _MyriadDatabase.DatabaseSettings.Media.DatabasePlayoutMode = MyriadCore6.DatabasePlayoutModeEnum.UseMetadataInSourceFiles Or MyriadCore6.DatabasePlayoutModeEnum.AllowDynamicEditing
+                    _MyriadDatabase.DatabaseSettings.Media.DatabasePlayoutMode = MyriadDatabaseCore6.DatabasePlayoutModeEnum.UseMetadataInSourceFiles Or MyriadDatabaseCore6.DatabasePlayoutModeEnum.AllowDynamicEditing
                     _MyriadDatabase.DatabaseSettings.Media.ExternalLinkedFilesLocation = MyriadCore6.ExternalLinkedFilesLocationEnum.UseDatabaseMap
                     _MyriadDatabase.DatabaseSettings.Media.AlwaysShowExternalReferenceOptions = True
                     _MyriadDatabase.DatabaseSettings.Media.ExternalReferencesMustBeUnique = True
                     _MyriadDatabase.DatabaseSettings.Media.PermanentlyProcessMediaDuringImport = False
                 Else
-                    _MyriadDatabase.DatabaseSettings.Media.DatabasePlayoutMode = MyriadCore6.DatabasePlayoutModeEnum.UseDatabaseForAllMediaData
+                    _MyriadDatabase.DatabaseSettings.Media.DatabasePlayoutMode = MyriadDatabaseCore6.DatabasePlayoutModeEnum.UseDatabaseForAllMediaData
                 End If
             End With
 

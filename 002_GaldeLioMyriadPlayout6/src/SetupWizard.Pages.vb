@@ -32,7 +32,7 @@ Partial Class SetupWizard
     End Function
 
     Private Sub SelectDataLocation()
-        Dim dialog As New Microsoft.Win32.SaveFileDialog With {.Title = SetupWizardResources.YouMustChooseTheFileLocationForYourMyriadDataFilesText,
+        Dim dialog As New Microsoft.Win32.SaveFileDialog With {.Title = My.Resources.SetupWizardResources.YouMustChooseTheFileLocationForYourMyriadDataFilesText,
                                                                .FileName = "Data", .CheckPathExists = False, .OverwritePrompt = False}
         If Not String.IsNullOrWhiteSpace(DataLocation) AndAlso Directory.Exists(DataLocation) Then dialog.InitialDirectory = DataLocation
         If dialog.ShowDialog(Me) = True Then DataLocation = Path.GetDirectoryName(dialog.FileName)

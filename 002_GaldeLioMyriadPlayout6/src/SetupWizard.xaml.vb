@@ -621,57 +621,6 @@ Partial Class SetupWizard
 
 #Region "Form Designer"
 #Region "Visual Basic"
-       Friend WithEvents ThisSetupWizardWindow As SetupWizard
-       Friend WithEvents SidePanel As Border
-       Friend WithEvents HeaderPanel As Border
-       Friend WithEvents ButtonsPanel As Border
-       Friend WithEvents HelpButton As Button
-       Friend WithEvents CancelButton As Button
-       Friend WithEvents FinishButton As Button
-       Friend WithEvents NextButton As Button
-       Friend WithEvents BackButton As Button
-       Friend WithEvents SetupTypePageBorder As Border
-       Friend WithEvents ImportSettingsRadioButton As RadioButton
-       Friend WithEvents QuickSetupRadioButton As RadioButton
-       Friend WithEvents NormalSetupRadioButton As RadioButton
-       Friend WithEvents MetricsPolicyHyperlink As Documents.Hyperlink
-       Friend WithEvents EntryPageBorder As Border
-       Friend WithEvents ImportSettingsPageBorder As Border
-       Friend WithEvents QuickSetupPageBorder As Border
-       Friend WithEvents QuickSetupManualLocationCheckbox As CheckBox
-       Friend WithEvents NormalSetupPageBorder As Border
-       Friend WithEvents NewsStationInfoPageBorder As Border
-       Friend WithEvents StationNameTextField As RadWatermarkTextBox
-       Friend WithEvents ChooseDatabasePageBorder As Border
-       Friend WithEvents SetupInProgressPageBorder As Border
-       Friend WithEvents LicensePageBorder As Border
-       Friend WithEvents InstallLicenseButton As Button
-       Friend WithEvents UseEvalLicenseButton As Button
-       Friend WithEvents StationEnablerPageBorder As Border
-       Friend WithEvents ManageStationEnablerButton As Button
-       Friend WithEvents ScheduleProPageBorder As Border
-       Friend WithEvents ScheduleWithPlayoutButton As RadRadioButton
-       Friend WithEvents ScheduleWithThirdPartyButton As RadRadioButton
-       Friend WithEvents ScheduleProStationExportsPageBorder As Border
-       Friend WithEvents FilePathPicker As RadFilePathPicker
-       Friend WithEvents OptionsPageBorder As Border
-       Friend WithEvents CategorisationPageBorder As Border
-       Friend WithEvents CategoriseByRotationButton As RadRadioButton
-       Friend WithEvents CategoriseByGenreButton As RadRadioButton
-       Friend WithEvents ImportCategoriesFromMusic1Button As RadRadioButton
-       Friend WithEvents ImportCategoriesFromNaturalMusicButton As RadRadioButton
-       Friend WithEvents FinalOptionsPageBorder As Border
-       Friend WithEvents LastPagePlayoutBorder As Border
-       Friend WithEvents MediaWallHyperlink As Documents.Hyperlink
-       Friend WithEvents MediaLibraryHyperlink As Documents.Hyperlink
-       Friend WithEvents SmartInfoHyperlink As Documents.Hyperlink
-       Friend WithEvents ScheduleHyperlink As Documents.Hyperlink
-       Friend WithEvents AIVoiceLinksHyperlink As Documents.Hyperlink
-       Friend WithEvents LastPageScheduleBorder As Border
-       Friend WithEvents ScheduleMediaWallHyperlink As Documents.Hyperlink
-       Friend WithEvents ScheduleMediaLibraryHyperlink As Documents.Hyperlink
-       Friend WithEvents ScheduleSmartInfoHyperlink As Documents.Hyperlink
-       Friend WithEvents ScheduleAnalysisHyperlink As Documents.Hyperlink
 
 #End Region
 #End Region

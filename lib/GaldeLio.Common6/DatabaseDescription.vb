@@ -10,6 +10,7 @@ Namespace GaldeLio.Common6
             Station4Database = 2
             Myriad6 = MyriadDatabase
             All = -1
+            Myriad = MyriadDatabase
         End Enum
 
         Public Property Description As String

@@ -36,6 +36,8 @@ Namespace GaldeLio.Common6
         NoWrite
         Hardware
         MethodEnterExit
+        Setup
+        Problem
     End Enum
 
     ''' <summary>

@@ -14,6 +14,11 @@ Namespace GaldeLio.Common6
             Failed
             [True] = Success
             None = Neutral
+            Passed = Success
+            Succeeded = Success
+            ActionSuccessful = Success
+            ActionFailed = Failed
+            [Error] = Failed
         End Enum
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged

@@ -3,5 +3,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Public Enum DatabasePlayoutModeEnum
         Myriad6 = 0
         ThirdParty = 1
+        UseDatabaseForAllMediaData = Myriad6
+        UseMetadataInSourceFiles = ThirdParty
+        AllowDynamicEditing = 2
     End Enum
 End Namespace

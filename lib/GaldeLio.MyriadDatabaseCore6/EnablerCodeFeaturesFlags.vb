@@ -4,5 +4,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Public Enum EnablerCodeFeaturesFlags
         None = 0
         RecordCodes = 1
+        SchedulePlus = 2
+        DatabaseModeMyriad = 4
+        DatabaseModeThirdParty = 8
     End Enum
 End Namespace

@@ -140,6 +140,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             LastDatabase = ReadSettingFromXml(xDoc, "./lastDatabase", "")
             LastStationId = ReadSettingFromXml(xDoc, "./lastStationId", 0)
             MultiStationEnabled = ReadSettingFromXml(xDoc, "./multiStationEnabled", False)
+            OnAirControl.ControlMode = CType(ReadSettingFromXml(xDoc, "./onAirControlMode", 0), MyriadPlayoutCore6.OnAirControl.ControlModeEnum)
             Return True
         End Function
 
@@ -161,7 +162,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                                      .OnlyLoggedInUsersCanQuit.ToXElement("onlyLoggedInUsersCanQuit"), .CloseStationOnLogout.ToXElement("closeStationOnLogout"),
                                      .AllowCustomisation.ToXElement("allowCustomisation"))
             End With
-            For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled")}
+            For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled"), CInt(OnAirControl.ControlMode).ToXElement("onAirControlMode")}
                 GetOrCreateElement(xml, element.Name).Value = element.Value
             Next
             Return True

@@ -11,6 +11,16 @@ Namespace GaldeLio.MyriadDatabaseCore6.StationExports
         CanOnlyExportOneFile = 1
     End Enum
 
+    ''' <summary>One scheduled-log export of a station (table StationExports).</summary>
+    Public Interface IStationExportSettings
+        ReadOnly Property ExportType As StationExportTypeEnum
+        ReadOnly Property SupportedFeatures As StationExportSupportedFeaturesFlags
+        Property Description As String
+        ReadOnly Property LogFilesLocation As LogFilesLocation
+    End Interface
+End Namespace
+
+Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>Where an export writes its log files.</summary>
     Public Class LogFilesLocation
         Public Enum LocationTypeEnum
@@ -20,12 +30,4 @@ Namespace GaldeLio.MyriadDatabaseCore6.StationExports
         Public Property LocationType As LocationTypeEnum
         Public Property FirstFilePath As String = ""
     End Class
-
-    ''' <summary>One scheduled-log export of a station (table StationExports).</summary>
-    Public Interface IStationExportSettings
-        ReadOnly Property ExportType As StationExportTypeEnum
-        ReadOnly Property SupportedFeatures As StationExportSupportedFeaturesFlags
-        Property Description As String
-        ReadOnly Property LogFilesLocation As LogFilesLocation
-    End Interface
 End Namespace

@@ -1,0 +1,16 @@
+Namespace GaldeLio.Common6
+    Partial Public Module ModGeneral
+        ''' <summary>The value of a "/Name=value" command-line argument (the name compared ignoring case); "" when absent.</summary>
+        Public Function GetArgStringSection(args As String(), name As String) As String
+            Dim prefix = name & "="
+            Dim arg = args?.FirstOrDefault(Function(a) a.StartsWith(prefix, StringComparison.InvariantCultureIgnoreCase))
+            Return If(arg Is Nothing, "", arg.Substring(prefix.Length).Trim(""""c))
+        End Function
+
+        ''' <summary>The name with each character a file name can't hold replaced.</summary>
+        Public Function SanitiseFilename(name As String, replacement As String) As String
+            Dim invalid = IO.Path.GetInvalidFileNameChars()
+            Return String.Concat(If(name, "").Select(Function(c) If(invalid.Contains(c), replacement, c.ToString())))
+        End Function
+    End Module
+End Namespace
