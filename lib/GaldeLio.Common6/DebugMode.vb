@@ -38,6 +38,9 @@ Namespace GaldeLio.Common6
         MethodEnterExit
         Setup
         Problem
+        Mixers
+        dbgNone
+        dbgHardware
     End Enum
 
     ''' <summary>

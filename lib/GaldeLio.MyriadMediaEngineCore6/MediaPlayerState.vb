@@ -56,12 +56,15 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 StoppedWithoutClosing = ePaused
                 PausedAtEnd = ePaused
                 ResumeCue = eCued
+                ActionStop = eClosed
+                ActionPause = ePaused
             End Enum
 
             Public Enum ActionSourceEnum
                 eNone
                 eUser
                 eAutomation
+                Unknown
             End Enum
 
             Public Property Action As ActionEnum
