@@ -39,6 +39,8 @@ Namespace GaldeLio.Common6
         Startup
         Unusual
         Automatic
+        Setup
+        Problem
         Mixers
         dbgNone
         dbgHardware
