@@ -152,7 +152,7 @@ Public Class AEQMixer
 
 	Private Sub _Favourites_CurrentSetChanged(sender As FavouritesModel, e As FavouritesModel.CurrentSetChangedEventArgs) Handles _Favourites.CurrentSetChanged
 
-		Dim currentSet As FavouritesModel.FavouriteSet = e.FavouriteSet
+		Dim currentSet As FavouritesSet = e.FavouriteSet
 
 	End Sub
 

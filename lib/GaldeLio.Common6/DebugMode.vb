@@ -39,6 +39,7 @@ Namespace GaldeLio.Common6
         Mixers
         dbgNone
         dbgHardware
+        JustInternalRoutines
     End Enum
 
     ''' <summary>

@@ -58,6 +58,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 ResumeCue = eCued
                 ActionStop = eClosed
                 ActionPause = ePaused
+                Stopping = ePaused
+                Pausing = ePaused
+                StopInterrupted = ePaused
+                Closing = eClosed
+                Started = ePlaying
+                AboutToPlay = ePlaying
+                AboutToPlayFromFade = ePlaying
+                LoadedForPlayback = eCued
             End Enum
 
             Public Enum ActionSourceEnum

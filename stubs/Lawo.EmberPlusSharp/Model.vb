@@ -240,6 +240,7 @@ Namespace Lawo.EmberPlusSharp.Model
                 If element Is Nothing Then Return
             End If
             If contents IsNot Nothing Then TryCast(element, IProviderValue)?.SetFromProvider(contents.Item(2), contents.Item(3), contents.Item(4))
+            If contents?.Item(5) IsNot Nothing AndAlso TypeOf element Is IProviderAccess Then DirectCast(element, IProviderAccess).Access = CType(contents.Item(5).AsLong, ParameterAccess)
             Dim children = t.Item(2)
             If children IsNot Nothing Then
                 _Pending.Remove(key)

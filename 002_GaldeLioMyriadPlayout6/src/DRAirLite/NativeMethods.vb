@@ -75,6 +75,7 @@ Namespace DRAirLite
 
 
             [EVENT]
+            RESPONSE = REPLY
 
         End Enum
 
@@ -335,6 +336,7 @@ Namespace DRAirLite
 
 
             LED_GREEN
+            LED_GREEN_BLINK = LED_GREEN
 
         End Enum
         ' Ctrl ID
