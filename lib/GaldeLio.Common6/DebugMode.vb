@@ -39,9 +39,12 @@ Namespace GaldeLio.Common6
         Startup
         Unusual
         Automatic
+        Setup
+        Problem
         Mixers
         dbgNone
         dbgHardware
+        JustInternalRoutines
     End Enum
 
     ''' <summary>

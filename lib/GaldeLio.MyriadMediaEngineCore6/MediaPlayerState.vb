@@ -68,6 +68,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 Ended = eClosed
                 OnPlayEnded = eClosed
                 OnPositionNotification = 6
+                Stopping = ePaused
+                Pausing = ePaused
+                StopInterrupted = ePaused
+                Closing = eClosed
+                Started = ePlaying
+                AboutToPlay = ePlaying
+                AboutToPlayFromFade = ePlaying
+                LoadedForPlayback = eCued
             End Enum
 
             Public Enum ActionSourceEnum

@@ -149,6 +149,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 .Settings.IncludeBeta = ReadSettingFromXml(xDoc, "./updates/includeBeta", False)
                 .Settings.AppCastBaseUrl = ReadSettingFromXml(xDoc, "./updates/appCastBaseUrl", "")
             End With
+            OnAirControl.ControlMode = CType(ReadSettingFromXml(xDoc, "./onAirControlMode", 0), MyriadPlayoutCore6.OnAirControl.ControlModeEnum)
             Return True
         End Function
 
@@ -177,7 +178,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                                    .IncludeBeta.ToXElement("includeBeta"), .AppCastBaseUrl.ToXElement("appCastBaseUrl"))
                 Updates.IsSettingsConfigured = True
             End With
-            For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled")}
+            For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled"), CInt(OnAirControl.ControlMode).ToXElement("onAirControlMode")}
                 GetOrCreateElement(xml, element.Name).Value = element.Value
             Next
             Return True

@@ -239,7 +239,7 @@ Namespace Commands
                             End If
 
                             ' verify station is open
-                            Dim activeStation As MyriadMediaEngineCore6.ActiveStationInfo = Nothing
+                            Dim activeStation As ActiveStationInfo = Nothing
                             If Not MyApp.ActiveStations.TryGetValue(stationId, activeStation) Then
                                 Debug.ExitMethod("station is not open")
                                 Return New MyriadPlayoutCore6.Commands.PerformResult(MyriadPlayoutCore6.Commands.PerformResult.ResultEnum.Information,
@@ -264,7 +264,7 @@ Namespace Commands
 
                                 ' If several encoders share a ConnectionNumber, only the first is
                                 ' used.
-                                Dim connection As MyriadMediaEngineCore6.BREncoder1ServiceConnection = .Encoders.Where(Function(connection1)
+                                Dim connection As BREncoder1ServiceConnection = .Encoders.Where(Function(connection1)
                                                                                                                            Return connection1.Settings.ConnectionNumber = encoderNumber
                                                                                                                        End Function).FirstOrDefault
                                 If connection Is Nothing Then
@@ -309,7 +309,7 @@ Namespace Commands
                         Case MyriadPlayoutCore6.Commands.ProcessorBase.StationCommandTypeEnum.StartEncoderGroup, MyriadPlayoutCore6.Commands.ProcessorBase.StationCommandTypeEnum.StopEncoderGroup
                             ' start any/all local Internet Encoder Groups
                             ' verify station is open
-                            Dim activeStation As MyriadMediaEngineCore6.ActiveStationInfo = Nothing
+                            Dim activeStation As ActiveStationInfo = Nothing
                             If Not MyApp.ActiveStations.TryGetValue(stationId, activeStation) Then
                                 Debug.ExitMethod("station is not open")
                                 Return New MyriadPlayoutCore6.Commands.PerformResult(MyriadPlayoutCore6.Commands.PerformResult.ResultEnum.Information,
@@ -326,7 +326,7 @@ Namespace Commands
 
                                 ' start encoding
                                 Dim retResult As New MyriadPlayoutCore6.Commands.PerformResult(MyriadPlayoutCore6.Commands.PerformResult.ResultEnum.Done)
-                                For Each connection As MyriadMediaEngineCore6.BREncoder1ServiceConnection In .Encoders
+                                For Each connection As BREncoder1ServiceConnection In .Encoders
                                     ' Encoders without a connected proxy or without
                                     ' AllowEncoderControl are skipped silently. If none qualify,
                                     ' the group command still returns Done with an empty message.

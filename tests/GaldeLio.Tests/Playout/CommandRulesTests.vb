@@ -44,6 +44,7 @@ Public Class CommandRulesTests
 
     <Fact>
     Public Sub HandlersNamesForOneOutcomeDecideAlike()
+        Assert.True(New PerformResult().IsSuccess)
         Assert.True(New PerformResult(PerformResult.ResultEnum.Successful).IsSuccess)
         Assert.True(New PerformResult(PerformResult.ResultEnum.MapToReceiver).IsSuccess)
         Assert.Equal(PerformResult.ResultEnum.fail, PerformResult.ResultEnum.NotOK)
