@@ -13,6 +13,7 @@ Namespace GaldeLio.Directory6
             None = 0
             ApplicationStarted = 1
             PlayoutSystem_Configured = 2
+            ApplicationClosed = 3
         End Enum
     End Class
 End Namespace
