@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.Http
 Imports System.Net.Sockets
+Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadDatabaseCore6.Connections
 Imports GaldeLio.MyriadPlayout6.Connections
 
@@ -17,8 +18,8 @@ Public Class RestApiTests
         AuthorizeByApiKeyAttribute.ReadAuthorizationApiKeys.Add("w")
         AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Add("w")
         Try
-            Using host = Microsoft.Owin.Hosting.WebApp.Start(Of StartupWebApp)($"http://127.0.0.1:{port}/MyriadPlayout/")
-                Using client As New HttpClient With {.BaseAddress = New Uri($"http://127.0.0.1:{port}/MyriadPlayout/")}
+            Using host = Microsoft.Owin.Hosting.WebApp.Start(Of StartupWebApp)($"http://127.0.0.1:{port}/{SharedFn.GetPlayoutServiceBasePath("")}/")
+                Using client As New HttpClient With {.BaseAddress = New Uri($"http://127.0.0.1:{port}/{SharedFn.GetPlayoutServiceBasePath("")}/")}
                     Assert.Equal(HttpStatusCode.Unauthorized, (Await client.GetAsync("api/System/GetComputerName")).StatusCode)
                     client.DefaultRequestHeaders.Add("ApiKey", "w")
                     Dim response = Await client.GetAsync("api/System/GetComputerName")
