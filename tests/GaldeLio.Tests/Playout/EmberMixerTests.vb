@@ -8,37 +8,37 @@ Imports PlayerStatus = GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.StatusEn
 
 ''' <summary>The DHD console over Ember+ (S101 on TCP), against a provider on this machine.</summary>
 Public Class EmberMixerTests
-    Private Shared Function Ber(tag As Integer, ParamArray content()() As Byte) As Byte()
+    Friend Shared Function Ber(tag As Integer, ParamArray content()() As Byte) As Byte()
         Dim body = content.SelectMany(Function(c) c).ToArray
         Dim length = If(body.Length < 128, {CByte(body.Length)}, {CByte(&H82), CByte(body.Length >> 8), CByte(body.Length And &HFF)})
         Return {CByte(tag)}.Concat(length).Concat(body).ToArray
     End Function
 
-    Private Shared Function Int(value As Long) As Byte()
+    Friend Shared Function Int(value As Long) As Byte()
         Dim bytes = BitConverter.GetBytes(value).Reverse.SkipWhile(Function(b) b = If(value < 0, &HFF, 0)).ToList
         If bytes.Count = 0 OrElse ((bytes(0) And &H80) <> 0) <> (value < 0) Then bytes.Insert(0, If(value < 0, CByte(&HFF), CByte(0)))
         Return Ber(2, bytes.ToArray)
     End Function
 
-    Private Shared Function Ctx(number As Integer, ParamArray content()() As Byte) As Byte()
+    Friend Shared Function Ctx(number As Integer, ParamArray content()() As Byte) As Byte()
         Return Ber(&HA0 Or number, content)
     End Function
 
-    Private Shared Function Node(number As Integer, identifier As String, ParamArray children()() As Byte) As Byte()
+    Friend Shared Function Node(number As Integer, identifier As String, ParamArray children()() As Byte) As Byte()
         Return Ber(&H63, Ctx(0, Int(number)), Ctx(1, Ber(&H31, Ctx(0, Ber(12, Encoding.UTF8.GetBytes(identifier))))),
                    Ctx(2, Ber(&H64, children.Select(Function(c) Ctx(0, c)).ToArray)))
     End Function
 
-    Private Shared Function Parameter(number As Integer, identifier As String, value As Byte()) As Byte()
+    Friend Shared Function Parameter(number As Integer, identifier As String, value As Byte()) As Byte()
         Return Ber(&H61, Ctx(0, Int(number)), Ctx(1, Ber(&H31, Ctx(0, Ber(12, Encoding.UTF8.GetBytes(identifier))), Ctx(2, value))))
     End Function
 
-    Private Shared Function Bool(value As Boolean) As Byte()
+    Friend Shared Function Bool(value As Boolean) As Byte()
         Return Ber(1, {If(value, CByte(&HFF), CByte(0))})
     End Function
 
     ''' <summary>A Glow message in one S101 frame (escaped, with its CRC-CCITT).</summary>
-    Private Shared Function Frame(ParamArray elements()() As Byte) As Byte()
+    Friend Shared Function Frame(ParamArray elements()() As Byte) As Byte()
         Dim message = New Byte() {0, &HE, 0, 1, &HC0, 1, 2, &H28, 2}.Concat(Ber(&H60, Ber(&H6B, elements.Select(Function(e) Ctx(0, e)).ToArray))).ToList
         Dim crc = &HFFFF
         For Each b In message
