@@ -102,4 +102,12 @@ Public Class FavouritesTests
         End Using
         listener.Stop()
     End Function
+    <Fact>
+    Public Async Function DrAirLiteWithoutItsNativeLibraryFailsToConnectAndStaysDisconnected() As Task
+        Dim engine As New MediaEngine With {.Settings = New MediaEngineSettings}
+        Dim mixer As New DRAirLite.DRAirLiteMixer(engine, New HardwareManager, New FavouritesModel(Nothing, Nothing)) With {.ConnectionSettings = "{""MixerType"":1}"}
+        Dim result = Await mixer.StartConnectionAsync(False)
+        Assert.False(result.Result)
+        Assert.False(mixer.IsConnected)
+    End Function
 End Class
