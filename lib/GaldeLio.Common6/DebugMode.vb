@@ -36,6 +36,11 @@ Namespace GaldeLio.Common6
         NoWrite
         Hardware
         MethodEnterExit
+        Startup
+        Unusual
+        Automatic
+        Setup
+        Problem
         Mixers
         dbgNone
         dbgHardware
