@@ -9,7 +9,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
     ''' folder), the current set, and firing or cueing a favourite on an available player of the
     ''' media engine. The consoles follow CurrentSetChanged and CurrentSetFavouriteChanged.
     ''' </summary>
-    Public Class FavouritesModel
+    Partial Public Class FavouritesModel
         Public Class CurrentSetChangedEventArgs
             Inherits EventArgs
             Public Property FavouriteSet As FavouritesSet
@@ -28,7 +28,6 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public Property SharedSettings As SharedSettings
         Public Property AppCallback As IAppCallback
         Public Property MediaEngine As MediaEngine
-        Public Property HardwareManager As Hardware.HardwareManager
         Public Property StationId As Integer
         Public Property CurrentUser As MyriadUser
         Public Property PersonalSets As New FavouritesSetList
