@@ -8,6 +8,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public Property Title As String = ""
         Public Property Filename As String = ""
         Public Property ItemReference As Integer
+        ''' <summary>A network set's items (it has no file).</summary>
+        Public Property StaticItems As New List(Of FavouriteItemViewModel)
     End Class
 
     Public Class FavouritesPreferences
