@@ -286,12 +286,12 @@ Partial Friend Class PlayoutSettingsWindow
         End Set
     End Property
 
-    Private _AeqMixerSettings As New AeqConnectionSettings()
-    Public Property AeqMixerSettings As AeqConnectionSettings
+    Private _AeqMixerSettings As New AEQMixer.AeqConnectionSettings()
+    Public Property AeqMixerSettings As AEQMixer.AeqConnectionSettings
         Get
             Return _AeqMixerSettings
         End Get
-        Set(value As AeqConnectionSettings)
+        Set(value As AEQMixer.AeqConnectionSettings)
             If _AeqMixerSettings Is Nothing OrElse Not _AeqMixerSettings.Equals(value) Then
                 _AeqMixerSettings = value
                 NotifyPropertyChanged("AeqMixerSettings")
@@ -460,14 +460,14 @@ Partial Friend Class PlayoutSettingsWindow
                 If connection Is Nothing Then connection = New DRAirLiteMixer.DRConnectionSettings
                 DRMixerConnectionSettings = connection
             Case PlayoutSettings.MixerTypeEnum.AEQ
-                Dim connection As AeqConnectionSettings = Nothing
+                Dim connection As AEQMixer.AeqConnectionSettings = Nothing
                 Try
                     ' AEQ is read from Mixer.Settings, not Mixer.Connection, matching where OK
                     ' writes it.
-                    connection = JsonConvert.DeserializeObject(Of AeqConnectionSettings)(_PlayoutSettings.Mixer.Settings)
+                    connection = JsonConvert.DeserializeObject(Of AEQMixer.AeqConnectionSettings)(_PlayoutSettings.Mixer.Settings)
                 Catch ex As Exception
                 End Try
-                If connection Is Nothing Then connection = New AeqConnectionSettings
+                If connection Is Nothing Then connection = New AEQMixer.AeqConnectionSettings
                 AeqMixerSettings = connection
             Case PlayoutSettings.MixerTypeEnum.Calrec
                 Dim connection As Mixers.Calrec.CalrecConnectionSettings = Nothing

@@ -9,6 +9,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Enum LoadProfileAppTypeEnum
             Host
             Playout
+            History
+            MediaPlayer
         End Enum
 
         Public Property NumberPlayers As Integer = 4
@@ -49,6 +51,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             None
             NAudio
             Local
+            MediaEngine = Remote
         End Enum
 
         Public Class NewPlayLogsAvailableEventArgs

@@ -140,7 +140,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             LastDatabase = ReadSettingFromXml(xDoc, "./lastDatabase", "")
             LastStationId = ReadSettingFromXml(xDoc, "./lastStationId", 0)
             MultiStationEnabled = ReadSettingFromXml(xDoc, "./multiStationEnabled", False)
-            OnAirControl.ControlMode = CType(ReadSettingFromXml(xDoc, "./onAirControlMode", 0), MyriadPlayoutCore6.OnAirControl.ControlModeEnum)
+            OnAirControl.ControlMode = CType(ReadSettingFromXml(xDoc, "./onAirControlMode", 0), MyriadDatabaseCore6.OnAirControl.ControlModeEnum)
             Return True
         End Function
 

@@ -37,6 +37,9 @@ Public Class PlayoutSettingsTests
                 saved.Startup.InitialStationId = 5
                 saved.LastDatabase = "Myriad6"
                 saved.Directory.RememberLastLoginName = False
+                ' What the setup wizard writes: on-air control mode and automatic login.
+                saved.OnAirControl.ControlMode = OnAirControl.ControlModeEnum.ScheduleTypeIndependant
+                saved.Directory.AttemptAutoLoginOnStartup = True
                 saved.MediaEngineConnection.MediaEngineType = GaldeLio.MyriadMediaEngineCore6.MediaEngine.PlayerTypeEnum.Remote
                 saved.MediaEngineConnection.RemoteEngineHostAddress = "enginehost:9181"
                 Assert.True(saved.SaveProfile())
@@ -61,6 +64,8 @@ Public Class PlayoutSettingsTests
                 Assert.Equal(5, loaded.Startup.InitialStationId)
                 Assert.Equal("Myriad6", loaded.LastDatabase)
                 Assert.False(loaded.Directory.RememberLastLoginName)
+                Assert.Equal(OnAirControl.ControlModeEnum.ScheduleTypeIndependant, loaded.OnAirControl.ControlMode)
+                Assert.True(loaded.Directory.AttemptAutoLoginOnStartup)
                 Assert.Equal(GaldeLio.MyriadMediaEngineCore6.MediaEngine.PlayerTypeEnum.Remote, loaded.MediaEngineConnection.MediaEngineType)
                 Assert.Equal("enginehost:9181", loaded.MediaEngineConnection.RemoteEngineHostAddress)
 
