@@ -11,6 +11,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             ePaused = 32
             eAny = eReady Or eOpening Or eCueing Or eCued Or ePlaying Or ePaused
             Playing = ePlaying
+            Unknown = 0
+            IsUnborn = 0
+            Zero = 0
         End Enum
 
         Public Enum VolumeChangeReasonEnum
@@ -58,6 +61,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 ResumeCue = eCued
                 ActionStop = eClosed
                 ActionPause = ePaused
+                Stopping = ePaused
+                Pausing = ePaused
+                StopInterrupted = ePaused
+                Closing = eClosed
+                Started = ePlaying
+                AboutToPlay = ePlaying
+                AboutToPlayFromFade = ePlaying
+                LoadedForPlayback = eCued
             End Enum
 
             Public Enum ActionSourceEnum
@@ -65,13 +76,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 eUser
                 eAutomation
                 Unknown
+                UserInterface
+                HardwareInput
             End Enum
 
             Public Property Action As ActionEnum
             Public Property MediaItem As MediaItem
             Public Property ActionSource As ActionSourceEnum
-            ''' <summary>The new value an action sets (a volume, or 1/0 for a preview switched on/off).</summary>
-            Public Property NewValue As Integer
         End Class
     End Class
 End Namespace

@@ -7,11 +7,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
 
         ''' <summary>
         ''' The kinds of outcome. The handlers name them in several ways; each alias below stands for
-        ''' the same value, so a run stops or goes on alike whatever name a handler used.
+        ''' the same value, so a run stops or goes on alike whatever name a handler used. A new
+        ''' PerformResult() is ok, as the handlers return it on success.
         ''' </summary>
         Public Enum ResultEnum
-            None = 0
-            ok = 1
+            ok = 0
             Success = ok
             Successful = ok
             Done = ok
@@ -23,6 +23,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             Accepted = ok
             MapToReceiver = ok
             fail = 2
+            None = fail
             Failed = fail
             Failure = fail
             CommandFailed = fail
