@@ -150,6 +150,15 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 .Settings.AppCastBaseUrl = ReadSettingFromXml(xDoc, "./updates/appCastBaseUrl", "")
             End With
             OnAirControl.ControlMode = CType(ReadSettingFromXml(xDoc, "./onAirControlMode", 0), MyriadDatabaseCore6.OnAirControl.ControlModeEnum)
+            With Connections
+                .ServiceHostHttpPort = ReadSettingFromXml(xDoc, "./connections/serviceHostHttpPort", 9180)
+                .OpenApiReadKey = ReadSettingFromXml(xDoc, "./connections/openApiReadKey", "")
+                .OpenApiWriteKey = ReadSettingFromXml(xDoc, "./connections/openApiWriteKey", "")
+            End With
+            MultiStation.Stations.Clear()
+            For Each station In If(xDoc.Root?.Element("multiStation")?.Elements("station"), Enumerable.Empty(Of XElement)())
+                MultiStation.Stations.Add(New Global.GaldeLio.MyriadPlayoutCore6.MultiStation.MultiStationSettings With {.StationId = CInt(station.Attribute("id")), .MediaEngineMode = CType(CInt(station.Attribute("mediaEngineMode")), Global.GaldeLio.MyriadPlayoutCore6.MultiStation.MediaEngineModeEnum)})
+            Next
             Return True
         End Function
 
@@ -181,6 +190,13 @@ Namespace GaldeLio.MyriadPlayoutCore6
             For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled"), CInt(OnAirControl.ControlMode).ToXElement("onAirControlMode")}
                 GetOrCreateElement(xml, element.Name).Value = element.Value
             Next
+            Dim connectionsElement = GetOrCreateElement(xml, "connections")
+            For Each element In {Connections.ServiceHostHttpPort.ToXElement("serviceHostHttpPort"), Connections.OpenApiReadKey.ToXElement("openApiReadKey"), Connections.OpenApiWriteKey.ToXElement("openApiWriteKey")}
+                GetOrCreateElement(connectionsElement, element.Name).Value = element.Value
+            Next
+            Dim multiStationElement = GetOrCreateElement(xml, "multiStation")
+            multiStationElement.RemoveAll()
+            multiStationElement.Add(MultiStation.Stations.Select(Function(station) New XElement("station", New XAttribute("id", station.StationId), New XAttribute("mediaEngineMode", CInt(station.MediaEngineMode)))))
             Return True
         End Function
 

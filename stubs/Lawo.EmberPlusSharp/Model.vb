@@ -14,6 +14,8 @@ Namespace Lawo.EmberPlusSharp.Model
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
         Public Property Identifier As String
+        ''' <summary>The provider's description of the element, when it gives one.</summary>
+        Public Property Description As String
         Friend Property Path As Integer() = {}
         Friend Property Owner As ConsumerBase
 
@@ -239,6 +241,7 @@ Namespace Lawo.EmberPlusSharp.Model
                 element = CreateElement(path, If(contents?.Item(0) Is Nothing, Nothing, Encoding.UTF8.GetString(contents.Item(0).Value)))
                 If element Is Nothing Then Return
             End If
+            If contents?.Item(1) IsNot Nothing Then element.Description = Encoding.UTF8.GetString(contents.Item(1).Value)
             If contents IsNot Nothing Then TryCast(element, IProviderValue)?.SetFromProvider(contents.Item(2), contents.Item(3), contents.Item(4))
             If contents?.Item(5) IsNot Nothing AndAlso TypeOf element Is IProviderAccess Then DirectCast(element, IProviderAccess).Access = CType(contents.Item(5).AsLong, ParameterAccess)
             Dim children = t.Item(2)

@@ -40,6 +40,10 @@ Public Class PlayoutSettingsTests
                 ' What the setup wizard writes: on-air control mode and automatic login.
                 saved.OnAirControl.ControlMode = OnAirControl.ControlModeEnum.ScheduleTypeIndependant
                 saved.Directory.AttemptAutoLoginOnStartup = True
+                ' What the playout settings window writes: the stations opened in multi-station mode and the web service.
+                saved.MultiStation.Stations.Add(New GaldeLio.MyriadPlayoutCore6.MultiStation.MultiStationSettings With {.StationId = 2, .MediaEngineMode = GaldeLio.MyriadPlayoutCore6.MultiStation.MediaEngineModeEnum.PerStation})
+                saved.Connections.ServiceHostHttpPort = 9190
+                saved.Connections.OpenApiReadKey = "read-key"
                 saved.MediaEngineConnection.MediaEngineType = GaldeLio.MyriadMediaEngineCore6.MediaEngine.PlayerTypeEnum.Remote
                 saved.MediaEngineConnection.RemoteEngineHostAddress = "enginehost:9181"
                 Assert.True(saved.SaveProfile())
@@ -66,6 +70,11 @@ Public Class PlayoutSettingsTests
                 Assert.False(loaded.Directory.RememberLastLoginName)
                 Assert.Equal(OnAirControl.ControlModeEnum.ScheduleTypeIndependant, loaded.OnAirControl.ControlMode)
                 Assert.True(loaded.Directory.AttemptAutoLoginOnStartup)
+                Dim station = Assert.Single(loaded.MultiStation.Stations)
+                Assert.Equal(2, station.StationId)
+                Assert.Equal(GaldeLio.MyriadPlayoutCore6.MultiStation.MediaEngineModeEnum.PerStation, station.MediaEngineMode)
+                Assert.Equal(9190, loaded.Connections.ServiceHostHttpPort)
+                Assert.Equal("read-key", loaded.Connections.OpenApiReadKey)
                 Assert.Equal(GaldeLio.MyriadMediaEngineCore6.MediaEngine.PlayerTypeEnum.Remote, loaded.MediaEngineConnection.MediaEngineType)
                 Assert.Equal("enginehost:9181", loaded.MediaEngineConnection.RemoteEngineHostAddress)
 
