@@ -56,19 +56,20 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 StoppedWithoutClosing = ePaused
                 PausedAtEnd = ePaused
                 ResumeCue = eCued
+                ActionStop = eClosed
+                ActionPause = ePaused
             End Enum
 
             Public Enum ActionSourceEnum
                 eNone
                 eUser
                 eAutomation
+                Unknown
             End Enum
 
             Public Property Action As ActionEnum
             Public Property MediaItem As MediaItem
             Public Property ActionSource As ActionSourceEnum
-            ''' <summary>The new value an action sets (a volume, or 1/0 for a preview switched on/off).</summary>
-            Public Property NewValue As Integer
         End Class
     End Class
 End Namespace

@@ -6,11 +6,21 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
     ''' </summary>
     Public MustInherit Class LineAssignmentBase
         Protected Sub New(value As Integer, reference As Integer)
+            Me.New(HardwareManagerBase.LineAssignmentTypeEnum.None, value, reference)
+        End Sub
+
+        Protected Sub New(assignmentType As HardwareManagerBase.LineAssignmentTypeEnum, value As Integer, reference As Integer)
+            Me.AssignmentType = assignmentType
             Me.Value = value
             Me.Reference = reference
         End Sub
 
+        ''' <summary>Which part of the program runs the action (the program selects on it).</summary>
+        Public ReadOnly Property AssignmentType As HardwareManagerBase.LineAssignmentTypeEnum
+
         Public Property Value As Integer
+        ''' <summary>The action runs when the line clears as well as when it comes on.</summary>
+        Public Property HasClearAction As Boolean
         Public Property Reference As Integer
 
         Public Overrides Function ToString() As String
