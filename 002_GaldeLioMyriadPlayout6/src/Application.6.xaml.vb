@@ -37,7 +37,7 @@ Partial Public Class Application
     ''' <summary>
     ''' returns player reference
     ''' </summary>
-    Public Async Function QuickPlayMediaItemAsync(sender As Object, params As QuickPlayParams, silentMode As Boolean) As Task(Of Integer)
+    Public Async Function QuickPlayMediaItemAsync(sender As Object, params As QuickPlayParams, silentMode As Boolean) As Task(Of Integer) Implements IAppCallback.QuickPlayMediaItemAsync
         If Debug Then EnterMethod()
         ' 0 means nothing was played, the same value returned when no player comes back.
         If params.Item Is Nothing Then

@@ -22,7 +22,7 @@ Imports Telerik.Windows.Controls
 Imports Timer = System.Timers.Timer
 
 Partial Public Class HtmlDisplayView
-    Implements INotifyPropertyChanged, IViewTileDatabase, IViewTileStation, IViewTileNotification
+    Implements INotifyPropertyChanged, IViewTileData, IViewTileDatabase, IViewTileStation, IViewTileNotification
 
 
 #Region " INotifyPropertyChanged "
@@ -56,7 +56,7 @@ Partial Public Class HtmlDisplayView
     Public ReadOnly Property MetricsWatcher As New ViewWatcher(Me) Implements IViewTileData.MetricsWatcher
 
 
-    Public Sub ProcessUserLoggingOut()
+    Public Sub ProcessUserLoggingOut() Implements IViewTile.ProcessUserLoggingOut
         ShutdownWebView2()
     End Sub
 #End Region
@@ -150,7 +150,7 @@ Partial Public Class HtmlDisplayView
 
 #End Region
 
-    Public Sub StartTile()
+    Public Sub StartTile() Implements IViewTile.StartTile
 
 
         Call EnsureWebView2Async()
@@ -171,11 +171,11 @@ Partial Public Class HtmlDisplayView
 
     End Sub
 
-    Public Sub RestartTile()
+    Public Sub RestartTile() Implements IViewTile.RestartTile
         Call StartTile()
     End Sub
 
-    Public Sub StopTile(unloading As Boolean)
+    Public Sub StopTile(unloading As Boolean) Implements IViewTile.StopTile
         _AutoRefreshTimer?.Stop()
         If unloading Then
             Call ShutdownWebView2()
@@ -184,7 +184,7 @@ Partial Public Class HtmlDisplayView
     End Sub
 
 
-    Public Function SetXml(x As XElement, layoutBasePath As String) As Boolean
+    Public Function SetXml(x As XElement, layoutBasePath As String) As Boolean Implements IViewTile.SetXml
 
         If x Is Nothing Then
 
@@ -206,7 +206,7 @@ Partial Public Class HtmlDisplayView
 
     End Function
 
-    Public Function GetXml() As XElement
+    Public Function GetXml() As XElement Implements IViewTile.GetXml
 
 
         Dim XElement As New XElement("htmlDisplayViewSettings")
@@ -399,7 +399,7 @@ Partial Public Class HtmlDisplayView
         Dim version As String = GetApplicationVersionString()
         Dim winversion As String = Environment.OSVersion.VersionString
         Dim is64 As Boolean = Environment.Is64BitOperatingSystem
-        Dim culture As String = Globalization.CultureInfo.CurrentCulture.Name
+        Dim culture As String = System.Globalization.CultureInfo.CurrentCulture.Name
 
         Dim bits As String = If(is64, "x64", "x86")
 

@@ -3,6 +3,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Public Class MyriadUser
         Public Property Preferences As Preferences
         Public Property MyriadPermissions As New MyriadPermissions
+        ''' <summary>The user's directory identity.</summary>
+        Public Property GUID As Guid
 
         ''' <summary>Raised when the user has changed the preferences, so that open views apply them.</summary>
         Public Event PreferencesCustomised As EventHandler

@@ -17,6 +17,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Sub SetupViewTile(newTile As IViewTile, databaseBase As MyriadDatabaseBase, stationId As Integer)
         Sub TeardownViewTile(viewTile As IViewTile)
+        Function QuickPlayMediaItemAsync(sender As Object, params As QuickPlayParams, silentMode As Boolean) As Task(Of Integer)
         Function QuickCueMediaItemAsync(sender As Object, params As QuickPlayParams, silentMode As Boolean) As Task(Of Integer)
         Sub AddEventToDirectoryAsync(eventItem As EventItem)
         Sub EditItem(sender As Object, editArgs As IViewTileEditable.EditItemEventArgs)

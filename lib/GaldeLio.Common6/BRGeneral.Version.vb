@@ -1,0 +1,17 @@
+Imports System.Reflection
+
+Namespace GaldeLio.Common6
+    Partial Public Module ___BRGeneral
+        ''' <summary>The running program's product name (its assembly's product, else its name).</summary>
+        Public Function GetApplicationProductName() As String
+            Dim program = If(Assembly.GetEntryAssembly(), Assembly.GetExecutingAssembly())
+            Dim product = program.GetCustomAttribute(Of AssemblyProductAttribute)()?.Product
+            Return If(String.IsNullOrWhiteSpace(product), program.GetName().Name, product)
+        End Function
+
+        ''' <summary>The running program's version, as major.minor.build.revision.</summary>
+        Public Function GetApplicationVersionString() As String
+            Return If(Assembly.GetEntryAssembly(), Assembly.GetExecutingAssembly()).GetName().Version.ToString
+        End Function
+    End Module
+End Namespace
