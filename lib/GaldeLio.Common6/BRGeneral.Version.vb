@@ -8,10 +8,5 @@ Namespace GaldeLio.Common6
             Dim product = program.GetCustomAttribute(Of AssemblyProductAttribute)()?.Product
             Return If(String.IsNullOrWhiteSpace(product), program.GetName().Name, product)
         End Function
-
-        ''' <summary>The running program's version, as major.minor.build.revision.</summary>
-        Public Function GetApplicationVersionString() As String
-            Return If(Assembly.GetEntryAssembly(), Assembly.GetExecutingAssembly()).GetName().Version.ToString
-        End Function
     End Module
 End Namespace

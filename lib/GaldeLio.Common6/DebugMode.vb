@@ -36,9 +36,15 @@ Namespace GaldeLio.Common6
         NoWrite
         Hardware
         MethodEnterExit
+        Startup
+        Unusual
+        Automatic
+        Setup
+        Problem
         Mixers
         dbgNone
         dbgHardware
+        JustInternalRoutines
     End Enum
 
     ''' <summary>

@@ -11,6 +11,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             ePaused = 32
             eAny = eReady Or eOpening Or eCueing Or eCued Or ePlaying Or ePaused
             Playing = ePlaying
+            Unknown = 0
+            IsUnborn = 0
+            Zero = 0
         End Enum
 
         Public Enum VolumeChangeReasonEnum
@@ -58,6 +61,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 ResumeCue = eCued
                 ActionStop = eClosed
                 ActionPause = ePaused
+                Stopping = ePaused
+                Pausing = ePaused
+                StopInterrupted = ePaused
+                Closing = eClosed
+                Started = ePlaying
+                AboutToPlay = ePlaying
+                AboutToPlayFromFade = ePlaying
+                LoadedForPlayback = eCued
             End Enum
 
             Public Enum ActionSourceEnum
@@ -65,6 +76,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 eUser
                 eAutomation
                 Unknown
+                UserInterface
+                HardwareInput
             End Enum
 
             Public Property Action As ActionEnum
