@@ -11,6 +11,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Playout
             History
             MediaPlayer
+            MultiStation
         End Enum
 
         Public Property NumberPlayers As Integer = 4
@@ -52,6 +53,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             NAudio
             Local
             MediaEngine = Remote
+            MediaList
         End Enum
 
         Public Class NewPlayLogsAvailableEventArgs
