@@ -9,6 +9,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Enum LoadProfileAppTypeEnum
             Host
             Playout
+            History
+            MediaPlayer
             MultiStation
         End Enum
 
@@ -50,6 +52,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             None
             NAudio
             Local
+            MediaEngine = Remote
             MediaList
         End Enum
 
