@@ -1,0 +1,22 @@
+Imports GaldeLio.MyriadCore6.Connections
+
+Namespace GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
+    ''' <summary>One outside connection of a station (encoder service, OCP), kept in the station's settings.</summary>
+    Public Class SettingsBase
+        Public Property ConnectionType As ConnectionTypeEnum
+        Public Property ComputerAddress As String = ""
+        Public Property Enabled As Boolean
+
+        Public ReadOnly Property EffectiveComputerAddress As String
+            Get
+                Return If(ComputerAddress, "").Trim
+            End Get
+        End Property
+
+        Public ReadOnly Property EffectiveEnabled As Boolean
+            Get
+                Return Enabled
+            End Get
+        End Property
+    End Class
+End Namespace
