@@ -1,3 +1,5 @@
+Imports GaldeLio.MyriadCore6.NowPlaying
+
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>
     ''' What a station is playing now (its now-playing log items) and its show information, shared by

@@ -1,3 +1,5 @@
+Imports GaldeLio.MyriadCore6.NowPlaying
+
 Imports System.Collections.Concurrent
 Imports System.ComponentModel
 Imports System.Runtime.CompilerServices

@@ -1,4 +1,4 @@
-Namespace GaldeLio.MyriadDatabaseCore6
+Namespace GaldeLio.MyriadCore6.NowPlaying
     ''' <summary>The show now on air on a station and who presents it, as sent to the encoders and OCP.</summary>
     Public Class ShowInformation
         Public Property Reference As String
