@@ -15,6 +15,29 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Relinquished
         End Enum
 
+        ''' <summary>This studio's part in the station: unknown, not in control, on air, or on air as the return studio.</summary>
+        Public Enum StatusEnum
+            Unknown
+            NotInControl
+            OnAir
+            OnAirReturn
+        End Enum
+
+        Public Event StatusChangedEvent(sender As OnAirControl, newStatus As StatusEnum)
+
+        Private _Status As StatusEnum
+        Public Property Status As StatusEnum
+            Get
+                Return _Status
+            End Get
+            Set(value As StatusEnum)
+                If _Status <> value Then
+                    _Status = value
+                    RaiseEvent StatusChangedEvent(Me, value)
+                End If
+            End Set
+        End Property
+
         ''' <summary>True while this studio puts the station on air.</summary>
         Public Property IsController As Boolean
         ''' <summary>Whether now-playing and show information go out to the outside connections.</summary>
