@@ -382,7 +382,7 @@ Partial Public Class HtmlDisplayView
 
 #End Region
 
-    Private WithEvents _WebView2Control As WebView2
+    Private WithEvents _WebView2Control As Microsoft.Web.WebView2.Wpf.WebView2
 
     Private Sub ShutdownWebView2()
         _WebView2Control?.Dispose()
@@ -418,7 +418,7 @@ Partial Public Class HtmlDisplayView
         If _didWebView2Load Then Return
 
         Try
-            _WebView2Control = New WebView2
+            _WebView2Control = New Microsoft.Web.WebView2.Wpf.WebView2
         Catch ex As Exception
             OnWebView2LoadFailed(ex)
             Return
