@@ -1,7 +1,7 @@
-' Stand-in for Telerik UI for WPF (not served): the ribbon control, a plain WPF control, and its key tips switch.
+' Stand-in for Telerik UI for WPF (not served): the ribbon control, a plain WPF items control holding its tabs, and its key tips switch.
 Namespace Telerik.Windows.Controls
     Public Class RadRibbonView
-        Inherits System.Windows.Controls.Control
+        Inherits System.Windows.Controls.ItemsControl
     End Class
 End Namespace
 
