@@ -1,0 +1,46 @@
+Namespace GaldeLio.MyriadDatabaseCore6
+    Partial Public Class OnAirControl
+        ''' <summary>Why a studio gives up control of a station, or an outside connection is released.</summary>
+        Public Enum ReleaseReasonEnum
+            Manual
+            ControlPanel
+            MediaAutomation
+            StationClosed
+            SettingsChanged
+            ControllerRelease
+            ClientDisconnect
+            External
+            RemoteCommand
+            Offline
+            Relinquished
+        End Enum
+
+        ''' <summary>This studio's part in the station: unknown, not in control, on air, or on air as the return studio.</summary>
+        Public Enum StatusEnum
+            Unknown
+            NotInControl
+            OnAir
+            OnAirReturn
+        End Enum
+
+        Public Event StatusChangedEvent(sender As OnAirControl, newStatus As StatusEnum)
+
+        Private _Status As StatusEnum
+        Public Property Status As StatusEnum
+            Get
+                Return _Status
+            End Get
+            Set(value As StatusEnum)
+                If _Status <> value Then
+                    _Status = value
+                    RaiseEvent StatusChangedEvent(Me, value)
+                End If
+            End Set
+        End Property
+
+        ''' <summary>True while this studio puts the station on air.</summary>
+        Public Property IsController As Boolean
+        ''' <summary>Whether now-playing and show information go out to the outside connections.</summary>
+        Public Property IsSendingInformationUpdatesEnabled As Boolean = True
+    End Class
+End Namespace
