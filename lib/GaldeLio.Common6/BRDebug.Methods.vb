@@ -3,9 +3,10 @@ Namespace GaldeLio.Common6
     ''' Method entry and exit lines written with the Trace kind, and lines given an indent.
     ''' </summary>
     Partial Public Module ___BRDebug
-        Public Sub EnterMethod()
-            EnterMethod2(DebugMode.Trace, "", "", "", 0)
-        End Sub
+        ''' <summary>Writes the entry line; disposing the result (Using) writes the exit line.</summary>
+        Public Function EnterMethod() As IDisposable
+            Return New DebugMethod(DebugMode.Trace, "", "", "")
+        End Function
 
         Public Sub EnterMethod(message As String, ParamArray args() As Object)
             EnterMethod2(DebugMode.Trace, If(args.Length = 0, message, String.Format(message, args)), "", "", 0)

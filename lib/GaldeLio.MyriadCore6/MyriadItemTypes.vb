@@ -15,5 +15,6 @@ Namespace GaldeLio.MyriadCore6
         CartCommand = 11
         Hour = 12
         Script = 13
+        Song = 14
     End Enum
 End Namespace
