@@ -1,4 +1,5 @@
 Imports GaldeLio.MyriadCore6.Connections
+Imports GaldeLio.MyriadPlayoutCore6.Splits
 
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.MyriadNetwork
     ''' <summary>A station's split manager: it reports split groups, breaks and its status to the split controller.</summary>
@@ -30,5 +31,24 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.MyriadNetwork
         Event SplitGroupNotification(sender As ISplitManager, e As SplitGroupNotificationEventArgs)
         Event SplitBreakNotification(sender As ISplitManager, e As SplitBreakNotificationEventArgs)
         Event SplitBreaksInformation(sender As ISplitManager, e As SplitBreakInfoEventArgs)
+
+        ReadOnly Property StationId As Integer
+        ''' <summary>True while a split player is registered.</summary>
+        ReadOnly Property IsConnected As Boolean
+        ''' <summary>Adds a split player; False when it is already there.</summary>
+        Function AddSplit(player As SplitPlayerBase) As Boolean
+        Sub RemoveSplit(player As SplitPlayerBase)
+        Function PlaySplitGroupAsync(e As SplitGroupActionEventArgs) As Task(Of Boolean)
+        Function CueSplitGroupAsync(e As SplitGroupActionEventArgs) As Task(Of Boolean)
+        Function DumpSplitGroupAsync(e As SplitGroupActionEventArgs) As Task(Of Boolean)
+        Function DumpAllSplitGroupsAsync() As Task(Of Boolean)
+        Function PlaySplitBreakAsync(breakDateUtc As Date, reference As Integer) As Task(Of Boolean)
+        Function CueSplitBreakAsync(breakDateUtc As Date, reference As Integer) As Task(Of Boolean)
+        Function DumpSplitBreakAsync(breakDateUtc As Date, reference As Integer) As Task(Of Boolean)
+        Function DumpAllSplitBreaksAsync() As Task(Of Boolean)
+        Function SendCurrentShowInfoAsync() As Task(Of Boolean)
+        Function SendCurrentAndNextLogItemsAsync() As Task
+        Function SendSocialMessageAsync(destinations As String, message As String, source As SendSocialMessageSourceEnum) As Task(Of Boolean)
+        Sub TriggerSplitBreakNotificationEvent(e As SplitBreakNotificationEventArgs)
     End Interface
 End Namespace
