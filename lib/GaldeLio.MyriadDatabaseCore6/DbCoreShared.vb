@@ -5,7 +5,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Sub
 
         ''' <summary>Writes the settings to the database's Settings table.</summary>
-        Public Shared Async Function WriteDatabaseSettingsAsync(database As MyriadDatabase, settings As DatabaseSettingsClass) As Task(Of BooleanResult)
+        Public Shared Async Function WriteDatabaseSettingsAsync(database As MyriadDatabase, settings As DatabaseSettings) As Task(Of BooleanResult)
             Try
                 Return New BooleanResult(Await database.WriteDatabaseSettingsAsync(settings))
             Catch ex As SqlClient.SqlException

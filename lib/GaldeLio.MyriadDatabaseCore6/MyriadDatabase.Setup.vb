@@ -77,9 +77,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
                         command.Parameters.AddWithValue("@StationName", If(info.StationName, ""))
                         command.Parameters.AddWithValue("@Tagline", If(info.Tagline, ""))
                         command.Parameters.AddWithValue("@LogoFilename", If(info.LogoFilename, ""))
-                        command.Parameters.AddWithValue("@CallSignName", DatabaseSettingsClass.SettingName("Station.CallSign", info.StationId))
+                        command.Parameters.AddWithValue("@CallSignName", DatabaseSettings.SettingName("Station.CallSign", info.StationId))
                         command.Parameters.AddWithValue("@CallSign", If(info.CallSign, ""))
-                        command.Parameters.AddWithValue("@ApiKeyName", DatabaseSettingsClass.SettingName("Station.BRApiKey", info.StationId))
+                        command.Parameters.AddWithValue("@ApiKeyName", DatabaseSettings.SettingName("Station.BRApiKey", info.StationId))
                         command.Parameters.AddWithValue("@ApiKey", If(info.BRApiKey, ""))
                         command.ExecuteNonQuery()
                     End Using
@@ -105,7 +105,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' </summary>
         Public Function ReadStationEnablerCodeAsync(stationId As Integer, silentMode As Boolean, forceRead As Boolean, allowPrompts As Boolean) As Task(Of StationEnablerCodeInfo)
             If String.IsNullOrEmpty(CStr(DatabaseSettings.Setting("Station.EnablerCode", stationId))) Then Return Task.FromResult(Of StationEnablerCodeInfo)(Nothing)
-            Dim features = CType(DatabaseSettings.ReadInteger(DatabaseSettingsClass.SettingName("Station.EnablerFeatures", stationId), 0), EnablerCodeFeaturesFlags)
+            Dim features = CType(DatabaseSettings.ReadInteger(DatabaseSettings.SettingName("Station.EnablerFeatures", stationId), 0), EnablerCodeFeaturesFlags)
             Return Task.FromResult(New StationEnablerCodeInfo With {
                 .StationName = If(CStr(DatabaseSettings.Setting("Station.EnablerName", stationId)), ""),
                 .SchedulePlus = features.HasFlag(EnablerCodeFeaturesFlags.SchedulePlus),

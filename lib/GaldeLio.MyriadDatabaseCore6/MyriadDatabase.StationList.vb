@@ -21,7 +21,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
                                     .StationName = DatabaseMethods.SafeItem(reader, "StationName", ""),
                                     .Tagline = DatabaseMethods.SafeItem(reader, "Tagline", ""),
                                     .LogoFilename = DatabaseMethods.SafeItem(reader, "LogoFilename", ""),
-                                    .StationType = CType(DatabaseSettings.ReadInteger(DatabaseSettingsClass.SettingName("Station.Type", id), 0), StationInfo.StationTypeEnum)})
+                                    .StationType = CType(DatabaseSettings.ReadInteger(DatabaseSettings.SettingName("Station.Type", id), 0), StationInfo.StationTypeEnum)})
                             End While
                         End Using
                     End Using

@@ -10,7 +10,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' <summary>The server connection string (no database).</summary>
         Public Property ServerConnectionString As String
         Public Property DatabaseDescription As DatabaseDescription
-        Public Property DatabaseSettings As New DatabaseSettingsClass
 
         Public Sub New()
             Media = New MyriadMedia(Me)
@@ -67,8 +66,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End Try
         End Function
 
-        Private Shared Async Function ReadDatabaseSettingsAsync(connection As SqlConnection) As Task(Of DatabaseSettingsClass)
-            Dim settings As New DatabaseSettingsClass
+        Private Shared Async Function ReadDatabaseSettingsAsync(connection As SqlConnection) As Task(Of DatabaseSettings)
+            Dim settings As New DatabaseSettings
             Using command As New SqlCommand("SELECT SettingName, SettingValue FROM Settings", connection)
                 Using reader = Await command.ExecuteReaderAsync()
                     While Await reader.ReadAsync()
@@ -80,7 +79,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         ''' <summary>Writes every setting to the Settings table.</summary>
-        Public Async Function WriteDatabaseSettingsAsync(settings As DatabaseSettingsClass) As Task(Of Boolean)
+        Public Async Function WriteDatabaseSettingsAsync(settings As DatabaseSettings) As Task(Of Boolean)
             settings.StoreStationSettings()
             Using connection = Await GetConnectionAsync()
                 For Each setting In settings.Values
@@ -107,7 +106,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>Whether the station's enabler code (setting Station.EnablerFeatures) switches the features on.</summary>
         Public Function IsStationFeatureEnabledAsync(stationId As Integer, features As EnablerCodeFeaturesFlags) As Task(Of Boolean)
-            Dim enabled = CType(DatabaseSettings.ReadInteger(DatabaseSettingsClass.SettingName("Station.EnablerFeatures", stationId), 0), EnablerCodeFeaturesFlags)
+            Dim enabled = CType(DatabaseSettings.ReadInteger(DatabaseSettings.SettingName("Station.EnablerFeatures", stationId), 0), EnablerCodeFeaturesFlags)
             Return Task.FromResult((enabled And features) = features)
         End Function
 

@@ -1,6 +1,8 @@
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>A station's playout log as shared by the programs, with the station's settings.</summary>
-    Public Class MyriadLog
+    Partial Public Class MyriadLog
+        Inherits ILog
+
         Public ReadOnly Property StationId As Integer
         Public ReadOnly Property StationSettings As StationSettings
 

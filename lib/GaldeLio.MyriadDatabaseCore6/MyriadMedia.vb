@@ -177,6 +177,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
                         transaction.Commit()
                     End Using
                 End Using
+                RaiseEvent ActionEvent(Me, New MyriadMediaActionEventArgs(MyriadMediaEventArgsBase.ActionFlags.UpdatedMedia, New List(Of Integer) From {item.MediaId}))
                 Return True
             Catch ex As SqlException
                 ReportError($"writing media item {item.MediaId}", ex, True)

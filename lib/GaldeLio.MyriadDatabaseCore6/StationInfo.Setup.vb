@@ -16,7 +16,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Class
     End Class
 
-    Partial Public Class DatabaseSettingsClass
+    Partial Public Class DatabaseSettings
         Private _Scheduling As SchedulingSettings
 
         Public ReadOnly Property Scheduling As SchedulingSettings
@@ -33,9 +33,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         Public Class SchedulingSettings
-            Private ReadOnly _Owner As DatabaseSettingsClass
+            Private ReadOnly _Owner As DatabaseSettings
 
-            Friend Sub New(owner As DatabaseSettingsClass)
+            Friend Sub New(owner As DatabaseSettings)
                 _Owner = owner
             End Sub
 

@@ -3,7 +3,7 @@ Imports GaldeLio.MyriadCore6
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>
     ''' A station's playout settings, kept as JSON in the database setting "Station.Settings" of
-    ''' the station (see DatabaseSettingsClass.GetStationSettings).
+    ''' the station (see DatabaseSettings.GetStationSettings).
     ''' </summary>
     Public Class StationSettings
         Public Enum SweeperPositionEnum

@@ -1,5 +1,6 @@
 Imports System.Windows
 Imports System.Windows.Controls
+Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadMediaEngineCore6
 
 Namespace GaldeLio.MyriadDatabaseCore6.UI

@@ -1,7 +1,7 @@
 Imports Newtonsoft.Json
 
 Namespace GaldeLio.MyriadDatabaseCore6
-    Partial Public Class DatabaseSettingsClass
+    Partial Public Class DatabaseSettings
         Private Const STATION_SETTINGS_KEY As String = "Station.Settings"
         Private ReadOnly _StationSettings As New Dictionary(Of Integer, StationSettings)
 

@@ -1,5 +1,5 @@
 Namespace GaldeLio.MyriadDatabaseCore6
-    Partial Public Class DatabaseSettingsClass
+    Partial Public Class DatabaseSettings
         Partial Public Class MediaSettings
             ''' <summary>File names being imported read "Title - Artist" (else "Artist - Title").</summary>
             Public Property ImportSplitFilenameTitleFirst As Boolean

@@ -5,7 +5,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' The settings kept in a Myriad database's Settings table, by name (station 0) or by name and
     ''' station ("Name@Station").
     ''' </summary>
-    Partial Public Class DatabaseSettingsClass
+    Partial Public Class DatabaseSettings
         Public ReadOnly Property Values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Public ReadOnly Property Media As MediaSettings
 
@@ -34,9 +34,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The media settings: the highest Media ID and which playout system the database serves.</summary>
         Public Class MediaSettings
-            Private ReadOnly _Owner As DatabaseSettingsClass
+            Private ReadOnly _Owner As DatabaseSettings
 
-            Friend Sub New(owner As DatabaseSettingsClass)
+            Friend Sub New(owner As DatabaseSettings)
                 _Owner = owner
             End Sub
 

@@ -1,5 +1,5 @@
 Namespace GaldeLio.MyriadDatabaseCore6
-    Partial Public Class DatabaseSettingsClass
+    Partial Public Class DatabaseSettings
         Public Property SmartInfo As New SmartInfo.SmartInfoSettings
     End Class
 End Namespace

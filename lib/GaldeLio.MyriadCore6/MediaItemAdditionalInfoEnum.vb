@@ -1,4 +1,4 @@
-Namespace GaldeLio.MyriadMediaEngineCore6
+Namespace GaldeLio.MyriadCore6
     ''' <summary>Which of a media item's additional details are read or written.</summary>
     <Flags>
     Public Enum MediaItemAdditionalInfoEnum
