@@ -52,7 +52,10 @@ Namespace GaldeLio.Directory6
                     End Using
                     connection.ChangeDatabase(databaseName)
                     Using command As New SqlCommand("IF OBJECT_ID('Events') IS NULL CREATE TABLE Events (EventKey INT IDENTITY(1,1) PRIMARY KEY, ApplicationAreaId INT NOT NULL, EventId INT NOT NULL, Notes NVARCHAR(MAX) NOT NULL, ContactReference INT NOT NULL, EventDateUtc DATETIME2 NOT NULL); " &
-                                                    "IF OBJECT_ID('Contacts') IS NULL CREATE TABLE Contacts (ContactReference INT IDENTITY(1,1) PRIMARY KEY, LoginName NVARCHAR(400) NOT NULL UNIQUE, IsWindowsLogin BIT NOT NULL)", connection)
+                                                    "IF OBJECT_ID('Contacts') IS NULL CREATE TABLE Contacts (ContactReference INT IDENTITY(1,1) PRIMARY KEY, LoginName NVARCHAR(400) NOT NULL UNIQUE, IsWindowsLogin BIT NOT NULL, " &
+                                                    "SecurityGroup INT NOT NULL DEFAULT 1, PasswordHash NVARCHAR(200) NULL, OTPKey NVARCHAR(200) NULL, LoginDisableMFA BIT NOT NULL DEFAULT 0, IsSystemAccount BIT NOT NULL DEFAULT 0); " &
+                                                    "IF OBJECT_ID('SecurityGroups') IS NULL BEGIN CREATE TABLE SecurityGroups (SecurityGroupReference INT NOT NULL PRIMARY KEY, Name NVARCHAR(200) NOT NULL); " &
+                                                    "INSERT INTO SecurityGroups (SecurityGroupReference, Name) VALUES (1, 'Users'), (2, 'Admin') END", connection)
                         command.ExecuteNonQuery()
                     End Using
                 End Using

@@ -6,12 +6,8 @@ Namespace GaldeLio.Directory6
     ''' (table Events).
     ''' </summary>
     Public Class DirectoryDatabase
-        Public Class DirectoryUser
-            Public Property Reference As Integer
-        End Class
-
         Public Property ConnectionString As String
-        Public Property CurrentUser As DirectoryUser
+        Public Property CurrentUser As Contact
 
         Public Sub New(connectionString As String)
             Me.ConnectionString = connectionString

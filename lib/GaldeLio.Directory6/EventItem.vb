@@ -1,6 +1,6 @@
 Namespace GaldeLio.Directory6
     ''' <summary>An activity event: where, what, notes, and the contact it is about.</summary>
-    Public Class EventItem
+    Partial Public Class EventItem
         Public Property ApplicationAreaId As EventTemplates.CommonApplicationAreaEnum
         Public Property EventId As EventTemplates.CommonActivityEventIdEnum
         Public Property Notes As String = ""

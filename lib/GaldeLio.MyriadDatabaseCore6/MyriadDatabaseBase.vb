@@ -4,5 +4,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property DatabaseName As String
         Public Property FileLocations As New SharedSettings.FileLocationsClass
         Public Property DatabaseSettings As New DatabaseSettings
+        ''' <summary>The user logged in to the program using the database.</summary>
+        Public Property CurrentUser As MyriadUser
     End Class
 End Namespace

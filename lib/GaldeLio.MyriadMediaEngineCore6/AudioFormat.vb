@@ -9,5 +9,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Enum
 
         Public Property FormatType As FormatTypeEnum
+
+        Public Function GetCopy() As AudioFormat
+            Return DirectCast(MemberwiseClone(), AudioFormat)
+        End Function
     End Class
 End Namespace

@@ -7,7 +7,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' location (BaseDirectory), beside the user's other preference files.
     ''' </summary>
     <XmlRoot("preferences")>
-    Public Class Preferences
+    Partial Public Class Preferences
         Private Const PREFERENCES_FILENAME As String = "Preferences6x.xml"
 
         ''' <summary>The user's folder the preference files are kept in.</summary>
