@@ -43,7 +43,7 @@ Imports Lawo.EmberPlusSharp
 Imports Telerik.Windows
 Imports Telerik.Windows.Controls
 Imports Telerik.Windows.Data
-Imports Interop.PSqAUDIOEDITOR2Lib
+Imports PSqAUDIOEDITOR2Lib
 
 Partial Class MainWindow
     Inherits Window

@@ -4,11 +4,6 @@ Imports GaldeLio.MyriadDatabaseCore6
 Imports Prism.Commands
 
 Partial Class MainWindow
-    ''' <summary>The station commands the window hands each open station's menu (see ProcessStationOpened).</summary>
-    Public ReadOnly Property EditStationStationSettingsCommand As DelegateCommand(Of MainWindowActiveStation)
-    Public ReadOnly Property EditDatabaseAttributesCommand As DelegateCommand(Of MainWindowActiveStation)
-    Public ReadOnly Property SetStationNowPlayingCommand As DelegateCommand(Of MainWindowActiveStation)
-
     ''' <summary>The window's station lists and its commands, each on its handler; run once by the constructor.</summary>
     Private Sub CreateCommands()
         _ActiveStations = New ObservableCollection(Of MainWindowActiveStation)
@@ -46,8 +41,6 @@ Partial Class MainWindow
         _DownloadDemoPackCommand = New DelegateCommand(AddressOf DownloadDemoPackAsync)
         _ShowLiveReadScriptCommand = New DelegateCommand(Of LiveReadScriptInfo)(AddressOf ExecuteShowLiveReadScript)
 
-        _EditStationStationSettingsCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf ExecuteEditStationStationSettingsAsync, AddressOf CanExecuteEditStationStationSettings)
-        _EditDatabaseAttributesCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf ExecuteEditDatabaseAttributesAsync, AddressOf CanExecuteEditDatabaseAttributes)
         _ReloadStationSettingsCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf ExecuteReloadStationSettingsAsync, AddressOf CanExecuteReloadStationSettings)
         _EditAutoPlayerScheduleCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf ExecuteEditAutoPlayerSchedule, AddressOf CanExecuteEditAutoPlayerSchedule)
         _EditClockAssignmentsCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf ExecuteEditClockAssignments, AddressOf CanExecuteEditClockAssignments)
@@ -59,7 +52,6 @@ Partial Class MainWindow
         _DisplayAdvertManagementCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf DisplayAdvertManagement, AddressOf CanDisplayAdvertManagement)
         _ReplicateCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf Replicate, AddressOf CanReplicate)
         _BrowseRemoteMediaCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf BrowseRemoteMedia, AddressOf CanBrowseRemoteMedia)
-        _SetStationNowPlayingCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf SetStationNowPlaying, AddressOf CanSetStationNowPlaying)
     End Sub
 
     ''' <summary>An opened station as the station menu shows it, with the window's station commands.</summary>

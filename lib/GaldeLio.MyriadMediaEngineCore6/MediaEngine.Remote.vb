@@ -14,6 +14,12 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         ''' <summary>The engine has connected to its remote host and taken its players.</summary>
         Public Event EngineConnectedEvent(mediaEngine As MediaEngine, engineType As PlayerTypeEnum)
         Public Event EngineMediaPlayersConfigurationUpdatedEvent(sender As MediaEngine, e As EventArgs)
+        ''' <summary>The remote host has said it is ending: its players are no longer reached.</summary>
+        Public Event EngineDisconnectedEvent(mediaEngine As MediaEngine, engineType As PlayerTypeEnum)
+
+        Friend Sub OnRemoteEngineDisconnected()
+            RaiseEvent EngineDisconnectedEvent(Me, PlayerTypeEnum.Remote)
+        End Sub
 
         Friend Sub OnRemoteMediaPlayersConfigurationUpdated()
             RaiseEvent EngineMediaPlayersConfigurationUpdatedEvent(Me, EventArgs.Empty)

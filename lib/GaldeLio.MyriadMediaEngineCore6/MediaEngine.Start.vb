@@ -1,6 +1,6 @@
 Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>The engine's recorders, by reference from 1.</summary>
-    Public Class MediaRecordersCollection
+    Public Class MediaDevices
         Public ReadOnly Property Devices As New Dictionary(Of Integer, MediaDeviceBase)
 
         Public ReadOnly Property NumberDevices As Integer
@@ -16,7 +16,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property ResolveMediaLocationAsync As Func(Of MediaPlayerBase, MediaItem, Task)
         ''' <summary>The program's own id (its profile settings' Guid), sent with the engine's metrics.</summary>
         Public Property ApplicationGuid As Guid
-        Public ReadOnly Property MediaRecorders As New MediaRecordersCollection
+        Public ReadOnly Property MediaRecorders As New MediaDevices
 
         ''' <summary>Where the players are: on a remote engine host once its client is made, else here.</summary>
         Public ReadOnly Property PlayersType As PlayerTypeEnum

@@ -18,7 +18,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
     ''' <summary>The players of an engine, by reference 1 to NumberPlayers.</summary>
-    Public Class MediaPlayersCollection
+    Public Class MediaPlayers
         Public ReadOnly Property Players As New Dictionary(Of Integer, MediaPlayerBase)
 
         Public ReadOnly Property NumberPlayers As Integer
@@ -72,7 +72,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Private ReadOnly _PlayLogs As New List(Of PlayLogItem)
         Private _FallbackListIsRunning As Boolean
 
-        Public ReadOnly Property MediaPlayers As New MediaPlayersCollection
+        Public ReadOnly Property MediaPlayers As New MediaPlayers
         Public ReadOnly Property InstanceGuid As Guid = Guid.NewGuid
         Public Property ProfileName As String = ""
         Public Property Settings As MediaEngineSettings

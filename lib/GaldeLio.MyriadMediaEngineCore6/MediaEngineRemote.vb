@@ -96,6 +96,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         Public Sub TriggerServerTerminatingEvent()
             RaiseEvent ServerTerminating(Me, EventArgs.Empty)
+            _Engine.OnRemoteEngineDisconnected()
         End Sub
 
         Public Sub TriggerSettingsChangedEvent(settings As MediaEngineSettings)

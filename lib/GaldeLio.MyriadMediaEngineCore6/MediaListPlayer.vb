@@ -12,7 +12,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         Public Property RaisePlayLogEvents As Boolean = True
         Public Property MediaList As MediaList
-        Public Property MediaPlayers As MediaPlayersCollection
+        Public Property MediaPlayers As MediaPlayers
         Public Property IsLoopMode As Boolean
 
         Private Function ListPlayers() As List(Of MediaPlayerBase)

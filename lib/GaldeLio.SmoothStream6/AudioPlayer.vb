@@ -3,7 +3,7 @@ Namespace GaldeLio.SmoothStream6
     ''' Plays one file's audio from a position, at a volume. Device stand-in: there is no sound
     ''' card here, so the samples go nowhere; the position advances with time as it would.
     ''' </summary>
-    Public Class AudioPlayer
+    Partial Public Class AudioPlayer
         ''' <summary>A position in the item at which the player tells its owner, with the owner's data.</summary>
         Public Class PositionNotification
             Public Property Reference As Integer
