@@ -38,8 +38,36 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End Set
         End Property
 
+        Public Event IsControllerChangedEvent(sender As OnAirControl)
+        Public Event IsControlRequestedChangedEvent(sender As OnAirControl)
+
+        Private _IsController As Boolean
         ''' <summary>True while this studio puts the station on air.</summary>
         Public Property IsController As Boolean
+            Get
+                Return _IsController
+            End Get
+            Set(value As Boolean)
+                If _IsController <> value Then
+                    _IsController = value
+                    RaiseEvent IsControllerChangedEvent(Me)
+                End If
+            End Set
+        End Property
+
+        Private _IsControlRequested As Boolean
+        ''' <summary>True while this studio asks to put the station on air.</summary>
+        Public Property IsControlRequested As Boolean
+            Get
+                Return _IsControlRequested
+            End Get
+            Set(value As Boolean)
+                If _IsControlRequested <> value Then
+                    _IsControlRequested = value
+                    RaiseEvent IsControlRequestedChangedEvent(Me)
+                End If
+            End Set
+        End Property
         ''' <summary>Whether now-playing and show information go out to the outside connections.</summary>
         Public Property IsSendingInformationUpdatesEnabled As Boolean = True
     End Class

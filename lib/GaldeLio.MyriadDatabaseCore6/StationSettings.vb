@@ -47,9 +47,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Public Property AllowFadeNonSongItemsPreVoiceLinks As Boolean = True
         End Class
 
-        Public Class SplitSettings
+        Partial Public Class SplitSettingsClass
+            Inherits Stations.Settings.Connections.SettingsBase
+
             Public Property IsEnabled As Boolean
-            Public Property ComputerAddress As String = ""
             Public Property SendDumpOnGo As Boolean = True
             Public Property WaitUntilComplete As Boolean = True
             Public Property NumberHoursToQuery As Integer = 2
@@ -110,7 +111,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Public Property Qae As New QaeSettings
         Public Property AutoTrim As New AutoTrimSettings
-        Public Property Split As New SplitSettings
+        Public Property Split As New SplitSettingsClass
         Public Property LogEditing As New LogEditingSettings
         Public Property LogDisplay As New LogDisplaySettings
         Public Property Scheduling As New SchedulingSettings

@@ -13,24 +13,24 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
     ''' playing now and the show information that the connections send.
     ''' </summary>
     Public MustInherit Class MyriadConnectionBase
-        Implements INotifyPropertyChanged
+        Implements INotifyPropertyChanged, IMyriadConnection
 
-        Public MustOverride ReadOnly Property ConnectionType As ConnectionTypeEnum
+        Public MustOverride ReadOnly Property ConnectionType As ConnectionTypeEnum Implements IMyriadConnection.ConnectionType
         Public MustOverride ReadOnly Property IsBasicConnection As Boolean
         Public MustOverride ReadOnly Property ServerInformation As String
-        Public MustOverride Function RequestConnection(silentMode As Boolean) As Boolean
-        Public MustOverride Function ReleaseConnectionAsync(reason As OnAirControl.ReleaseReasonEnum) As Task
-        Public MustOverride Function SendCurrentShowInfoAsync() As Task(Of Boolean)
-        Public MustOverride Function SendCurrentAndNextLogItemsAsync() As Task
-        Public MustOverride Function SendSocialMessageAsync(destinations As String, message As String, source As SendSocialMessageSourceEnum) As Task(Of Boolean)
+        Public MustOverride Function RequestConnection(silentMode As Boolean) As Boolean Implements IMyriadConnection.RequestConnection
+        Public MustOverride Function ReleaseConnectionAsync(reason As OnAirControl.ReleaseReasonEnum) As Task Implements IMyriadConnection.ReleaseConnectionAsync
+        Public MustOverride Function SendCurrentShowInfoAsync() As Task(Of Boolean) Implements IMyriadConnection.SendCurrentShowInfoAsync
+        Public MustOverride Function SendCurrentAndNextLogItemsAsync() As Task Implements IMyriadConnection.SendCurrentAndNextLogItemsAsync
+        Public MustOverride Function SendSocialMessageAsync(destinations As String, message As String, source As SendSocialMessageSourceEnum) As Task(Of Boolean) Implements IMyriadConnection.SendSocialMessageAsync
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
         Public Event IsConnectionRequestedChangedEvent(sender As MyriadConnectionBase)
-        Public Event ConnectionStatusChangedEvent(sender As MyriadConnectionBase, newStatus As IMyriadConnection.StatusEnum)
+        Public Event ConnectionStatusChangedEvent(sender As MyriadConnectionBase, newStatus As IMyriadConnection.StatusEnum) Implements IMyriadConnection.ConnectionStatusChangedEvent
 
         Protected _Watcher As New Metrics.ObjectWatcher(Me)
 
-        Public ReadOnly Property StationId As Integer
+        Public ReadOnly Property StationId As Integer Implements IMyriadConnection.StationId
 
         Sub New(stationId As Integer)
             Me.StationId = stationId
@@ -41,7 +41,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
         End Sub
 
         Protected _Settings As SettingsBase
-        Public Property Settings As SettingsBase
+        Public Property Settings As SettingsBase Implements IMyriadConnection.Settings
             Get
                 Return _Settings
             End Get
@@ -56,7 +56,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
         End Sub
 
         Protected _OnAirControl As OnAirControl
-        Public Property OnAirControl As OnAirControl
+        Public Property OnAirControl As OnAirControl Implements IMyriadConnection.OnAirControl
             Get
                 Return _OnAirControl
             End Get
@@ -67,7 +67,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
         End Property
 
         Private _CurrentUser As String
-        Public Property CurrentUser As String
+        Public Property CurrentUser As String Implements IMyriadConnection.CurrentUser
             Get
                 Return _CurrentUser
             End Get
@@ -98,7 +98,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
         End Property
 
         ''' <summary>Connected or not; an issue caption turns a connected state into ErrorWithIssue.</summary>
-        Public Property IsConnected As Boolean
+        Public Property IsConnected As Boolean Implements IMyriadConnection.IsConnected
             Get
                 Return ConnectionStatus = IMyriadConnection.StatusEnum.Connected OrElse ConnectionStatus = IMyriadConnection.StatusEnum.ErrorWithIssue
             End Get
@@ -109,7 +109,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
         End Property
 
         Private _ConnectionStatus As IMyriadConnection.StatusEnum
-        Public Property ConnectionStatus As IMyriadConnection.StatusEnum
+        Public Property ConnectionStatus As IMyriadConnection.StatusEnum Implements IMyriadConnection.ConnectionStatus
             Get
                 Return _ConnectionStatus
             End Get
@@ -144,6 +144,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
                 Return If(ConnectionStatus = IMyriadConnection.StatusEnum.ErrorWithIssue, ConnectionStatusIssueCaption, ConnectionStatus.ToString)
             End Get
         End Property
+
+        ''' <summary>Releases the connection as the station closes; a connection with clients of its own tells them first.</summary>
+        Public Overridable Function ShutdownAsync() As Task Implements IMyriadConnection.ShutdownAsync
+            Return ReleaseConnectionAsync(OnAirControl.ReleaseReasonEnum.StationClosed)
+        End Function
 
         ''' <summary>Sends the show information, then the current and next items.</summary>
         Public Overridable Async Function SendAllInfoAsync() As Task

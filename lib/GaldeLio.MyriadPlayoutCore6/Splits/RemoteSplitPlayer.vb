@@ -25,11 +25,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             RemoteStatus = info?.CurrentStatus
         End Sub
 
-        Public Sub PerformSplitGroupAction(e As SplitGroupActionEventArgs)
+        Public Overrides Sub PerformSplitGroupAction(e As SplitGroupActionEventArgs)
             RaiseEvent SendSplitGroupAction(Me, e)
         End Sub
 
-        Public Sub PerformSplitBreakAction(e As SplitBreakActionEventArgs)
+        Public Overrides Sub PerformSplitBreakAction(e As SplitBreakActionEventArgs)
             RaiseEvent SendSplitBreakAction(Me, e)
         End Sub
 

@@ -9,6 +9,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
     ''' connection id, passes group and break actions to them and raises their notices as its own.
     ''' </summary>
     Public Class SplitManager
+        Inherits MyriadConnectionBase
         Implements ISplitManager
 
         Public Event StatusChanged(sender As ISplitManager, status As SplitStatus) Implements ISplitManager.StatusChanged
@@ -21,21 +22,18 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
         Private ReadOnly _Players As New List(Of SplitPlayerBase)
 
         Sub New(database As MyriadDatabase, externalReference As String, stationId As Integer)
+            MyBase.New(stationId)
             _Database = database
             Me.ExternalReference = externalReference
-            Me.StationId = stationId
         End Sub
 
         Public ReadOnly Property ExternalReference As String
-        Public ReadOnly Property StationId As Integer Implements ISplitManager.StationId
 
-        Public ReadOnly Property IsConnected As Boolean Implements ISplitManager.IsConnected
-            Get
-                SyncLock _Players
-                    Return _Players.Count > 0
-                End SyncLock
-            End Get
-        End Property
+        Private Function AllPlayers() As List(Of SplitPlayerBase)
+            SyncLock _Players
+                Return _Players.ToList
+            End SyncLock
+        End Function
 
         Private Function RemotePlayers() As List(Of RemoteSplitPlayer)
             SyncLock _Players
@@ -84,10 +82,10 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             RaiseEvent SplitBreakNotification(Me, e)
         End Sub
 
-        ''' <summary>Passes a group action to every remote player; False when there is none.</summary>
+        ''' <summary>Passes a group action to every split player; False when there is none.</summary>
         Private Function PerformSplitGroupAction(e As SplitGroupActionEventArgs, actionType As SplitActionEventArgsBase.ActionTypeEnum) As Task(Of Boolean)
             e.ActionType = actionType
-            Dim players = RemotePlayers()
+            Dim players = AllPlayers()
             For Each p In players
                 p.PerformSplitGroupAction(e)
             Next
@@ -111,10 +109,10 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             Return PerformSplitGroupAction(New SplitGroupActionEventArgs(StationId, SplitActionEventArgsBase.ActionTypeEnum.DumpAll, -1, -1, Date.UtcNow), SplitActionEventArgsBase.ActionTypeEnum.DumpAll)
         End Function
 
-        ''' <summary>Passes a break action to every remote player; False when there is none.</summary>
+        ''' <summary>Passes a break action to every split player; False when there is none.</summary>
         Private Function PerformSplitBreakAction(actionType As SplitActionEventArgsBase.ActionTypeEnum, breakDateUtc As Date, reference As Integer) As Task(Of Boolean)
             Dim e As New SplitBreakActionEventArgs With {.ActionType = actionType, .BreakDateUtc = breakDateUtc, .Reference = reference}
-            Dim players = RemotePlayers()
+            Dim players = AllPlayers()
             For Each p In players
                 p.PerformSplitBreakAction(e)
             Next
@@ -138,7 +136,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
         End Function
 
         ''' <summary>Sends the show information to every remote player; False when one of them can't.</summary>
-        Public Async Function SendCurrentShowInfoAsync() As Task(Of Boolean) Implements ISplitManager.SendCurrentShowInfoAsync
+        Public Overrides Async Function SendCurrentShowInfoAsync() As Task(Of Boolean)
             Dim result = True
             For Each p In RemotePlayers()
                 If Not Await p.SendCurrentShowInfoAsync() Then result = False
@@ -146,18 +144,70 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             Return result
         End Function
 
-        Public Async Function SendCurrentAndNextLogItemsAsync() As Task Implements ISplitManager.SendCurrentAndNextLogItemsAsync
+        Public Overrides Async Function SendCurrentAndNextLogItemsAsync() As Task
             For Each p In RemotePlayers()
                 Await p.SendCurrentAndNextLogItemsAsync()
             Next
         End Function
 
-        Public Async Function SendSocialMessageAsync(destinations As String, message As String, source As SendSocialMessageSourceEnum) As Task(Of Boolean) Implements ISplitManager.SendSocialMessageAsync
+        Public Overrides Async Function SendSocialMessageAsync(destinations As String, message As String, source As SendSocialMessageSourceEnum) As Task(Of Boolean)
             Dim result = True
             For Each p In RemotePlayers()
                 If Not Await p.SendSocialMessageAsync(destinations, message, source) Then result = False
             Next
             Return result
         End Function
+
+#Region "Connection and controller"
+
+        Public Property SplitController As ISplitManager.ControllerInformation Implements ISplitManager.SplitController
+        ''' <summary>Serialises the registering and unregistering of the split controller.</summary>
+        Public ReadOnly Property SplitControllerLockSemaphore As New Threading.SemaphoreSlim(1, 1)
+
+        Public Function IsConnectionController(connectionId As String) As Boolean
+            Return SplitController IsNot Nothing AndAlso String.Equals(SplitController.RemoteConnectionId, connectionId)
+        End Function
+
+        Public Overrides ReadOnly Property ConnectionType As ConnectionTypeEnum
+            Get
+                Return ConnectionTypeEnum.OnAirMode
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property IsBasicConnection As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property ServerInformation As String
+            Get
+                Return ExternalReference
+            End Get
+        End Property
+
+        ''' <summary>Takes the split network into this station's control.</summary>
+        Public Overrides Function RequestConnection(silentMode As Boolean) As Boolean
+            IsConnectionRequested = True
+            IsConnected = True
+            Return True
+        End Function
+
+        Public Overrides Function ReleaseConnectionAsync(reason As OnAirControl.ReleaseReasonEnum) As Task
+            IsConnectionRequested = False
+            IsConnected = False
+            Return Task.CompletedTask
+        End Function
+
+        ''' <summary>Drops the split players and the controller, and releases the connection.</summary>
+        Public Overrides Async Function ShutdownAsync() As Task
+            For Each p In AllPlayers()
+                RemoveSplit(p)
+            Next
+            SplitController = Nothing
+            Await ReleaseConnectionAsync(OnAirControl.ReleaseReasonEnum.StationClosed)
+        End Function
+
+#End Region
     End Class
 End Namespace

@@ -6,5 +6,10 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
         Sub New(stationId As Integer)
             Me.StationId = stationId
         End Sub
+
+        ''' <summary>Plays, cues or dumps a split group as the split manager asks.</summary>
+        Public MustOverride Sub PerformSplitGroupAction(e As SplitGroupActionEventArgs)
+        ''' <summary>Plays, cues or dumps a split break as the split manager asks.</summary>
+        Public MustOverride Sub PerformSplitBreakAction(e As SplitBreakActionEventArgs)
     End Class
 End Namespace

@@ -4,6 +4,8 @@ Imports GaldeLio.MyriadPlayoutCore6.Splits
 Namespace GaldeLio.MyriadPlayoutCore6.Connections.MyriadNetwork
     ''' <summary>A station's split manager: it reports split groups, breaks and its status to the split controller.</summary>
     Public Interface ISplitManager
+        Inherits IMyriadConnection
+
         Enum NotificationTypeEnum
             BreaksUpdate
             OutgoingBreakStart
@@ -32,9 +34,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.MyriadNetwork
         Event SplitBreakNotification(sender As ISplitManager, e As SplitBreakNotificationEventArgs)
         Event SplitBreaksInformation(sender As ISplitManager, e As SplitBreakInfoEventArgs)
 
-        ReadOnly Property StationId As Integer
-        ''' <summary>True while a split player is registered.</summary>
-        ReadOnly Property IsConnected As Boolean
+        ''' <summary>The client that controls the split manager; Nothing when none has registered.</summary>
+        Property SplitController As ControllerInformation
         ''' <summary>Adds a split player; False when it is already there.</summary>
         Function AddSplit(player As SplitPlayerBase) As Boolean
         Sub RemoveSplit(player As SplitPlayerBase)
@@ -46,9 +47,6 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.MyriadNetwork
         Function CueSplitBreakAsync(breakDateUtc As Date, reference As Integer) As Task(Of Boolean)
         Function DumpSplitBreakAsync(breakDateUtc As Date, reference As Integer) As Task(Of Boolean)
         Function DumpAllSplitBreaksAsync() As Task(Of Boolean)
-        Function SendCurrentShowInfoAsync() As Task(Of Boolean)
-        Function SendCurrentAndNextLogItemsAsync() As Task
-        Function SendSocialMessageAsync(destinations As String, message As String, source As SendSocialMessageSourceEnum) As Task(Of Boolean)
         Sub TriggerSplitBreakNotificationEvent(e As SplitBreakNotificationEventArgs)
     End Interface
 End Namespace
