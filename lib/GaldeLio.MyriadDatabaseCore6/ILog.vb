@@ -3,12 +3,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' A station's playout log: its hours of log items, read and changed by the programs. A class,
     ''' not an interface, as the programs import its nested types.
     ''' </summary>
-    Public MustInherit Class ILog
+    Partial Public MustInherit Class ILog
         ''' <summary>How a log's hours were changed.</summary>
         Public Enum HoursChangeTypeEnum
             DistributeGap
             AutoFill
             RuleScheduled
+            HoursDeleted
         End Enum
 
         ''' <summary>How a log item was changed.</summary>

@@ -96,7 +96,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The station's shared playout log, with its settings from the database settings.</summary>
         Public Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As MyriadLog
-            Return New MyriadLog(stationId, DatabaseSettings.GetStationSettings(stationId))
+            Return New MyriadLog(Me, stationId, DatabaseSettings.GetStationSettings(stationId)) With {.StationInfo = If(Stations.ContainsKey(stationId), Stations(stationId), Nothing)}
         End Function
 
         ''' <summary>True when the ID lies between 1 and the highest Media ID.</summary>

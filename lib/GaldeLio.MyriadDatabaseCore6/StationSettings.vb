@@ -78,6 +78,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Class NowPlayingSettings
             Public Property AllowManualUpdate As Boolean
             Public Property SendNextItemsCount As Integer = 1
+            Public Property WriteBillboardFile As Boolean
         End Class
 
         Public Class SegueEditorSettings

@@ -12,3 +12,5 @@ CREATE TABLE NotificationSubscriptions (NotificationType INT NOT NULL, Notificat
 CREATE TABLE NotificationQueue (NotificationId INT IDENTITY(1,1) PRIMARY KEY, NotificationType INT NOT NULL, Recipients NVARCHAR(MAX) NOT NULL, Title NVARCHAR(400) NOT NULL, SimpleText NVARCHAR(MAX) NOT NULL, LongText NVARCHAR(MAX) NOT NULL, CreatedUtc DATETIME2 NOT NULL);
 CREATE TABLE Stations (StationId INT NOT NULL PRIMARY KEY, StationName NVARCHAR(200) NOT NULL, Tagline NVARCHAR(400) NULL, LogoFilename NVARCHAR(1000) NULL);
 INSERT INTO Settings (SettingName, SettingValue) VALUES ('Database.Type', @DatabaseType);
+CREATE TABLE LogItems (Reference INT IDENTITY(1,1) PRIMARY KEY, StationId INT NOT NULL, SequenceBase INT NOT NULL, SequenceIndex INT NOT NULL, ChainType INT NOT NULL DEFAULT 0, MediaId INT NOT NULL DEFAULT 0, MediaItemType INT NOT NULL DEFAULT 0, EstimatedStartUtc DATETIME2 NULL, AdvertsMerged BIT NOT NULL DEFAULT 0, IsDeleted BIT NOT NULL DEFAULT 0, ItemData NVARCHAR(MAX) NOT NULL);
+CREATE INDEX IX_LogItems_Sequence ON LogItems (StationId, SequenceBase, SequenceIndex);
