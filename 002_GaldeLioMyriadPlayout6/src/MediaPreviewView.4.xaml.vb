@@ -359,8 +359,4 @@ Partial Public Class MediaPreviewView
         dropInfo.Effects = DragDropEffects.Copy
     End Sub
 
-    Friend WithEvents ThisMediaPreviewView As MediaPreviewView
-
-    Friend WithEvents EditorTabGrid As System.Windows.Controls.Grid
-
 End Class

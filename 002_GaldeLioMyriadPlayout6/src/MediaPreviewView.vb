@@ -39,7 +39,7 @@ Partial Public Class MediaPreviewView
         End Get
     End Property
 
-    Public Property PadMediaList As MediaList Implements IViewTileDatabase.PadMediaList
+    Public Property PadMediaList As MediaList Implements IViewTileEngine.PadMediaList
 
     Private _MediaEngine As MediaEngine
 
@@ -82,7 +82,7 @@ Partial Public Class MediaPreviewView
         End Get
     End Property
 
-    Public Property AppCallback As IAppCallback Implements IViewTileStation.AppCallback
+    Public Property AppCallback As IAppCallback Implements IViewTileDatabase.AppCallback
 
     Public Sub StartTile() Implements IViewTileStation.StartTile
         ' Nothing starts until both the database and the shared settings are available. A tile

@@ -72,9 +72,6 @@ Partial Public Class MediaPreviewView
     Private WithEvents _Loops As TrulyObservableCollection(Of MediaLoopTiming)
     Private _NudgeLoopTimingActive As Boolean
 
-    Friend WithEvents LoopsListbox As Global.System.Windows.Controls.ListBox
-    Friend WithEvents WaveFormDisplay As Global.GaldeLio.MyriadDatabaseCore6.UI.WaveformDisplay
-
     Protected Friend Shadows Sub NotifyPropertyChanged(propName As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
     End Sub
@@ -334,12 +331,6 @@ Partial Public Class MediaPreviewView
                 NotifyPropertyChanged("StationId")
             End If
         End Set
-    End Property
-
-    Public ReadOnly Property AttributesStationId As Integer Implements IViewTileStation.AttributesStationId
-        Get
-            Return _AttributesStationId
-        End Get
     End Property
 
 #End Region

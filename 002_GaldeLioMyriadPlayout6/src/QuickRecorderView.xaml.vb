@@ -10,9 +10,7 @@ Imports GaldeLio.MyriadAXWrappers
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.DbCoreShared
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
-Imports GaldeLio.MyriadPlayout6.My.Resources
 Imports GaldeLio.Multimedia6
 Imports GaldeLio.Smx6
 Imports GaldeLio.SmoothStream6
@@ -70,12 +68,12 @@ Public Class QuickRecorderView
         End Set
     End Property
     Dim _CurrentUser As MyriadUser
-    Public ReadOnly Property HasRibbon As Boolean Implements IViewRibbon.HasRibbon
+    Public ReadOnly Property HasRibbon As Boolean Implements IViewRibbon.HasRibbon, IViewTile.HasRibbon
         Get
             Return _HasRibbon
         End Get
     End Property
-    Public Property IsRibbonMinimised As Boolean Implements IViewRibbon.IsRibbonMinimised
+    Public Property IsRibbonMinimised As Boolean Implements IViewRibbon.IsRibbonMinimised, IViewTile.IsRibbonMinimised
         Get
             Return _IsRibbonMinimised
         End Get

@@ -17,6 +17,18 @@ Namespace Telerik.Windows.Controls
             End Set
         End Property
 
+        Public Shared ReadOnly SmallImageProperty As DependencyProperty =
+            DependencyProperty.Register("SmallImage", GetType(ImageSource), GetType(RadRibbonButton))
+
+        Public Property SmallImage As ImageSource
+            Get
+                Return CType(GetValue(SmallImageProperty), ImageSource)
+            End Get
+            Set(value As ImageSource)
+                SetValue(SmallImageProperty, value)
+            End Set
+        End Property
+
         Public Property Size As RibbonView.ButtonSize
 
         Public Property Text As String

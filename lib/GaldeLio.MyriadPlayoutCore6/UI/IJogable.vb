@@ -6,11 +6,15 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
             Backward
             Increasing = Forward
             Decreasing = Backward
+            Back = Backward
         End Enum
 
         Sub DoJog(jog As JogDirection)
         Sub DoShuttleStart(shuttleAmount As Integer)
         Sub DoShuttleChanged(shuttleAmount As Integer)
         Sub DoShuttleFinish()
+        Sub DoPlayPause()
+        Sub DoPlayHook()
+        Sub DoStop()
     End Interface
 End Namespace
