@@ -54,7 +54,9 @@ Namespace GaldeLio.Common6
                 Return CurrentAction.Progress
             End Get
             Set(value As Double)
+                Dim oldValue = CurrentAction.Progress
                 CurrentAction.Progress = value
+                If value <> oldValue Then RaiseEvent CurrentProgressChangedEvent(Me, New ProgressChangedEventArgs(oldValue, value))
             End Set
         End Property
 

@@ -1,6 +1,8 @@
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>The user logged in to a Myriad program; the tiles and windows are handed the current one.</summary>
     Public Class MyriadUser
+        Inherits Directory6.Contact
+
         Public Property Preferences As Preferences
         Public Property MyriadPermissions As New MyriadPermissions
         ''' <summary>The user's directory identity.</summary>

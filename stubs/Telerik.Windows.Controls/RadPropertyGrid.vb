@@ -1,4 +1,4 @@
-' Stand-in for Telerik UI for WPF (not served): the property grid, a plain WPF control holding the item it shows.
+' Stand-in for Telerik UI for WPF (not served): the property grid, a plain WPF control holding the item it shows, with the events its users handle.
 Namespace Telerik.Windows.Controls
     Public Class RadPropertyGrid
         Inherits Control
@@ -17,5 +17,9 @@ Namespace Telerik.Windows.Controls
 
         Public Property NestedPropertiesVisibility As Visibility
         Public Property AutoGeneratePropertyDefinitions As Boolean
+
+        Public Event AutoGeneratingPropertyDefinition As EventHandler(Of Data.PropertyGrid.AutoGeneratingPropertyDefinitionEventArgs)
+        Public Event SelectionChanged As EventHandler(Of SelectionChangeEventArgs)
+        Public Event EditEnded As EventHandler(Of Data.PropertyGrid.PropertyGridEditEndedEventArgs)
     End Class
 End Namespace

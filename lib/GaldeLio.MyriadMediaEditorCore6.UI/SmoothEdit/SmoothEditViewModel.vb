@@ -5,7 +5,7 @@ Namespace GaldeLio.MyriadMediaEditorCore6.UI.SmoothEdit
     ''' <summary>
     ''' The state of a media editor: the item being edited.
     ''' </summary>
-    Public Class SmoothEditViewModel
+    Partial Public Class SmoothEditViewModel
         Implements INotifyPropertyChanged
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
