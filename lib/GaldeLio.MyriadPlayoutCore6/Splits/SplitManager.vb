@@ -1,5 +1,7 @@
 Imports GaldeLio.MyriadCore6.Connections
+Imports GaldeLio.MyriadCore6.Splits
 Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadDatabaseCore6.AdvertBreaks
 Imports GaldeLio.MyriadPlayoutCore6.Connections
 Imports GaldeLio.MyriadPlayoutCore6.Connections.MyriadNetwork
 
@@ -78,9 +80,22 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             RaiseEvent SplitBreakNotification(Me, e)
         End Sub
 
+        ''' <summary>The station's outgoing split break: its start makes it the current break, its end clears it.</summary>
         Public Sub TriggerSplitBreakNotificationEvent(e As SplitBreakNotificationEventArgs) Implements ISplitManager.TriggerSplitBreakNotificationEvent
+            Select Case e.NotificationType
+                Case ISplitManager.NotificationTypeEnum.OutgoingBreakStart
+                    _CurrentBreakUtc = e.BreakDateUtc
+                Case ISplitManager.NotificationTypeEnum.OutgoingBreakEnd
+                    If _CurrentBreakUtc = e.BreakDateUtc Then _CurrentBreakUtc = Date.MinValue
+            End Select
             RaiseEvent SplitBreakNotification(Me, e)
         End Sub
+
+        Private _CurrentBreakUtc As Date = Date.MinValue
+        ''' <summary>The reference time of the split break the station plays; Date.MinValue when none plays.</summary>
+        Public Function GetCurrentBreak() As Date
+            Return _CurrentBreakUtc
+        End Function
 
         ''' <summary>Passes a group action to every split player; False when there is none.</summary>
         Private Function PerformSplitGroupAction(e As SplitGroupActionEventArgs, actionType As SplitActionEventArgsBase.ActionTypeEnum) As Task(Of Boolean)
@@ -157,6 +172,62 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             Next
             Return result
         End Function
+
+#Region "Status, groups and breaks"
+
+        Private _SplitManagerStatus As SplitStatus
+        ''' <summary>The status the split players report, the first registered player's first.</summary>
+        Public ReadOnly Property SplitManagerStatus As SplitStatus
+            Get
+                Return _SplitManagerStatus
+            End Get
+        End Property
+
+        ''' <summary>Takes the players' status as the manager's own, and tells the station when it changed.</summary>
+        Public Sub UpdateSplitStatus()
+            Dim status = RemotePlayers.Select(Function(p) p.RemoteStatus).FirstOrDefault(Function(s) s IsNot Nothing)
+            If Object.Equals(status, _SplitManagerStatus) Then Return
+            _SplitManagerStatus = status
+            RaiseEvent StatusChanged(Me, status)
+        End Sub
+
+        Private _SplitGroups As New List(Of SplitGroup)
+
+        ''' <summary>The station's split groups, as last reported.</summary>
+        Public Function GetSplitGroupsInformation() As List(Of SplitGroup)
+            Return _SplitGroups.ToList
+        End Function
+
+        ''' <summary>The ids of the station's split groups, consecutive ids joined into one range.</summary>
+        Public Function GetSplitGroupRanges() As List(Of SplitGroupRange)
+            Dim ranges As New List(Of SplitGroupRange)
+            For Each id In _SplitGroups.Select(Function(g) g.GroupId).Distinct.OrderBy(Function(i) i)
+                If ranges.Count > 0 AndAlso ranges.Last.LastGroupId = id - 1 Then
+                    ranges.Last.LastGroupId = id
+                Else
+                    ranges.Add(New SplitGroupRange With {.FirstGroupId = id, .LastGroupId = id})
+                End If
+            Next
+            Return ranges
+        End Function
+
+        ''' <summary>Reads the station's split groups from the database and reports them to the station.</summary>
+        Public Async Function ReportAvailableSplitGroupsAsync(allGroupsIncluded As Boolean) As Task Implements ISplitManager.ReportAvailableSplitGroupsAsync
+            If _Database Is Nothing Then Return
+            Dim groups = Await _Database.ReadSplitGroupsAsync(StationId, True)
+            If groups Is Nothing Then Return
+            _SplitGroups = groups
+            RaiseEvent SplitGroupsInformation(Me, New SplitGroupInfoEventArgs With {.GroupInfos = groups.ToList, .AllGroupsIncluded = allGroupsIncluded})
+        End Function
+
+        ''' <summary>The local split players' breaks at the given reference times (all their breaks when none are given).</summary>
+        Public Function ReadSplitBreakLengthsAsync(breakDates As List(Of Date)) As Task(Of List(Of AdvertBreak))
+            Dim breaks = AllPlayers.OfType(Of LocalSplitPlayer).SelectMany(Function(p) p.GetAdvertBreaks)
+            If breakDates IsNot Nothing AndAlso breakDates.Count > 0 Then breaks = breaks.Where(Function(b) breakDates.Contains(b.ReferenceDateTimeUtc))
+            Return Task.FromResult(breaks.OrderBy(Function(b) b.ReferenceDateTimeUtc).ToList)
+        End Function
+
+#End Region
 
 #Region "Connection and controller"
 

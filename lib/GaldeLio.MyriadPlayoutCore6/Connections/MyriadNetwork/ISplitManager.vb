@@ -48,5 +48,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.MyriadNetwork
         Function DumpSplitBreakAsync(breakDateUtc As Date, reference As Integer) As Task(Of Boolean)
         Function DumpAllSplitBreaksAsync() As Task(Of Boolean)
         Sub TriggerSplitBreakNotificationEvent(e As SplitBreakNotificationEventArgs)
+        ''' <summary>Reports the station's split groups to the station.</summary>
+        Function ReportAvailableSplitGroupsAsync(allGroupsIncluded As Boolean) As Task
     End Interface
 End Namespace
