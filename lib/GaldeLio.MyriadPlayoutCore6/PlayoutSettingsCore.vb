@@ -150,6 +150,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 .Settings.AppCastBaseUrl = ReadSettingFromXml(xDoc, "./updates/appCastBaseUrl", "")
             End With
             OnAirControl.ControlMode = CType(ReadSettingFromXml(xDoc, "./onAirControlMode", 0), MyriadDatabaseCore6.OnAirControl.ControlModeEnum)
+            OnAirControl.LockLevel = CType(ReadSettingFromXml(xDoc, "./onAirLockLevel", 0), MyriadDatabaseCore6.OnAirControl.LockLevelEnum)
+            OnAirControl.TakeAtLogStart = ReadSettingFromXml(xDoc, "./onAirTakeAtLogStart", False)
             With Connections
                 .ServiceHostHttpPort = ReadSettingFromXml(xDoc, "./connections/serviceHostHttpPort", 9180)
                 .OpenApiReadKey = ReadSettingFromXml(xDoc, "./connections/openApiReadKey", "")
@@ -187,7 +189,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                                    .IncludeBeta.ToXElement("includeBeta"), .AppCastBaseUrl.ToXElement("appCastBaseUrl"))
                 Updates.IsSettingsConfigured = True
             End With
-            For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled"), CInt(OnAirControl.ControlMode).ToXElement("onAirControlMode")}
+            For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled"), CInt(OnAirControl.ControlMode).ToXElement("onAirControlMode"), CInt(OnAirControl.LockLevel).ToXElement("onAirLockLevel"), OnAirControl.TakeAtLogStart.ToXElement("onAirTakeAtLogStart")}
                 GetOrCreateElement(xml, element.Name).Value = element.Value
             Next
             Dim connectionsElement = GetOrCreateElement(xml, "connections")

@@ -12,4 +12,5 @@ CREATE TABLE NotificationSubscriptions (NotificationType INT NOT NULL, Notificat
 CREATE TABLE NotificationQueue (NotificationId INT IDENTITY(1,1) PRIMARY KEY, NotificationType INT NOT NULL, Recipients NVARCHAR(MAX) NOT NULL, Title NVARCHAR(400) NOT NULL, SimpleText NVARCHAR(MAX) NOT NULL, LongText NVARCHAR(MAX) NOT NULL, CreatedUtc DATETIME2 NOT NULL);
 CREATE TABLE Stations (StationId INT NOT NULL PRIMARY KEY, StationName NVARCHAR(200) NOT NULL, Tagline NVARCHAR(400) NULL, LogoFilename NVARCHAR(1000) NULL);
 CREATE TABLE SplitGroups (StationId INT NOT NULL, GroupId INT NOT NULL, Name NVARCHAR(200) NOT NULL, PRIMARY KEY (StationId, GroupId));
+CREATE TABLE OnAirControllers (StationId INT NOT NULL PRIMARY KEY, LocationId INT NOT NULL, LocationNetworkName NVARCHAR(200) NOT NULL, QaeMode INT NOT NULL, LockLevel INT NOT NULL, UpdatedUtc DATETIME2 NOT NULL);
 INSERT INTO Settings (SettingName, SettingValue) VALUES ('Database.Type', @DatabaseType);
