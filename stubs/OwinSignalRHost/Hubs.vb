@@ -61,6 +61,8 @@ Namespace Microsoft.AspNet.SignalR
         Inherits IHubConnectionContext(Of T)
         ReadOnly Property Caller As T
         ReadOnly Property Others As T
+        ''' <summary>The calling client's state (late bound): sent with each call, changes go back with its result.</summary>
+        ReadOnly Property CallerState As Object
     End Interface
 
     Public Interface IHubContext(Of T)
@@ -123,6 +125,14 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
 
         Private ReadOnly _HubName As String
         Private ReadOnly _CallerId As String
+
+        Public Property State As New CallerStateTracker
+
+        Public ReadOnly Property CallerState As Object Implements IHubCallerConnectionContext(Of T).CallerState
+            Get
+                Return State
+            End Get
+        End Property
 
         Public Sub New(hubName As String, callerId As String)
             _HubName = hubName
@@ -189,6 +199,35 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
                 Return Me
             End Get
         End Property
+    End Class
+
+    ''' <summary>A caller's state: the values the client sent, and those the hub changed.</summary>
+    Public Class CallerStateTracker
+        Inherits DynamicObject
+
+        Private ReadOnly _Values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+
+        Public ReadOnly Property Changes As New Dictionary(Of String, Object)
+
+        Public Sub New(Optional sent As Newtonsoft.Json.Linq.JObject = Nothing)
+            If sent Is Nothing Then Return
+            For Each p In sent.Properties
+                Dim value = TryCast(p.Value, Newtonsoft.Json.Linq.JValue)
+                _Values(p.Name) = If(value IsNot Nothing, value.Value, CObj(p.Value))
+            Next
+        End Sub
+
+        Public Overrides Function TryGetMember(binder As GetMemberBinder, ByRef result As Object) As Boolean
+            result = Nothing
+            _Values.TryGetValue(binder.Name, result)
+            Return True
+        End Function
+
+        Public Overrides Function TrySetMember(binder As SetMemberBinder, value As Object) As Boolean
+            _Values(binder.Name) = value
+            Changes(binder.Name) = value
+            Return True
+        End Function
     End Class
 
     ''' <summary>Calls of an interface's methods become client calls.</summary>

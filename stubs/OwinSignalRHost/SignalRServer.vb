@@ -172,6 +172,7 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
             Try
                 Dim args = CType(data("A"), JArray)
                 Dim result As Object = Nothing
+                Dim state As New CallerStateTracker(TryCast(data("S"), JObject))
                 Await RunHubAsync(connection, CStr(data("H")),
                     Async Function(hub)
                         Dim method = hub.GetType.GetMethods.FirstOrDefault(Function(m) String.Equals(m.Name, CStr(data("M")), StringComparison.OrdinalIgnoreCase) AndAlso m.GetParameters.Length = args.Count)
@@ -183,7 +184,8 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
                             Await running
                             result = running.GetType.GetProperty("Result")?.GetValue(running)
                         End If
-                    End Function)
+                    End Function, state)
+                If state.Changes.Count > 0 Then Return New With {.I = callId, .R = result, .S = state.Changes}
                 Return New With {.I = callId, .R = result}
             Catch ex As Exception
                 Dim inner = If(TypeOf ex Is TargetInvocationException, ex.InnerException, ex)
@@ -203,7 +205,7 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
         End Function
 
         ''' <summary>Makes an instance of the named hub for the connection and runs work on it.</summary>
-        Private Async Function RunHubAsync(connection As ServerConnection, hubName As String, work As Func(Of Hub, Task)) As Task
+        Private Async Function RunHubAsync(connection As ServerConnection, hubName As String, work As Func(Of Hub, Task), Optional state As CallerStateTracker = Nothing) As Task
             Dim hubType = AppDomain.CurrentDomain.GetAssemblies.Where(Function(a) Not a.IsDynamic).
                 SelectMany(Function(a)
                                Try
@@ -223,6 +225,7 @@ Namespace Microsoft.AspNet.SignalR.Infrastructure
             Using hub = CType(Activator.CreateInstance(hubType), Hub)
                 hub.Context = New HubCallerContext(connection.Id)
                 Dim context = Activator.CreateInstance(GetType(HubContext(Of )).MakeGenericType(GetHubClientType(hubType)), hubType.Name, connection.Id)
+                If state IsNot Nothing Then context.GetType.GetProperty("State").SetValue(context, state)
                 For Each p In hubType.GetProperties.Where(Function(x) x.Name = "Clients")
                     If p.PropertyType.IsInstanceOfType(context) Then p.SetValue(hub, context)
                 Next

@@ -68,6 +68,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
         Function StationGetSelectedEnablerCodeInfo() As Task(Of ObjectResult(Of StationEnablerCodeInfo))
         Function ChangeStation(stationId As Integer) As Task(Of BooleanResult)
         Function DatabaseGetDescription() As ObjectResult(Of DatabaseDescription)
+        Function DatabaseGetSettings() As ObjectResult(Of DatabaseSettings)
 
         Function QaeGetState() As Task(Of ObjectResult(Of QaeState))
         Function QaeGo() As Task(Of BooleanResult)
@@ -80,6 +81,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
         Function QaeStartEvents() As BooleanResult
         Function QaeStopEvents() As BooleanResult
 
+        Function LogReadDisplayItems(startSequence As LogItemSequence, endSequence As LogItemSequence) As Task(Of ObjectResult(Of ILog.ReadDisplayItemsResult))
         Function LogReadDisplayItemsForHours(startSequenceBase As Integer, endSequenceBase As Integer, populateMissingSequences As Boolean) As Task(Of ObjectResult(Of LogItems))
         Function LogSetItemChainType(itemSequence As LogItemSequence, newChainType As LogItemChainTypeEnum) As Task(Of BooleanResult)
         Function LogDeleteLogItem(reference As Integer, softDelete As Boolean, deleteVoiceLink As Boolean) As Task(Of BooleanResult)

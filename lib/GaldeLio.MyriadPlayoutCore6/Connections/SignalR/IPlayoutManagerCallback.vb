@@ -40,6 +40,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
         Sub CurrentUserChanged(user As MyriadUser)
         Sub OnAirStatusChanged(newStatus As OnAirControl.StatusEnum)
 
+        ''' <summary>A log item changed: the change and its new value as JSON.</summary>
+        Sub LogItemChanged(reference As Integer, changeType As ILog.ItemChangeTypeEnum, valueJson As String)
         Sub QaeEventCallback(params As QaeCallbackParams)
         Sub QaeStateUpdate(state As QaeState)
 
