@@ -1,8 +1,10 @@
 Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadCore6.Splits
 Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadDatabaseCore6.AdvertBreaks
 Imports GaldeLio.MyriadDatabaseCore6.SmartInfo
 Imports GaldeLio.MyriadMediaEngineCore6
+Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 Imports GaldeLio.MyriadPlayoutCore6.Connections.MyriadNetwork
 Imports GaldeLio.MyriadPlayoutCore6.Splits
 
@@ -13,6 +15,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
     ''' favourites, splits and SmartInfo.
     ''' </summary>
     Public Interface IPlayoutManager
+        Inherits IMediaEngineList
 
         ''' <summary>The playout program's settings a client needs.</summary>
         Class Settings
@@ -56,6 +59,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
         End Class
 
         Function Authenticate(username As String, passwordMd5 As String) As Task(Of BooleanResult)
+        Function AuthenticateWithApplicationType(username As String, passwordMd5 As String, appType As ClientApplicationTypeEnum) As Task(Of BooleanResult)
         Function GetCurrentTime() As Task(Of CurrentTimeResult)
         Function GetCurrentUser() As ObjectResult(Of MyriadUser)
         Function GetSettings() As ObjectResult(Of Settings)
@@ -73,11 +77,15 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
         Function QaeGetState() As Task(Of ObjectResult(Of QaeState))
         Function QaeGo() As Task(Of BooleanResult)
         Function QaeChangeMode(mode As DbCoreShared.QaeModeEnum) As Task(Of BooleanResult)
+        Function QaeChangeModeParams(params As IQae.ChangeModeParams) As Task(Of BooleanResult)
         Function QaeRequestCueItem(itemIndex As Integer) As Task(Of BooleanResult)
+        Function QaeRequestPlayItem(itemIndex As Integer, reason As QnxtAudioEngine.QaeGoReasonEnum) As Task(Of BooleanResult)
+        Function QaeDumpItem(itemIndex As Integer, dumpType As QaeBase.DumpTypeEnum) As Task(Of BooleanResult)
         Function QaeToggleItemChainType(itemIndex As Integer) As Task(Of BooleanResult)
         Function QaeStartSmartTransfer(destinationLocationId As Integer) As Task(Of BooleanResult)
         Function QaeCompleteSmartTransfer() As Task(Of BooleanResult)
         Function QaeCancelSmartTransfer() As Task(Of BooleanResult)
+        Function QaeGetCurrentItems() As ObjectResult(Of QaeItems)
         Function QaeStartEvents() As BooleanResult
         Function QaeStopEvents() As BooleanResult
 
@@ -115,6 +123,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
         Function SplitsPerformSplitBreakAction(e As SplitBreakActionEventArgs) As Task(Of BooleanResult)
         Function ReadSplitGroupInformation() As Task(Of ReadSplitGroupInformationResult)
         Function ReadSplitBreakLengths(breakDates As List(Of Date)) As Task(Of ReadSplitBreakLengthsResult)
+        Function ReadCurrentSplitPlayerBreaks() As Task(Of ObjectResult(Of List(Of AdvertBreak)))
         Function SplitPlayerStartEvents() As Task(Of BooleanResult)
         Function SplitPlayerStopEvents() As Task(Of BooleanResult)
 

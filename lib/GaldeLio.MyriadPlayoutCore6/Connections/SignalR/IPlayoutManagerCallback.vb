@@ -44,6 +44,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
         Sub LogItemChanged(reference As Integer, changeType As ILog.ItemChangeTypeEnum, valueJson As String)
         Sub QaeEventCallback(params As QaeCallbackParams)
         Sub QaeStateUpdate(state As QaeState)
+        Sub QaeItemsUpdate(items As QaeItems)
+        Sub QaeItemPositionUpdate(reference As Integer, update As QaeBase.QaeItemPositionUpdate)
 
         Sub SetCurrentAndNextLogItemsByCallback(e As NowPlayingEventArgs)
         Sub SetCurrentShowInformationByCallback(e As ShowInformationEventArgs)
