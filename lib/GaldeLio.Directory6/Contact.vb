@@ -3,6 +3,8 @@ Namespace GaldeLio.Directory6
     Public Class Contact
         Public Property Reference As Integer
         Public Property LoginName As String = ""
+        Public Property Name As String = ""
+        Public Property CompanyName As String = ""
         Public Property SecurityGroup As Integer = 1
         Public Property IsWindowsLogin As Boolean
         Public Property LoginDisableMFA As Boolean
@@ -12,6 +14,8 @@ Namespace GaldeLio.Directory6
         Public Sub CloneInto(target As Contact)
             target.Reference = Reference
             target.LoginName = LoginName
+            target.Name = Name
+            target.CompanyName = CompanyName
             target.SecurityGroup = SecurityGroup
             target.IsWindowsLogin = IsWindowsLogin
             target.LoginDisableMFA = LoginDisableMFA
