@@ -108,7 +108,7 @@ Partial Public Class Application
         End If
 
         Dim autoRestartPubNotificationParams As NotificationParams = Manager.GetNotificationParams(NotificationTypeEnum.StationAutomationPassedReminderPublic, TempStation.StationInfo.StationName)
-        _MyriadDatabase?.NotificationManager?.TriggerNotificationAsync(NotificationTypeEnum.StationAutoRestartPublic, CStr(TempStation.StationInfo.FamilySettingsStationId), autoRestartPubNotificationParams)
+        _MyriadDatabase?.NotificationManager?.SendNotificationAsync(NotificationTypeEnum.StationAutoRestartPublic, CStr(TempStation.StationInfo.FamilySettingsStationId), autoRestartPubNotificationParams)
         Await DirectoryDatabase.AddEventAsync(New EventItem(2004, 2, "", DirectoryEventStatusEnum.Success))
         TempStation = Nothing
         Return True

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>The databases on a SQL server: whether one exists, and making a new Myriad database.</summary>
-    Public NotInheritable Class Databases
+    Partial Public NotInheritable Class Databases
         Private Sub New()
         End Sub
 

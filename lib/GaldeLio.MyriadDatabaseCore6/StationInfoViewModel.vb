@@ -1,6 +1,6 @@
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>A station as the views show it: its details and its logo.</summary>
-    Public Class StationInfoViewModel
+    Partial Public Class StationInfoViewModel
         Public ReadOnly Property Model As StationInfo
 
         Public Sub New(model As StationInfo)

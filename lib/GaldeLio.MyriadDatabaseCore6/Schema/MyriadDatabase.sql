@@ -5,7 +5,7 @@ CREATE INDEX IX_Media_ExternalReference ON Media (ExternalReference);
 CREATE TABLE MediaAttributes (MediaId INT NOT NULL, StationId INT NOT NULL, AttributeType INT NOT NULL, AttributeIndex INT NOT NULL, AttributeNumber INT NOT NULL);
 CREATE INDEX IX_MediaAttributes_Attribute ON MediaAttributes (StationId, AttributeType, AttributeNumber);
 CREATE TABLE MediaCustomFieldTypes (Id INT IDENTITY(1,1) PRIMARY KEY, Name NVARCHAR(200) NOT NULL);
-CREATE TABLE Locations (LocationId INT IDENTITY(1,1) PRIMARY KEY, MachineName NVARCHAR(200) NOT NULL, SoftwareType INT NOT NULL, ProfileName NVARCHAR(200) NOT NULL, Version NVARCHAR(100) NOT NULL, Description NVARCHAR(400) NOT NULL, LastSeenUtc DATETIME2 NOT NULL);
+CREATE TABLE Locations (LocationId INT IDENTITY(1,1) PRIMARY KEY, MachineName NVARCHAR(200) NOT NULL, SoftwareType INT NOT NULL, ProfileName NVARCHAR(200) NOT NULL, Version NVARCHAR(100) NOT NULL, Description NVARCHAR(400) NOT NULL, LastSeenUtc DATETIME2 NOT NULL, HasQaeSmartTransferMode BIT NOT NULL DEFAULT 0, ShowInRemote BIT NOT NULL DEFAULT 0, ApiKeys NVARCHAR(MAX) NULL);
 CREATE TABLE ArtistGroups (ArtistGroupId INT IDENTITY(1,1) PRIMARY KEY, ArtistGroupName NVARCHAR(400) NOT NULL, ItemStatus INT NOT NULL DEFAULT 0);
 CREATE TABLE DeletedMedia (MediaId INT NOT NULL, DeletedDateUtc DATETIME2 NOT NULL);
 CREATE TABLE NotificationSubscriptions (NotificationType INT NOT NULL, NotificationReference NVARCHAR(200) NULL, ChannelReference NVARCHAR(200) NOT NULL, Recipients NVARCHAR(MAX) NOT NULL);

@@ -3,7 +3,7 @@ Imports GaldeLio.MyriadCore6
 
 Namespace GaldeLio.MyriadDatabaseCore6.UI
     ''' <summary>The database library's shared windows and debug settings.</summary>
-    Public NotInheritable Class DbCoreUIShared
+    Partial Public NotInheritable Class DbCoreUIShared
         Private Sub New()
         End Sub
 

@@ -10,6 +10,15 @@ Namespace GaldeLio.MyriadDatabaseCore6.UI
 
         Private ReadOnly _Grid As New DataGrid With {.IsReadOnly = True, .AutoGenerateColumns = False}
 
+        ''' <summary>Shown to choose an item: a double click chooses the selected one and closes.</summary>
+        Public Property IsChooser As Boolean
+
+        Public ReadOnly Property SelectedItem As MediaItem
+            Get
+                Return TryCast(_Grid.SelectedItem, MediaItem)
+            End Get
+        End Property
+
         Public Sub New(database As MyriadDatabase, selectedMediaId As Integer)
             Title = $"MediaWall - {database.DatabaseName}"
             Width = 720
@@ -19,6 +28,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.UI
                 _Grid.Columns.Add(New DataGridTextColumn With {.Header = column, .Binding = New Data.Binding(column)})
             Next
             Content = _Grid
+            AddHandler _Grid.MouseDoubleClick, Sub() If IsChooser AndAlso SelectedItem IsNot Nothing Then DialogResult = True
             AddHandler Loaded, Async Sub()
                                    Dim items = Await database.Media.ReadItemsRangeAsync(1, database.MaxMediaId, 0, 0, False, MediaItemAdditionalInfoEnum.None, MediaItemExtraInfoEnum.None, False)
                                    _Grid.ItemsSource = items
