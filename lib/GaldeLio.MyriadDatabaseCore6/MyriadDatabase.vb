@@ -94,9 +94,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return True
         End Function
 
-        ''' <summary>The station's shared playout log, with its settings from the database settings.</summary>
+        Private ReadOnly _SharedPlayoutLogs As New System.Collections.Concurrent.ConcurrentDictionary(Of Integer, MyriadLog)
+
+        ''' <summary>The station's shared playout log (one per station), with its settings from the database settings.</summary>
         Public Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As MyriadLog
-            Return New MyriadLog(stationId, DatabaseSettings.GetStationSettings(stationId))
+            Return _SharedPlayoutLogs.GetOrAdd(stationId, Function(id) New MyriadLog(id, DatabaseSettings.GetStationSettings(id)) With {.Database = Me})
         End Function
 
         ''' <summary>True when the ID lies between 1 and the highest Media ID.</summary>

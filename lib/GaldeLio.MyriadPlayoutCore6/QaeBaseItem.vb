@@ -74,6 +74,33 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public Property IsCompleted As Boolean
         Public Property StartDateTimeUtc As Date
 
+        ''' <summary>Whether the item's log item takes part in a chain (its chain type is known).</summary>
+        Public ReadOnly Property HasChainType As Boolean
+            Get
+                Return LogItem IsNot Nothing AndAlso LogItem.ChainType <> LogItemChainTypeEnum.Undefined
+            End Get
+        End Property
+
+        Public ReadOnly Property IsPausable As Boolean
+            Get
+                Return Player IsNot Nothing AndAlso HasStarted > 0 AndAlso Not IsCompleted
+            End Get
+        End Property
+
+        ''' <summary>Pauses the playing item, or plays the paused one on.</summary>
+        Public Sub TogglePlayPause()
+            If Not IsPausable Then Return
+            If IsPaused Then
+                Player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eUser)
+            Else
+                Player.PauseAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eUser)
+            End If
+        End Sub
+
+        Public Overrides Function ToString() As String
+            Return If(LogItem?.MediaItem?.Title, If(LogItem?.ItemTitle, ""))
+        End Function
+
         Friend Sub RaiseStateChange(e As StateChangeEventArgs)
             RaiseEvent StateChangeEvent(Me, e)
         End Sub

@@ -70,6 +70,10 @@ Namespace GaldeLio.MyriadPlayoutCore6
             _ExternalConnections = If(externalConnections, New List(Of MyriadConnectionBase))
             _HardwareManager = hardwareManager
             _CommandProcessor = commandProcessor
+            ChangeModeCommand = New DelegateCommand(Of DbCoreShared.QaeModeEnum)(Sub(mode) ChangeModeAsync(New IQae.ChangeModeParams With {.StartSequence = CurrentStartSequence, .NewMode = mode, .Reason = IQae.ChangeModeReasonEnum.Command, .SilentMode = True}))
+            DumpItemCommand = New DelegateCommand(Of QaeBaseItem)(Sub(item) DumpItemAsync(ActiveItems.GetAllItems().IndexOf(item), DumpTypeEnum.Normal, True))
+            ToggleItemChainTypeCommand = New DelegateCommand(Of QaeBaseItem)(Sub(item) ToggleItemChainTypeAsync(item))
+            RecalculateTimingCommand = New DelegateCommand(AddressOf RecalculateTiming)
         End Sub
 
         Public ReadOnly Property MyriadDatabase As MyriadDatabase
@@ -100,6 +104,13 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public ReadOnly Property Log As MyriadLog
             Get
                 Return FullLog
+            End Get
+        End Property
+
+        ''' <summary>The station's on-air control, kept by its log.</summary>
+        Public ReadOnly Property OnAirControl As OnAirControl
+            Get
+                Return FullLog?.OnAirControl
             End Get
         End Property
     End Class

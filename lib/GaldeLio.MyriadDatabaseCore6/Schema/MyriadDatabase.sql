@@ -11,4 +11,5 @@ CREATE TABLE DeletedMedia (MediaId INT NOT NULL, DeletedDateUtc DATETIME2 NOT NU
 CREATE TABLE NotificationSubscriptions (NotificationType INT NOT NULL, NotificationReference NVARCHAR(200) NULL, ChannelReference NVARCHAR(200) NOT NULL, Recipients NVARCHAR(MAX) NOT NULL);
 CREATE TABLE NotificationQueue (NotificationId INT IDENTITY(1,1) PRIMARY KEY, NotificationType INT NOT NULL, Recipients NVARCHAR(MAX) NOT NULL, Title NVARCHAR(400) NOT NULL, SimpleText NVARCHAR(MAX) NOT NULL, LongText NVARCHAR(MAX) NOT NULL, CreatedUtc DATETIME2 NOT NULL);
 CREATE TABLE Stations (StationId INT NOT NULL PRIMARY KEY, StationName NVARCHAR(200) NOT NULL, Tagline NVARCHAR(400) NULL, LogoFilename NVARCHAR(1000) NULL);
+CREATE TABLE Log (Reference INT IDENTITY(1,1) PRIMARY KEY, StationId INT NOT NULL, SequenceBase INT NOT NULL, SequenceIndex INT NOT NULL, MediaId INT NOT NULL, ItemType INT NOT NULL, ChainType INT NOT NULL DEFAULT 0, ItemTitle NVARCHAR(400) NULL);
 INSERT INTO Settings (SettingName, SettingValue) VALUES ('Database.Type', @DatabaseType);

@@ -1,0 +1,55 @@
+Imports GaldeLio.MyriadDatabaseCore6
+
+Namespace GaldeLio.MyriadPlayoutCore6
+    ''' <summary>Reading the station's log ahead of the items playing, and handing its playback to another location.</summary>
+    Partial Public Class QnxtAudioEngine
+        ''' <summary>Hours looked through for the next items before the log counts as ended.</summary>
+        Private Const ReadAheadHours As Integer = 24
+
+        Private _TransferDestination As LocationInfo
+
+        ''' <summary>
+        ''' Reads the rest of the hour of the next read sequence into the pending items, going on
+        ''' hour by hour while the hours are empty; False when none of them holds an item.
+        ''' </summary>
+        Private Function ReadNextLogItems() As Boolean
+            For hoursRead = 1 To ReadAheadHours
+                Dim start = _NextReadSequence
+                Dim items = FullLog?.ReadItems(start, New LogItemSequence(start.SequenceBase, MyriadLog.SequenceLastHourIndex), LogItemAdditionalInfoEnum.All, "", True)
+                _NextReadSequence = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(LogItemSequence.GetUtcDateTimeFromSequenceBase(start.SequenceBase).AddHours(1)), 0)
+                If items Is Nothing Then Return False
+                If items.Count > 0 Then
+                    For Each item In items
+                        _PendingLogItems.Enqueue(item)
+                    Next
+                    Return True
+                End If
+            Next
+            Return False
+        End Function
+
+        ''' <summary>Asks for the log's playback to go to the destination; it goes when the transfer is completed.</summary>
+        Public Function RequestSmartTransferToLocationAsync(destination As LocationInfo, silentMode As Boolean) As Task(Of Boolean)
+            If destination Is Nothing OrElse Not QaeState.IsRunning OrElse TransferStatus = TransferStatusEnum.Requested Then Return Task.FromResult(False)
+            _TransferDestination = destination
+            TransferStatus = TransferStatusEnum.Requested
+            Return Task.FromResult(True)
+        End Function
+
+        Public Function CancelSmartTransferAsync() As Task(Of Boolean)
+            If TransferStatus <> TransferStatusEnum.Requested Then Return Task.FromResult(False)
+            _TransferDestination = Nothing
+            TransferStatus = TransferStatusEnum.None
+            Return Task.FromResult(True)
+        End Function
+
+        ''' <summary>The destination has taken the log: this engine stands by and tells who took it.</summary>
+        Public Async Function CompleteSmartTransferAsync() As Task(Of Boolean)
+            If TransferStatus <> TransferStatusEnum.Requested Then Return False
+            Await ChangeModeAsync(New IQae.ChangeModeParams With {.StartSequence = CurrentStartSequence, .NewMode = DbCoreShared.QaeModeEnum.Standby, .Reason = IQae.ChangeModeReasonEnum.Command, .SilentMode = True}).ConfigureAwait(False)
+            TransferStatus = TransferStatusEnum.Completed
+            RaiseEvent LogPlaybackTransferred(Me, _TransferDestination.LocationId)
+            Return True
+        End Function
+    End Class
+End Namespace
