@@ -13,4 +13,5 @@ CREATE TABLE NotificationQueue (NotificationId INT IDENTITY(1,1) PRIMARY KEY, No
 CREATE TABLE Stations (StationId INT NOT NULL PRIMARY KEY, StationName NVARCHAR(200) NOT NULL, Tagline NVARCHAR(400) NULL, LogoFilename NVARCHAR(1000) NULL);
 CREATE TABLE SplitGroups (StationId INT NOT NULL, GroupId INT NOT NULL, Name NVARCHAR(200) NOT NULL, PRIMARY KEY (StationId, GroupId));
 CREATE TABLE OnAirControllers (StationId INT NOT NULL PRIMARY KEY, LocationId INT NOT NULL, LocationNetworkName NVARCHAR(200) NOT NULL, QaeMode INT NOT NULL, LockLevel INT NOT NULL, UpdatedUtc DATETIME2 NOT NULL);
+CREATE TABLE Log (Reference INT IDENTITY(1,1) PRIMARY KEY, StationId INT NOT NULL, SequenceBase INT NOT NULL, SequenceIndex INT NOT NULL, MediaId INT NOT NULL, ItemType INT NOT NULL, ChainType INT NOT NULL DEFAULT 0, ItemTitle NVARCHAR(400) NULL);
 INSERT INTO Settings (SettingName, SettingValue) VALUES ('Database.Type', @DatabaseType);
