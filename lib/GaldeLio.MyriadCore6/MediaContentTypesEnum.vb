@@ -13,5 +13,10 @@ Namespace GaldeLio.MyriadCore6
         Command
         Floor
         Voicetracking
+        NotSpecified
+        MediaList
+        RandomList
+        SequenceList
+        SmartList
     End Enum
 End Namespace

@@ -20,6 +20,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6.UI
             Public Property MinimumNumberPlayers As Integer = 1
             Public Property MaximumNumberPlayers As Integer = 12
             Public Property ShowSSDebugSettings As Boolean = True
+            ''' <summary>A remote engine's players and their order, shown as the host has them.</summary>
+            Public Property RemotePlayers As Dictionary(Of Integer, PlayerSettings)
+            Public Property RemotePlayerOrders As List(Of Integer)
         End Class
 
         Private ReadOnly _Settings As New MediaEngineSettings

@@ -1,6 +1,6 @@
 Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>The engine's recorders, by reference from 1.</summary>
-    Public Class MediaDevices
+    Partial Public Class MediaDevices
         Public ReadOnly Property Devices As New Dictionary(Of Integer, MediaDeviceBase)
 
         Public ReadOnly Property NumberDevices As Integer

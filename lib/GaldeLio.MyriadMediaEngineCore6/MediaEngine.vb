@@ -5,20 +5,21 @@ Imports Newtonsoft.Json
 
 Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>The settings of a profile's media engine, kept in MediaEngineSettings.json.</summary>
-    Public Class MediaEngineSettings
+    Partial Public Class MediaEngineSettings
         Public Enum LoadProfileAppTypeEnum
             Host
             Playout
             History
             MediaPlayer
             MultiStation
+            AppCommonProfileDirectory
         End Enum
 
         Public Property NumberPlayers As Integer = 4
     End Class
 
     ''' <summary>The players of an engine, by reference 1 to NumberPlayers.</summary>
-    Public Class MediaPlayers
+    Partial Public Class MediaPlayers
         Public ReadOnly Property Players As New Dictionary(Of Integer, MediaPlayerBase)
 
         Public ReadOnly Property NumberPlayers As Integer
@@ -54,6 +55,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Local
             MediaEngine = Remote
             MediaList
+            UseRemotePlayers = Remote
+            GrpcRemote = Remote
+            Showy
         End Enum
 
         Public Class NewPlayLogsAvailableEventArgs
@@ -92,6 +96,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 Return False
             End Try
             Me.ProfileName = profileName
+            Settings.ProfileName = profileName
+            Settings.ApplicationType = appType
             Return True
         End Function
 
@@ -99,7 +105,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             If Settings Is Nothing Then Return Task.FromResult(New BooleanResult(False, ReportError(My.Resources.MediaResources.CreatingMediaPlayersNoProfileErrorText, Nothing, silentMode)))
             If playerType = PlayerTypeEnum.Remote Then Return CreateRemotePlayersAsync(silentMode)
             For reference = 1 To Settings.NumberPlayers
-                MediaPlayers.Players(reference) = New MediaPlayerBase(Me, reference)
+                MediaPlayers.Players(reference) = New MediaPlayerBase(Me, reference) With {.Settings = Settings.GetPlayerSettings(reference)}
             Next
             Return Task.FromResult(BooleanResult.TrueResult)
         End Function
@@ -123,10 +129,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             End Set
         End Property
 
-        Friend Sub AddPlayLog(player As MediaPlayerBase, item As MediaItem)
+        Friend Sub AddPlayLog(log As PlayLogItem)
             Dim count As Integer
             SyncLock _PlayLogs
-                _PlayLogs.Add(New PlayLogItem With {.PlayerReference = player.Reference, .MediaId = item.MediaId, .Title = item.Title, .StartedUtc = DateTime.UtcNow})
+                _PlayLogs.Add(log)
                 count = _PlayLogs.Count
             End SyncLock
             RaiseEvent NewPlayLogsAvailableEvent(Me, New NewPlayLogsAvailableEventArgs With {.Count = count})

@@ -12,7 +12,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     ''' engine's players, and the host is asked to call this program's callback service back with
     ''' what its players do.
     ''' </summary>
-    Public Class MediaEngineRemote
+    Partial Public Class MediaEngineRemote
         Public Enum EngineTypeEnum
             Grpc
             SignalR

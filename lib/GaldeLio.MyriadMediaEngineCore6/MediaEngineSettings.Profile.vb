@@ -11,6 +11,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         ''' <summary>Reads the profile's settings (settingsFileName, or the profile's MediaEngineSettings.json); a missing file keeps the defaults.</summary>
         Public Function LoadProfile(appType As LoadProfileAppTypeEnum, profileName As String, settingsFileName As String, silentMode As Boolean) As Boolean
             _SettingsFileName = If(settingsFileName > "", settingsFileName, Path.Combine(MediaEngCoreShared.GetMyriadLocalFilesDirectory(profileName, MediaEngCoreShared.MyriadVersionEnum.Myriad6), "MediaEngineSettings.json"))
+            Me.ProfileName = profileName
+            ApplicationType = appType
             Try
                 If File.Exists(_SettingsFileName) Then JsonConvert.PopulateObject(File.ReadAllText(_SettingsFileName), Me)
                 Return True

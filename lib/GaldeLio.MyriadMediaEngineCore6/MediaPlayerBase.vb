@@ -1,11 +1,12 @@
 Imports System.Threading
 Imports GaldeLio.MyriadMediaEngineCore6.MediaPlayerState
 Imports GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.PlayerEventArgs
+Imports GaldeLio.MyriadMediaEngineCore6.PlayHistory
 Imports GaldeLio.SmoothStream6
 
 Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>A device of the engine, known by its reference.</summary>
-    Public MustInherit Class MediaDeviceBase
+    Partial Public MustInherit Class MediaDeviceBase
         Public Property Reference As Integer
     End Class
 
@@ -36,6 +37,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Private ReadOnly _VolumeChanges As New List(Of VolumeChange)
         Private ReadOnly _Notifications As New List(Of AudioPlayer.PositionNotification)
         Private _LastTickPosition As TimeSpan
+        Private _PlayingLog As PlayLogItem
         Private _CurrentVolume As Single = 1
         Private _DefaultVolume As Single = 1
         Private _MuteScale As Single = 1
@@ -105,7 +107,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Property
 
         Private Sub RaiseAction(action As ActionEnum, Optional source As ActionSourceEnum = ActionSourceEnum.eNone)
-            RaiseEvent ActionEvent(Me, New PlayerEventArgs With {.Action = action, .MediaItem = _List.SummaryMediaItem, .ActionSource = source})
+            RaiseEvent ActionEvent(Me, New PlayerEventArgs With {.Action = action, .MediaItem = _List.SummaryMediaItem, .ActionSource = source, .LogReference = LogReference})
         End Sub
 
 #Region "Cue, play, pause, close"
@@ -160,6 +162,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         ''' <summary>Opens the first item of the list from index on, skipping pauses.</summary>
         Private Function OpenItem(index As Integer, segment As MediaTiming) As Boolean
+            FinishPlayLog()
             While index < _List.Items.Count AndAlso (_List.Items(index).IsPause OrElse _List.Items(index).MediaItem Is Nothing)
                 index += 1
             End While
@@ -170,6 +173,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             State.ActiveLoop = State.MediaItem.LoopTiming
             _Audio.Open(State.MediaItem.FileName, If(segment?.Start, TimeSpan.Zero))
             _LastTickPosition = TimeSpan.Zero
+            State.PlayedTimeActual = TimeSpan.Zero
             State.Status = StatusEnum.eCued
             Return True
         End Function
@@ -177,7 +181,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Overridable Function PlayAsync(source As ActionSourceEnum) As Task(Of Boolean)
             SyncLock _Lock
                 If (State.Status And (StatusEnum.eCued Or StatusEnum.ePaused)) = 0 Then Return Task.FromResult(False)
-                If State.Status = StatusEnum.eCued Then _Engine?.AddPlayLog(Me, State.MediaItem)
+                If State.Status = StatusEnum.eCued Then
+                    FirstPlayStartDate = Date.UtcNow
+                    _PlayingLog = New PlayLogItem(State.MediaItem) With {.PlayerReference = Reference, .LogReference = LogReference, .StartDateTimeUtc = FirstPlayStartDate}
+                End If
                 State.Status = StatusEnum.ePlaying
                 _Audio.Volume = OutputVolume
                 _Audio.Play()
@@ -220,7 +227,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 If _Index < 0 Then Return False
                 StopTicker()
                 _Audio.Pause()
-                closed = New PlayerEventArgs With {.Action = ActionEnum.eClosed, .MediaItem = _List.SummaryMediaItem, .ActionSource = source}
+                FinishPlayLog()
+                closed = New PlayerEventArgs With {.Action = ActionEnum.eClosed, .MediaItem = _List.SummaryMediaItem, .ActionSource = source, .LogReference = LogReference}
                 _Index = -1
                 _List = New MediaList
                 State.MediaItem = Nothing
@@ -250,6 +258,15 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return Await PlayAsync(ActionSourceEnum.eNone)
         End Function
 
+        ''' <summary>The item that was playing has ended: its play, with how long it played, goes to the engine's play logs.</summary>
+        Private Sub FinishPlayLog()
+            If _PlayingLog Is Nothing Then Return
+            _PlayingLog.EndDateTimeUtc = Date.UtcNow
+            _PlayingLog.PlayedDuration = _PlayingLog.EndDateTimeUtc - _PlayingLog.StartDateTimeUtc
+            _Engine?.AddPlayLog(_PlayingLog)
+            _PlayingLog = Nothing
+        End Sub
+
         Private Sub StopTicker()
             _Ticker?.Dispose()
             _Ticker = Nothing
@@ -275,6 +292,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 Dim change = _VolumeChanges.Where(Function(c) c.Position > previous AndAlso c.Position <= position).OrderBy(Function(c) c.Position).LastOrDefault
                 If change IsNot Nothing Then volume = change.Volume
                 _LastTickPosition = position
+                Me.State.PlayedTimeActual = position
                 atEnd = position >= ItemLength
             End SyncLock
             If volume.HasValue Then CurrentVolume = volume.Value
@@ -314,6 +332,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 If _Index < 0 OrElse position < TimeSpan.Zero OrElse position > State.MediaItem.Duration Then Return Task.FromResult(False)
                 _Audio.Position = position
                 _LastTickPosition = Me.Position
+                State.PlayedTimeActual = _LastTickPosition
             End SyncLock
             Return Task.FromResult(True)
         End Function

@@ -18,12 +18,24 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Closing = 64
             [Error] = 128
             OutOfSyncError = 256
+            Empty = eReady
+            Idle = eReady
+            NotEmpty = eOpening Or eCueing Or eCued Or ePlaying Or ePaused
+            Starting = 512
+            PlayingStopping = 1024
+        End Enum
+
+        ''' <summary>The player states that a status is compared with: playing.</summary>
+        Public Enum StateEnum
+            Play = StatusEnum.ePlaying
         End Enum
 
         Public Enum VolumeChangeReasonEnum
             eNone
             eFade
             eUser
+            User = eUser
+            PauseFaded
         End Enum
 
         Public Property Status As StatusEnum = StatusEnum.eReady
@@ -76,6 +88,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 AboutToPlay = ePlaying
                 AboutToPlayFromFade = ePlaying
                 LoadedForPlayback = eCued
+                Cued = eCued
+                TransitionToFading = 7
+                CurrentSectionPositionChanged = 8
             End Enum
 
             Public Enum ActionSourceEnum
@@ -86,6 +101,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 UserInterface
                 HardwareInput
                 None = eNone
+                User = eUser
+                RESTApi
+                Remote
             End Enum
 
             Public Property Action As ActionEnum

@@ -1,6 +1,6 @@
 Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>An audio recorder of the engine; what it did is told through the engine's RecorderActionEvent.</summary>
-    Public Class MediaRecorderAudio
+    Partial Public Class MediaRecorderAudio
         Inherits MediaDeviceBase
 
         Public Class RecorderEventArgs

@@ -19,7 +19,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
     ''' <summary>A part of an item, from Start up to Finish (Zero: to the item's end).</summary>
-    Public Class MediaTiming
+    Partial Public Class MediaTiming
         Public Property Start As TimeSpan
         Public Property Finish As TimeSpan
     End Class
@@ -77,10 +77,10 @@ End Namespace
 
 Namespace GaldeLio.MyriadMediaEngineCore6.PlayHistory
     ''' <summary>An item that a player started playing.</summary>
-    Public Class PlayLogItem
+    Partial Public Class PlayLogItem
         Public Property PlayerReference As Integer
         Public Property MediaId As Integer
         Public Property Title As String
-        Public Property StartedUtc As DateTime
+        Public Property StartDateTimeUtc As DateTime
     End Class
 End Namespace

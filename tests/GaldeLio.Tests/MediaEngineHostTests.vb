@@ -120,6 +120,8 @@ Public Class MediaEngineHostTests
         Await WithGrpcClientAsync(
             Async Function(playerEngine, client)
                 Await client.PlayItemAsync(New PlayerItemRequest With {.PlayerReference = 1, .MediaItemJson = Song, .ItemParamsJson = "{}"})
+                Assert.Empty((Await client.GetPlayLogsAsync(New GetPlayLogsRequest)).PlayLogItemJsons)
+                Await client.CloseAsync(New PlayerBasicRequest With {.PlayerReference = 1})
                 Dim logs = (Await client.GetPlayLogsAsync(New GetPlayLogsRequest With {.ClearPlayLogCache = True})).PlayLogItemJsons
                 Assert.Equal(7, JsonConvert.DeserializeObject(Of PlayLogItem)(logs.Single).MediaId)
                 Assert.Empty((Await client.GetPlayLogsAsync(New GetPlayLogsRequest)).PlayLogItemJsons)

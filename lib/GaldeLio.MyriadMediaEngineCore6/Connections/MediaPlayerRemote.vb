@@ -26,6 +26,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             State.Status = summary.Status
             State.MediaItem = summary.MediaItem
             RemotePosition = summary.Position
+            State.PlayedTimeActual = summary.Position
             CurrentVolume = summary.CurrentVolume
             DefaultVolume = summary.DefaultVolume
         End Sub
@@ -94,6 +95,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
 
         Public Sub PositionLevelsChanged(e As PositionLevelChangedEventArgs)
             RemotePosition = e.Position
+            State.PlayedTimeActual = e.Position
         End Sub
 
         Public Sub PositionNotification(notification As AudioPlayer.PositionNotification)

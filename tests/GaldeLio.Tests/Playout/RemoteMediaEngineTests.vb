@@ -44,6 +44,7 @@ Public Class RemoteMediaEngineTests
             Assert.Equal(7, hostEngine.MediaPlayers.Players(2).State.MediaItem.MediaId)
             Assert.False(Await playoutEngine.MediaPlayers.Players(3).PauseAsync(ActionSource.eUser))
 
+            Assert.True(Await second.CloseAsync(ActionSource.eUser))
             Await playoutEngine.RemoteMediaEngineClient.RetrievePlayLogsAsync()
             Assert.Contains(playoutEngine.GetPlayLogs(False), Function(log) log.MediaId = 7)
         Finally
