@@ -197,10 +197,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 If .ForceItemDescription IsNot Nothing Then item.ItemDescription = .ForceItemDescription
                 If .ForceFirstReleaseYear.HasValue Then item.FirstReleaseYear = .ForceFirstReleaseYear.Value
                 If .ForceExternalReference IsNot Nothing Then item.ExternalReference = .ForceExternalReference
-                If .ForceIntroEnd.HasValue Then item.IntroEnd = .ForceIntroEnd.Value
-                If .ForceExtro.HasValue Then item.Extro = .ForceExtro.Value
-                If .ForceHookStart.HasValue Then item.HookStart = .ForceHookStart.Value
-                If .ForceHookEnd.HasValue Then item.HookEnd = .ForceHookEnd.Value
+                If .ForceIntroEnd.HasValue Then item.Intro.End = .ForceIntroEnd.Value
+                If .ForceExtro.HasValue Then item.Extro.Start = .ForceExtro.Value
+                If .ForceHookStart.HasValue Then item.Hook.Start = .ForceHookStart.Value
+                If .ForceHookEnd.HasValue Then item.Hook.End = .ForceHookEnd.Value
                 If .ForceIsSweeper.HasValue Then item.IsSweeper = .ForceIsSweeper.Value
                 If .ForceStartDateUtc.HasValue Then item.StartDateUtc = .ForceStartDateUtc
                 If .ForceEndDateUtc.HasValue Then item.EndDateUtc = .ForceEndDateUtc

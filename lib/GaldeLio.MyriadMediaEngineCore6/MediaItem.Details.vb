@@ -11,10 +11,12 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property ItemDescription As String
         Public Property FirstReleaseYear As Integer
         Public Property ExternalReference As String
-        Public Property IntroEnd As TimeSpan
-        Public Property Extro As TimeSpan
-        Public Property HookStart As TimeSpan
-        Public Property HookEnd As TimeSpan
+        Public Property Intro As New MediaTiming
+        ''' <summary>From where the item's ending starts (Start) to the end of its audio.</summary>
+        Public Property Extro As New MediaTiming
+        Public Property Hook As New MediaTiming
+        ''' <summary>The part of the file that is played: from its trimmed start to its trimmed end.</summary>
+        Public Property MediaLength As New MediaTiming
         Public Property MediaTiming As MediaTiming
         Public Property StartDateUtc As Date?
         Public Property EndDateUtc As Date?

@@ -101,7 +101,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         Private ReadOnly Property ItemLength As TimeSpan
             Get
-                Dim finish = If(_Segment IsNot Nothing AndAlso _Segment.Finish > TimeSpan.Zero, _Segment.Finish, State.MediaItem.Duration)
+                Dim finish = If(_Segment IsNot Nothing AndAlso _Segment.End > TimeSpan.Zero, _Segment.End, State.MediaItem.Duration)
                 Return finish - If(_Segment?.Start, TimeSpan.Zero)
             End Get
         End Property
@@ -283,7 +283,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 If Me.State.Status <> StatusEnum.ePlaying Then Return
                 Dim position = Me.Position
                 Dim loopTiming = Me.State.ActiveLoop
-                If loopTiming IsNot Nothing AndAlso loopTiming.Finish > loopTiming.Start AndAlso position >= loopTiming.Finish Then
+                If loopTiming IsNot Nothing AndAlso loopTiming.End > loopTiming.Start AndAlso position >= loopTiming.End Then
                     _Audio.Position = loopTiming.Start + If(_Segment?.Start, TimeSpan.Zero)
                     position = loopTiming.Start
                 End If
@@ -450,7 +450,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Dim loopTiming = State.ActiveLoop
             If loopTiming Is Nothing Then Return False
             State.ActiveLoop = Nothing
-            If jumpToLoopEnd Then Await SeekPositionAsync(loopTiming.Finish, ActionSourceEnum.eNone)
+            If jumpToLoopEnd Then Await SeekPositionAsync(loopTiming.End, ActionSourceEnum.eNone)
             Return True
         End Function
 

@@ -7,7 +7,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public ReadOnly Property RemainingTimeToExtro As TimeSpan
             Get
                 If MediaItem Is Nothing Then Return TimeSpan.Zero
-                Dim extro = If(MediaItem.Extro > TimeSpan.Zero, MediaItem.Extro, MediaItem.Duration)
+                Dim extro = If(MediaItem.Extro.Start > TimeSpan.Zero, MediaItem.Extro.Start, MediaItem.Duration)
                 Return If(extro > PlayedTimeActual, extro - PlayedTimeActual, TimeSpan.Zero)
             End Get
         End Property

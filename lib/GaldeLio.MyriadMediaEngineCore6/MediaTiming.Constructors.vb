@@ -3,9 +3,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Sub New()
         End Sub
 
-        Public Sub New(start As TimeSpan, finish As TimeSpan)
+        Public Sub New(start As TimeSpan, [end] As TimeSpan)
             Me.Start = start
-            Me.Finish = finish
+            Me.End = [end]
         End Sub
     End Class
 End Namespace

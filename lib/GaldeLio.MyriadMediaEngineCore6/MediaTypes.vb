@@ -18,10 +18,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Function
     End Class
 
-    ''' <summary>A part of an item, from Start up to Finish (Zero: to the item's end).</summary>
+    ''' <summary>A part of an item, from Start up to End (Zero: to the item's end).</summary>
     Partial Public Class MediaTiming
         Public Property Start As TimeSpan
-        Public Property Finish As TimeSpan
+        Public Property [End] As TimeSpan
     End Class
 
     ''' <summary>An entry of a media list: an item, or a pause where playing stops.</summary>

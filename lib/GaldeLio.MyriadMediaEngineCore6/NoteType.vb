@@ -4,6 +4,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Enum NotesTypeEnum
             Notes
             NotesInfo
+            FreeForm
+            AiScript
         End Enum
     End Class
 End Namespace

@@ -16,8 +16,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.LegacyMyriad4
                 .ArtistNames = If(String.IsNullOrWhiteSpace(cart.Classic.Artist), New List(Of String), New List(Of String) From {cart.Classic.Artist})
                 .ItemType = MediaItemTypes.Song
                 .TotalLength = TimeSpan.FromMilliseconds(Math.Max(0, cart.Classic.TotalFileLength))
-                .IntroEnd = TimeSpan.FromMilliseconds(cart.Classic.IntroEnd)
-                .Extro = TimeSpan.FromMilliseconds(cart.Classic.ExtroStart)
+                .Intro.End = TimeSpan.FromMilliseconds(cart.Classic.IntroEnd)
+                .Extro.Start = TimeSpan.FromMilliseconds(cart.Classic.ExtroStart)
                 .AudioFormat = New AudioFormat With {.FormatType = CType(cart.Classic.FileType, AudioFormat.FormatTypeEnum)}
                 If cart.Classic.LastModified > Date.FromOADate(0) Then .LastModifiedDateTime = cart.Classic.LastModified.ToUniversalTime
                 Dim category = If(useExtendedInformation AndAlso cart.HasExtendedInformation, cart.CategoryNumber, CInt(cart.Classic.CategoryNumber))

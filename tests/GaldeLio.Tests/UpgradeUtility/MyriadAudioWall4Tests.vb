@@ -61,7 +61,7 @@ Public Class MyriadAudioWall4Tests
             Assert.Equal("Cart Title", item.Title)
             Assert.Equal({"Cart Artist"}, item.ArtistNames.ToArray)
             Assert.Equal(TimeSpan.FromMilliseconds(185000), item.TotalLength)
-            Assert.Equal(TimeSpan.FromMilliseconds(180000), item.Extro)
+            Assert.Equal(TimeSpan.FromMilliseconds(180000), item.Extro.Start)
             Assert.Equal(12, item.Attributes.Single.AttributeNumber)
             Assert.Equal("Album", item.AlbumTitle)
 
