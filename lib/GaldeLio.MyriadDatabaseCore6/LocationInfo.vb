@@ -1,7 +1,6 @@
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>A computer and program using the database (a row of table Locations).</summary>
     Partial Public Class LocationInfo
-        Public Property LocationId As Integer
         Public Property MachineName As String
         Public Property SoftwareType As SoftwareTypeEnum
         Public Property ProfileName As String
