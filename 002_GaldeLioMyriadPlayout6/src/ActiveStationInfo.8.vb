@@ -175,8 +175,8 @@ Partial Public Class ActiveStationInfo
         ' Continuous and Disabled are excluded. Otherwise checks run only in local minutes 10 to
         ' 52 and at or after the configured minute, so a setting of 30 gives minutes 30 to 52, and
         ' a setting above 52 never runs.
-        If Me.MyriadLog.StationSettings.Scheduling.AutoScheduleHoursAhead <> AutoScheduleHoursEnum.Continuous AndAlso
-                Me.MyriadLog.StationSettings.Scheduling.AutoScheduleHoursAhead <> AutoScheduleHoursEnum.Disabled AndAlso
+        If Me.MyriadLog.StationSettings.Scheduling.AutoScheduleHoursAhead <> AutoScheduleHoursAheadEnum.Continuous AndAlso
+                Me.MyriadLog.StationSettings.Scheduling.AutoScheduleHoursAhead <> AutoScheduleHoursAheadEnum.Disabled AndAlso
                 ModGeneral.IsInRange(DateTime.Now.Minute, 10, 52) AndAlso
                 DateTime.Now.Minute >= Me.MyriadLog.StationSettings.Scheduling.AutoScheduleHoursAheadMinsPastHour Then
             'Check we are doing checks on this station for the local time of this PC:-

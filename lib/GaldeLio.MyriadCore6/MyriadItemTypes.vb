@@ -16,5 +16,15 @@ Namespace GaldeLio.MyriadCore6
         Hour = 12
         Script = 13
         Song = 14
+        Advert = 15
+        AiVoiceLink = 16
+        AllPropsTypes = 17
+        Network = 18
+        None = 19
+        Prerecorded = 20
+        Program = 21
+        SerialLinks = 22
+        Titles = 23
+        TransitionOutro = 24
     End Enum
 End Namespace

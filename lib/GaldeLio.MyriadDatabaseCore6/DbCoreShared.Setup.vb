@@ -12,7 +12,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     End Class
 
     ''' <summary>The schedule's stored defaults of a database's stations.</summary>
-    Public Class ScheduleStorage
+    Partial Public Class ScheduleStorage
         Private ReadOnly _Database As MyriadDatabase
 
         Friend Sub New(database As MyriadDatabase)

@@ -69,7 +69,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Public Property AdvertsSymbol As CurrencyEnum
         End Class
 
-        Public Class SchedulingSettings
+        Partial Public Class SchedulingSettings
             Public Property RemoveLogEntriesAfterDays As Integer = 90
             Public Property RemoveLogEntriesIsEnabled As Boolean = True
             Public Property ReportLogUnderrunningThreshold As TimeSpan = TimeSpan.FromHours(1)
