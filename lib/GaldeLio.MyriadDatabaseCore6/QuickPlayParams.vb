@@ -7,6 +7,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
         PlayNormal
         Immediate
         PlayStartOfMediaItem
+        Audio
+        EMP
+        Video
+        Preview
     End Enum
 
     ''' <summary>The order in which players are chosen for an item.</summary>
