@@ -47,7 +47,7 @@ Partial Public Class Processor
 
                 ' Don't replicate this code - this process in meant for 1 of 3 commands only.
 
-                Dim result As PerformResult
+                Dim result As PerformResult?
 
                 Select Case infoViewCommand
 

@@ -7,7 +7,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
     ''' The SignalR hub of a media engine; the program that hosts the engine says which engine and
     ''' players it serves, and who may use them.
     ''' </summary>
-    Public MustInherit Class EngineManagerBase(Of TCallback As Class)
+    Partial Public MustInherit Class EngineManagerBase(Of TCallback As Class)
         Inherits Hub(Of TCallback)
 
         Public MustOverride Function GetProfileName() As StringResult

@@ -3,7 +3,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
     ''' The outcome of a command: what happened, a message for the user, and the value a command
     ''' returns (used by inline [[...]] commands and #if conditions).
     ''' </summary>
-    Public Structure PerformResult
+    Partial Public Structure PerformResult
 
         ''' <summary>
         ''' The kinds of outcome. The handlers name them in several ways; each alias below stands for
