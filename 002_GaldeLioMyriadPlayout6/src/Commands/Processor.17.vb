@@ -49,7 +49,7 @@ Namespace Commands
 
       If parametersArray Is Nothing OrElse parametersArray.Count < 1 Then
         BRDebug.ExitMethod("failed, no parameters")
-        Return New PerformResult(ResultEnum.NoParameters, Resources.GeneralResources.NoParametersText)
+        Return New PerformResult(ResultEnum.NoParameters, My.Resources.GeneralResources.NoParametersText)
       End If
 
       Select Case qaeCommand
