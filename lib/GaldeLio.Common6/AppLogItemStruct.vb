@@ -14,6 +14,7 @@ Namespace GaldeLio.Common6
             PlayoutONEImport
             System
             CBIS_ITEM
+            Connections
         End Enum
 
         Public Property SourceType As SourceTypeEnum

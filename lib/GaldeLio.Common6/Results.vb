@@ -52,7 +52,7 @@ Namespace GaldeLio.Common6
     End Class
 
     ''' <summary>A value, or why there is none.</summary>
-    Public Class ObjectResult(Of T)
+    Partial Public Class ObjectResult(Of T)
         Inherits VoidResult
 
         Public Property Result As T

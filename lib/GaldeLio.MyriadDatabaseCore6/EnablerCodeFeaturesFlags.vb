@@ -7,5 +7,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
         SchedulePlus = 2
         DatabaseModeMyriad = 4
         DatabaseModeThirdParty = 8
+        PlayoutRemotePro = 16
+        AnywherePro = 32
+        AnywherePlus = 64
+        Ocp = 128
     End Enum
 End Namespace

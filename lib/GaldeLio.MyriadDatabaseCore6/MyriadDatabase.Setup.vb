@@ -106,11 +106,18 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Function ReadStationEnablerCodeAsync(stationId As Integer, silentMode As Boolean, forceRead As Boolean, allowPrompts As Boolean) As Task(Of StationEnablerCodeInfo)
             If String.IsNullOrEmpty(CStr(DatabaseSettings.Setting("Station.EnablerCode", stationId))) Then Return Task.FromResult(Of StationEnablerCodeInfo)(Nothing)
             Dim features = CType(DatabaseSettings.ReadInteger(DatabaseSettings.SettingName("Station.EnablerFeatures", stationId), 0), EnablerCodeFeaturesFlags)
+            Dim expiry As Date
+            Dim hasExpiry = Date.TryParse(CStr(DatabaseSettings.Setting("Station.EnablerExpiryUtc", stationId)), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AdjustToUniversal, expiry)
             Return Task.FromResult(New StationEnablerCodeInfo With {
                 .StationName = If(CStr(DatabaseSettings.Setting("Station.EnablerName", stationId)), ""),
                 .SchedulePlus = features.HasFlag(EnablerCodeFeaturesFlags.SchedulePlus),
                 .MyriadDatabaseModeMyriadAvailable = features.HasFlag(EnablerCodeFeaturesFlags.DatabaseModeMyriad),
-                .MyriadDatabaseModeThirdPartyAvailable = features.HasFlag(EnablerCodeFeaturesFlags.DatabaseModeThirdParty)})
+                .MyriadDatabaseModeThirdPartyAvailable = features.HasFlag(EnablerCodeFeaturesFlags.DatabaseModeThirdParty),
+                .PlayoutRemotePro = features.HasFlag(EnablerCodeFeaturesFlags.PlayoutRemotePro),
+                .AnywherePro = features.HasFlag(EnablerCodeFeaturesFlags.AnywherePro),
+                .AnywherePlus = features.HasFlag(EnablerCodeFeaturesFlags.AnywherePlus),
+                .Ocp = features.HasFlag(EnablerCodeFeaturesFlags.Ocp),
+                .ExpiryDateUtc = If(hasExpiry, expiry, CType(Nothing, Date?))})
         End Function
 
         ''' <summary>

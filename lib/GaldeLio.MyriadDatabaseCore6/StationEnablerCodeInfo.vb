@@ -5,5 +5,18 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property SchedulePlus As Boolean
         Public Property MyriadDatabaseModeMyriadAvailable As Boolean
         Public Property MyriadDatabaseModeThirdPartyAvailable As Boolean
+        ''' <summary>Remote programs (playout remote, Anywhere) and the OCP connection the code allows.</summary>
+        Public Property PlayoutRemotePro As Boolean
+        Public Property AnywherePro As Boolean
+        Public Property AnywherePlus As Boolean
+        Public Property Ocp As Boolean
+        ''' <summary>The code's end, if it has one; past it the code allows nothing.</summary>
+        Public Property ExpiryDateUtc As Date?
+
+        Public ReadOnly Property HasExpired As Boolean
+            Get
+                Return ExpiryDateUtc.HasValue AndAlso ExpiryDateUtc.Value < Date.UtcNow
+            End Get
+        End Property
     End Class
 End Namespace

@@ -15,6 +15,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             FM
             Automation
             Media
+            LAM
         End Enum
 
         Public Property StationType As StationTypeEnum = StationTypeEnum.Playout

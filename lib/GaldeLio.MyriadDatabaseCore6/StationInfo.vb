@@ -1,6 +1,6 @@
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>A station of a Myriad database, as its Stations row holds it.</summary>
-    Public Class StationInfo
+    Partial Public Class StationInfo
         Public Property StationId As Integer
         Public Property StationName As String
         Public Property Tagline As String

@@ -152,10 +152,15 @@ Namespace GaldeLio.MyriadPlayoutCore6
             OnAirControl.ControlMode = CType(ReadSettingFromXml(xDoc, "./onAirControlMode", 0), MyriadDatabaseCore6.OnAirControl.ControlModeEnum)
             OnAirControl.LockLevel = CType(ReadSettingFromXml(xDoc, "./onAirLockLevel", 0), MyriadDatabaseCore6.OnAirControl.LockLevelEnum)
             OnAirControl.TakeAtLogStart = ReadSettingFromXml(xDoc, "./onAirTakeAtLogStart", False)
+            Qae.ForceQaeMode = ReadSettingFromXml(xDoc, "./qae/forceQaeMode", False)
             With Connections
                 .ServiceHostHttpPort = ReadSettingFromXml(xDoc, "./connections/serviceHostHttpPort", 9180)
                 .OpenApiReadKey = ReadSettingFromXml(xDoc, "./connections/openApiReadKey", "")
                 .OpenApiWriteKey = ReadSettingFromXml(xDoc, "./connections/openApiWriteKey", "")
+                .RequireOpenApiReadKey = ReadSettingFromXml(xDoc, "./connections/requireOpenApiReadKey", False)
+                .RequireOpenApiWriteKey = ReadSettingFromXml(xDoc, "./connections/requireOpenApiWriteKey", False)
+                .ServiceHostHttpEnabled = ReadSettingFromXml(xDoc, "./connections/serviceHostHttpEnabled", False)
+                .ServiceLoggingLevel = CType(ReadSettingFromXml(xDoc, "./connections/serviceLoggingLevel", CInt(MyriadMediaEngineCore6.MediaEngCoreShared.LoggingLevelEnum.Information)), MyriadMediaEngineCore6.MediaEngCoreShared.LoggingLevelEnum)
             End With
             MultiStation.Stations.Clear()
             For Each station In If(xDoc.Root?.Element("multiStation")?.Elements("station"), Enumerable.Empty(Of XElement)())
@@ -192,8 +197,11 @@ Namespace GaldeLio.MyriadPlayoutCore6
             For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled"), CInt(OnAirControl.ControlMode).ToXElement("onAirControlMode"), CInt(OnAirControl.LockLevel).ToXElement("onAirLockLevel"), OnAirControl.TakeAtLogStart.ToXElement("onAirTakeAtLogStart")}
                 GetOrCreateElement(xml, element.Name).Value = element.Value
             Next
+            GetOrCreateElement(GetOrCreateElement(xml, "qae"), "forceQaeMode").Value = Qae.ForceQaeMode.ToXElement("forceQaeMode").Value
             Dim connectionsElement = GetOrCreateElement(xml, "connections")
-            For Each element In {Connections.ServiceHostHttpPort.ToXElement("serviceHostHttpPort"), Connections.OpenApiReadKey.ToXElement("openApiReadKey"), Connections.OpenApiWriteKey.ToXElement("openApiWriteKey")}
+            For Each element In {Connections.ServiceHostHttpPort.ToXElement("serviceHostHttpPort"), Connections.OpenApiReadKey.ToXElement("openApiReadKey"), Connections.OpenApiWriteKey.ToXElement("openApiWriteKey"),
+                                       Connections.RequireOpenApiReadKey.ToXElement("requireOpenApiReadKey"), Connections.RequireOpenApiWriteKey.ToXElement("requireOpenApiWriteKey"),
+                                       Connections.ServiceHostHttpEnabled.ToXElement("serviceHostHttpEnabled"), CInt(Connections.ServiceLoggingLevel).ToXElement("serviceLoggingLevel")}
                 GetOrCreateElement(connectionsElement, element.Name).Value = element.Value
             Next
             Dim multiStationElement = GetOrCreateElement(xml, "multiStation")

@@ -404,7 +404,7 @@ Namespace Connections
             Try
                 If Not Await CheckConnectionAsync() Then Return False
                 Try
-                    Dim result = Await HubProxy.Invoke(Of BooleanResult)(NameOf(IEncoderManager.SetNowPlayingByExternalReference), externalReference, title, artist)
+                    Dim result = Await HubProxy.Invoke(Of IEncoderManager.BooleanResult)(NameOf(IEncoderManager.SetNowPlayingByExternalReference), externalReference, title, artist)
                     If result IsNot Nothing Then
                         Return result.Result
                     Else
@@ -449,7 +449,7 @@ Namespace Connections
                 Dim connected As Boolean = Await CheckConnectionAsync()
                 If Not connected Then Return False
                 Try
-                    Dim result = Await HubProxy.Invoke(Of BooleanResult)(NameOf(IEncoderManager.SetServerSettings), settings)
+                    Dim result = Await HubProxy.Invoke(Of IEncoderManager.BooleanResult)(NameOf(IEncoderManager.SetServerSettings), settings)
                     ' In VB, the comparison > "" is true only for a non-empty message, because
                     ' Nothing compares as an empty string. ExceptionMessage takes precedence over
                     ' FailMessage, and Result is returned either way. A null reply ends in the
@@ -477,7 +477,7 @@ Namespace Connections
                 Dim connected = Await CheckConnectionAsync()
                 If Not connected Then Return False
                 Try
-                    Dim result = Await HubProxy.Invoke(Of BooleanResult)(NameOf(IEncoderManager.ReReadLicense))
+                    Dim result = Await HubProxy.Invoke(Of IEncoderManager.BooleanResult)(NameOf(IEncoderManager.ReReadLicense))
                     If result Is Nothing Then
                         Return False
                     End If

@@ -10,6 +10,13 @@ Namespace My
             End Get
         End Property
 
+        ''' <summary>The running playout program (the hub's name for My.Application).</summary>
+        Friend ReadOnly Property MyriadPlayoutApplication As Global.GaldeLio.MyriadPlayout6.Application
+            Get
+                Return Application
+            End Get
+        End Property
+
         Friend ReadOnly Property Computer As Global.Microsoft.VisualBasic.Devices.Computer
             Get
                 Return _Computer

@@ -32,10 +32,21 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
         Public Sub New(stationId As Integer, player As MediaPlayerBase)
             _StationId = stationId
             MediaPlayer = player
-            AddHandler player.ActionEvent, AddressOf Player_ActionEvent
         End Sub
 
-        Public ReadOnly Property MediaPlayer As MediaPlayerBase
+        Private _MediaPlayer As MediaPlayerBase
+
+        ''' <summary>The player whose actions are passed on; a new one (the engine was rebuilt) takes the old one's place.</summary>
+        Public Property MediaPlayer As MediaPlayerBase
+            Get
+                Return _MediaPlayer
+            End Get
+            Set(value As MediaPlayerBase)
+                If _MediaPlayer IsNot Nothing Then RemoveHandler _MediaPlayer.ActionEvent, AddressOf Player_ActionEvent
+                _MediaPlayer = value
+                If _MediaPlayer IsNot Nothing Then AddHandler _MediaPlayer.ActionEvent, AddressOf Player_ActionEvent
+            End Set
+        End Property
 
         Private Sub Player_ActionEvent(sender As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs)
             Dim clients As Object = GlobalHost.ConnectionManager.GetHubContext(Of THub).Clients.Group(MyriadCore6.Connections.SharedFn.GetMediaEngineGroupName(_StationId, False))
@@ -43,7 +54,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            RemoveHandler MediaPlayer.ActionEvent, AddressOf Player_ActionEvent
+            MediaPlayer = Nothing
         End Sub
     End Class
 End Namespace

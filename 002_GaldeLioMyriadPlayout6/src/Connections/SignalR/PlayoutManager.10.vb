@@ -43,7 +43,7 @@ Partial Public Class PlayoutManager
             ' A positive favourite index takes priority over the media id. Zero or negative values
             ' are not used for a lookup in the current set.
             If favouriteIndex > 0 Then
-                item = favouritesModel.CurrentSet.FavouritesList.FirstOrDefault(Function(x) x.Index = favouriteIndex)
+                item = favouritesModel.CurrentSet.FavouritesList.FirstOrDefault(Function(x) x.FavouriteIndex = favouriteIndex)
             ElseIf mediaId > 0 Then
                 item = favouritesModel.CurrentSet.FavouritesList.FirstOrDefault(Function(x) x.MediaId = mediaId)
             End If
@@ -95,7 +95,7 @@ Partial Public Class PlayoutManager
         If favouritesModel.CurrentSet IsNot Nothing Then
             ' The cue lookup mirrors the play lookup above; keep the two in step.
             If favouriteIndex > 0 Then
-                item = favouritesModel.CurrentSet.FavouritesList.FirstOrDefault(Function(x) x.Index = favouriteIndex)
+                item = favouritesModel.CurrentSet.FavouritesList.FirstOrDefault(Function(x) x.FavouriteIndex = favouriteIndex)
             ElseIf mediaId > 0 Then
                 item = favouritesModel.CurrentSet.FavouritesList.FirstOrDefault(Function(x) x.MediaId = mediaId)
             End If

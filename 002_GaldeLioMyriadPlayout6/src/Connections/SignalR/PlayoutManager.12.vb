@@ -73,7 +73,7 @@ Namespace Connections.SignalR
                     splitMgr.SplitController = Nothing
                     ' A LAM station always releases its connection. Other station types release
                     ' only when on-air control has not been requested.
-                    If currentStation.StationInfo.StationType = StationTypeEnum.LAM Then
+                    If currentStation.StationInfo.StationType = MyriadDatabaseCore6.StationInfo.StationTypeEnum.LAM Then
                         Await splitMgr.ReleaseConnectionAsync(ReleaseReasonEnum.Offline)
                     Else
                         If Not splitMgr.OnAirControl.IsControlRequested Then

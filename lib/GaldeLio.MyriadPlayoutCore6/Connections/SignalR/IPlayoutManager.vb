@@ -44,6 +44,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
 
             Public Property FailMessage As String
             Public Property Groups As List(Of SplitGroup)
+            Public Property GroupRanges As List(Of SplitGroupRange)
         End Class
 
         ''' <summary>The split break lengths of the selected station, or why they could not be read.</summary>
@@ -56,6 +57,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
             End Sub
 
             Public Property FailMessage As String
+            Public Property Breaks As List(Of AdvertBreak)
         End Class
 
         Function Authenticate(username As String, passwordMd5 As String) As Task(Of BooleanResult)
