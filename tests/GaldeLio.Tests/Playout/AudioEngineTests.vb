@@ -1,0 +1,64 @@
+Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadMediaEngineCore6
+Imports GaldeLio.MyriadPlayoutCore6
+Imports QaeMode = GaldeLio.MyriadDatabaseCore6.DbCoreShared.QaeModeEnum
+
+''' <summary>A station's audio engine as the program creates it, on an engine whose players nothing is heard from.</summary>
+Public Class AudioEngineTests
+    Private Shared Async Function WaitForAsync(condition As Func(Of Boolean)) As Task(Of Boolean)
+        Dim until = DateTime.UtcNow.AddSeconds(10)
+        While Not condition() AndAlso DateTime.UtcNow < until
+            Await Task.Delay(20)
+        End While
+        Return condition()
+    End Function
+
+    ''' <summary>An engine whose first player plays an item of the given length; no database is open, so the log holds nothing.</summary>
+    Private Shared Async Function CreateEngineAsync(length As TimeSpan) As Task(Of QnxtAudioEngine)
+        Dim engine As New MediaEngine With {.Settings = New MediaEngineSettings}
+        Await engine.CreatePlayersAsync(MediaEngine.PlayerTypeEnum.eStandard, True)
+        Assert.True(Await engine.MediaPlayers.Players(1).PlayItemAsync(New MediaItem With {.MediaId = 7, .Title = "Seven", .Duration = length}, Nothing))
+        Return New QnxtAudioEngine(New MyriadDatabase(), engine, Nothing, Nothing, Nothing, Nothing) With {.StationId = 1}
+    End Function
+
+    Private Shared Function AutoAfterPlayer(reference As Integer) As IQae.ChangeModeParams
+        Return New IQae.ChangeModeParams With {.NewMode = QaeMode.Auto, .StartAfterItemInPlayer = reference, .Reason = IQae.ChangeModeReasonEnum.Command, .SilentMode = True}
+    End Function
+
+    <Fact>
+    Public Async Function AutoFollowsThePlayersItemAndCompletesItWhenThePlayerCloses() As Task
+        Dim qae = Await CreateEngineAsync(TimeSpan.FromMilliseconds(400))
+        Dim modes As New List(Of QaeMode), completed As New List(Of String), positions As Integer
+        AddHandler qae.ModeChangedEvent, Sub(sender, e) modes.Add(e.NewMode)
+        AddHandler qae.ItemCompletedEvent, Sub(sender, e) completed.Add(e.Item.ToString())
+        AddHandler qae.CurrentItemPositionChanged, Sub(sender, e) positions += 1
+
+        Assert.True(Await qae.ChangeModeAsync(AutoAfterPlayer(1)))
+        Assert.True(qae.QaeState.IsRunning)
+        Assert.Equal({QaeMode.Auto}, modes.ToArray())
+        Assert.Equal("Seven", qae.ActiveItems.GetItem(0)?.ToString())
+
+        Assert.True(Await WaitForAsync(Function() completed.Count = 1))
+        Assert.Equal("Seven", completed(0))
+        Assert.True(positions > 0)
+        Assert.Equal(0, qae.ActiveItems.ItemsCount)
+        ' Nothing waits in the log, so Go has nothing to start.
+        Assert.False(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
+    End Function
+
+    <Fact>
+    Public Async Function DumpClosesThePlayingItemAndStopLetsTheLogGo() As Task
+        Dim qae = Await CreateEngineAsync(TimeSpan.FromMinutes(5))
+        Dim player = qae.MediaEngine.MediaPlayers.Players(1)
+        Assert.True(Await qae.ChangeModeAsync(AutoAfterPlayer(1)))
+
+        Assert.False(Await qae.DumpItemAsync(1, QaeBase.DumpTypeEnum.Normal, True))
+        Assert.True(Await qae.DumpItemAsync(0, QaeBase.DumpTypeEnum.Normal, True))
+        Assert.Equal(MediaPlayerState.StatusEnum.eReady, player.State.Status)
+        Assert.Equal(0, qae.ActiveItems.ItemsCount)
+
+        Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Stop, .SilentMode = True}))
+        Assert.False(qae.QaeState.IsRunning)
+        Assert.False(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
+    End Function
+End Class
