@@ -96,9 +96,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         Private ReadOnly _SharedPlayoutLogs As New System.Collections.Concurrent.ConcurrentDictionary(Of Integer, MyriadLog)
 
-        ''' <summary>The station's shared playout log (one per station), with its settings from the database settings.</summary>
+        ''' <summary>The station's shared playout log (one per station), with its settings from the database settings and its on-air control.</summary>
         Public Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As MyriadLog
-            Return _SharedPlayoutLogs.GetOrAdd(stationId, Function(id) New MyriadLog(id, DatabaseSettings.GetStationSettings(id)) With {.Database = Me})
+            Return _SharedPlayoutLogs.GetOrAdd(stationId, Function(id) New MyriadLog(id, DatabaseSettings.GetStationSettings(id)) With {.Database = Me, .OnAirControl = New OnAirControl(Me, id)})
         End Function
 
         ''' <summary>True when the ID lies between 1 and the highest Media ID.</summary>

@@ -11,7 +11,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Const SequenceLastHourIndex As Integer = Integer.MaxValue
 
         Public Property Database As MyriadDatabase
-        Public Property OnAirControl As New OnAirControl
+        Public Property OnAirControl As OnAirControl
 
         ''' <summary>
         ''' The items from startSequence to endSequence, in log order, with their media items when

@@ -59,6 +59,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
         End Sub
 
         Public Property LogItem As LogItem
+        Public Property QaeType As DbCoreShared.QaeTypeEnum
 
         ''' <summary>The player the item is cued or playing in; Nothing until it is cued.</summary>
         <JsonIgnore>

@@ -15,8 +15,14 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Private Function ReadNextLogItems() As Boolean
             For hoursRead = 1 To ReadAheadHours
                 Dim start = _NextReadSequence
-                Dim items = FullLog?.ReadItems(start, New LogItemSequence(start.SequenceBase, MyriadLog.SequenceLastHourIndex), LogItemAdditionalInfoEnum.All, "", True)
+                Dim items As LogItems = Nothing
+                Try
+                    items = FullLog?.ReadItems(start, New LogItemSequence(start.SequenceBase, MyriadLog.SequenceLastHourIndex), LogItemAdditionalInfoEnum.All, "", True)
+                Catch ex As InvalidOperationException
+                    ' The database isn't open.
+                End Try
                 _NextReadSequence = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(LogItemSequence.GetUtcDateTimeFromSequenceBase(start.SequenceBase).AddHours(1)), 0)
+                HasDatabaseConnectionIssue = items Is Nothing
                 If items Is Nothing Then Return False
                 If items.Count > 0 Then
                     For Each item In items

@@ -86,6 +86,19 @@ Namespace GaldeLio.MyriadPlayoutCore6
         ''' <summary>The log item last highlighted in a log view; the log starts there when not running.</summary>
         Public Property LastHighlightedLogItemSequence As LogItemSequence
         Public Property TransferStatus As TransferStatusEnum
+        ''' <summary>True while the station's log can't be read from the database.</summary>
+        Public Property HasDatabaseConnectionIssue As Boolean
+
+        Private ReadOnly _MetricsWatcher As New Metrics.ObjectWatcher(Me)
+
+        ''' <summary>Tracks the engine's mode and whether it runs, with the shared properties; a summary adds the number of active items.</summary>
+        Public Sub SendMetrics(isSummary As Boolean, sharedProperties As Dictionary(Of String, String))
+            Dim properties = If(sharedProperties Is Nothing, New Dictionary(Of String, String), New Dictionary(Of String, String)(sharedProperties))
+            properties("qaeMode") = QaeState.Mode.ToString()
+            properties("qaeIsRunning") = QaeState.IsRunning.ToString()
+            If isSummary Then properties("qaeActiveItemsCount") = ActiveItems.ItemsCount.ToString()
+            _MetricsWatcher.TrackEvent("QaeMetrics", properties)
+        End Sub
 
         Private _StationId As Integer = -1
         ''' <summary>The station whose log is played; setting it takes the station's shared log.</summary>
