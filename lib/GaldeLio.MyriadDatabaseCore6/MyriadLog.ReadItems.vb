@@ -11,7 +11,22 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Const SequenceLastHourIndex As Integer = Integer.MaxValue
 
         Public Property Database As MyriadDatabase
+<<<<<<< HEAD
         Public Property OnAirControl As OnAirControl
+=======
+        Private _OnAirControl As OnAirControl
+
+        ''' <summary>Who controls the station on air, made for the log's database when first asked.</summary>
+        Public Property OnAirControl As OnAirControl
+            Get
+                If _OnAirControl Is Nothing AndAlso Database IsNot Nothing Then _OnAirControl = New OnAirControl(Database, StationId)
+                Return _OnAirControl
+            End Get
+            Set(value As OnAirControl)
+                _OnAirControl = value
+            End Set
+        End Property
+>>>>>>> main
 
         ''' <summary>
         ''' The items from startSequence to endSequence, in log order, with their media items when

@@ -18,10 +18,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Function
     End Class
 
-    ''' <summary>A part of an item, from Start up to Finish (Zero: to the item's end).</summary>
-    Public Class MediaTiming
+    ''' <summary>A part of an item, from Start up to End (Zero: to the item's end).</summary>
+    Partial Public Class MediaTiming
         Public Property Start As TimeSpan
-        Public Property Finish As TimeSpan
+        Public Property [End] As TimeSpan
     End Class
 
     ''' <summary>An entry of a media list: an item, or a pause where playing stops.</summary>
@@ -77,10 +77,10 @@ End Namespace
 
 Namespace GaldeLio.MyriadMediaEngineCore6.PlayHistory
     ''' <summary>An item that a player started playing.</summary>
-    Public Class PlayLogItem
+    Partial Public Class PlayLogItem
         Public Property PlayerReference As Integer
         Public Property MediaId As Integer
         Public Property Title As String
-        Public Property StartedUtc As DateTime
+        Public Property StartDateTimeUtc As DateTime
     End Class
 End Namespace
