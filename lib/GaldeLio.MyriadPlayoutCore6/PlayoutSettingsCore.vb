@@ -152,6 +152,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             OnAirControl.ControlMode = CType(ReadSettingFromXml(xDoc, "./onAirControlMode", 0), MyriadDatabaseCore6.OnAirControl.ControlModeEnum)
             OnAirControl.LockLevel = CType(ReadSettingFromXml(xDoc, "./onAirLockLevel", 0), MyriadDatabaseCore6.OnAirControl.LockLevelEnum)
             OnAirControl.TakeAtLogStart = ReadSettingFromXml(xDoc, "./onAirTakeAtLogStart", False)
+            Qae.ForceQaeMode = ReadSettingFromXml(xDoc, "./qaeForceQaeMode", False)
             With Connections
                 .ServiceHostHttpPort = ReadSettingFromXml(xDoc, "./connections/serviceHostHttpPort", 9180)
                 .OpenApiReadKey = ReadSettingFromXml(xDoc, "./connections/openApiReadKey", "")
@@ -189,7 +190,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                                    .IncludeBeta.ToXElement("includeBeta"), .AppCastBaseUrl.ToXElement("appCastBaseUrl"))
                 Updates.IsSettingsConfigured = True
             End With
-            For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled"), CInt(OnAirControl.ControlMode).ToXElement("onAirControlMode"), CInt(OnAirControl.LockLevel).ToXElement("onAirLockLevel"), OnAirControl.TakeAtLogStart.ToXElement("onAirTakeAtLogStart")}
+            For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled"), CInt(OnAirControl.ControlMode).ToXElement("onAirControlMode"), CInt(OnAirControl.LockLevel).ToXElement("onAirLockLevel"), OnAirControl.TakeAtLogStart.ToXElement("onAirTakeAtLogStart"), Qae.ForceQaeMode.ToXElement("qaeForceQaeMode")}
                 GetOrCreateElement(xml, element.Name).Value = element.Value
             Next
             Dim connectionsElement = GetOrCreateElement(xml, "connections")
