@@ -33,18 +33,18 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             End Set
         End Property
 
-        Public Property [End] As TimeSpan
+        Public Shadows Property [End] As TimeSpan
             Get
-                Return Finish
+                Return MyBase.End
             End Get
             Set(value As TimeSpan)
-                Finish = value
+                MyBase.End = value
                 NotifyPropertyChanged(NameOf([End]))
                 NotifyPropertyChanged(NameOf(Length))
             End Set
         End Property
 
-        Public ReadOnly Property Length As TimeSpan
+        Public Shadows ReadOnly Property Length As TimeSpan
             Get
                 Return [End] - Start
             End Get

@@ -344,8 +344,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         ''' <summary>The section an item is in: its intro, its main part, or past its extro (the next item's start).</summary>
         Private Shared Function GetSection(media As MediaItem, position As TimeSpan) As CurrentSectionEnum
-            If position < media.IntroEnd Then Return CurrentSectionEnum.Intro
-            If media.Extro > TimeSpan.Zero AndAlso position >= media.Extro Then Return CurrentSectionEnum.PostExtro
+            If position < media.Intro.End Then Return CurrentSectionEnum.Intro
+            If media.Extro.Start > TimeSpan.Zero AndAlso position >= media.Extro.Start Then Return CurrentSectionEnum.PostExtro
             Return CurrentSectionEnum.Audio1
         End Function
 
@@ -354,7 +354,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             If media Is Nothing Then Return Nothing
             Dim played = item.Player.Position
             Dim remaining = media.Duration - played
-            Dim toNext = If(media.Extro > TimeSpan.Zero, media.Extro, media.Duration) - played
+            Dim toNext = If(media.Extro.Start > TimeSpan.Zero, media.Extro.Start, media.Duration) - played
             If remaining < TimeSpan.Zero Then remaining = TimeSpan.Zero
             If toNext < TimeSpan.Zero Then toNext = TimeSpan.Zero
             Dim percent = If(media.Duration > TimeSpan.Zero, 100 * played.TotalMilliseconds / media.Duration.TotalMilliseconds, 0)
