@@ -35,10 +35,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         Public Shadows Property [End] As TimeSpan
             Get
-                Return MyBase.End
+                Return MyBase.[End]
             End Get
             Set(value As TimeSpan)
-                MyBase.End = value
+                MyBase.[End] = value
                 NotifyPropertyChanged(NameOf([End]))
                 NotifyPropertyChanged(NameOf(Length))
             End Set

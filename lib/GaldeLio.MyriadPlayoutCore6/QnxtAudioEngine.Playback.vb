@@ -344,7 +344,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         ''' <summary>The section an item is in: its intro, its main part, or past its extro (the next item's start).</summary>
         Private Shared Function GetSection(media As MediaItem, position As TimeSpan) As CurrentSectionEnum
-            If position < media.Intro.End Then Return CurrentSectionEnum.Intro
+            If position < media.Intro.[End] Then Return CurrentSectionEnum.Intro
             If media.Extro.Start > TimeSpan.Zero AndAlso position >= media.Extro.Start Then Return CurrentSectionEnum.PostExtro
             Return CurrentSectionEnum.Audio1
         End Function
