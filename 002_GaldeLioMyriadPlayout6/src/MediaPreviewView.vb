@@ -75,7 +75,7 @@ Partial Public Class MediaPreviewView
         End Get
     End Property
 
-    Private _MetricsWatcher As ViewWatcher
+    Private _MetricsWatcher As New ViewWatcher(Me)
     ReadOnly Property MetricsWatcher As ViewWatcher Implements IViewTileStation.MetricsWatcher
         Get
             Return _MetricsWatcher

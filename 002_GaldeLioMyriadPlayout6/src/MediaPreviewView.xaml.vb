@@ -33,7 +33,7 @@ Partial Public Class MediaPreviewView
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     Private WithEvents _MediaItem As MediaItem
-    Private WithEvents _ViewModel As SmoothEditViewModel
+    Private WithEvents _ViewModel As New SmoothEditViewModel
     Private _TileTitle As String
     Private _HasRibbon As Boolean
     Private _IsRibbonMinimised As Boolean
@@ -46,16 +46,16 @@ Partial Public Class MediaPreviewView
     Private _ProcessingEndOperation As Boolean
     Private _RightMouseDownPosition As TimeSpan?
     Private _ScanningWaveform As Boolean
-    Private WithEvents _Player As MediaPlayerLocal
+    Private WithEvents _Player As New MediaPlayerLocal
     Private _CurrentLevels As LevelsStructure
     Private _LastProgressPercent As Double
-    Private WithEvents _Progress As ProgressClass
+    Private WithEvents _Progress As New ProgressClass
     Private _ProgressVisible As Boolean
     Private _IsScanningForGain As Boolean
     Private _IsLoading As Boolean
     Private _IsSaving As Boolean
     Private _IsWorking As Boolean
-    Private ReadOnly _CueingSemaphore As SemaphoreSlim
+    Private ReadOnly _CueingSemaphore As New SemaphoreSlim(1, 1)
     Private _HasMediaSelection As Boolean
     Private _SelectedStartTime As TimeSpan
     Private _SelectedLength As TimeSpan
@@ -68,11 +68,11 @@ Partial Public Class MediaPreviewView
     Private _EditorDoingAction As Boolean
     Private _PlayMode As PSQAudioEditorAx.PlayModeEnum
     Private _TransportStatus As SmoothEditTransportStatusEnum
-    Private ReadOnly _SeekInProgressSemaphore As SemaphoreSlim
+    Private ReadOnly _SeekInProgressSemaphore As New SemaphoreSlim(1, 1)
     Private WithEvents _Loops As TrulyObservableCollection(Of MediaLoopTiming)
     Private _NudgeLoopTimingActive As Boolean
 
-    Protected Friend Shadows Sub NotifyPropertyChanged(propName As String)
+    Protected Friend Shadows Sub NotifyPropertyChanged(<Runtime.CompilerServices.CallerMemberName> Optional propName As String = "")
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
     End Sub
 
