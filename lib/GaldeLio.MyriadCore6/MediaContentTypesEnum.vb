@@ -18,5 +18,20 @@ Namespace GaldeLio.MyriadCore6
         RandomList
         SequenceList
         SmartList
+        Advert
+        anad
+        AdFIL
+        Link
+        Waveform
+        DataFile_AudioSilenceMask
+        media
+        LiveFeed
+        LiveStream
+        Placeholder
+        Voicetrack
+        AudioCart
+        Graphic
+        PlaylistFile
+        SimpleAudio
     End Enum
 End Namespace

@@ -1,4 +1,4 @@
-' Stand-in for the PSQ audio editor ActiveX control's Windows Forms host: a plain control raising the control's events, whose editor does nothing (there is no COM here).
+' Stand-in for the PSQ audio editor ActiveX control's Windows Forms host: a plain control with the control's events and transport, whose editor (AudioEditor2) holds no audio (there is no COM here).
 Namespace AxPSqAUDIOEDITOR2Lib
     Public Class _IAudioEditor2Events_BlockOperationEvent
         Public percent As Integer
@@ -26,5 +26,22 @@ Namespace AxPSqAUDIOEDITOR2Lib
         Public Event EndOperation(sender As Object, e As EventArgs)
         Public Event EndPlay(sender As Object, e As EventArgs)
         Public Event VUMeter(sender As Object, e As _IAudioEditor2Events_MeterEvent)
+
+        ''' <summary>The control's editor object.</summary>
+        Public ReadOnly Property Editor As New PSqAUDIOEDITOR2Lib.AudioEditor2
+
+        Public Overridable Sub Play(playType As PSqAUDIOEDITOR2Lib.PlayTypeConstants)
+        End Sub
+
+        Public Overridable Sub Pause()
+        End Sub
+
+        Public Overridable Sub [Continue]()
+        End Sub
+
+        ''' <summary>Ends playing (or recording); the control then reports the end of play.</summary>
+        Public Overridable Sub [Stop]()
+            RaiseEvent EndPlay(Me, EventArgs.Empty)
+        End Sub
     End Class
 End Namespace
