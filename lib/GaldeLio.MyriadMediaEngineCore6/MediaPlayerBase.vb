@@ -307,7 +307,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 If Not OpenItem(nextIndex, Nothing) Then nextIndex = -1
             End SyncLock
             If nextIndex < 0 Then
-                Close(ActionSourceEnum.eAutomation)
+                If AutoCloseAtEnd Then Close(ActionSourceEnum.eAutomation) Else ReCueAsync(ActionSourceEnum.eAutomation)
             ElseIf pauseFollows Then
                 StopTicker()
                 RaiseAction(ActionEnum.eCued, ActionSourceEnum.eAutomation)
@@ -327,7 +327,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Function
 
         ''' <summary>Seeks to a position in the whole file, whatever part of it is cued.</summary>
-        Public Function SeekActualPositionAsync(position As TimeSpan, source As ActionSourceEnum) As Task(Of Boolean)
+        Public Function SeekActualPositionAsync(position As TimeSpan, Optional source As ActionSourceEnum = ActionSourceEnum.eNone) As Task(Of Boolean)
             SyncLock _Lock
                 If _Index < 0 OrElse position < TimeSpan.Zero OrElse position > State.MediaItem.Duration Then Return Task.FromResult(False)
                 _Audio.Position = position
