@@ -229,6 +229,42 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
 
 #End Region
 
+#Region "Remote split master"
+
+        Private WithEvents _RemoteSplitMasterConnection As SignalR.PlayoutManagerClient
+        ''' <summary>This split station's connection to its split master in another program; the actions the master sends are performed by this manager's players.</summary>
+        Public Property RemoteSplitMasterConnection As SignalR.PlayoutManagerClient
+            Get
+                Return _RemoteSplitMasterConnection
+            End Get
+            Set(value As SignalR.PlayoutManagerClient)
+                _RemoteSplitMasterConnection = value
+            End Set
+        End Property
+
+        Public ReadOnly Property IsConnectedToRemoteSplitMaster As Boolean
+            Get
+                Return _RemoteSplitMasterConnection IsNot Nothing AndAlso _RemoteSplitMasterConnection.IsConnected
+            End Get
+        End Property
+
+        Private Async Sub RemoteSplitMaster_SplitGroupActionReceived(sender As SignalR.PlayoutManagerClient, e As SplitGroupActionEventArgs) Handles _RemoteSplitMasterConnection.SplitGroupActionReceived
+            Await PerformSplitGroupAction(e, e.ActionType)
+        End Sub
+
+        Private Async Sub RemoteSplitMaster_SplitBreakActionReceived(sender As SignalR.PlayoutManagerClient, e As SplitBreakActionEventArgs) Handles _RemoteSplitMasterConnection.SplitBreakActionReceived
+            Await PerformSplitBreakAction(e.ActionType, e.BreakDateUtc, e.Reference)
+        End Sub
+
+        ''' <summary>Drops the split masters in other programs that this manager passes its actions to.</summary>
+        Public Sub RemoveAllRemoteSplitMasters() Implements ISplitManager.RemoveAllRemoteSplitMasters
+            For Each p In AllPlayers.OfType(Of RemoteSplitMaster)
+                RemoveSplit(p)
+            Next
+        End Sub
+
+#End Region
+
 #Region "Connection and controller"
 
         Public Property SplitController As ISplitManager.ControllerInformation Implements ISplitManager.SplitController

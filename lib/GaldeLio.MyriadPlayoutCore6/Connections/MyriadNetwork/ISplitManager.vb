@@ -50,5 +50,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.MyriadNetwork
         Sub TriggerSplitBreakNotificationEvent(e As SplitBreakNotificationEventArgs)
         ''' <summary>Reports the station's split groups to the station.</summary>
         Function ReportAvailableSplitGroupsAsync(allGroupsIncluded As Boolean) As Task
+        ''' <summary>Drops the split masters in other programs that the manager passes its actions to.</summary>
+        Sub RemoveAllRemoteSplitMasters()
     End Interface
 End Namespace
