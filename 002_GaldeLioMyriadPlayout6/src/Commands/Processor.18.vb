@@ -62,7 +62,7 @@ Namespace Commands
                   Else
                     ' Val reads only the leading number, so "12abc" gives 12 and "abc" gives 0.
                     ' CInt then rounds to even, so "3.5" gives 4 and "2.5" gives 2.
-                    Dim splitGroupActionEventArgs = New SplitGroupActionEventArgs(-1, SplitGroupActionEventArgs.ActionTypeEnum.Play, CInt(Val(parametersArray(1))), 0, Date.UtcNow)
+                    Dim splitGroupActionEventArgs As New SplitGroupActionEventArgs(-1, SplitGroupActionEventArgs.ActionTypeEnum.Play, CInt(Val(parametersArray(1))), 0, Date.UtcNow)
                     Dim result = Await splitManager.PlaySplitGroupAsync(splitGroupActionEventArgs)
                     Debug.ExitMethod($"result: {result.ToString}")
                     Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Failure))
@@ -73,7 +73,7 @@ Namespace Commands
                     Debug.ExitMethod("failed, not enough params")
                     Return New PerformResult(PerformResult.ResultEnum.ParametersRequired, CommandResources.ParametersRequiredStationIdGroupIdText)
                   Else
-                    Dim splitGroupActionEventArgs = New SplitGroupActionEventArgs(-1, SplitGroupActionEventArgs.ActionTypeEnum.Cue, CInt(Val(parametersArray(1))), 0, Date.UtcNow)
+                    Dim splitGroupActionEventArgs As New SplitGroupActionEventArgs(-1, SplitGroupActionEventArgs.ActionTypeEnum.Cue, CInt(Val(parametersArray(1))), 0, Date.UtcNow)
                     Dim result = Await splitManager.CueSplitGroupAsync(splitGroupActionEventArgs)
                     Debug.ExitMethod($"result: {result.ToString}")
                     Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Failure))
@@ -84,7 +84,7 @@ Namespace Commands
                     Debug.ExitMethod("failed, not enough params")
                     Return New PerformResult(PerformResult.ResultEnum.ParametersRequired, CommandResources.ParametersRequiredStationIdGroupIdText)
                   Else
-                    Dim splitGroupActionEventArgs = New SplitGroupActionEventArgs(-1, SplitGroupActionEventArgs.ActionTypeEnum.Dump, CInt(Val(parametersArray(1))), 0, Date.UtcNow)
+                    Dim splitGroupActionEventArgs As New SplitGroupActionEventArgs(-1, SplitGroupActionEventArgs.ActionTypeEnum.Dump, CInt(Val(parametersArray(1))), 0, Date.UtcNow)
                     Dim result = Await splitManager.DumpSplitGroupAsync(splitGroupActionEventArgs)
                     Debug.ExitMethod($"result: {result.ToString}")
                     Return New PerformResult(If(result, PerformResult.ResultEnum.Success, PerformResult.ResultEnum.Failure))
