@@ -2,11 +2,10 @@ Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadPlayoutCore6.Splits
 
 Namespace GaldeLio.MyriadPlayoutCore6.UI
-    ''' <summary>A tile that shows a station's split manager: the program hands it the manager.</summary>
+    ''' <summary>A station tile that shows the station's split manager: the program hands it the manager.</summary>
     Public Interface IViewTileSplitManager
-        Inherits IViewTile
+        Inherits IViewTileStation
 
-        Property StationId As Integer
         Property SplitManager As SplitManager
     End Interface
 End Namespace
