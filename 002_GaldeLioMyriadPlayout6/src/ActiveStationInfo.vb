@@ -31,7 +31,7 @@ Partial Public Class ActiveStationInfo
     ''' Protected Friend so that other parts of the assembly and derived classes can raise
     ''' notifications for this object.
     ''' </summary>
-    Protected Friend Sub NotifyPropertyChanged(propName As String)
+    Protected Friend Sub NotifyPropertyChanged(<System.Runtime.CompilerServices.CallerMemberName> Optional propName As String = Nothing)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
     End Sub
 

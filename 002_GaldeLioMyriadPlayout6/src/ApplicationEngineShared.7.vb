@@ -316,7 +316,7 @@ Partial Public Class Application
                         newSplitMgr.AddSplit(currentStation.LocalSplitPlayer)
                     End If
                 ElseIf Not splitStartResult Is Nothing Then
-                    ReportError(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.StartingSplitPlayerText, splitStartResult.FailOrExceptionMessage, silentMode)
+                    ReportError(Me, MyriadPlayoutCore6.My.Resources.PlayoutStringResources.StartingSplitPlayerText, splitStartResult.FailOrExceptionMessage, silentMode)
                 End If
             Case Else
                 'Nothing thing more to start

@@ -45,6 +45,7 @@ Namespace GaldeLio.Common6
         dbgNone
         dbgHardware
         JustInternalRoutines
+        Logic
     End Enum
 
     ''' <summary>

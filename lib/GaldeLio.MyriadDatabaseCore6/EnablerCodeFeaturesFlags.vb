@@ -7,5 +7,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
         SchedulePlus = 2
         DatabaseModeMyriad = 4
         DatabaseModeThirdParty = 8
+        Ocp = 16
+        SplitBreaks = 32
+        SplitGroups = 64
     End Enum
 End Namespace

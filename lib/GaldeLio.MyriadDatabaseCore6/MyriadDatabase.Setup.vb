@@ -103,14 +103,17 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' The station's enabler code as the database holds it (settings Station.EnablerCode,
         ''' Station.EnablerFeatures, Station.EnablerName); Nothing when no code is installed.
         ''' </summary>
-        Public Function ReadStationEnablerCodeAsync(stationId As Integer, silentMode As Boolean, forceRead As Boolean, allowPrompts As Boolean) As Task(Of StationEnablerCodeInfo)
-            If String.IsNullOrEmpty(CStr(DatabaseSettings.Setting("Station.EnablerCode", stationId))) Then Return Task.FromResult(Of StationEnablerCodeInfo)(Nothing)
+        Public Function ReadStationEnablerCodeAsync(stationId As Integer, silentMode As Boolean, forceRead As Boolean, allowPrompts As Boolean) As Task(Of Stations.StationEnablerCodeInfo)
+            If String.IsNullOrEmpty(CStr(DatabaseSettings.Setting("Station.EnablerCode", stationId))) Then Return Task.FromResult(Of Stations.StationEnablerCodeInfo)(Nothing)
             Dim features = CType(DatabaseSettings.ReadInteger(DatabaseSettings.SettingName("Station.EnablerFeatures", stationId), 0), EnablerCodeFeaturesFlags)
-            Return Task.FromResult(New StationEnablerCodeInfo With {
+            Return Task.FromResult(New Stations.StationEnablerCodeInfo With {
                 .StationName = If(CStr(DatabaseSettings.Setting("Station.EnablerName", stationId)), ""),
                 .SchedulePlus = features.HasFlag(EnablerCodeFeaturesFlags.SchedulePlus),
                 .MyriadDatabaseModeMyriadAvailable = features.HasFlag(EnablerCodeFeaturesFlags.DatabaseModeMyriad),
-                .MyriadDatabaseModeThirdPartyAvailable = features.HasFlag(EnablerCodeFeaturesFlags.DatabaseModeThirdParty)})
+                .MyriadDatabaseModeThirdPartyAvailable = features.HasFlag(EnablerCodeFeaturesFlags.DatabaseModeThirdParty),
+                .Ocp = features.HasFlag(EnablerCodeFeaturesFlags.Ocp),
+                .SplitBreaks = features.HasFlag(EnablerCodeFeaturesFlags.SplitBreaks),
+                .SplitGroups = features.HasFlag(EnablerCodeFeaturesFlags.SplitGroups)})
         End Function
 
         ''' <summary>

@@ -2,6 +2,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>A station as the views show it: its details and its logo.</summary>
     Public Class StationInfoViewModel
         Public ReadOnly Property Model As StationInfo
+        ''' <summary>What the station's enabler code allows, as read when the station was opened.</summary>
+        Public Property EnablerCodeInfo As Stations.StationEnablerCodeInfo
 
         Public Sub New(model As StationInfo)
             Me.Model = model

@@ -9,7 +9,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.UI
         ''' Sends the station enabler code to the licence server; a granted code (its answer being
         ''' the enabled features) is kept in the database's settings. Nothing when it is refused.
         ''' </summary>
-        Public Shared Async Function InstallStationEnablerLicensingAsync(database As MyriadDatabase, stationId As Integer, enablerCode As String, silentMode As Boolean) As Task(Of StationEnablerCodeInfo)
+        Public Shared Async Function InstallStationEnablerLicensingAsync(database As MyriadDatabase, stationId As Integer, enablerCode As String, silentMode As Boolean) As Task(Of Stations.StationEnablerCodeInfo)
             Dim response = Await New AuthenticatedLicenseProvider(database.DatabaseName, STATION_ENABLER_PRODUCT).AuthenticateAsync(stationId, STATION_ENABLER_PRODUCT, enablerCode, "")
             Dim features As Integer
             If response.StatusCode <> Net.HttpStatusCode.OK OrElse Not Integer.TryParse(response.Content, features) Then
@@ -23,7 +23,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.UI
         End Function
 
         ''' <summary>Asks for the station's enabler code and installs it.</summary>
-        Public Shared Async Function ShowStationEnablerLicensingAsync(owner As Window, database As MyriadDatabase, stationId As Integer) As Task(Of StationEnablerCodeInfo)
+        Public Shared Async Function ShowStationEnablerLicensingAsync(owner As Window, database As MyriadDatabase, stationId As Integer) As Task(Of Stations.StationEnablerCodeInfo)
             Dim enablerCode = InputBox("Station enabler code", owner?.Title)
             If String.IsNullOrWhiteSpace(enablerCode) Then Return Nothing
             Return Await InstallStationEnablerLicensingAsync(database, stationId, enablerCode.Trim(), False)

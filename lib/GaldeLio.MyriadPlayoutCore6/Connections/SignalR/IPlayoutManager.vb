@@ -1,6 +1,7 @@
 Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadCore6.Splits
 Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadDatabaseCore6.Stations
 Imports GaldeLio.MyriadDatabaseCore6.AdvertBreaks
 Imports GaldeLio.MyriadDatabaseCore6.SmartInfo
 Imports GaldeLio.MyriadMediaEngineCore6
