@@ -45,11 +45,30 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
         ''' <summary>The reference time of the break that plays; Date.MinValue while none plays.</summary>
         Public ReadOnly Property CurrentAdvertBreakDateTimeUtc As Date = Date.MinValue
 
-        ''' <summary>Starts the player: it needs the station's media engine.</summary>
-        Public Function StartupAsync(silentMode As Boolean) As Task(Of BooleanResult)
-            If _MediaEngine Is Nothing Then Return Task.FromResult(New BooleanResult(False, "No media engine"))
-            Return Task.FromResult(New BooleanResult(True))
+        ''' <summary>Starts the player: it needs the station's media engine, and reads the station's advert breaks.</summary>
+        Public Async Function StartupAsync(silentMode As Boolean) As Task(Of BooleanResult)
+            If _MediaEngine Is Nothing Then Return New BooleanResult(False, "No media engine")
+            Await Task.Run(Sub() ReadAdvertBreaks(silentMode))
+            Return New BooleanResult(True)
         End Function
+
+        ''' <summary>
+        ''' Reads the station's advert breaks from its log, from this hour for the hours the split
+        ''' settings query: the commercials with a reference time, one break for each time.
+        ''' </summary>
+        Public Sub ReadAdvertBreaks(silentMode As Boolean)
+            Dim log = _Database?.GetSharedPlayoutLog(StationId, silentMode)
+            If log Is Nothing Then Return
+            Dim hourUtc = Date.UtcNow.Date.AddHours(Date.UtcNow.Hour)
+            Dim lastHourUtc = hourUtc.AddHours(Math.Max(1, If(Settings?.NumberHoursToQuery, 1)) - 1)
+            Dim items = log.ReadItems(New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc), 0),
+                                      New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(lastHourUtc), ILog.SequenceLastHourIndex), LogItemAdditionalInfoEnum.All, "", silentMode)
+            If items Is Nothing Then Return
+            SetAdvertBreaks(From i In items
+                            Where i.ReferenceDateTimeUtc > Date.MinValue AndAlso i.MediaItem IsNot Nothing AndAlso (i.MediaItem.ItemType = MediaItemTypes.Commercial OrElse i.MediaItem.ItemType = MediaItemTypes.AdvertNetMediaTraffic)
+                            Group By i.ReferenceDateTimeUtc Into Group
+                            Select New AdvertBreak With {.ReferenceDateTimeUtc = ReferenceDateTimeUtc, .Items = Group.ToList})
+        End Sub
 
         ''' <summary>The station's advert breaks the player knows, in the order they were given.</summary>
         Public Function GetAdvertBreaks() As List(Of AdvertBreak)
