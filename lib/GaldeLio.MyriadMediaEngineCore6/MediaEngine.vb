@@ -29,7 +29,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Property
 
         ''' <summary>The player whose list has the id and whose status is one of statusFlags.</summary>
-        Public Function GetPlayerByMediaId(mediaId As Integer, stationId As Integer, statusFlags As MediaPlayerState.StatusEnum) As MediaPlayerBase
+        Public Function GetPlayerByMediaId(mediaId As Integer, Optional stationId As Integer = -1, Optional statusFlags As MediaPlayerState.StatusEnum = MediaPlayerState.StatusEnum.eAny) As MediaPlayerBase
             Return Players.Values.FirstOrDefault(Function(p) p.MediaId.HasValue AndAlso p.MediaId.Value = mediaId AndAlso (p.State.Status And statusFlags) <> 0)
         End Function
 
@@ -40,6 +40,11 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         ''' <summary>The first player that holds nothing; every player plays every kind of item.</summary>
         Public Function GetAvailablePlayer(contentType As MediaContentTypesEnum) As MediaPlayerBase
             Return Players.Values.FirstOrDefault(Function(p) p.State.Status = MediaPlayerState.StatusEnum.eReady)
+        End Function
+
+        ''' <summary>A free player for an item of this content and item type (every player plays every kind).</summary>
+        Public Function GetAvailablePlayerByItemType(contentType As MediaContentTypesEnum, itemType As MediaItemTypes) As MediaPlayerBase
+            Return GetAvailablePlayer(contentType)
         End Function
     End Class
 
