@@ -6,5 +6,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         UseDatabaseForAllMediaData = Myriad6
         UseMetadataInSourceFiles = ThirdParty
         AllowDynamicEditing = 2
+        MyriadPlayout = Myriad6
     End Enum
 End Namespace

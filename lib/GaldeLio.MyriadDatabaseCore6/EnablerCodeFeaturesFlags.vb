@@ -13,5 +13,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Ocp = 128
         SplitBreaks = 256
         SplitGroups = 512
+        SingleStationLogsWindow = 1024
     End Enum
 End Namespace

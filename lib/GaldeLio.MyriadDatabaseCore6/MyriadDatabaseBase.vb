@@ -1,6 +1,6 @@
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>A Myriad database's name, its settings and the file locations of its profile.</summary>
-    Public MustInherit Class MyriadDatabaseBase
+    Partial Public MustInherit Class MyriadDatabaseBase
         Public Property DatabaseName As String
         Public Property FileLocations As New SharedSettings.FileLocationsClass
         Public Property DatabaseSettings As New DatabaseSettings

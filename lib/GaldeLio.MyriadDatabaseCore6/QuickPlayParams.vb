@@ -24,7 +24,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>An item to play (or cue) at once on a free player: what, how, from where, and on which engine or player.</summary>
     Public Class QuickPlayParams
         Public Property MediaEngine As MediaEngine
-        Public Property MyriadDatabase As MyriadDatabase
+        Public Property MyriadDatabase As MyriadDatabaseBase
         ''' <summary>The station the item is cued for; Nothing until the caller or the program sets it.</summary>
         Public Property StationId As Integer?
         Public Property Item As MediaItem

@@ -6,6 +6,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property Version As String
         Public Property Description As String
         Public Property ProfileName As String
+        ''' <summary>The addresses the location is reached at, when given instead of its own.</summary>
+        Public Property OverrideIPAddresses As List(Of String)
 
         Public Sub New(machineName As String, softwareType As LocationInfo.SoftwareTypeEnum, version As String, description As String, profileName As String)
             Me.MachineName = machineName
