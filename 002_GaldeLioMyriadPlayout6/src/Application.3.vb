@@ -338,7 +338,7 @@ Partial Public Class Application
 			If all Is Nothing Or all.Count = 0 Then
 				Return Nothing
 			Else
-				Return all.Where(Function(p) p.StationId = stationId).FirstOrDefault
+				Return all.Where(Function(p) TryCast(p, IViewTileStation)?.StationId = stationId).FirstOrDefault
 			End If
 
 		End If

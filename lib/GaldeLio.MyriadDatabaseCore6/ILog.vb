@@ -10,6 +10,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             AutoFill
             RuleScheduled
             HoursDeleted
+            HoursAdded
         End Enum
 
         ''' <summary>How a log item was changed.</summary>
