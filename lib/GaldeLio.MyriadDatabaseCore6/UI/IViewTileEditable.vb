@@ -8,6 +8,17 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Inherits EventArgs
         End Class
 
+        ''' <summary>Edit a part of a station's schedule.</summary>
+        Class EditScheduleElementEventArgs
+            Inherits EditItemEventArgs
+
+            Public ReadOnly Property SchedulerElement As Schedule.IScheduleElement
+
+            Public Sub New(element As Schedule.IScheduleElement)
+                SchedulerElement = element
+            End Sub
+        End Class
+
         ''' <summary>Edit the media item with this id.</summary>
         Class EditMediaIdEventArgs
             Inherits EditItemEventArgs
