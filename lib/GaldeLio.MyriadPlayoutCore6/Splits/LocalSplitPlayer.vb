@@ -125,8 +125,17 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             End If
             If Not Await _BreakPlayer.PlayAsync(ActionSourceEnum.eAutomation) Then Return False
             _CurrentAdvertBreakDateTimeUtc = breakDateUtc
+            Dim firstItem = GetAdvertBreaks.FirstOrDefault(Function(b) b.ReferenceDateTimeUtc = breakDateUtc)?.Items.FirstOrDefault
+            If firstItem IsNot Nothing AndAlso MyriadConnectionBase.SetCurrentLogItemOverride(Me, _Database, StationId, firstItem) Then Await SendCurrentAndNextLogItemsAsync()
             RaiseEvent SplitAdvertBreakNotification(Me, New SplitBreakNotificationEventArgs(ISplitManager.NotificationTypeEnum.OutgoingBreakStart, breakDateUtc))
             Return True
+        End Function
+
+        ''' <summary>Tells the station's connections what now plays, the break's item first.</summary>
+        Private Async Function SendCurrentAndNextLogItemsAsync() As Task
+            For Each connection In ExternalConnections.ToList
+                Await connection.SendCurrentAndNextLogItemsAsync()
+            Next
         End Function
 
         ''' <summary>Stops and unloads the break; a break that played is reported as ended.</summary>
@@ -138,6 +147,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             Await player.CloseAsync(ActionSourceEnum.eAutomation)
             Dim playedBreak = _CurrentAdvertBreakDateTimeUtc
             _CurrentAdvertBreakDateTimeUtc = Date.MinValue
+            If MyriadConnectionBase.ClearCurrentLogItemOverride(Me, StationId) Then Await SendCurrentAndNextLogItemsAsync()
             If playedBreak > Date.MinValue Then RaiseEvent SplitAdvertBreakNotification(Me, New SplitBreakNotificationEventArgs(ISplitManager.NotificationTypeEnum.OutgoingBreakEnd, playedBreak))
             Return True
         End Function
