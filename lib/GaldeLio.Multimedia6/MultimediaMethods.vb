@@ -2,7 +2,7 @@ Imports GaldeLio.MyriadMediaEngineCore6
 
 Namespace GaldeLio.Multimedia6
     ''' <summary>Audio file helpers.</summary>
-    Public NotInheritable Class MultimediaMethods
+    Partial Public NotInheritable Class MultimediaMethods
         Private Sub New()
         End Sub
 

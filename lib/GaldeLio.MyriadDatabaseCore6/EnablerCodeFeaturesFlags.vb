@@ -7,8 +7,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
         SchedulePlus = 2
         DatabaseModeMyriad = 4
         DatabaseModeThirdParty = 8
-        Ocp = 16
-        SplitBreaks = 32
-        SplitGroups = 64
+        PlayoutRemotePro = 16
+        AnywherePro = 32
+        AnywherePlus = 64
+        Ocp = 128
+        SplitBreaks = 256
+        SplitGroups = 512
     End Enum
 End Namespace
