@@ -293,11 +293,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             End Get
         End Property
 
-        ''' <summary>Takes the split network into this station's control.</summary>
+        ''' <summary>Takes the split network into this station's control; a split station is connected while its split master connection is.</summary>
         Public Overrides Function RequestConnection(silentMode As Boolean) As Boolean
             IsConnectionRequested = True
-            IsConnected = True
-            Return True
+            IsConnected = _RemoteSplitMasterConnection Is Nothing OrElse IsConnectedToRemoteSplitMaster
+            Return IsConnected
         End Function
 
         Public Overrides Function ReleaseConnectionAsync(reason As OnAirControl.ReleaseReasonEnum) As Task

@@ -31,10 +31,20 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
             proxy.On(Of SplitBreakActionEventArgs)("SplitBreakActionByCallback", Sub(e) RaiseEvent SplitBreakActionReceived(Me, e))
         End Sub
 
+        ''' <summary>
+        ''' The playout service on the computer the address names: port 9180 unless the address gives
+        ''' one, and the profile after a "/" as the suffix of the service's path.
+        ''' </summary>
+        Public Shared Function GetServiceUrl(address As String) As String
+            Dim parts = If(address, "").Trim.Split({"/"c}, 2)
+            Dim host = If(parts(0).Contains(":"), parts(0), $"{parts(0)}:9180")
+            Return $"http://{host}/{SharedFn.GetPlayoutServiceBasePath(If(parts.Length > 1, parts(1), ""))}/"
+        End Function
+
         ''' <summary>Connects, signs in and selects the station with the split external reference; False at the first step that fails.</summary>
         Private Async Function ConnectToStationAsync(address As String, externalReference As String, silentMode As Boolean) As Task(Of Boolean)
             Try
-                If Not Await ConnectAsync(address, "PlayoutManager") Then Return False
+                If Not Await ConnectAsync(address, GetServiceUrl(address), "PlayoutManager") Then Return False
                 If Not (Await HubProxy.Invoke(Of BooleanResult)("AuthenticateWithApplicationType", Environment.UserName, "", _ApplicationType)).Result Then Return False
                 Return (Await HubProxy.Invoke(Of BooleanResult)("StationSelectBySplitExternalReference", externalReference)).Result
             Catch ex As Exception

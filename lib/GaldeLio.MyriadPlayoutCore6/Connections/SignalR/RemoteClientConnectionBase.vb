@@ -15,18 +15,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections.SignalR
             End Get
         End Property
 
-        ''' <summary>The hub's URL for the server address: port 9180 unless the address names one, a profile as the path.</summary>
-        Public Shared Function GetServiceUrl(serverAddress As String) As String
-            Dim parts = If(serverAddress, "").Trim.Split({"/"c}, 2)
-            Dim host = If(parts(0).Contains(":"), parts(0), $"{parts(0)}:9180")
-            Return $"http://{host}/{If(parts.Length > 1, parts(1) & "/", "")}"
-        End Function
-
-        ''' <summary>Connects to the hub at the server address, with the handlers RegisterCallbacks sets; False when it can't be reached.</summary>
-        Protected Async Function ConnectAsync(serverAddress As String, hubName As String) As Task(Of Boolean)
+        ''' <summary>Connects to the hub at the server's URL, with the handlers RegisterCallbacks sets; False when it can't be reached.</summary>
+        Protected Async Function ConnectAsync(serverAddress As String, serviceUrl As String, hubName As String) As Task(Of Boolean)
             Await DisconnectAsync()
             Me.ServerAddress = serverAddress
-            Dim connection As New HubConnection(GetServiceUrl(serverAddress), useDefaultUrl:=False)
+            Dim connection As New HubConnection(serviceUrl, useDefaultUrl:=False)
             HubProxy = connection.CreateHubProxy(hubName)
             RegisterCallbacks(HubProxy)
             _Connection = connection
