@@ -29,6 +29,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             Return Await _Connection.ConnectAsSplitControllerAsync(Settings.MasterComputerAddress, Settings.ExternalReference, True)
         End Function
 
+        ''' <summary>Closes the connection to the split master.</summary>
+        Public Function DisconnectAsync() As Task
+            Return _Connection.DisconnectAsync()
+        End Function
+
         Public Overrides Async Sub PerformSplitGroupAction(e As SplitGroupActionEventArgs)
             If Await EnsureConnectedAsync() Then Await _Connection.PerformSplitGroupActionAsync(e)
         End Sub

@@ -65,6 +65,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             SyncLock _Players
                 If Not _Players.Remove(player) Then Return
             End SyncLock
+            TryCast(player, RemoteSplitMaster)?.DisconnectAsync()
             Dim remote = TryCast(player, RemoteSplitPlayer)
             If remote IsNot Nothing Then
                 RemoveHandler remote.SplitGroupNotification, AddressOf Player_SplitGroupNotification
