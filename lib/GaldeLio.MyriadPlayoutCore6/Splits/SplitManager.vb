@@ -58,6 +58,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
                 AddHandler remote.SplitGroupNotification, AddressOf Player_SplitGroupNotification
                 AddHandler remote.SplitBreakNotification, AddressOf Player_SplitBreakNotification
             End If
+            Dim local = TryCast(player, LocalSplitPlayer)
+            If local IsNot Nothing Then
+                AddHandler local.SplitAdvertBreakNotification, AddressOf LocalPlayer_SplitAdvertBreakNotification
+                AddHandler local.SplitBreakInformationUpdated, AddressOf LocalPlayer_SplitBreakInformationUpdated
+            End If
             Return True
         End Function
 
@@ -71,6 +76,20 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
                 RemoveHandler remote.SplitGroupNotification, AddressOf Player_SplitGroupNotification
                 RemoveHandler remote.SplitBreakNotification, AddressOf Player_SplitBreakNotification
             End If
+            Dim local = TryCast(player, LocalSplitPlayer)
+            If local IsNot Nothing Then
+                RemoveHandler local.SplitAdvertBreakNotification, AddressOf LocalPlayer_SplitAdvertBreakNotification
+                RemoveHandler local.SplitBreakInformationUpdated, AddressOf LocalPlayer_SplitBreakInformationUpdated
+            End If
+        End Sub
+
+        Private Sub LocalPlayer_SplitAdvertBreakNotification(sender As SplitPlayerBase, e As SplitBreakNotificationEventArgs)
+            RaiseEvent SplitBreakNotification(Me, e)
+        End Sub
+
+        ''' <summary>The local player's breaks, reported as the manager's split breaks.</summary>
+        Private Sub LocalPlayer_SplitBreakInformationUpdated(sender As SplitPlayerBase, breaks As List(Of AdvertBreak))
+            RaiseEvent SplitBreaksInformation(Me, New SplitBreakInfoEventArgs With {.Breaks = breaks})
         End Sub
 
         Private Sub Player_SplitGroupNotification(sender As RemoteSplitPlayer, e As SplitGroupNotificationEventArgs)

@@ -32,10 +32,11 @@ Public Class SplitsTests
         Dim engine As New MediaEngine With {.Settings = New MediaEngineSettings}
         Dim player = Await NewPlayerAsync(engine, 71, True)
         Dim enginePlayer = engine.MediaPlayers.Players(1)
-        Dim notices As New List(Of SplitBreakNotificationEventArgs)
-        AddHandler player.SplitAdvertBreakNotification, Sub(sender, e) notices.Add(e)
         Dim manager = SplitManagers.GetOrCreateManager(Nothing, "split-play", 71)
         Assert.True(manager.AddSplit(player))
+        ' The player's break start and end reach the station through its split manager.
+        Dim notices As New List(Of SplitBreakNotificationEventArgs)
+        AddHandler manager.SplitBreakNotification, Sub(sender, e) notices.Add(e)
         Assert.False(manager.AddSplit(player))
 
         Assert.True(Await manager.PlaySplitBreakAsync(BreakUtc, 0))
