@@ -1,13 +1,13 @@
 Imports GaldeLio.MyriadDatabaseCore6
 
 Namespace GaldeLio.MyriadPlayoutCore6
-    ''' <summary>A station's audio engine status as the Qae.Status command reports it (sent as JSON).</summary>
+    ''' <summary>A station's audio engine's status, as a command's result gives it.</summary>
     Public Class QaeStatusResult
         Public Sub New(stationId As Integer)
             Me.StationId = stationId
         End Sub
 
-        Public ReadOnly Property StationId As Integer
+        Public Property StationId As Integer
         Public Property Mode As DbCoreShared.QaeModeEnum
     End Class
 End Namespace

@@ -1,18 +1,7 @@
-Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadMediaEngineCore6
 
 Namespace GaldeLio.MyriadPlayoutCore6.Commands
     Partial Public Class ProcessorBase
-        ''' <summary>The chain types a command may name, for its help text.</summary>
-        Public Shared Function GetValidLogItemChainTypesString() As String
-            Return String.Join(", ", [Enum].GetNames(GetType(LogItemChainTypeEnum)))
-        End Function
-
-        ''' <summary>The QAE modes a command may name, for its help text.</summary>
-        Public Shared Function GetValidQaeModesString() As String
-            Return String.Join(", ", [Enum].GetNames(GetType(DbCoreShared.QaeModeEnum)))
-        End Function
-
         ''' <summary>The player action that ends a player command's wait: started, paused, closed or cued.</summary>
         Protected Shared Function GetEndTypeFromCommandType(commandType As PlayersCommandTypeEnum) As MediaPlayerState.PlayerEventArgs.ActionEnum
             Select Case commandType
