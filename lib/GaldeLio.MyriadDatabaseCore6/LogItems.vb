@@ -3,6 +3,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Public Class LogItems
         Inherits List(Of LogItem)
 
+        Public Sub New()
+        End Sub
+
+        Public Sub New(items As IEnumerable(Of LogItem))
+            AddItems(items)
+        End Sub
+
         Public Sub AddItems(items As IEnumerable(Of LogItem))
             If items IsNot Nothing Then AddRange(items)
         End Sub

@@ -8,6 +8,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property CurrentVolume As Single
         Public Property DefaultVolume As Single
 
+        Public Sub New()
+        End Sub
+
+        ''' <summary>The player's state now.</summary>
+        Public Sub New(player As MediaPlayerBase)
+            ReadFromPlayer(player)
+        End Sub
+
         Public Sub ReadFromPlayer(player As MediaPlayerBase)
             Reference = player.Reference
             Status = player.State.Status
