@@ -67,6 +67,7 @@ Partial Public Class ActiveStationInfo
         Pending
         Cancelled
         Running
+        NotStarted = Off
     End Enum
 #End Region
 

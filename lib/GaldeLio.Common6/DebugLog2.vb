@@ -7,7 +7,7 @@ Namespace GaldeLio.Common6
             ___BRDebug.EnterMethod2(DebugMode.Trace, "", method, file)
         End Sub
 
-        Public Shared Sub [Exit](message As String, <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "")
+        Public Shared Sub [Exit](Optional message As String = "", <CallerMemberName> Optional method As String = "", <CallerFilePath> Optional file As String = "")
             ___BRDebug.ExitMethod2(DebugMode.Trace, message, method, file)
         End Sub
 

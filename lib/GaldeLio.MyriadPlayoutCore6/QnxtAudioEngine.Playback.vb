@@ -62,14 +62,16 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         ''' <summary>
         ''' Changes the mode. Going from a stopped mode into a running one starts the log at
-        ''' StartSequence (after the item in StartAfterItemInPlayer, when given); going into a stopped
-        ''' mode lets the log go. The log starts playing on Go.
+        ''' StartSequence (after the item in StartAfterItemInPlayer, when given), taking on-air
+        ''' control first when asked to; going into a stopped mode lets the log go. The log starts
+        ''' playing on Go.
         ''' </summary>
         Public Async Function ChangeModeAsync(params As IQae.ChangeModeParams) As Task(Of Boolean)
             If params Is Nothing OrElse FullLog Is Nothing OrElse MediaEngine Is Nothing Then Return False
             Dim oldMode = QaeState.Mode
             If params.NewMode = oldMode Then Return True
             Dim running = IsRunningMode(params.NewMode)
+            If running AndAlso params.ForceTakeOnAirControl AndAlso OnAirControl IsNot Nothing AndAlso Not OnAirControl.IsController Then OnAirControl.RequestOnAirControl(OnAirControl.RequestReasonEnum.MediaAutomation, params.SilentMode)
             If running AndAlso Not QaeState.IsRunning Then
                 StartLog(params)
             ElseIf Not running Then

@@ -18,7 +18,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
         ReadOnly Property ConnectionType As ConnectionTypeEnum
         Property Settings As SettingsBase
         Property OnAirControl As OnAirControl
-        Property CurrentUser As String
+        Property CurrentUser As MyriadDatabaseCore6.MyriadUser
         ReadOnly Property IsConnected As Boolean
         ReadOnly Property ConnectionStatus As StatusEnum
         Function RequestConnection(silentMode As Boolean) As Boolean

@@ -66,13 +66,13 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
             End Set
         End Property
 
-        Private _CurrentUser As String
-        Public Property CurrentUser As String Implements IMyriadConnection.CurrentUser
+        Private _CurrentUser As MyriadUser
+        Public Property CurrentUser As MyriadUser Implements IMyriadConnection.CurrentUser
             Get
                 Return _CurrentUser
             End Get
-            Set(value As String)
-                If _CurrentUser <> value Then
+            Set(value As MyriadUser)
+                If Not Equals(_CurrentUser, value) Then
                     _CurrentUser = value
                     NotifyPropertyChanged()
                     DoCurrentUserChangedWorkAsync()
