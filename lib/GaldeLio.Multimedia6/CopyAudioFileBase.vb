@@ -28,6 +28,24 @@ Namespace GaldeLio.Multimedia6
         ''' <summary>What is being copied or scanned, as the progress shows it.</summary>
         Public Property CopyDescription As String = ""
 
+        ''' <summary>Tells of a copy starting; False when the owner cancels it.</summary>
+        Protected Function OnAddAudioStart() As Boolean
+            Dim e As New CancelEventArgs
+            RaiseEvent AddAudioStartEvent(Me, e)
+            Return Not e.Cancel
+        End Function
+
+        ''' <summary>Tells how far a copy has gone; False when the owner cancels it.</summary>
+        Protected Function OnAddAudioProgress(progressPercentage As Double) As Boolean
+            Dim e As New ProgressCancelEventArgs(progressPercentage)
+            RaiseEvent AddAudioProgressEvent(Me, e)
+            Return Not e.Cancel
+        End Function
+
+        Protected Sub OnAddAudioEnd()
+            RaiseEvent AddAudioEndEvent()
+        End Sub
+
         ''' <summary>Tells of a scan starting; False when the owner cancels it.</summary>
         Protected Function OnScanAudioStart() As Boolean
             Dim e As New CancelEventArgs
