@@ -11,5 +11,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         AnywherePro = 32
         AnywherePlus = 64
         Ocp = 128
+        SplitBreaks = 256
+        SplitGroups = 512
     End Enum
 End Namespace

@@ -103,12 +103,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
         ''' The station's enabler code as the database holds it (settings Station.EnablerCode,
         ''' Station.EnablerFeatures, Station.EnablerName); Nothing when no code is installed.
         ''' </summary>
-        Public Function ReadStationEnablerCodeAsync(stationId As Integer, silentMode As Boolean, forceRead As Boolean, allowPrompts As Boolean) As Task(Of StationEnablerCodeInfo)
-            If String.IsNullOrEmpty(CStr(DatabaseSettings.Setting("Station.EnablerCode", stationId))) Then Return Task.FromResult(Of StationEnablerCodeInfo)(Nothing)
+        Public Function ReadStationEnablerCodeAsync(stationId As Integer, silentMode As Boolean, forceRead As Boolean, allowPrompts As Boolean) As Task(Of Stations.StationEnablerCodeInfo)
+            If String.IsNullOrEmpty(CStr(DatabaseSettings.Setting("Station.EnablerCode", stationId))) Then Return Task.FromResult(Of Stations.StationEnablerCodeInfo)(Nothing)
             Dim features = CType(DatabaseSettings.ReadInteger(DatabaseSettings.SettingName("Station.EnablerFeatures", stationId), 0), EnablerCodeFeaturesFlags)
             Dim expiry As Date
             Dim hasExpiry = Date.TryParse(CStr(DatabaseSettings.Setting("Station.EnablerExpiryUtc", stationId)), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AdjustToUniversal, expiry)
-            Return Task.FromResult(New StationEnablerCodeInfo With {
+            Return Task.FromResult(New Stations.StationEnablerCodeInfo With {
                 .StationName = If(CStr(DatabaseSettings.Setting("Station.EnablerName", stationId)), ""),
                 .SchedulePlus = features.HasFlag(EnablerCodeFeaturesFlags.SchedulePlus),
                 .MyriadDatabaseModeMyriadAvailable = features.HasFlag(EnablerCodeFeaturesFlags.DatabaseModeMyriad),
@@ -117,7 +117,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 .AnywherePro = features.HasFlag(EnablerCodeFeaturesFlags.AnywherePro),
                 .AnywherePlus = features.HasFlag(EnablerCodeFeaturesFlags.AnywherePlus),
                 .Ocp = features.HasFlag(EnablerCodeFeaturesFlags.Ocp),
-                .ExpiryDateUtc = If(hasExpiry, expiry, CType(Nothing, Date?))})
+                .ExpiryDateUtc = If(hasExpiry, expiry, CType(Nothing, Date?)),
+                .SplitBreaks = features.HasFlag(EnablerCodeFeaturesFlags.SplitBreaks),
+                .SplitGroups = features.HasFlag(EnablerCodeFeaturesFlags.SplitGroups)})
         End Function
 
         ''' <summary>

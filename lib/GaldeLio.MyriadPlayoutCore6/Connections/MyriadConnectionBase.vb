@@ -72,7 +72,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Connections
                 Return _CurrentUser
             End Get
             Set(value As MyriadUser)
-                If Not Equals(_CurrentUser, value) Then
+                If Not Object.Equals(_CurrentUser, value) Then
                     _CurrentUser = value
                     NotifyPropertyChanged()
                     DoCurrentUserChangedWorkAsync()
