@@ -145,7 +145,9 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 While ActiveItems.GetAllItems().Where(Function(i) i.HasStarted = 0).Count < waiting
                     Dim logItem = TakeNextLogItem()
                     If logItem Is Nothing Then Exit While
-                    ActiveItems.Add(New QaeBaseItem(logItem))
+                    ' With splits, an advert of the log is a break the splits play their own adverts in.
+                    Dim kind = If(_SplitManager IsNot Nothing AndAlso logItem.ItemType = MyriadItemTypes.Advert, DbCoreShared.QaeTypeEnum.SplitBreak, DbCoreShared.QaeTypeEnum.LogItem)
+                    ActiveItems.Add(New QaeBaseItem(logItem) With {.QaeType = kind})
                 End While
                 Dim allCued = True
                 For Each item In ActiveItems.GetAllItems().Where(Function(i) i.HasStarted = 0 AndAlso i.Player Is Nothing AndAlso Not IsCommandItem(i))
@@ -189,7 +191,10 @@ Namespace GaldeLio.MyriadPlayoutCore6
             End Try
         End Function
 
-        ''' <summary>Starts the item: a command item runs through the command processor and completes at once.</summary>
+        ''' <summary>
+        ''' Starts the item: a command item runs through the command processor and completes at once;
+        ''' a split break also starts the splits' break.
+        ''' </summary>
         Private Async Function StartItemAsync(item As QaeBaseItem) As Task(Of Boolean)
             If IsCommandItem(item) Then
                 item.HasStarted = 1
@@ -213,6 +218,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 QaeState.MainItemSequence = item.LogItem.ItemSequence
                 QaeState.CurrentHourDateTimeUtc = LogItemSequence.GetUtcDateTimeFromSequenceBase(item.LogItem.ItemSequence.SequenceBase)
             End If
+            If item.QaeType = DbCoreShared.QaeTypeEnum.SplitBreak Then Await _SplitManager.PlaySplitBreakAsync(item.LogItem.ReferenceDateTimeUtc, item.LogItem.Reference).ConfigureAwait(False)
             RaiseEvent ActiveItemPromotedEvent(Me, New QaeItemEventArgs(item))
             Return True
         End Function
