@@ -119,8 +119,8 @@ Partial Class MainWindow
         If xkm Is Nothing Then Exit Sub
 
         xkm.XKeyDevices.ForEach(Sub(keyboard)
-                                    ' force:=True sets up the buttons on every listed device.
-                                    keyboard.SetupButtons(force:=True)
+                                    ' clearLeds:=True clears the LEDs and sets up the buttons on every listed device.
+                                    keyboard.SetupButtons(clearLeds:=True)
                                 End Sub)
 
     End Sub

@@ -39,7 +39,7 @@ Partial Class MainWindow
         _HideDemoPackBarCommand = New DelegateCommand(AddressOf HideDemoPackBar)
         _NeverShowDemoBarCommand = New DelegateCommand(AddressOf NeverShowDemoBar)
         _DownloadDemoPackCommand = New DelegateCommand(AddressOf DownloadDemoPackAsync)
-        _ShowLiveReadScriptCommand = New DelegateCommand(Of LiveReadScriptInfo)(AddressOf ExecuteShowLiveReadScript)
+        _ShowLiveReadScriptCommand = New DelegateCommand(Of MyriadDatabaseBase.LiveReadScriptInfo)(AddressOf ExecuteShowLiveReadScript)
 
         _ReloadStationSettingsCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf ExecuteReloadStationSettingsAsync, AddressOf CanExecuteReloadStationSettings)
         _EditAutoPlayerScheduleCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf ExecuteEditAutoPlayerSchedule, AddressOf CanExecuteEditAutoPlayerSchedule)

@@ -120,7 +120,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return Task.FromResult(Cue(ListOf(item), Nothing))
         End Function
 
-        Public Function CueItemSegmentAsync(item As MediaItem, timing As MediaTiming, segmentType As Integer, params As ItemParams) As Task(Of Boolean)
+        Public Function CueItemSegmentAsync(item As MediaItem, timing As MediaTiming, segmentType As Integer, Optional params As ItemParams = Nothing) As Task(Of Boolean)
             Return Task.FromResult(Cue(ListOf(item), timing))
         End Function
 
@@ -217,7 +217,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return Task.FromResult(True)
         End Function
 
-        Public Overridable Function CloseAsync(source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function CloseAsync(Optional source As ActionSourceEnum = ActionSourceEnum.eNone) As Task(Of Boolean)
             Return Task.FromResult(Close(source))
         End Function
 

@@ -1,6 +1,6 @@
 Namespace GaldeLio.SmoothStream6
     ''' <summary>Starting and ending the SMX audio library the players use.</summary>
-    Public Module SmoothStreamMethods
+    Partial Public Module SmoothStreamMethods
         ''' <summary>Starts the library; debugMode makes it log what it does.</summary>
         Public Sub InitialiseSmxLibrary(debugMode As Boolean)
             AudioPlayer.SMXVersion = AudioPlayer.SmxVersionEnum.Smx6

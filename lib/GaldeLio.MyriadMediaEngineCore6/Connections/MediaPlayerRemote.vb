@@ -45,7 +45,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             Return (Await _Client.PauseAsync(New PlayerBasicRequest With {.PlayerReference = Reference, .ActionSource = source})).Result
         End Function
 
-        Public Overrides Async Function CloseAsync(source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overrides Async Function CloseAsync(Optional source As ActionSourceEnum = ActionSourceEnum.eNone) As Task(Of Boolean)
             Return (Await _Client.CloseAsync(New PlayerBasicRequest With {.PlayerReference = Reference, .ActionSource = source})).Result
         End Function
 
