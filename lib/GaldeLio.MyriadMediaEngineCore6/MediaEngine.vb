@@ -41,11 +41,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Function GetAvailablePlayer(contentType As MediaContentTypesEnum) As MediaPlayerBase
             Return Players.Values.FirstOrDefault(Function(p) p.State.Status = MediaPlayerState.StatusEnum.eReady)
         End Function
-
-        ''' <summary>A free player for an item of this content and item type (every player plays every kind).</summary>
-        Public Function GetAvailablePlayerByItemType(contentType As MediaContentTypesEnum, itemType As MediaItemTypes) As MediaPlayerBase
-            Return GetAvailablePlayer(contentType)
-        End Function
     End Class
 
     ''' <summary>
