@@ -36,7 +36,7 @@ Partial Public Class MediaPreviewView
         Using New WaitCursor
             Await DisplayWaveformAsync()
             Await Application.Current.Dispatcher.InvokeAsync(New Action(AddressOf RefreshDetailsOnDispatcher))
-            Debug("Calling CheckAndUpdateTimes")
+            Debug.Append("Calling CheckAndUpdateTimes")
             CheckAndUpdateTimes(False)
             UpdateButtons()
             If _CurrentUser.Preferences.SmoothEdit.SetFocusToMediaContentOnLoad Then
@@ -62,7 +62,7 @@ Partial Public Class MediaPreviewView
     Private Async Function DisplayWaveformAsync() As Task
         ' Content existence is checked only while it is still unset.
         If _MediaItem.ContentExists = ContentExistsEnum.My_NotSet Then _MediaItem.CheckContentExists()
-        Debug("Checking for length for preview open")
+        Debug.Append("Checking for length for preview open")
         If _MediaItem.ContentExists = ContentExistsEnum.File_IsAFile Then
 
             ' Autoresume is off, so loading never starts playback.
@@ -100,7 +100,7 @@ Partial Public Class MediaPreviewView
 
         UpdateZoomButtons()
 
-        Debug("Updating Markers")
+        Debug.Append("Updating Markers")
         UpdateMarkers()
 
     End Function

@@ -132,15 +132,15 @@ Partial Public Class MediaPreviewView
         ' side makes saved layouts fall back to the defaults.
         Dim x = New XElement(XName.Get("mediaPreviewViewSettings"))
 
-        x.Add(ToXElement(LockToStationId, "lockToStationId"))
-        x.Add(ToXElement(ShowProgressOnWaveform, "showProgressOnWaveform"))
-        x.Add(ToXElement(ShowTriggerItems, "showTriggerItems"))
-        x.Add(ToXElement(ShowLoops, "showLoops"))
+        x.Add(XmlFn.ToXElement(LockToStationId, "lockToStationId"))
+        x.Add(XmlFn.ToXElement(ShowProgressOnWaveform, "showProgressOnWaveform"))
+        x.Add(XmlFn.ToXElement(ShowTriggerItems, "showTriggerItems"))
+        x.Add(XmlFn.ToXElement(ShowLoops, "showLoops"))
 
-        x.Add(ToXElement(ShowMediaLengthTimings, "showMediaLengthTimings"))
-        x.Add(ToXElement(ShowIntroTimings, "showIntroTimings"))
-        x.Add(ToXElement(ShowHookTimings, "showHookTimings"))
-        x.Add(ToXElement(ShowExtroTiming, "showExtroTiming"))
+        x.Add(XmlFn.ToXElement(ShowMediaLengthTimings, "showMediaLengthTimings"))
+        x.Add(XmlFn.ToXElement(ShowIntroTimings, "showIntroTimings"))
+        x.Add(XmlFn.ToXElement(ShowHookTimings, "showHookTimings"))
+        x.Add(XmlFn.ToXElement(ShowExtroTiming, "showExtroTiming"))
 
         Return x
 

@@ -210,7 +210,7 @@ Public Class NowPlayingView
         If x Is Nothing Then Return False
 
         ' A missing setting gives -1, which leaves the tile unlocked.
-        LockToStationId = x.ReadSettingFromXml(Of Integer)("lockToStationId", -1)
+        LockToStationId = XmlFn.ReadSettingFromXml(Of Integer)(x, "lockToStationId", -1)
 
         Return True
     End Function

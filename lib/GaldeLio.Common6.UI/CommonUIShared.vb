@@ -1,6 +1,6 @@
 Namespace GaldeLio.Common6.UI
     ''' <summary>Settings this library shares with the program that uses it.</summary>
-    Public Module CommonUIShared
+    Partial Public Module CommonUIShared
         ''' <summary>The level this library writes its own debug lines at.</summary>
         Public Property DebugMode As DebugMode
 

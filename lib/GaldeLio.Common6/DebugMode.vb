@@ -45,6 +45,8 @@ Namespace GaldeLio.Common6
         dbgNone
         dbgHardware
         JustInternalRoutines
+        Framework
+        Player
     End Enum
 
     ''' <summary>

@@ -9,5 +9,9 @@ Namespace GaldeLio.Common6
             End If
             Return dispatcher.InvokeAsync(action).Task
         End Function
+
+        Public Shared Function InvokeAsync(action As Action) As Task
+            Return InvokeAsyncFn(action)
+        End Function
     End Class
 End Namespace

@@ -27,5 +27,16 @@ Namespace GaldeLio.Common6
         Public Function GetTempFilename(extension As String) As String
             Return IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & "." & extension.TrimStart("."c))
         End Function
+
+        ''' <summary>A new file name with the extension in the folder (the temporary folder when the folder is empty).</summary>
+        Public Function GetTempFilename(folder As String, extension As String) As String
+            If String.IsNullOrEmpty(folder) Then Return GetTempFilename(extension)
+            Return IO.Path.Combine(folder, Guid.NewGuid().ToString("N") & "." & extension.TrimStart("."c))
+        End Function
+
+        ''' <summary>The file's length in bytes; -1 when there is no such file.</summary>
+        Public Function GetFileLength(fileName As String) As Long
+            Return If(IO.File.Exists(fileName), New IO.FileInfo(fileName).Length, -1)
+        End Function
     End Module
 End Namespace
