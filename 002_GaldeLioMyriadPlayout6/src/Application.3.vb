@@ -325,11 +325,11 @@ Partial Public Class Application
 		End Get
 	End Property
 
-	Friend Function GetFirstViewTileOfType(Of T)() As IViewTile
+	Friend Function GetFirstViewTileOfType(Of T)() As T
 		Return _ActiveTiles.Where(Function(p) TypeOf p Is T).Select(Function(p) p).FirstOrDefault
 	End Function
 
-	Friend Function GetFirstViewTileOfType(Of T)(stationId As Integer) As IViewTile
+	Friend Function GetFirstViewTileOfType(Of T)(stationId As Integer) As T
 		' A negative stationId means any station, so the first tile of type T is returned.
 		If stationId < 0 Then
 			Return _ActiveTiles.Where(Function(p) TypeOf p Is T).Select(Function(p) p).FirstOrDefault
@@ -338,7 +338,7 @@ Partial Public Class Application
 			If all Is Nothing Or all.Count = 0 Then
 				Return Nothing
 			Else
-				Return all.Where(Function(p) p.StationId = stationId).FirstOrDefault
+				Return all.Where(Function(p) DirectCast(p, IViewTileStation).StationId = stationId).FirstOrDefault
 			End If
 
 		End If

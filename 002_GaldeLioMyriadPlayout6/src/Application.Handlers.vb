@@ -1,5 +1,6 @@
 Imports System.Windows
 Imports GaldeLio.MyriadPlayoutCore6
+Imports GaldeLio.MyriadPlayoutCore6.UI
 
 ''' <summary>
 ''' Members the Application's other parts call: the Unloaded handlers of the windows it opens, the

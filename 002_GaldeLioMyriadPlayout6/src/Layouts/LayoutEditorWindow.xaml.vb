@@ -231,19 +231,19 @@ Public Class LayoutEditorWindow : Implements System.ComponentModel.INotifyProper
             End If
 
             Select Case e.PropertyDefinition.SourceProperty.Name
-                  Case NameOf(Tile.LockToStationId)
+                  Case NameOf(IViewTileStation.LockToStationId)
                         ' The display name is replaced only while it is still the raw property
                         ' name, and the description only when it is blank. Text supplied by
                         ' attributes on the property is kept.
-                        If e.PropertyDefinition.DisplayName = NameOf(Tile.LockToStationId) Then
+                        If e.PropertyDefinition.DisplayName = NameOf(IViewTileStation.LockToStationId) Then
                               e.PropertyDefinition.DisplayName = PlayoutCoreResources.PlayoutStringResources.LockToSpecificStationIdText
                         End If
                         If String.IsNullOrWhiteSpace(e.PropertyDefinition.Description) Then
                               e.PropertyDefinition.Description = PlayoutCoreResources.PlayoutStringResources.LocksTileToOnlyShowContentFromSpecificStationText
                         End If
 
-                  Case NameOf(Tile.SmartInfoEngineId)
-                        If e.PropertyDefinition.DisplayName = NameOf(Tile.SmartInfoEngineId) Then
+                  Case NameOf(SmartInfoView.SmartInfoEngineId)
+                        If e.PropertyDefinition.DisplayName = NameOf(SmartInfoView.SmartInfoEngineId) Then
                               e.PropertyDefinition.DisplayName = "SmartInfo Engine Id"
                         End If
                         If String.IsNullOrWhiteSpace(e.PropertyDefinition.Description) Then

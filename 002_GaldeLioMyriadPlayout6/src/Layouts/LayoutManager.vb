@@ -304,7 +304,7 @@ Public Class LayoutManager
 
                 Dim report As String = $"LocalLayoutsPath: '{_LocalLayoutsPath}'"
                 BRDebug.Append(report)
-                If Not MyriadPlayout6.Layouts.SharedMethods.CreateDirectory(_LocalLayoutsPath) Then
+                If Not Common6.SharedMethods.CreateDirectory(_LocalLayoutsPath, False) Then
                     BRDebug.ExitMethod("Failed to localLayoutsPath create directory")
                     Return
                 End If
@@ -313,7 +313,7 @@ Public Class LayoutManager
                 Dim localLayoutsArchivePath As String = _LocalLayoutsPath & ".Archive"
                 report = $"LocalLayoutsArchivePath: '{localLayoutsArchivePath}'"
                 BRDebug.Append(report)
-                If Not MyriadPlayout6.Layouts.SharedMethods.CreateDirectory(localLayoutsArchivePath) Then
+                If Not Common6.SharedMethods.CreateDirectory(localLayoutsArchivePath, False) Then
                     BRDebug.ExitMethod("Failed to create localLayoutsArchivePath directory")
                     Return
                 End If
@@ -358,7 +358,7 @@ Public Class LayoutManager
                                     ' something is rejected. The format uses hyphens because
                                     ' colons are not allowed in Windows file names.
                                     currentLocalLayoutsArchivePath = localLayoutsArchivePath & "\" & Date.Now.ToString("yyyy-MM-dd HH-mm-ss")
-                                    If Not MyriadPlayout6.Layouts.SharedMethods.CreateDirectory(currentLocalLayoutsArchivePath) Then
+                                    If Not Common6.SharedMethods.CreateDirectory(currentLocalLayoutsArchivePath, False) Then
                                         BRDebug.ExitMethod("Failed to create currentLocalLayoutsArchivePath directory")
                                         Return
                                     End If
@@ -658,7 +658,7 @@ Public Class LayoutManager
                                 AddTileToContainer(cTile, cContainer, layoutPath, newTilePreferences, previousTiles)
                                 ' A plain container shows only its first tile. Later tiles in it
                                 ' are never built or counted.
-                                If cContainer.Type <> Container.ContainerTypeEnum.TabControl Then
+                                If cContainer.Type <> Container.ContainerTypeEnum.tab Then
                                     Exit For
                                 End If
                             Next
@@ -688,7 +688,7 @@ Public Class LayoutManager
             End If
             ' Interlocked keeps the increment atomic if the counter is also touched from another
             ' thread.
-            Threading.Interlocked.Increment(LayoutChangeCount)
+            System.Threading.Interlocked.Increment(LayoutChangeCount)
             ' Raised again on purpose. The setter at the load step already notified before any
             ' screen was populated, and this second notification comes after the tiles are built.
             NotifyPropertyChanged("ActiveLayout")
@@ -722,7 +722,7 @@ Public Class LayoutManager
     Friend Function AddContainerToScreen(container As Container, screen As LayoutScreen) As FrameworkElement
         Dim tileHolder As FrameworkElement = Nothing
         Select Case container.Type
-            Case Container.ContainerTypeEnum.TabControl
+            Case Container.ContainerTypeEnum.tab
                 tileHolder = New RadTabControl
                 tileHolder.SetResourceReference(Windows.FrameworkElement.StyleProperty, "MainWindowRadTabControlStyle")
             Case Else
@@ -1127,7 +1127,7 @@ Public Class LayoutManager
             End If
 
             Select Case container.Type
-                Case Container.ContainerTypeEnum.TabControl
+                Case Container.ContainerTypeEnum.tab
                     Dim rti As New RadTabItem()
                     ' Force update of the RadTabItem Header from a previous layout!!
                     Dim strTemp As String = If(tile.Header, "")
@@ -1284,7 +1284,7 @@ Public Class LayoutManager
         ' Every tile is added to the tab control, but only the container's first tile, compared by
         ' reference, is selected.
         Select Case container.Type
-            Case Container.ContainerTypeEnum.TabControl
+            Case Container.ContainerTypeEnum.tab
                 Dim tcTile As RadTabControl = CType(container.View, RadTabControl)
                 tcTile.Items.Add(tile.ViewHolder)
                 If tile Is container.Tiles.FirstOrDefault Then

@@ -8,6 +8,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
     <KnownType(GetType(LogTilePreferences)), KnownType(GetType(LogWindowPreferences)),
      KnownType(GetType(MediaGridTilePreferences)), KnownType(GetType(MediaLibraryTilePreferences))>
     Public MustInherit Class TilePreferencesBase
+        Inherits PreferencesBase
+
         ''' <summary>Adds each setting to the usage metrics: numbers and switches (1/0) as numbers, the rest as text.</summary>
         Public Overridable Sub GetPreferenceMetrics(strings As Dictionary(Of String, String), numbers As Dictionary(Of String, Double))
             For Each p In Me.GetType().GetProperties()
