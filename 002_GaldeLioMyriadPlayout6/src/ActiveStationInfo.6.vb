@@ -89,8 +89,8 @@ Partial Public Class ActiveStationInfo
 
         If DirectoryDatabase IsNot Nothing Then
             My.Application.AddEventToDirectoryAsync(New GaldeLio.Directory6.EventItem(
-                                                   CType(GaldeLio.Common6.Directory.StationEvents.SourceEnum.Station, Integer),
-                                                   If(sender.IsController, GaldeLio.Common6.Directory.StationEvents.EventTypeEnum.OnAirControllerAcquired, GaldeLio.Common6.Directory.StationEvents.EventTypeEnum.OnAirControllerReleased),
+                                                   CType(GaldeLio.Directory6.StationEvents.SourceEnum.Station, Integer),
+                                                   If(sender.IsController, GaldeLio.Directory6.StationEvents.EventTypeEnum.OnAirControllerAcquired, GaldeLio.Directory6.StationEvents.EventTypeEnum.OnAirControllerReleased),
                                                    If(SI?.StationName, ""), "",
                                                        GaldeLio.Directory6.DirectoryEventStatusEnum.Alert))
         End If

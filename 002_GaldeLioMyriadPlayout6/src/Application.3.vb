@@ -74,7 +74,7 @@ Partial Public Class Application
 							' The machine name is added so that whoever receives the
 							' notification can tell which client sent it.
 							notificationParams.LongText = $"{strMessage}{Environment.NewLine}{Environment.NewLine} {(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.SentFrom0Text, Environment.MachineName))}"
-							MyriadDatabase?.NotificationManager?.TriggerNotificationAsync(NotificationTypeEnum.LicenseExpiryWarning, Nothing, notificationParams)
+							MyriadDatabase?.NotificationManager?.SendNotificationAsync(NotificationTypeEnum.LicenseExpiryWarning, Nothing, notificationParams)
 						' This band shows a message box only and raises no database
 						' notification.
 						Case Is < 15

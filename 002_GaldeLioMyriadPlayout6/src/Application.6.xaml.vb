@@ -38,15 +38,15 @@ Partial Public Class Application
     ''' returns player reference
     ''' </summary>
     Public Async Function QuickPlayMediaItemAsync(sender As Object, params As QuickPlayParams, silentMode As Boolean) As Task(Of Integer) Implements IAppCallback.QuickPlayMediaItemAsync
-        If Debug Then EnterMethod()
+        If DebugEnabled Then EnterMethod()
         ' 0 means nothing was played, the same value returned when no player comes back.
         If params.Item Is Nothing Then
-            If Debug Then ExitMethod("no params.item")
+            If DebugEnabled Then ExitMethod("no params.item")
             Return 0
         End If
         If params.Item.ContentType = MediaContentTypesEnum.Command Then
             If _CommandProcessor Is Nothing Then
-                If Debug Then ExitMethod("no command processor")
+                If DebugEnabled Then ExitMethod("no command processor")
                 Return 0
             End If
             Dim actionCmdResultTask = _CommandProcessor.PerformMediaItemCommandAsync(params.Item, ProcessorBase.CommandSourceEnum.Ui, params.Item.MediaId)
@@ -58,7 +58,7 @@ Partial Public Class Application
                     MessageBox.Show(String.Format(MyriadPlayoutCore6.My.Resources.CommandInfoResources.CommandDidNotRunCorrectlyResponseFromCommandProcessorWasText, vbLf, actionCmdResultTask.Result.ToString), GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
                 End If
             End If
-            If Debug Then ExitMethod("Command result:" & actionCmdResultTask.Result.ToString)
+            If DebugEnabled Then ExitMethod("Command result:" & actionCmdResultTask.Result.ToString)
 
             ' -1 lets the caller tell a user cancel apart from a command that ran; every other
             ' command result returns 0, since a command item never yields a player reference.
@@ -75,7 +75,7 @@ Partial Public Class Application
                     .MediaEngine = _MediaEngine
                 End If
                 If .MyriadDatabase Is Nothing Then
-                    .MyriadDatabase = DirectCast(MyriadDatabase, MyriadDatabaseBase)
+                    .MyriadDatabase = DirectCast(MyriadDatabase, MyriadDatabase)
                 End If
                 ' A StationId set by the caller is kept; otherwise a tile sender's station is
                 ' used before the first active station.
@@ -92,10 +92,10 @@ Partial Public Class Application
             Dim playerTask = PlayoutCoreShared.QuickPlayMediaItemAsync(params, silentMode)
             Dim player = Await playerTask
             If player Is Nothing Then
-                If Debug Then ExitMethod("no player")
+                If DebugEnabled Then ExitMethod("no player")
                 Return 0
             End If
-            If Debug Then ExitMethod("Player:" & player.Reference)
+            If DebugEnabled Then ExitMethod("Player:" & player.Reference)
             Return player.Reference
         End If
     End Function

@@ -69,7 +69,7 @@ Partial Public Class Application
         ' check, the web listener and the login prompt.
         CmdLineSilent = (Environment.CommandLine.IndexOf("/silent", StringComparison.InvariantCultureIgnoreCase) >= 0)
 
-        Append("Setting library debug modes", Global.DebugMode.Standard, DebugIndent.None)
+        Append("Setting library debug modes", DebugMode.Standard, DebugIndent.None)
         Common6.CommonShared.SetDebugMode(SharedConfig)
         CommonUIShared.SetDebugMode(SharedConfig)
         DirectoryUIShared.SetDebugMode(SharedConfig)

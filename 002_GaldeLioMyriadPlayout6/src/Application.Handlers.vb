@@ -3,7 +3,7 @@ Imports GaldeLio.MyriadPlayoutCore6
 
 ''' <summary>
 ''' Members the Application's other parts call: the Unloaded handlers of the windows it opens, the
-''' steps its shutdown and the updater run, and the login queued after a logout.
+''' steps its shutdown and the updater run, the login queued after a logout, and its debug level and entries.
 ''' </summary>
 Partial Public Class Application
 
@@ -43,7 +43,7 @@ Partial Public Class Application
     ''' <summary>Before the updater closes the program, every station's log is put on standby.</summary>
     Private Sub SetStandby()
         For Each station In ActiveStations.Values
-            CType(station.Qae, QaeBase)?.ChangeModeCommand.Execute(QaeModeEnum.Standby)
+            CType(station.Qae, QaeBase)?.ChangeModeCommand.Execute(MyriadDatabaseCore6.DbCoreShared.QaeModeEnum.Standby)
         Next
     End Sub
 
@@ -61,4 +61,15 @@ Partial Public Class Application
         Await ShutdownApplicationAsync()
         Await Dispatcher.InvokeAsync(Sub() Shutdown())
     End Function
+
+    ''' <summary>The program's debug level (see ___BRDebug.DebugMode).</summary>
+    Private ReadOnly Property DebugMode As DebugMode
+        Get
+            Return ___BRDebug.DebugMode
+        End Get
+    End Property
+
+    Private Sub DebugMethod(Optional message As String = "", <Runtime.CompilerServices.CallerMemberName> Optional method As String = "")
+        ___BRDebug.EnterMethod2(DebugMode.Trace, message, method)
+    End Sub
 End Class

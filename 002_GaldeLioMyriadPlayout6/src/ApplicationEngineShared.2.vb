@@ -47,7 +47,7 @@ Partial Public Class Application
         Try
 
 #If TRACE Then
-            Debug("Application::CreateSharedMediaEngine", DebugMode)
+            Append("Application::CreateSharedMediaEngine", DebugMode)
 #End If
 
             If profileName = "" Then
@@ -184,7 +184,7 @@ Partial Public Class Application
         Try
 
 #If TRACE Then
-            Debug("Application::CreateDedicatedMediaEngine", DebugMode)
+            Append("Application::CreateDedicatedMediaEngine", DebugMode)
 #End If
 
             If My.Application.SharedSettings Is Nothing OrElse My.Application.SharedSettings.ProfileName = "" Then

@@ -108,7 +108,7 @@ Partial Public Class Application
         End If
 
         Dim autoRestartPubNotificationParams As NotificationParams = Manager.GetNotificationParams(NotificationTypeEnum.StationAutomationPassedReminderPublic, TempStation.StationInfo.StationName)
-        _MyriadDatabase?.NotificationManager?.TriggerNotificationAsync(NotificationTypeEnum.StationAutoRestartPublic, CStr(TempStation.StationInfo.FamilySettingsStationId), autoRestartPubNotificationParams)
+        _MyriadDatabase?.NotificationManager?.SendNotificationAsync(NotificationTypeEnum.StationAutoRestartPublic, CStr(TempStation.StationInfo.FamilySettingsStationId), autoRestartPubNotificationParams)
         Await DirectoryDatabase.AddEventAsync(New EventItem(2004, 2, "", DirectoryEventStatusEnum.Success))
         TempStation = Nothing
         Return True
@@ -166,7 +166,7 @@ Partial Public Class Application
         ' Windows are closed from the last index down, so any removal from AllMainWindows during
         ' Close does not skip an entry.
         For I As Integer = AllMainWindows.Count - 1 To 0 Step -1
-            AllMainWindows(I).Close()
+            DirectCast(AllMainWindows(I), Window).Close()
         Next
 
         If PadMediaListPlayer IsNot Nothing Then
@@ -193,7 +193,7 @@ Partial Public Class Application
             Await DirectoryDatabase.LogApplicationClosedAsync(My.Application.Info, CStr(Not AzureStorage.IsConnected))
 
             ' Join blocks until the database shutdown on this thread has finished.
-            Dim Th = New Threading.Thread(AddressOf ShutdownDatabase)
+            Dim Th = New System.Threading.Thread(AddressOf ShutdownDatabase)
             Th.Start()
             Th.Join()
 

@@ -159,7 +159,7 @@ Partial Public Class Application
 
                                     stationsToOpen.Add(New Tuple(Of StationInfo, MyriadMediaEngineCore6.MediaEngine)(pestation, stationEngine))
                                 Else
-                                    Debug.ReportError(String.Format(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.OpeningStationId0BecauseYourLicenseAllowsMaximumStationsToBeOpenedText, si.StationId, stCount, pestation.StationType), "", silentMode)
+                                    Debug.ReportError(String.Format(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.OpeningStationId0BecauseYourLicenseAllowsMaximumStationsToBeOpenedText, si.StationId, stCount, pestation.StationType), Nothing, silentMode)
                                 End If
                             End If
                         Catch ex As Exception

@@ -316,7 +316,7 @@ Partial Public Class Application
                         newSplitMgr.AddSplit(currentStation.LocalSplitPlayer)
                     End If
                 ElseIf Not splitStartResult Is Nothing Then
-                    ReportError(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.StartingSplitPlayerText, splitStartResult.FailOrExceptionMessage, silentMode)
+                    ReportError(Me, MyriadPlayoutCore6.My.Resources.PlayoutStringResources.StartingSplitPlayerText, splitStartResult.FailOrExceptionMessage, silentMode)
                 End If
             Case Else
                 'Nothing thing more to start
@@ -407,7 +407,7 @@ Partial Public Class Application
         currentStation = Nothing
 
         '### Update MainWindow View ###
-        app.AllMainWindows.ForEach(Sub(main) main.AddStationTile(newStationInfo))
+        app.AllMainWindows.OfType(Of IMainWindow).ToList.ForEach(Sub(main) main.ProcessStationOpened(newStationInfo))
 
         ' The null-conditional calls and the If(..., Nothing) fallback handle missing
         ' ActiveTiles. Only database, station, split and auto player tiles are updated.

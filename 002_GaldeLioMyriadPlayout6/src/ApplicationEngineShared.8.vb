@@ -69,7 +69,7 @@ Partial Public Class Application
           Return True
         End If
 
-        .AllMainWindows.ForEach(Sub(w) w.Close())
+        .AllMainWindows.ForEach(Sub(w) DirectCast(w, Window).Close())
 
         'Close any other windows that are no longer valid due to database conditions
         'e.g. SegueEditor window
@@ -235,7 +235,7 @@ Partial Public Class Application
 
         ' Main windows are told about the close only after the station has left ActiveStations and
         ' the tiles.
-        .AllMainWindows.ForEach(Sub(w) w.StationClosed(targetStationId))
+        .AllMainWindows.OfType(Of IMainWindow).ToList.ForEach(Sub(w) w.ProcessStationClosed(targetStationId))
         UpdateLicenseManagerAppData()
         ' Message boxes stay suppressed after this method; nothing here sets the flag back.
         .SuppressApplicationMessageBoxes = True

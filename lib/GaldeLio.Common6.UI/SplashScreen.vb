@@ -2,7 +2,7 @@ Imports System.Windows.Media
 
 Namespace GaldeLio.Common6.UI
     ''' <summary>The start-up splash screen: shows the product and what the program is doing until loading completes.</summary>
-    Public Class SplashScreen
+    Partial Public Class SplashScreen
         ''' <summary>What the splash shows.</summary>
         Public Class SplashInfoClass
             Public Property ProductColorHigh As Color = Colors.SteelBlue

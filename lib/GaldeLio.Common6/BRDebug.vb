@@ -110,10 +110,5 @@ Namespace GaldeLio.Common6
             End If
             Return If(trimResult, result.Trim, result)
         End Function
-
-        <Extension>
-        Public Function ToInvariantString(value As IConvertible) As String
-            Return value.ToString(Globalization.CultureInfo.InvariantCulture)
-        End Function
     End Module
 End Namespace

@@ -4,5 +4,9 @@ Namespace GaldeLio.Common6
     ''' </summary>
     Public Class DebugConfig
         Public Property DebugMode As DebugMode
+        ''' <summary>The level the user chose in the settings, over what the command line asked.</summary>
+        Public Property ForceDebugMode As DebugMode
+        ''' <summary>The user's choice of writing debug lines in the background, from the settings.</summary>
+        Public Property AsynchronousWriteMode As Boolean
     End Class
 End Namespace

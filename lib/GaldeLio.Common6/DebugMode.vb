@@ -45,6 +45,9 @@ Namespace GaldeLio.Common6
         dbgNone
         dbgHardware
         JustInternalRoutines
+        Logic
+        Player
+        Framework
     End Enum
 
     ''' <summary>

@@ -4,7 +4,7 @@ Imports System.Runtime.CompilerServices
 
 Namespace GaldeLio.Common6
     ''' <summary>General helpers for files, lists and the program's version.</summary>
-    Public Module GeneralEx
+    Partial Public Module GeneralEx
         ''' <summary>
         ''' Deletes the file, clearing a read-only or temporary attribute first, so a file that a
         ''' sync or replication left marked is deleted too. A missing file is no error.
@@ -24,14 +24,6 @@ Namespace GaldeLio.Common6
                 batches.Add(items.GetRange(i, Math.Min(size, items.Count - i)))
             Next
             Return batches
-        End Function
-
-        ''' <summary>The program's informational version, e.g. "6.1.2", optionally without its "+build" part.</summary>
-        Public Function GetApplicationInformationalVersion(withoutBuildMetadata As Boolean) As String
-            Dim program = If(Assembly.GetEntryAssembly, Assembly.GetCallingAssembly)
-            Dim version = If(program.GetCustomAttribute(Of AssemblyInformationalVersionAttribute)?.InformationalVersion, program.GetName.Version.ToString)
-            Dim plus = version.IndexOf("+"c)
-            Return If(withoutBuildMetadata AndAlso plus >= 0, version.Substring(0, plus), version)
         End Function
     End Module
 

@@ -6,11 +6,5 @@ Namespace GaldeLio.Common6
             Dim arg = args?.FirstOrDefault(Function(a) a.StartsWith(prefix, StringComparison.InvariantCultureIgnoreCase))
             Return If(arg Is Nothing, "", arg.Substring(prefix.Length).Trim(""""c))
         End Function
-
-        ''' <summary>The name with each character a file name can't hold replaced.</summary>
-        Public Function SanitiseFilename(name As String, replacement As String) As String
-            Dim invalid = IO.Path.GetInvalidFileNameChars()
-            Return String.Concat(If(name, "").Select(Function(c) If(invalid.Contains(c), replacement, c.ToString())))
-        End Function
     End Module
 End Namespace

@@ -18,17 +18,4 @@ Namespace GaldeLio.Common6
             End Try
         End Function
     End Class
-
-    Partial Public Module ModGeneral
-        ''' <summary>
-        ''' True when the system drive has at least the bytes free; otherwise the user is told,
-        ''' unless silent.
-        ''' </summary>
-        Public Function CheckAvailableSystemDiskSpace(bytes As Long, silentMode As Boolean) As Boolean
-            Dim systemDrive As New DriveInfo(Path.GetPathRoot(Environment.GetFolderPath(Environment.SpecialFolder.System)))
-            If systemDrive.AvailableFreeSpace >= bytes Then Return True
-            If Not silentMode Then MessageBox.Show($"Drive {systemDrive.Name} has only {ByteFormatter.FormatBytes(systemDrive.AvailableFreeSpace)} free; {ByteFormatter.FormatBytes(bytes)} is needed to run safely.", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
-            Return False
-        End Function
-    End Module
 End Namespace

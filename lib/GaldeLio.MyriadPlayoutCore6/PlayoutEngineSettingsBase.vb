@@ -3,7 +3,7 @@ Imports GaldeLio.MyriadMediaEngineCore6
 
 Namespace GaldeLio.MyriadPlayoutCore6
     ''' <summary>The playout settings of a program that runs a media engine: which engine, and where.</summary>
-    Public Class PlayoutEngineSettingsBase
+    Partial Public Class PlayoutEngineSettingsBase
         Inherits PlayoutSettingsCore
 
         Public Sub New()
@@ -29,6 +29,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 .RemoteEngineHostAddress = ReadSettingFromXml(xDoc, "./mediaEngine/remoteEngineHostAddress", "")
                 .AutoCloseManuallyPlayedSongs = ReadSettingFromXml(xDoc, "./mediaEngine/autoCloseManuallyPlayedSongs", False)
             End With
+            LoadProgramSettings(xDoc)
             Return True
         End Function
 
@@ -40,6 +41,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 root.Add(.MediaEngineType.ToXElement("type"), .RemoteEngineHostAddress.ToXElement("remoteEngineHostAddress"),
                          .AutoCloseManuallyPlayedSongs.ToXElement("autoCloseManuallyPlayedSongs"))
             End With
+            StoreProgramSettings(xml)
             Return True
         End Function
     End Class

@@ -152,11 +152,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             OnAirControl.ControlMode = CType(ReadSettingFromXml(xDoc, "./onAirControlMode", 0), MyriadDatabaseCore6.OnAirControl.ControlModeEnum)
             OnAirControl.LockLevel = CType(ReadSettingFromXml(xDoc, "./onAirLockLevel", 0), MyriadDatabaseCore6.OnAirControl.LockLevelEnum)
             OnAirControl.TakeAtLogStart = ReadSettingFromXml(xDoc, "./onAirTakeAtLogStart", False)
-            With Connections
-                .ServiceHostHttpPort = ReadSettingFromXml(xDoc, "./connections/serviceHostHttpPort", 9180)
-                .OpenApiReadKey = ReadSettingFromXml(xDoc, "./connections/openApiReadKey", "")
-                .OpenApiWriteKey = ReadSettingFromXml(xDoc, "./connections/openApiWriteKey", "")
-            End With
+            Connections.LoadFromXml(xDoc)
             MultiStation.Stations.Clear()
             For Each station In If(xDoc.Root?.Element("multiStation")?.Elements("station"), Enumerable.Empty(Of XElement)())
                 MultiStation.Stations.Add(New Global.GaldeLio.MyriadPlayoutCore6.MultiStation.MultiStationSettings With {.StationId = CInt(station.Attribute("id")), .MediaEngineMode = CType(CInt(station.Attribute("mediaEngineMode")), Global.GaldeLio.MyriadPlayoutCore6.MultiStation.MediaEngineModeEnum)})
@@ -193,8 +189,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 GetOrCreateElement(xml, element.Name).Value = element.Value
             Next
             Dim connectionsElement = GetOrCreateElement(xml, "connections")
-            For Each element In {Connections.ServiceHostHttpPort.ToXElement("serviceHostHttpPort"), Connections.OpenApiReadKey.ToXElement("openApiReadKey"), Connections.OpenApiWriteKey.ToXElement("openApiWriteKey")}
-                GetOrCreateElement(connectionsElement, element.Name).Value = element.Value
+            For Each element In Connections.ToXElements
+                GetOrCreateElement(connectionsElement, element.Name).ReplaceWith(element)
             Next
             Dim multiStationElement = GetOrCreateElement(xml, "multiStation")
             multiStationElement.RemoveAll()

@@ -16,6 +16,18 @@ Namespace GaldeLio.MyriadPlayoutCore6
             engine.AddHostObject("Commands", New ScriptCommands(processor))
         End Sub
 
+        ''' <summary>Writes the scripts' host objects as TypeScript declarations, for the command editor (Monaco) to offer their members.</summary>
+        Public Shared Sub CacheScriptObjectTypes(fileName As String)
+            Try
+                Dim members = GetType(ScriptCommands).GetMethods(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.DeclaredOnly).
+                    Select(Function(m) $"    {m.Name}({String.Join(", ", m.GetParameters.Select(Function(p) p.Name & If(p.ParameterType Is GetType(String), ": string", ": any")))}): any;")
+                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(fileName))
+                IO.File.WriteAllText(fileName, "declare const Commands: {" & vbLf & String.Join(vbLf, members) & vbLf & "};" & vbLf)
+            Catch ex As Exception
+                ReportError("Writing the script objects' declarations to " & fileName, ex, True)
+            End Try
+        End Sub
+
         Public Class ScriptCommands
             Private ReadOnly _Processor As ProcessorBase
 

@@ -218,7 +218,7 @@ Namespace Commands
                             ' triggers 99105 and a non-numeric number triggers 99100. The call is
                             ' not awaited, and when no manager exists nothing is sent, but OK is
                             ' still returned.
-                            My.Application.MyriadDatabase.NotificationManager.TriggerNotificationAsync(99100 + numVal, Nothing, params)
+                            My.Application.MyriadDatabase.NotificationManager.SendNotificationAsync(99100 + numVal, Nothing, params)
                         End If
                         Debug.Print($"sent ""{params.Title}")
                         Return New PerformResult(PerformResult.ResultEnum.OK)

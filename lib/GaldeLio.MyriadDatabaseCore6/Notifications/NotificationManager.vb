@@ -6,7 +6,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.Notifications
     ''' The notifications of a Myriad database: the subscriptions (table NotificationSubscriptions)
     ''' and the notifications sent, queued in table NotificationQueue for delivery.
     ''' </summary>
-    Public Class NotificationManager
+    Partial Public Class NotificationManager
         Private ReadOnly _Database As MyriadDatabase
         Private _Cache As List(Of Subscription)
 

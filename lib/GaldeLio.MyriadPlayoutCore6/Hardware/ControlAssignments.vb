@@ -25,6 +25,16 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.Player, action, playerReference)
         End Sub
 
+        ''' <summary>The player the action is for, counted from 1 (the assignment's Reference).</summary>
+        Public Property PlayerIndex As Integer
+            Get
+                Return Reference
+            End Get
+            Set(value As Integer)
+                Reference = value
+            End Set
+        End Property
+
         Public Property Action As ActionEnum
             Get
                 Return CType(Value, ActionEnum)

@@ -6,7 +6,6 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
         Inherits SettingsBase
 
         Public Property ExternalReference As String
-        Public Property ConnectionNumber As Integer
         Public Property SendNowPlayingInformation As Boolean = True
         Public Property AllowEncoderControl As Boolean
 

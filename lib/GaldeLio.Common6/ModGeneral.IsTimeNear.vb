@@ -1,0 +1,15 @@
+Imports System.Runtime.CompilerServices
+
+Namespace GaldeLio.Common6
+    Partial Public Module ModGeneral
+        ''' <summary>True when the two times are at most toleranceSeconds apart.</summary>
+        Public Function IsTimeNear(first As TimeSpan, second As TimeSpan, toleranceSeconds As Double) As Boolean
+            Return IsNumberNear(first.TotalSeconds, second.TotalSeconds, toleranceSeconds)
+        End Function
+
+        <Extension>
+        Public Function ToInvariantString(value As IConvertible) As String
+            Return value.ToString(Globalization.CultureInfo.InvariantCulture)
+        End Function
+    End Module
+End Namespace

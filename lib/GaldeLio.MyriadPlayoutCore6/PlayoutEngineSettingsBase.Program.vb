@@ -1,0 +1,50 @@
+Imports GaldeLio.MyriadPlayoutCore6.Hardware
+Imports GaldeLio.MyriadPlayoutCore6.Hardware.HardwareManagerBase
+
+Namespace GaldeLio.MyriadPlayoutCore6
+    Partial Public Class PlayoutEngineSettingsBase
+        Public ReadOnly Property Keyboard As New KeyboardSettings
+        Public ReadOnly Property Logging As New LoggingSettings
+        Public ReadOnly Property AudioEditor As New AudioEditorSettings
+        ''' <summary>The hardware servers' devices the program connects to, by their index (from 0).</summary>
+        Public ReadOnly Property HardwareDeviceConnections As New Dictionary(Of Integer, DeviceConnectionSettings)
+        ''' <summary>What the devices' lines are assigned to, as the hardware settings window left them while the program runs.</summary>
+        Public ReadOnly Property HardwareLineAssignments As New List(Of LineAssignment)
+
+        Public Class KeyboardSettings
+            Public Property UseLegacyPlayerShortcuts As Boolean
+        End Class
+
+        Public Class LoggingSettings
+            Public Property LogGoPressesInDirectory As Boolean
+        End Class
+
+        Public Class AudioEditorSettings
+            ''' <summary>The audio editor's temporary files go to TemporaryFilesPath, else to the system's temporary folder.</summary>
+            Public Property UseTemporaryFilesPath As Boolean
+            Public Property TemporaryFilesPath As String = ""
+        End Class
+
+        Private Sub LoadProgramSettings(xDoc As XDocument)
+            Keyboard.UseLegacyPlayerShortcuts = ReadSettingFromXml(xDoc, "./keyboard/useLegacyPlayerShortcuts", False)
+            Logging.LogGoPressesInDirectory = ReadSettingFromXml(xDoc, "./logging/logGoPressesInDirectory", False)
+            AudioEditor.UseTemporaryFilesPath = ReadSettingFromXml(xDoc, "./audioEditor/useTemporaryFilesPath", False)
+            AudioEditor.TemporaryFilesPath = ReadSettingFromXml(xDoc, "./audioEditor/temporaryFilesPath", "")
+            HardwareDeviceConnections.Clear()
+            For Each device In If(xDoc.Root?.Element("hardware")?.Elements("device"), Enumerable.Empty(Of XElement)())
+                HardwareDeviceConnections(ReadSettingFromXml(device, "@index", 0)) = New DeviceConnectionSettings With {
+                    .ServerAddress = ReadSettingFromXml(device, "@serverAddress", ""), .DeviceReference = ReadSettingFromXml(device, "@deviceReference", 0)}
+            Next
+        End Sub
+
+        Private Sub StoreProgramSettings(xml As XElement)
+            For Each element In {New XElement("keyboard", Keyboard.UseLegacyPlayerShortcuts.ToXElement("useLegacyPlayerShortcuts")),
+                                 New XElement("logging", Logging.LogGoPressesInDirectory.ToXElement("logGoPressesInDirectory")),
+                                 New XElement("audioEditor", AudioEditor.UseTemporaryFilesPath.ToXElement("useTemporaryFilesPath"), AudioEditor.TemporaryFilesPath.ToXElement("temporaryFilesPath")),
+                                 New XElement("hardware", HardwareDeviceConnections.OrderBy(Function(d) d.Key).Select(Function(d) New XElement("device",
+                                     New XAttribute("index", d.Key), New XAttribute("serverAddress", If(d.Value.ServerAddress, "")), New XAttribute("deviceReference", d.Value.DeviceReference))))}
+                GetOrCreateElement(xml, element.Name).ReplaceWith(element)
+            Next
+        End Sub
+    End Class
+End Namespace
