@@ -1,16 +1,14 @@
+Imports System.Collections.Concurrent
+
 Namespace GaldeLio.Common6
     Partial Public Class Metrics
         Partial Public Class ObjectWatcher
-            Protected ReadOnly _Counters As New Dictionary(Of String, Integer)
+            Private ReadOnly _Counters As New ConcurrentDictionary(Of String, Long)
 
-            ''' <summary>Counts what the owner does, by counter and key (e.g. "RESTCount", "PlayPlayer").</summary>
+            ''' <summary>Counts one more use of key under the counter (e.g. "RESTCount", "GetStatus").</summary>
             Public Sub IncrementCounterValue(counterName As String, key As String)
-                SyncLock _Counters
-                    Dim name = $"{counterName}.{key}"
-                    Dim count As Integer
-                    _Counters.TryGetValue(name, count)
-                    _Counters(name) = count + 1
-                End SyncLock
+                Dim value = _Counters.AddOrUpdate($"{counterName}.{key}", 1, Function(k, v) v + 1)
+                Append($"Metrics {_OwnerName}.{counterName} {key}={value}", DebugMode.Trace)
             End Sub
         End Class
     End Class

@@ -4,7 +4,7 @@ Namespace GaldeLio.Common6
     Partial Public Module ModGeneral
         ''' <summary>True when the two times are at most toleranceSeconds apart.</summary>
         Public Function IsTimeNear(first As TimeSpan, second As TimeSpan, toleranceSeconds As Double) As Boolean
-            Return IsNumberNear(first.TotalSeconds, second.TotalSeconds, toleranceSeconds)
+            Return Math.Abs((first - second).TotalSeconds) <= toleranceSeconds
         End Function
 
         <Extension>

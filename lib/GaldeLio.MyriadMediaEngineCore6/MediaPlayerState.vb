@@ -23,6 +23,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             NotEmpty = eOpening Or eCueing Or eCued Or ePlaying Or ePaused
             Starting = 512
             PlayingStopping = 1024
+            Stopped = eCued
+            Paused = ePaused
+            Cued = eCued
+            Closed = eReady
+            NoMedia = eReady
+            NoMediaLoaded = eReady
+            Pausing = 2048
         End Enum
 
         ''' <summary>The player states that a status is compared with: playing.</summary>
@@ -104,6 +111,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 User = eUser
                 RESTApi
                 Remote
+                Internal
             End Enum
 
             Public Property Action As ActionEnum

@@ -29,13 +29,6 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Public Property CmdProcessorUdpListenerPort As Integer = 6951
             Public Property CmdProcessorSerialPortEnabled As Boolean
             Public Property CmdProcessorSerialPort As String = "COM1"
-            ''' <summary>Whether the web service host listens over HTTP whatever the location allows.</summary>
-            Public Property ServiceHostHttpEnabled As Boolean
-            ''' <summary>Entries of the web service host up to this level go to the program's log.</summary>
-            Public Property ServiceLoggingLevel As MediaEngCoreShared.LoggingLevelEnum = MediaEngCoreShared.LoggingLevelEnum.Normal
-            ''' <summary>Whether the OpenAPI asks readers and writers for their keys.</summary>
-            Public Property RequireOpenApiReadKey As Boolean
-            Public Property RequireOpenApiWriteKey As Boolean
             ''' <summary>The name the web service host gives this program's engine.</summary>
             Public Property EngineReference As String = ""
             Public Property ShowAnywhereConnectionCount As Boolean
@@ -62,7 +55,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 CmdProcessorSerialPortEnabled = ReadSettingFromXml(xDoc, "./connections/cmdProcessorSerialPortEnabled", False)
                 CmdProcessorSerialPort = ReadSettingFromXml(xDoc, "./connections/cmdProcessorSerialPort", "COM1")
                 ServiceHostHttpEnabled = ReadSettingFromXml(xDoc, "./connections/serviceHostHttpEnabled", False)
-                ServiceLoggingLevel = ReadSettingFromXml(xDoc, "./connections/serviceLoggingLevel", MediaEngCoreShared.LoggingLevelEnum.Normal)
+                ServiceLoggingLevel = ReadSettingFromXml(xDoc, "./connections/serviceLoggingLevel", MediaEngCoreShared.LoggingLevelEnum.Information)
                 RequireOpenApiReadKey = ReadSettingFromXml(xDoc, "./connections/requireOpenApiReadKey", False)
                 RequireOpenApiWriteKey = ReadSettingFromXml(xDoc, "./connections/requireOpenApiWriteKey", False)
                 EngineReference = ReadSettingFromXml(xDoc, "./connections/engineReference", "")

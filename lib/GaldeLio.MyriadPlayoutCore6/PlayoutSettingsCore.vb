@@ -152,6 +152,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             OnAirControl.ControlMode = CType(ReadSettingFromXml(xDoc, "./onAirControlMode", 0), MyriadDatabaseCore6.OnAirControl.ControlModeEnum)
             OnAirControl.LockLevel = CType(ReadSettingFromXml(xDoc, "./onAirLockLevel", 0), MyriadDatabaseCore6.OnAirControl.LockLevelEnum)
             OnAirControl.TakeAtLogStart = ReadSettingFromXml(xDoc, "./onAirTakeAtLogStart", False)
+            Qae.ForceQaeMode = ReadSettingFromXml(xDoc, "./qae/forceQaeMode", False)
             Connections.LoadFromXml(xDoc)
             MultiStation.Stations.Clear()
             For Each station In If(xDoc.Root?.Element("multiStation")?.Elements("station"), Enumerable.Empty(Of XElement)())
@@ -188,6 +189,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             For Each element In {LastDatabase.ToXElement("lastDatabase"), LastStationId.ToXElement("lastStationId"), MultiStationEnabled.ToXElement("multiStationEnabled"), CInt(OnAirControl.ControlMode).ToXElement("onAirControlMode"), CInt(OnAirControl.LockLevel).ToXElement("onAirLockLevel"), OnAirControl.TakeAtLogStart.ToXElement("onAirTakeAtLogStart")}
                 GetOrCreateElement(xml, element.Name).Value = element.Value
             Next
+            GetOrCreateElement(GetOrCreateElement(xml, "qae"), "forceQaeMode").Value = Qae.ForceQaeMode.ToXElement("forceQaeMode").Value
             Dim connectionsElement = GetOrCreateElement(xml, "connections")
             For Each element In Connections.ToXElements
                 GetOrCreateElement(connectionsElement, element.Name).ReplaceWith(element)
