@@ -16,6 +16,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Automation
             Media
             LAM
+            PlayoutFex
         End Enum
 
         Public Property StationType As StationTypeEnum = StationTypeEnum.Playout

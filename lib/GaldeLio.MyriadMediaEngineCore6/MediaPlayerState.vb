@@ -112,6 +112,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 RESTApi
                 Remote
                 Internal
+                Manual = eUser
             End Enum
 
             Public Property Action As ActionEnum

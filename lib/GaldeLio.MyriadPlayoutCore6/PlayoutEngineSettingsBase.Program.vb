@@ -6,6 +6,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public ReadOnly Property Keyboard As New KeyboardSettings
         Public ReadOnly Property Logging As New LoggingSettings
         Public ReadOnly Property AudioEditor As New AudioEditorSettings
+        Public ReadOnly Property GeneralPreferences As New GeneralPreferencesSettings
         ''' <summary>The hardware servers' devices the program connects to, by their index (from 0).</summary>
         Public ReadOnly Property HardwareDeviceConnections As New Dictionary(Of Integer, DeviceConnectionSettings)
         ''' <summary>What the devices' lines are assigned to, as the hardware settings window left them while the program runs.</summary>
@@ -25,11 +26,17 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Public Property TemporaryFilesPath As String = ""
         End Class
 
+        Public Class GeneralPreferencesSettings
+            ''' <summary>A media item clicked for preview goes to the first playout player, not the preview window.</summary>
+            Public Property PreviewClickLoadsAsPrimary As Boolean
+        End Class
+
         Private Sub LoadProgramSettings(xDoc As XDocument)
             Keyboard.UseLegacyPlayerShortcuts = ReadSettingFromXml(xDoc, "./keyboard/useLegacyPlayerShortcuts", False)
             Logging.LogGoPressesInDirectory = ReadSettingFromXml(xDoc, "./logging/logGoPressesInDirectory", False)
             AudioEditor.UseTemporaryFilesPath = ReadSettingFromXml(xDoc, "./audioEditor/useTemporaryFilesPath", False)
             AudioEditor.TemporaryFilesPath = ReadSettingFromXml(xDoc, "./audioEditor/temporaryFilesPath", "")
+            GeneralPreferences.PreviewClickLoadsAsPrimary = ReadSettingFromXml(xDoc, "./generalPreferences/previewClickLoadsAsPrimary", False)
             HardwareDeviceConnections.Clear()
             For Each device In If(xDoc.Root?.Element("hardware")?.Elements("device"), Enumerable.Empty(Of XElement)())
                 HardwareDeviceConnections(ReadSettingFromXml(device, "@index", 0)) = New DeviceConnectionSettings With {
@@ -41,6 +48,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             For Each element In {New XElement("keyboard", Keyboard.UseLegacyPlayerShortcuts.ToXElement("useLegacyPlayerShortcuts")),
                                  New XElement("logging", Logging.LogGoPressesInDirectory.ToXElement("logGoPressesInDirectory")),
                                  New XElement("audioEditor", AudioEditor.UseTemporaryFilesPath.ToXElement("useTemporaryFilesPath"), AudioEditor.TemporaryFilesPath.ToXElement("temporaryFilesPath")),
+                                 New XElement("generalPreferences", GeneralPreferences.PreviewClickLoadsAsPrimary.ToXElement("previewClickLoadsAsPrimary")),
                                  New XElement("hardware", HardwareDeviceConnections.OrderBy(Function(d) d.Key).Select(Function(d) New XElement("device",
                                      New XAttribute("index", d.Key), New XAttribute("serverAddress", If(d.Value.ServerAddress, "")), New XAttribute("deviceReference", d.Value.DeviceReference))))}
                 GetOrCreateElement(xml, element.Name).ReplaceWith(element)

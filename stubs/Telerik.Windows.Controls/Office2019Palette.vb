@@ -10,5 +10,6 @@ Namespace Telerik.Windows.Controls
         Public Property MainForegroundColor As Color = Colors.White
         Public Property AlternativeBackgroundColor As Color = Color.FromRgb(&H33, &H33, &H33)
         Public Property AccentBackgroundColor As Color = Color.FromRgb(&H2B, &H57, &H9A)
+        Public Property ReadOnlyBackgroundColor As Color = Color.FromRgb(&H3C, &H3C, &H3C)
     End Class
 End Namespace

@@ -247,6 +247,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             LatchingRequestReleaseControl
             ReleaseControl
             RequestControl
+            Enabled
         End Enum
 
         Public Sub New(action As ActionEnum)
