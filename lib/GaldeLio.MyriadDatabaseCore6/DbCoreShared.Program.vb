@@ -77,8 +77,4 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Property IsTrainingStation As Boolean
         Public Property ExternalReference As String = ""
     End Class
-
-    Partial Public Class StationInfoViewModel
-        Public Property EnablerCodeInfo As StationEnablerCodeInfo
-    End Class
 End Namespace

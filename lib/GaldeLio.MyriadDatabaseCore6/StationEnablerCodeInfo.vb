@@ -1,5 +1,5 @@
-Namespace GaldeLio.MyriadDatabaseCore6
-    ''' <summary>What a station's enabler code allows: the station it names and its scheduling modes.</summary>
+Namespace GaldeLio.MyriadDatabaseCore6.Stations
+    ''' <summary>What a station's enabler code allows: the station it names, its scheduling modes, OCP connections and split breaks and groups.</summary>
     Public Class StationEnablerCodeInfo
         Public Property StationName As String = ""
         Public Property SchedulePlus As Boolean
@@ -18,5 +18,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 Return ExpiryDateUtc.HasValue AndAlso ExpiryDateUtc.Value < Date.UtcNow
             End Get
         End Property
+        ''' <summary>Whether the station's split player may play split breaks, and split groups.</summary>
+        Public Property SplitBreaks As Boolean
+        Public Property SplitGroups As Boolean
     End Class
 End Namespace
