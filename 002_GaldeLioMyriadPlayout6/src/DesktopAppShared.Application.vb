@@ -1,4 +1,6 @@
 Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadDatabaseCore6.UI
+Imports GaldeLio.MyriadMediaEditorCore6.UI
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6.UI
 Imports GaldeLio.SmoothStream6.AudioRecorderBase
@@ -89,5 +91,29 @@ Partial Public Class DesktopAppShared
                                               Dim views = app.Windows.OfType(Of Window).OfType(Of IJogable).ToList
                                               Return If(views.FirstOrDefault(Function(v) DirectCast(v, Window).IsActive), views.FirstOrDefault)
                                           End Function).Task
+    End Function
+
+    ''' <summary>The media editors still open are closed without saving, as the program ends.</summary>
+    Public Shared Sub TerminateSmoothEditors()
+        For Each editor In System.Windows.Application.Current.Windows.OfType(Of SmoothEditWindow).ToList
+            editor.CloseMeAsync(False)
+        Next
+    End Sub
+
+    ''' <summary>A tile asks for a media item's information: it opens in a window of its own, over the tile.</summary>
+    Public Shared Async Sub DisplayItemInfoEventHandler(sender As IViewTileSmartInfoSource, e As IViewTileSmartInfoSource.DisplaySmartInfoItemEventArgs)
+        Dim item = TryCast(e.Item, MediaItem)
+        If item IsNot Nothing Then Await ShowMediaItemInformationAsync(Window.GetWindow(TryCast(sender, DependencyObject)), e.StationId, item)
+    End Sub
+
+    ''' <summary>Opens the media item's information window over owner (else the main window).</summary>
+    Public Shared Async Function ShowMediaItemInformationAsync(owner As Window, stationId As Integer, item As MediaItem) As Task
+        Dim app = My.Application
+        If app?.MyriadDatabase Is Nothing Then Return
+        Dim station As ActiveStationInfo = Nothing
+        app.ActiveStations.TryGetValue(stationId, station)
+        Dim infoWindow As New MediaItemInformationWindow(app.MyriadDatabase, stationId, app.MediaEngine, station?.Qae, app.DirectoryDatabase, Nothing, app) With {.Owner = If(owner, app.MainWindow)}
+        Await infoWindow.DisplayItemAsync(item)
+        infoWindow.Show()
     End Function
 End Class

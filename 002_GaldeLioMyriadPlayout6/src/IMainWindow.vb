@@ -7,8 +7,7 @@ Imports GaldeLio.Directory6
 Imports GaldeLio.Common6.Metrics
 
 Public Interface IMainWindowBasic
-
-    ReadOnly Property ContainingPanel As Panel
+    Inherits Common6.API.IMainWindowBasic
 
     ReadOnly Property LayoutManager As Layouts.LayoutManager
 

@@ -8,7 +8,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public ReadOnly Property AudioEditor As New AudioEditorSettings
         Public ReadOnly Property GeneralPreferences As New GeneralPreferencesSettings
         ''' <summary>The hardware servers' devices the program connects to, by their index (from 0).</summary>
-        Public ReadOnly Property HardwareDeviceConnections As New Dictionary(Of Integer, DeviceConnectionSettings)
+        Public ReadOnly Property HardwareDeviceConnections As New Dictionary(Of Integer, DeviceConnectionInfo)
         ''' <summary>What the devices' lines are assigned to, as the hardware settings window left them while the program runs.</summary>
         Public ReadOnly Property HardwareLineAssignments As New List(Of LineAssignment)
 
@@ -39,8 +39,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
             GeneralPreferences.PreviewClickLoadsAsPrimary = ReadSettingFromXml(xDoc, "./generalPreferences/previewClickLoadsAsPrimary", False)
             HardwareDeviceConnections.Clear()
             For Each device In If(xDoc.Root?.Element("hardware")?.Elements("device"), Enumerable.Empty(Of XElement)())
-                HardwareDeviceConnections(ReadSettingFromXml(device, "@index", 0)) = New DeviceConnectionSettings With {
-                    .ServerAddress = ReadSettingFromXml(device, "@serverAddress", ""), .DeviceReference = ReadSettingFromXml(device, "@deviceReference", 0)}
+                HardwareDeviceConnections(ReadSettingFromXml(device, "@index", 0)) = New DeviceConnectionInfo With {.DeviceConnection = New DeviceConnectionSettings With {
+                    .ServerAddress = ReadSettingFromXml(device, "@serverAddress", ""), .DeviceReference = ReadSettingFromXml(device, "@deviceReference", 0)}}
             Next
         End Sub
 
@@ -50,7 +50,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                                  New XElement("audioEditor", AudioEditor.UseTemporaryFilesPath.ToXElement("useTemporaryFilesPath"), AudioEditor.TemporaryFilesPath.ToXElement("temporaryFilesPath")),
                                  New XElement("generalPreferences", GeneralPreferences.PreviewClickLoadsAsPrimary.ToXElement("previewClickLoadsAsPrimary")),
                                  New XElement("hardware", HardwareDeviceConnections.OrderBy(Function(d) d.Key).Select(Function(d) New XElement("device",
-                                     New XAttribute("index", d.Key), New XAttribute("serverAddress", If(d.Value.ServerAddress, "")), New XAttribute("deviceReference", d.Value.DeviceReference))))}
+                                     New XAttribute("index", d.Key), New XAttribute("serverAddress", If(d.Value.DeviceConnection?.ServerAddress, "")), New XAttribute("deviceReference", If(d.Value.DeviceConnection?.DeviceReference, 0)))))}
                 GetOrCreateElement(xml, element.Name).ReplaceWith(element)
             Next
         End Sub

@@ -40,12 +40,12 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         Public ReadOnly Property IsRunning As Boolean
 
         ''' <summary>Connects to the profile's hardware devices (by index) and takes its line assignments.</summary>
-        Public Function StartHardwareManagerAsync(deviceConnections As IDictionary(Of Integer, DeviceConnectionSettings), lineAssignments As IEnumerable(Of LineAssignment), instanceDescription As String, silentMode As Boolean) As Task(Of Boolean)
+        Public Function StartHardwareManagerAsync(deviceConnections As IDictionary(Of Integer, DeviceConnectionInfo), lineAssignments As IEnumerable(Of LineAssignment), instanceDescription As String, silentMode As Boolean) As Task(Of Boolean)
             StopHardwareManager()
-            For Each pair In If(deviceConnections, New Dictionary(Of Integer, DeviceConnectionSettings)).OrderBy(Function(p) p.Key)
-                Dim connection As New HardwareServerConnection(pair.Value.ServerAddress)
+            For Each pair In If(deviceConnections, New Dictionary(Of Integer, DeviceConnectionInfo)).OrderBy(Function(p) p.Key)
+                Dim connection As New HardwareServerConnection(pair.Value.DeviceConnection.ServerAddress)
                 AddHandler connection.LineStateChanged, AddressOf Connection_LineStateChanged
-                Me.DeviceConnections.Add(New DeviceConnectionInfo With {.DeviceConnection = pair.Value, .ServerConnection = connection})
+                Me.DeviceConnections.Add(New DeviceConnectionInfo With {.DeviceConnection = pair.Value.DeviceConnection, .ServerConnection = connection})
             Next
             If lineAssignments IsNot Nothing Then Me.LineAssignments.AddRange(lineAssignments)
             Append($"Hardware manager started for {instanceDescription}: {Me.DeviceConnections.Count} devices, {Me.LineAssignments.Count} lines")
