@@ -153,15 +153,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             OnAirControl.LockLevel = CType(ReadSettingFromXml(xDoc, "./onAirLockLevel", 0), MyriadDatabaseCore6.OnAirControl.LockLevelEnum)
             OnAirControl.TakeAtLogStart = ReadSettingFromXml(xDoc, "./onAirTakeAtLogStart", False)
             Qae.ForceQaeMode = ReadSettingFromXml(xDoc, "./qae/forceQaeMode", False)
-            With Connections
-                .ServiceHostHttpPort = ReadSettingFromXml(xDoc, "./connections/serviceHostHttpPort", 9180)
-                .OpenApiReadKey = ReadSettingFromXml(xDoc, "./connections/openApiReadKey", "")
-                .OpenApiWriteKey = ReadSettingFromXml(xDoc, "./connections/openApiWriteKey", "")
-                .RequireOpenApiReadKey = ReadSettingFromXml(xDoc, "./connections/requireOpenApiReadKey", False)
-                .RequireOpenApiWriteKey = ReadSettingFromXml(xDoc, "./connections/requireOpenApiWriteKey", False)
-                .ServiceHostHttpEnabled = ReadSettingFromXml(xDoc, "./connections/serviceHostHttpEnabled", False)
-                .ServiceLoggingLevel = CType(ReadSettingFromXml(xDoc, "./connections/serviceLoggingLevel", CInt(MyriadMediaEngineCore6.MediaEngCoreShared.LoggingLevelEnum.Information)), MyriadMediaEngineCore6.MediaEngCoreShared.LoggingLevelEnum)
-            End With
+            Connections.LoadFromXml(xDoc)
             MultiStation.Stations.Clear()
             For Each station In If(xDoc.Root?.Element("multiStation")?.Elements("station"), Enumerable.Empty(Of XElement)())
                 MultiStation.Stations.Add(New Global.GaldeLio.MyriadPlayoutCore6.MultiStation.MultiStationSettings With {.StationId = CInt(station.Attribute("id")), .MediaEngineMode = CType(CInt(station.Attribute("mediaEngineMode")), Global.GaldeLio.MyriadPlayoutCore6.MultiStation.MediaEngineModeEnum)})
@@ -199,10 +191,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Next
             GetOrCreateElement(GetOrCreateElement(xml, "qae"), "forceQaeMode").Value = Qae.ForceQaeMode.ToXElement("forceQaeMode").Value
             Dim connectionsElement = GetOrCreateElement(xml, "connections")
-            For Each element In {Connections.ServiceHostHttpPort.ToXElement("serviceHostHttpPort"), Connections.OpenApiReadKey.ToXElement("openApiReadKey"), Connections.OpenApiWriteKey.ToXElement("openApiWriteKey"),
-                                       Connections.RequireOpenApiReadKey.ToXElement("requireOpenApiReadKey"), Connections.RequireOpenApiWriteKey.ToXElement("requireOpenApiWriteKey"),
-                                       Connections.ServiceHostHttpEnabled.ToXElement("serviceHostHttpEnabled"), CInt(Connections.ServiceLoggingLevel).ToXElement("serviceLoggingLevel")}
-                GetOrCreateElement(connectionsElement, element.Name).Value = element.Value
+            For Each element In Connections.ToXElements
+                GetOrCreateElement(connectionsElement, element.Name).ReplaceWith(element)
             Next
             Dim multiStationElement = GetOrCreateElement(xml, "multiStation")
             multiStationElement.RemoveAll()
