@@ -12,4 +12,21 @@ Partial Public Class Application
         End If
         Return Await OpenStationAsync(station, If(stationMediaEngine, MediaEngine), True)
     End Function
+
+    ''' <summary>Opens a station of the database (the Station.Open command) with the program's media engine.</summary>
+    Friend Function TryOpenStationAsync(station As MyriadCore6.Directory.SystemObject) As Task(Of Boolean)
+        Dim stationInfo = TryCast(station, MyriadDatabaseCore6.StationInfo)
+        If stationInfo Is Nothing Then Return Task.FromResult(False)
+        Return OpenStationAsync(stationInfo, MediaEngine, True)
+    End Function
+
+    ''' <summary>
+    ''' Closes the open station with that id (the Station.Close command). A closed station is always
+    ''' announced to the hub's clients, so notifyClients only says that the caller wants them told.
+    ''' </summary>
+    Friend Function CloseStationAsync(stationId As Integer, notifyClients As Boolean) As Task(Of Boolean)
+        Dim station As ActiveStationInfo = Nothing
+        If Not ActiveStations.TryGetValue(stationId, station) Then Return Task.FromResult(False)
+        Return CloseStationAsync(station, CloseStationReasonEnum.Command, False)
+    End Function
 End Class

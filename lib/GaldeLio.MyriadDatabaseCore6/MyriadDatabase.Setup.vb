@@ -41,8 +41,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return database.WriteStationInfo(New StationInfo With {.StationId = 0, .StationName = databaseName})
         End Function
 
-        ''' <summary>The station's row of the Stations table with its call sign and API key settings; Nothing when it has none.</summary>
-        Public Async Function ReadStationInfoAsync(stationId As Integer, silentMode As Boolean) As Task(Of StationInfo)
+        ''' <summary>The station's row of the Stations table with its call sign and API key settings; Nothing when it has none. It is read each time (nothing is cached).</summary>
+        Public Async Function ReadStationInfoAsync(stationId As Integer, Optional silentMode As Boolean = False, Optional disableCaching As Boolean = False) As Task(Of StationInfo)
             Try
                 Using connection = Await GetConnectionAsync()
                     Using command As New SqlCommand("SELECT StationName, Tagline, LogoFilename FROM Stations WHERE StationId = @StationId", connection)

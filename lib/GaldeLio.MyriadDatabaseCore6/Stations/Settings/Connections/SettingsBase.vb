@@ -2,7 +2,7 @@ Imports GaldeLio.MyriadCore6.Connections
 
 Namespace GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
     ''' <summary>One outside connection of a station (encoder service, OCP), kept in the station's settings.</summary>
-    Public Class SettingsBase
+    Partial Public Class SettingsBase
         Public Property ConnectionType As ConnectionTypeEnum
         Public Property ComputerAddress As String = ""
         Public Property Enabled As Boolean
