@@ -26,7 +26,7 @@ Partial Public Class MediaPreviewView
           Await .PlayAsync
         Case MediaPlayerState.StatusEnum.Unknown
           ' Unknown means nothing is cued, and only LIVE items are cued from here.
-          If ViewModel Is Nothing OrElse _MediaItem.ContentType <> MyriadCore.ContentTypeCd.LIVE Then Exit Sub
+          If ViewModel Is Nothing OrElse _MediaItem.ContentType <> MyriadCore6.MediaContentTypesEnum.LiveStream Then Exit Sub
 
           Dim copyItem = _MediaItem.DeepCopy
           Dim strStreamURL = ViewModel.StreamURL

@@ -260,7 +260,7 @@ Partial Public Class MediaPreviewView
     Private Function CanScanWaveform() As Boolean
         If _ScanningWaveform Then Return False
         If _EditorDoingAction Then Return False
-        If _MediaItem Is Nothing OrElse _MediaItem.ContentExists = eContentExists.No Then Return False
+        If _MediaItem Is Nothing OrElse _MediaItem.ContentExists = ContentExistsEnum.No Then Return False
         If _PeakFile Is Nothing Then Return True
         If _PeakFile.Scanning Then Return False
         Return True

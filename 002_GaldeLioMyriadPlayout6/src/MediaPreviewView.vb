@@ -216,7 +216,7 @@ Partial Public Class MediaPreviewView
             .CheckTimings()
             InhibitUpdatingMarkers = False
             If updateMarkers Then
-                UpdateMarkers()
+                Me.UpdateMarkers()
             End If
         End With
     End Sub

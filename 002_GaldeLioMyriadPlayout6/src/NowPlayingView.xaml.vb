@@ -729,7 +729,7 @@ Public Class NowPlayingView
 
     Private Sub NowPlayingView_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' This makes bound dates and numbers format with the thread's culture.
-        Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         ' AllUsers may arrive before or after load, so the presenter selection is applied from
         ' both places.
         UpdatePresentersFromAllUsers()

@@ -57,7 +57,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.UI
             ClipToBounds = True
         End Sub
 
-        ''' <summary>The item whose waveform is shown.</summary>
+        ''' <summary>The item whose waveform is shown, with its timing markers.</summary>
         Public Property MediaItem As MediaItem
 
         ''' <summary>The waveform; a new one is shown whole, with nothing highlighted.</summary>
@@ -215,7 +215,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.UI
             RaiseEvent HighlightChangingEnded(Me, EventArgs.Empty)
         End Sub
 
-        ''' <summary>The highlight, then per pixel column the loudest peak of the samples it covers, over all channels.</summary>
+        ''' <summary>The highlight, then per pixel column the loudest peak of the samples it covers, over all channels, then the item's timing markers.</summary>
         Protected Overrides Sub OnRender(drawingContext As DrawingContext)
             Dim width = ActualWidth, height = ActualHeight
             drawingContext.DrawRectangle(If(Background, Brushes.Black), Nothing, New Rect(0, 0, width, height))
@@ -238,6 +238,13 @@ Namespace GaldeLio.MyriadDatabaseCore6.UI
                 Next
                 Dim half = loudest / Short.MaxValue * height / 2
                 drawingContext.DrawLine(pen, New Point(x + 0.5, height / 2 - half), New Point(x + 0.5, height / 2 + half))
+            Next
+            Dim markers = MediaItem?.Markers
+            If markers Is Nothing Then Return
+            Dim markerPen As New Pen(Brushes.Gold, 1)
+            For Each marker In markers
+                Dim x = (ToSamples(marker.Position) - _ViewStart) / _ViewLength * width
+                If x >= 0 AndAlso x <= width Then drawingContext.DrawLine(markerPen, New Point(x, 0), New Point(x, height))
             Next
         End Sub
     End Class

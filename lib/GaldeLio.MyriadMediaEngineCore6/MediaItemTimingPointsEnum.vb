@@ -11,5 +11,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         [Loop]
         LoopInfo
         LoopMarkersStart
+        Loop01 = LoopMarkersStart
     End Enum
 End Namespace

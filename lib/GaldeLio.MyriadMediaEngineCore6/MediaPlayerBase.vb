@@ -305,13 +305,15 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Dim pauseFollows = nextIndex < _List.Items.Count AndAlso _List.Items(nextIndex).IsPause
             SyncLock _Lock
                 If Not OpenItem(nextIndex, Nothing) Then nextIndex = -1
+                ' Told while the lock is held, so the cued item can't be played before it is reported cued.
+                If nextIndex >= 0 AndAlso pauseFollows Then
+                    StopTicker()
+                    RaiseAction(ActionEnum.eCued, ActionSourceEnum.eAutomation)
+                End If
             End SyncLock
             If nextIndex < 0 Then
                 If AutoCloseAtEnd Then Close(ActionSourceEnum.eAutomation) Else ReCueAsync(ActionSourceEnum.eAutomation)
-            ElseIf pauseFollows Then
-                StopTicker()
-                RaiseAction(ActionEnum.eCued, ActionSourceEnum.eAutomation)
-            Else
+            ElseIf Not pauseFollows Then
                 StopTicker()
                 RaiseAction(ActionEnum.eItemChanged, ActionSourceEnum.eAutomation)
                 PlayAsync(ActionSourceEnum.eAutomation)

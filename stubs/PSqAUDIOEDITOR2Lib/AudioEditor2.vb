@@ -53,6 +53,7 @@ Namespace PSqAUDIOEDITOR2Lib
 
     Public Class AudioEditor2Device
         Public Property Num As Short
+        Public Property Name As String = ""
     End Class
 
     Public Class AudioEditor2Transform

@@ -3,8 +3,22 @@
 Imports System.Windows.Input
 
 Namespace Prism.Commands
-    Public Class DelegateCommand
+    ''' <summary>What every delegate command has: telling its users that whether it can run may have changed.</summary>
+    Public MustInherit Class DelegateCommandBase
         Implements ICommand
+
+        Public Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
+
+        Public Sub RaiseCanExecuteChanged()
+            RaiseEvent CanExecuteChanged(Me, EventArgs.Empty)
+        End Sub
+
+        Protected MustOverride Sub ICommand_Execute(parameter As Object) Implements ICommand.Execute
+        Protected MustOverride Function ICommand_CanExecute(parameter As Object) As Boolean Implements ICommand.CanExecute
+    End Class
+
+    Public Class DelegateCommand
+        Inherits DelegateCommandBase
 
         Private ReadOnly _Execute As Action
         Private ReadOnly _CanExecute As Func(Of Boolean)
@@ -14,8 +28,6 @@ Namespace Prism.Commands
             _CanExecute = canExecute
         End Sub
 
-        Public Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
-
         Public Sub Execute()
             _Execute()
         End Sub
@@ -24,21 +36,17 @@ Namespace Prism.Commands
             Return _CanExecute Is Nothing OrElse _CanExecute()
         End Function
 
-        Public Sub RaiseCanExecuteChanged()
-            RaiseEvent CanExecuteChanged(Me, EventArgs.Empty)
-        End Sub
-
-        Private Sub ICommand_Execute(parameter As Object) Implements ICommand.Execute
+        Protected Overrides Sub ICommand_Execute(parameter As Object)
             Execute()
         End Sub
 
-        Private Function ICommand_CanExecute(parameter As Object) As Boolean Implements ICommand.CanExecute
+        Protected Overrides Function ICommand_CanExecute(parameter As Object) As Boolean
             Return CanExecute()
         End Function
     End Class
 
     Public Class DelegateCommand(Of T)
-        Implements ICommand
+        Inherits DelegateCommandBase
 
         Private ReadOnly _Execute As Action(Of T)
         Private ReadOnly _CanExecute As Func(Of T, Boolean)
@@ -48,8 +56,6 @@ Namespace Prism.Commands
             _CanExecute = canExecute
         End Sub
 
-        Public Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
-
         Public Sub Execute(parameter As T)
             _Execute(parameter)
         End Sub
@@ -58,15 +64,11 @@ Namespace Prism.Commands
             Return _CanExecute Is Nothing OrElse _CanExecute(parameter)
         End Function
 
-        Public Sub RaiseCanExecuteChanged()
-            RaiseEvent CanExecuteChanged(Me, EventArgs.Empty)
-        End Sub
-
-        Private Sub ICommand_Execute(parameter As Object) Implements ICommand.Execute
+        Protected Overrides Sub ICommand_Execute(parameter As Object)
             Execute(CType(parameter, T))
         End Sub
 
-        Private Function ICommand_CanExecute(parameter As Object) As Boolean Implements ICommand.CanExecute
+        Protected Overrides Function ICommand_CanExecute(parameter As Object) As Boolean
             Return CanExecute(CType(parameter, T))
         End Function
     End Class
