@@ -74,7 +74,7 @@ Partial Public Class Application
 							' The machine name is added so that whoever receives the
 							' notification can tell which client sent it.
 							notificationParams.LongText = $"{strMessage}{Environment.NewLine}{Environment.NewLine} {(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.SentFrom0Text, Environment.MachineName))}"
-							MyriadDatabase?.NotificationManager?.TriggerNotificationAsync(NotificationTypeEnum.LicenseExpiryWarning, Nothing, notificationParams)
+							MyriadDatabase?.NotificationManager?.SendNotificationAsync(NotificationTypeEnum.LicenseExpiryWarning, Nothing, notificationParams)
 						' This band shows a message box only and raises no database
 						' notification.
 						Case Is < 15
@@ -325,11 +325,11 @@ Partial Public Class Application
 		End Get
 	End Property
 
-	Friend Function GetFirstViewTileOfType(Of T)() As IViewTile
+	Friend Function GetFirstViewTileOfType(Of T)() As T
 		Return _ActiveTiles.Where(Function(p) TypeOf p Is T).Select(Function(p) p).FirstOrDefault
 	End Function
 
-	Friend Function GetFirstViewTileOfType(Of T)(stationId As Integer) As IViewTile
+	Friend Function GetFirstViewTileOfType(Of T)(stationId As Integer) As T
 		' A negative stationId means any station, so the first tile of type T is returned.
 		If stationId < 0 Then
 			Return _ActiveTiles.Where(Function(p) TypeOf p Is T).Select(Function(p) p).FirstOrDefault
@@ -338,7 +338,7 @@ Partial Public Class Application
 			If all Is Nothing Or all.Count = 0 Then
 				Return Nothing
 			Else
-				Return all.Where(Function(p) p.StationId = stationId).FirstOrDefault
+				Return all.Where(Function(p) DirectCast(p, IViewTileStation).StationId = stationId).FirstOrDefault
 			End If
 
 		End If

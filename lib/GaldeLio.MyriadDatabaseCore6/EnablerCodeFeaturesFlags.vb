@@ -7,5 +7,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
         SchedulePlus = 2
         DatabaseModeMyriad = 4
         DatabaseModeThirdParty = 8
+        PlayoutRemotePro = 16
+        AnywherePro = 32
+        AnywherePlus = 64
+        Ocp = 128
+        SplitBreaks = 256
+        SplitGroups = 512
+        SingleStationLogsWindow = 1024
     End Enum
 End Namespace

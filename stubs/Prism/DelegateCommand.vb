@@ -3,7 +3,7 @@
 Imports System.Windows.Input
 
 Namespace Prism.Commands
-    ''' <summary>What every delegate command has: telling its users that whether it can run may have changed.</summary>
+    ''' <summary>What both commands share: telling their users that CanExecute may have changed.</summary>
     Public MustInherit Class DelegateCommandBase
         Implements ICommand
 

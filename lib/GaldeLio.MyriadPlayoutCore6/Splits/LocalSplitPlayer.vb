@@ -45,11 +45,30 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
         ''' <summary>The reference time of the break that plays; Date.MinValue while none plays.</summary>
         Public ReadOnly Property CurrentAdvertBreakDateTimeUtc As Date = Date.MinValue
 
-        ''' <summary>Starts the player: it needs the station's media engine.</summary>
-        Public Function StartupAsync(silentMode As Boolean) As Task(Of BooleanResult)
-            If _MediaEngine Is Nothing Then Return Task.FromResult(New BooleanResult(False, "No media engine"))
-            Return Task.FromResult(New BooleanResult(True))
+        ''' <summary>Starts the player: it needs the station's media engine, and reads the station's advert breaks.</summary>
+        Public Async Function StartupAsync(silentMode As Boolean) As Task(Of BooleanResult)
+            If _MediaEngine Is Nothing Then Return New BooleanResult(False, "No media engine")
+            Await Task.Run(Sub() ReadAdvertBreaks(silentMode))
+            Return New BooleanResult(True)
         End Function
+
+        ''' <summary>
+        ''' Reads the station's advert breaks from its log, from this hour for the hours the split
+        ''' settings query: the commercials with a reference time, one break for each time.
+        ''' </summary>
+        Public Sub ReadAdvertBreaks(silentMode As Boolean)
+            Dim log = _Database?.GetSharedPlayoutLog(StationId, silentMode)
+            If log Is Nothing Then Return
+            Dim hourUtc = Date.UtcNow.Date.AddHours(Date.UtcNow.Hour)
+            Dim lastHourUtc = hourUtc.AddHours(Math.Max(1, If(Settings?.NumberHoursToQuery, 1)) - 1)
+            Dim items = log.ReadItems(New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(hourUtc), 0),
+                                      New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(lastHourUtc), ILog.SequenceLastHourIndex), LogItemAdditionalInfoEnum.All, "", silentMode)
+            If items Is Nothing Then Return
+            SetAdvertBreaks(From i In items
+                            Where i.ReferenceDateTimeUtc > Date.MinValue AndAlso i.MediaItem IsNot Nothing AndAlso (i.MediaItem.ItemType = MediaItemTypes.Commercial OrElse i.MediaItem.ItemType = MediaItemTypes.AdvertNetMediaTraffic)
+                            Group By i.ReferenceDateTimeUtc Into Group
+                            Select New AdvertBreak With {.ReferenceDateTimeUtc = ReferenceDateTimeUtc, .Items = Group.ToList})
+        End Sub
 
         ''' <summary>The station's advert breaks the player knows, in the order they were given.</summary>
         Public Function GetAdvertBreaks() As List(Of AdvertBreak)
@@ -106,8 +125,17 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             End If
             If Not Await _BreakPlayer.PlayAsync(ActionSourceEnum.eAutomation) Then Return False
             _CurrentAdvertBreakDateTimeUtc = breakDateUtc
+            Dim firstItem = GetAdvertBreaks.FirstOrDefault(Function(b) b.ReferenceDateTimeUtc = breakDateUtc)?.Items.FirstOrDefault
+            If firstItem IsNot Nothing AndAlso MyriadConnectionBase.SetCurrentLogItemOverride(Me, _Database, StationId, firstItem) Then Await SendCurrentAndNextLogItemsAsync()
             RaiseEvent SplitAdvertBreakNotification(Me, New SplitBreakNotificationEventArgs(ISplitManager.NotificationTypeEnum.OutgoingBreakStart, breakDateUtc))
             Return True
+        End Function
+
+        ''' <summary>Tells the station's connections what now plays, the break's item first.</summary>
+        Private Async Function SendCurrentAndNextLogItemsAsync() As Task
+            For Each connection In ExternalConnections.ToList
+                Await connection.SendCurrentAndNextLogItemsAsync()
+            Next
         End Function
 
         ''' <summary>Stops and unloads the break; a break that played is reported as ended.</summary>
@@ -119,6 +147,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             Await player.CloseAsync(ActionSourceEnum.eAutomation)
             Dim playedBreak = _CurrentAdvertBreakDateTimeUtc
             _CurrentAdvertBreakDateTimeUtc = Date.MinValue
+            If MyriadConnectionBase.ClearCurrentLogItemOverride(Me, StationId) Then Await SendCurrentAndNextLogItemsAsync()
             If playedBreak > Date.MinValue Then RaiseEvent SplitAdvertBreakNotification(Me, New SplitBreakNotificationEventArgs(ISplitManager.NotificationTypeEnum.OutgoingBreakEnd, playedBreak))
             Return True
         End Function
