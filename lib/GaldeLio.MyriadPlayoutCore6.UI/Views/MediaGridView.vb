@@ -44,6 +44,16 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
             RefreshDetails()
         End Sub
 
+        ''' <summary>Reads the database's media items for the station, keeping the one selected.</summary>
+        Public Overrides Async Sub StartTile()
+            If MyriadDatabase Is Nothing Then Return
+            Dim selectedId = AllViewModelItems.SelectedMediaId
+            Dim items = Await MyriadDatabase.Media.ReadItemsRangeAsync(1, MyriadDatabase.MaxMediaId, StationId, 0, True, MyriadCore6.MediaItemAdditionalInfoEnum.None, MediaItemExtraInfoEnum.None, False)
+            AllViewModelItems.Items = If(items?.ToList, New List(Of MediaItem))
+            AllViewModelItems.SelectedIndex = AllViewModelItems.Items.FindIndex(Function(i) i.MediaId = selectedId)
+            RefreshDetails()
+        End Sub
+
         Private Sub MoveSelection(offset As Integer)
             If AllViewModelItems.Items.Count = 0 Then Return
             AllViewModelItems.SelectedIndex = (AllViewModelItems.SelectedIndex + offset + AllViewModelItems.Items.Count) Mod AllViewModelItems.Items.Count
