@@ -3,7 +3,6 @@ Imports System.Windows
 Namespace GaldeLio.Common6
     Partial Public Module HelperWpf
         ''' <summary>Moves (and if need be shrinks) the window so that it lies within the visible desktop.</summary>
-        <Runtime.CompilerServices.Extension>
         Public Sub EnsureWindowIsOnScreen(window As Window)
             If window Is Nothing Then Return
             Dim left = SystemParameters.VirtualScreenLeft, top = SystemParameters.VirtualScreenTop

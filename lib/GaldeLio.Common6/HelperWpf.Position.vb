@@ -3,7 +3,6 @@ Imports System.Windows
 Namespace GaldeLio.Common6
     Partial Public Module HelperWpf
         ''' <summary>Places the window over the middle of the element (a window or a control in one).</summary>
-        <Runtime.CompilerServices.Extension>
         Public Sub CenterOverElement(window As Window, element As FrameworkElement)
             Dim topLeft = element.PointToScreen(New Point(0, 0))
             window.WindowStartupLocation = WindowStartupLocation.Manual
