@@ -46,6 +46,8 @@ Namespace GaldeLio.Common6
         dbgHardware
         JustInternalRoutines
         Logic
+        Framework
+        Player
     End Enum
 
     ''' <summary>
