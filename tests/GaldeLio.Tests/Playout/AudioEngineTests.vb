@@ -52,6 +52,8 @@ Public Class AudioEngineTests
         Dim player = qae.MediaEngine.MediaPlayers.Players(1)
         Assert.True(Await qae.ChangeModeAsync(AutoAfterPlayer(1)))
 
+        ' The player's own item has no chain type, so its chain can't be toggled.
+        Assert.False(Await qae.ToggleItemChainTypeAsync(qae.ActiveItems.GetItem(0)))
         Assert.False(Await qae.DumpItemAsync(1, QaeBase.DumpTypeEnum.Normal, True))
         Assert.True(Await qae.DumpItemAsync(0, QaeBase.DumpTypeEnum.Normal, True))
         Assert.Equal(MediaPlayerState.StatusEnum.eReady, player.State.Status)
