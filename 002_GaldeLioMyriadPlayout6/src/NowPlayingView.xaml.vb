@@ -210,7 +210,7 @@ Public Class NowPlayingView
         If x Is Nothing Then Return False
 
         ' A missing setting gives -1, which leaves the tile unlocked.
-        LockToStationId = x.ReadSettingFromXml(Of Integer)("lockToStationId", -1)
+        LockToStationId = XmlFn.ReadSettingFromXml(Of Integer)(x, "lockToStationId", -1)
 
         Return True
     End Function
@@ -729,7 +729,7 @@ Public Class NowPlayingView
 
     Private Sub NowPlayingView_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' This makes bound dates and numbers format with the thread's culture.
-        Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         ' AllUsers may arrive before or after load, so the presenter selection is applied from
         ' both places.
         UpdatePresentersFromAllUsers()

@@ -91,17 +91,4 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(result)
         End Function
     End Class
-
-    Partial Public Class MyriadMedia
-        ''' <summary>The item's images: its image files (index 1 on) in its media folder.</summary>
-        Public Function ReadItemImages(mediaId As Integer) As List(Of MediaImage)
-            Dim result As New List(Of MediaImage)
-            For index = 1 To 99
-                Dim filename = GetMediaItemImageFilename(mediaId, DataLocations.LocationTypeEnum.PrimaryLocation, index, MediaImage.ImageTypeEnum.ItemImage)
-                If String.IsNullOrEmpty(filename) OrElse Not IO.File.Exists(filename) Then Exit For
-                result.Add(New MediaImage With {.Location = filename})
-            Next
-            Return result
-        End Function
-    End Class
 End Namespace

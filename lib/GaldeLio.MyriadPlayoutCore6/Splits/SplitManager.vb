@@ -58,6 +58,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
                 AddHandler remote.SplitGroupNotification, AddressOf Player_SplitGroupNotification
                 AddHandler remote.SplitBreakNotification, AddressOf Player_SplitBreakNotification
             End If
+            Dim local = TryCast(player, LocalSplitPlayer)
+            If local IsNot Nothing Then
+                AddHandler local.SplitAdvertBreakNotification, AddressOf LocalPlayer_SplitAdvertBreakNotification
+                AddHandler local.SplitBreakInformationUpdated, AddressOf LocalPlayer_SplitBreakInformationUpdated
+            End If
             Return True
         End Function
 
@@ -65,11 +70,26 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             SyncLock _Players
                 If Not _Players.Remove(player) Then Return
             End SyncLock
+            TryCast(player, RemoteSplitMaster)?.DisconnectAsync()
             Dim remote = TryCast(player, RemoteSplitPlayer)
             If remote IsNot Nothing Then
                 RemoveHandler remote.SplitGroupNotification, AddressOf Player_SplitGroupNotification
                 RemoveHandler remote.SplitBreakNotification, AddressOf Player_SplitBreakNotification
             End If
+            Dim local = TryCast(player, LocalSplitPlayer)
+            If local IsNot Nothing Then
+                RemoveHandler local.SplitAdvertBreakNotification, AddressOf LocalPlayer_SplitAdvertBreakNotification
+                RemoveHandler local.SplitBreakInformationUpdated, AddressOf LocalPlayer_SplitBreakInformationUpdated
+            End If
+        End Sub
+
+        Private Sub LocalPlayer_SplitAdvertBreakNotification(sender As SplitPlayerBase, e As SplitBreakNotificationEventArgs)
+            RaiseEvent SplitBreakNotification(Me, e)
+        End Sub
+
+        ''' <summary>The local player's breaks, reported as the manager's split breaks.</summary>
+        Private Sub LocalPlayer_SplitBreakInformationUpdated(sender As SplitPlayerBase, breaks As List(Of AdvertBreak))
+            RaiseEvent SplitBreaksInformation(Me, New SplitBreakInfoEventArgs With {.Breaks = breaks})
         End Sub
 
         Private Sub Player_SplitGroupNotification(sender As RemoteSplitPlayer, e As SplitGroupNotificationEventArgs)
@@ -293,11 +313,11 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             End Get
         End Property
 
-        ''' <summary>Takes the split network into this station's control.</summary>
+        ''' <summary>Takes the split network into this station's control; a split station is connected while its split master connection is.</summary>
         Public Overrides Function RequestConnection(silentMode As Boolean) As Boolean
             IsConnectionRequested = True
-            IsConnected = True
-            Return True
+            IsConnected = _RemoteSplitMasterConnection Is Nothing OrElse IsConnectedToRemoteSplitMaster
+            Return IsConnected
         End Function
 
         Public Overrides Function ReleaseConnectionAsync(reason As OnAirControl.ReleaseReasonEnum) As Task
