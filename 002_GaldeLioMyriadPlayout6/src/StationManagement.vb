@@ -1,3 +1,8 @@
+Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadDatabaseCore6
+Imports GaldeLio.MyriadDatabaseCore6.UI
+Imports GaldeLio.MyriadMediaEngineCore6
+
 ''' <summary>What a user changes about an open station.</summary>
 Public Class StationManagement
     ''' <summary>Edits the list the station's auto player plays (media ids, one a line); the player then starts again on it.</summary>
@@ -19,4 +24,29 @@ Public Class StationManagement
         Await context.AutoPlayerEngine.StopAsync()
         context.AutoPlayerEngine.Start()
     End Function
+
+    ''' <summary>Edits the station's scheduling rules (its scheduling settings) and writes them; True when they were changed.</summary>
+    Public Shared Async Function EditStationRulesAsync(sender As Object, station As StationInfo, element As MyriadDatabaseCore6.Schedule.IScheduleElement) As Task(Of Boolean)
+        Dim database = My.Application.MyriadDatabase
+        If database Is Nothing OrElse station Is Nothing Then Return False
+        Dim settings = database.GetStationSettings(station.StationId)
+        Dim editor As New SettingsEditorWindow(TryCast(sender, FrameworkElement), $"{station.StationName} rules", {New KeyValuePair(Of String, Object)("Scheduling", settings.Scheduling)})
+        If editor.ShowDialog() <> True Then Return False
+        database.DatabaseSettings.StoreStationSettings()
+        Return Await database.WriteDatabaseSettingsAsync(database.DatabaseSettings)
+    End Function
+
+    ''' <summary>Whether the station has a database to show category decks from.</summary>
+    Public Shared Function CanShowCategoryDecks(station As ActiveStationInfo) As Boolean
+        Return station?.MyriadDatabase IsNot Nothing
+    End Function
+
+    ''' <summary>Shows the media wall of the station's database at the first item of the kind (a deck of titles or serial links).</summary>
+    Public Shared Async Sub ShowCategoryDeckBrowser(owner As Window, station As ActiveStationInfo, itemType As MediaItemTypes)
+        If Not CanShowCategoryDecks(station) Then Return
+        Dim database As MyriadDatabase = station.MyriadDatabase
+        Dim items = Await database.Media.ReadItemsRangeAsync(1, database.MaxMediaId, 0, 0, True, MediaItemAdditionalInfoEnum.None, MediaItemExtraInfoEnum.None, False)
+        Dim first = items?.FirstOrDefault(Function(i) i.ItemType = itemType)
+        DbCoreUIShared.ShowSharedMediaBrowser(database, 0, Nothing, owner, If(first?.MediaId, 0), MediaContentTypesEnum.Audio)
+    End Sub
 End Class
