@@ -49,4 +49,27 @@ Public Class StationManagement
         Dim first = items?.FirstOrDefault(Function(i) i.ItemType = itemType)
         DbCoreUIShared.ShowSharedMediaBrowser(database, 0, Nothing, owner, If(first?.MediaId, 0), MediaContentTypesEnum.Audio)
     End Sub
+
+    ''' <summary>Opens the station's scheduling rules.</summary>
+    Public Shared Function ShowStationRulesBrowserAsync(owner As Window, station As ActiveStationInfo) As Task(Of Boolean)
+        If station Is Nothing Then Return Task.FromResult(False)
+        Return EditStationRulesAsync(owner, station.StationInfo, New MyriadDatabaseCore6.Schedule.Rules.StationRules(station.StationInfo.StationId))
+    End Function
+
+    ''' <summary>Merges the station's advert logs into its next day of hours and shows how it went.</summary>
+    Public Shared Async Function ImportAdvertLogsAsync(owner As Window, station As ActiveStationInfo) As Task
+        Dim log = TryCast(station?.MyriadLog, MyriadLog)
+        If log Is Nothing Then Return
+        Dim startHour = Date.UtcNow
+        Dim result = Await log.MergeAdvertLogAsync(New MyriadLog.MergeAdvertLogsParams(startHour, startHour.AddDays(1), False, owner, ScheduleReasonEnum.Auto), MyriadLog.ImportLogReportingEnum.None, owner)
+        MessageBox.Show(owner, result.GetResultsString, station.StationInfo.StationName, MessageBoxButton.OK, If(result.Success, MessageBoxImage.Information, MessageBoxImage.Warning))
+    End Function
+
+    ''' <summary>Opens the window the station's clock assignments are edited in.</summary>
+    Public Shared Function EditClockAssignmentsAsync(owner As Window, station As ActiveStationInfo) As Task
+        If station Is Nothing Then Return Task.CompletedTask
+        Dim window As New MyriadDatabaseCore6.UI.Schedule.ClockAssignmentSetWindow With {.Title = $"{station.StationInfo.StationName} clock assignments", .Owner = owner}
+        window.Show()
+        Return Task.CompletedTask
+    End Function
 End Class
