@@ -34,3 +34,15 @@ Namespace GaldeLio.Directory6
         End Sub
     End Class
 End Namespace
+
+Namespace GaldeLio.Directory6
+    ''' <summary>The kinds of activity event by what they are about.</summary>
+    Public Enum DirectoryEventClassificationEnum
+        System = 1
+    End Enum
+
+    ''' <summary>What within its kind an activity event is about.</summary>
+    Public Enum DirectoryEventSubClassificationEnum
+        StationSettings = 1
+    End Enum
+End Namespace

@@ -6,6 +6,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Class LiveReadScriptInfo
             Public Property Reference As String
 
+            ''' <summary>The script's name, as menus show it.</summary>
+            Public ReadOnly Property Header As String
+                Get
+                    Return ToString()
+                End Get
+            End Property
+
             Public Overrides Function ToString() As String
                 Return Path.GetFileNameWithoutExtension(Reference)
             End Function

@@ -2,6 +2,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations
     ''' <summary>What a station's enabler code allows: the station it names, its scheduling modes, OCP connections and split breaks and groups.</summary>
     Public Class StationEnablerCodeInfo
         Public Property StationName As String = ""
+        ''' <summary>When the code was last confirmed (UTC); Nothing when never.</summary>
+        Public Property LastAuthenticatedUtc As Date?
         Public Property SchedulePlus As Boolean
         Public Property MyriadDatabaseModeMyriadAvailable As Boolean
         Public Property MyriadDatabaseModeThirdPartyAvailable As Boolean
