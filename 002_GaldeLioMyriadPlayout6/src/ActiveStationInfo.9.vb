@@ -68,6 +68,7 @@ Partial Public Class ActiveStationInfo
         Cancelled
         Running
         NotStarted = Off
+        Idle = Off
     End Enum
 #End Region
 

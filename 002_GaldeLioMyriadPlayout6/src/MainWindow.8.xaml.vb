@@ -88,7 +88,7 @@ Partial Friend Class MainWindow
         If ActiveStations.Count > 0 Then
             For Each station In ActiveStations
                 ' A single station whose auto schedule is not Idle blocks the close.
-                If station.ActiveStationInfo.AutoScheduleStatus <> AutoScheduleStatusEnum.Idle Then
+                If station.ActiveStationInfo.AutoScheduleStatus <> ActiveStationInfo.AutoScheduleStatusEnum.Idle Then
                     TopMostMessageBox.Show(PlayoutStringResources.WaitUntilScheduleFinishedWarningText, GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
                     e.Cancel = True
                     Return

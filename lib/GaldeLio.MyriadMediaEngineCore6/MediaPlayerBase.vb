@@ -168,8 +168,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             End While
             If index >= _List.Items.Count Then Return False
             _Index = index
-            _Segment = segment
             State.MediaItem = _List.Items(index).MediaItem
+            If segment Is Nothing AndAlso _List.HookMode AndAlso If(State.MediaItem.Hook?.HasLength, False) Then segment = State.MediaItem.Hook
+            _Segment = segment
             State.ActiveLoop = State.MediaItem.LoopTiming
             _Audio.Open(State.MediaItem.FileName, If(segment?.Start, TimeSpan.Zero))
             _LastTickPosition = TimeSpan.Zero

@@ -31,7 +31,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
     ''' <summary>Items that a player plays one after the other.</summary>
-    Public Class MediaList
+    Partial Public Class MediaList
         Public Property MediaId As Integer
         Public Property Items As New List(Of MediaListItem)
 

@@ -678,7 +678,7 @@ Namespace Mixers.Wheatstone
 
                 ' Console messages end with ">". Sent messages already include it, so nothing is
                 ' appended.
-                _TcpConnection = New TCPConnection(DebugMode >= DebugModeEnum.DebugWithDetail) With {.MessageTerminator = ">", .AppendMessageTerminatorToSentMessages = False, .StripLineFeeds = True}
+                _TcpConnection = New TCPConnection(BRDebug.DebugMode >= DebugModeEnum.DebugWithDetail) With {.MessageTerminator = ">", .AppendMessageTerminatorToSentMessages = False, .StripLineFeeds = True}
 
                 ' This only starts the connection attempt, and success is returned without waiting
                 ' for it. Subscriptions and starting lamp states are sent from the Connected
