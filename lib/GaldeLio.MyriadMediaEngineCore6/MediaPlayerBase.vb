@@ -18,8 +18,11 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     Partial Public Class MediaPlayerBase
         Inherits MediaDeviceBase
 
-        ''' <summary>How the item is to be played; nothing is set yet.</summary>
+        ''' <summary>How the item is to be played: what asked for it, and the log item (and its scheduler entry) it plays for.</summary>
         Public Class ItemParams
+            Public Property PlayMediaSource As MediaEngCoreShared.PlayMediaSourceEnum
+            Public Property LogReference As Integer
+            Public Property SchedulerReference As String
         End Class
 
         Public Event ActionEvent(sender As MediaPlayerBase, e As PlayerEventArgs)
@@ -113,14 +116,17 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 #Region "Cue, play, pause, close"
 
         Public Function CueListAsync(list As MediaList, params As ItemParams) As Task(Of Boolean)
+            LogReference = If(params?.LogReference, 0)
             Return Task.FromResult(Cue(list, Nothing))
         End Function
 
         Public Overridable Function CueItemAsync(item As MediaItem, params As ItemParams) As Task(Of Boolean)
+            LogReference = If(params?.LogReference, 0)
             Return Task.FromResult(Cue(ListOf(item), Nothing))
         End Function
 
         Public Function CueItemSegmentAsync(item As MediaItem, timing As MediaTiming, segmentType As Integer, Optional params As ItemParams = Nothing) As Task(Of Boolean)
+            LogReference = If(params?.LogReference, 0)
             Return Task.FromResult(Cue(ListOf(item), timing))
         End Function
 

@@ -34,6 +34,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
 #Region "Commands to the host"
 
         Public Overrides Async Function CueItemAsync(item As MediaItem, params As ItemParams) As Task(Of Boolean)
+            LogReference = If(params?.LogReference, 0)
             Return (Await _Client.CueItemAsync(New PlayerItemRequest With {.PlayerReference = Reference, .MediaItemJson = JsonConvert.SerializeObject(item), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result
         End Function
 
