@@ -61,7 +61,7 @@ Partial Public Class MediaPreviewView
             Dim logItem = GetLogItemFromObject(dropInfo.Data)
             ' Playlist items carry log and scheduler references; library items open without them.
             If logItem IsNot Nothing Then
-                param.PlayMediaSource = PlayMediaSourceEnum.FromPlaylist
+                param.PlayMediaSource = MediaEngCoreShared.PlayMediaSourceEnum.FromPlaylist
                 param.LogReference = logItem.Reference
                 param.SchedulerReference = logItem.ExtSchedulerReference
                 item = logItem.MediaItem

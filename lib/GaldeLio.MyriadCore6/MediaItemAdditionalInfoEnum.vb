@@ -8,5 +8,6 @@ Namespace GaldeLio.MyriadCore6
         Attributes = 4
         ItemInfoEverything = 7
         All = ItemInfoEverything
+        AllInfo = ItemInfoEverything
     End Enum
 End Namespace

@@ -6,6 +6,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             PositionNotification
             ExternalClient
             HardwareInput
+            FromPlaylist
         End Enum
     End Class
 End Namespace

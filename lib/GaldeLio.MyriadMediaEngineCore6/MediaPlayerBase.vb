@@ -20,6 +20,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         ''' <summary>How the item is to be played; nothing is set yet.</summary>
         Public Class ItemParams
+            ''' <summary>Where the item was played from, and its log and scheduler references when from a playlist.</summary>
+            Public Property PlayMediaSource As MediaEngCoreShared.PlayMediaSourceEnum
+            Public Property LogReference As Integer
+            Public Property SchedulerReference As String
         End Class
 
         Public Event ActionEvent(sender As MediaPlayerBase, e As PlayerEventArgs)

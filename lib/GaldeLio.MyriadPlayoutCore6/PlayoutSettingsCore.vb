@@ -153,6 +153,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
             OnAirControl.LockLevel = CType(ReadSettingFromXml(xDoc, "./onAirLockLevel", 0), MyriadDatabaseCore6.OnAirControl.LockLevelEnum)
             OnAirControl.TakeAtLogStart = ReadSettingFromXml(xDoc, "./onAirTakeAtLogStart", False)
             Qae.ForceQaeMode = ReadSettingFromXml(xDoc, "./qae/forceQaeMode", False)
+            AudioEditor.UseTemporaryFilesPath = ReadSettingFromXml(xDoc, "./audioEditor/useTemporaryFilesPath", False)
+            AudioEditor.TemporaryFilesPath = ReadSettingFromXml(xDoc, "./audioEditor/temporaryFilesPath", "")
             Connections.LoadFromXml(xDoc)
             MultiStation.Stations.Clear()
             For Each station In If(xDoc.Root?.Element("multiStation")?.Elements("station"), Enumerable.Empty(Of XElement)())

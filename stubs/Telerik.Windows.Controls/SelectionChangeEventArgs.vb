@@ -3,12 +3,12 @@ Namespace Telerik.Windows.Controls
     Public Class SelectionChangeEventArgs
         Inherits EventArgs
 
-        Public ReadOnly Property AddedItems As IList
-        Public ReadOnly Property RemovedItems As IList
+        Public ReadOnly Property AddedItems As IList(Of Object)
+        Public ReadOnly Property RemovedItems As IList(Of Object)
 
         Public Sub New(addedItems As IList, removedItems As IList)
-            Me.AddedItems = addedItems
-            Me.RemovedItems = removedItems
+            Me.AddedItems = addedItems.Cast(Of Object).ToList()
+            Me.RemovedItems = removedItems.Cast(Of Object).ToList()
         End Sub
     End Class
 End Namespace

@@ -922,7 +922,7 @@ Public Class LayoutEditorWindow : Implements System.ComponentModel.INotifyProper
 
             ' Grid lines are shown on every main window panel while the editor is open;
             ' LayoutEditorWindow_Closing turns them off again.
-            For Each mw As Common6.API.IMainWindowBasic In My.Application.AllMainWindows
+            For Each mw As IMainWindowBasic In My.Application.AllMainWindows
                   Dim panelGrid As System.Windows.Controls.Grid = TryCast(mw.ContainingPanel, Grid)
                   If panelGrid IsNot Nothing Then panelGrid.ShowGridLines = True
             Next
@@ -935,7 +935,7 @@ Public Class LayoutEditorWindow : Implements System.ComponentModel.INotifyProper
             SelectedTile = Nothing
             SelectedContainer = Nothing
             SelectedScreen = Nothing
-            For Each mw As Common6.API.IMainWindowBasic In My.Application.AllMainWindows
+            For Each mw As IMainWindowBasic In My.Application.AllMainWindows
                   Dim panelGrid As System.Windows.Controls.Grid = TryCast(mw.ContainingPanel, Grid)
                   If panelGrid IsNot Nothing Then panelGrid.ShowGridLines = False
             Next
