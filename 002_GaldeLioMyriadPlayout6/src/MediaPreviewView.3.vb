@@ -58,7 +58,7 @@ Partial Public Class MediaPreviewView
         If dropInfo IsNot Nothing AndAlso dropInfo.Data IsNot Nothing Then
             Dim item As MediaItem = Nothing
             Dim param As New MediaPlayerBase.ItemParams
-            Dim logItem = GetLogItemFromObject(dropInfo.Data)
+            Dim logItem = DbCoreUIShared.GetLogItemFromObject(dropInfo.Data)
             ' Playlist items carry log and scheduler references; library items open without them.
             If logItem IsNot Nothing Then
                 param.PlayMediaSource = MediaEngCoreShared.PlayMediaSourceEnum.FromPlaylist
@@ -66,7 +66,7 @@ Partial Public Class MediaPreviewView
                 param.SchedulerReference = logItem.ExtSchedulerReference
                 item = logItem.MediaItem
             Else
-                item = GetMediaItemFromObject(dropInfo.Data)
+                item = DbCoreUIShared.GetMediaItemFromObject(dropInfo.Data)
             End If
 
 

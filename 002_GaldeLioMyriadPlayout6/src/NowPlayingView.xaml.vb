@@ -670,7 +670,7 @@ Public Class NowPlayingView
         End If
 
         ' DragOver offers a drop only when the target item is a FavouriteItemViewModel.
-        If Not TypeOf (dropInfo.TargetItem) Is FavouriteItemViewModel Then
+        If Not TypeOf (dropInfo.TargetItem) Is MyriadPlayoutCore6.FavouriteItemViewModel Then
             dropInfo.NotHandled = True
             Return
         End If
