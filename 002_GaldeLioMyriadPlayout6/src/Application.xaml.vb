@@ -297,7 +297,7 @@ Partial Public Class Application
                                         If My.Application.PlayoutSettings?.GeneralPreferences Is Nothing OrElse My.Application.PlayoutSettings.GeneralPreferences.PreviewClickLoadsAsPrimary = False Then
                                             'send to preview player
                                             Dim mediaPreviewWindow As MediaPreviewWindow = MediaPreviewWindow.AnyMainWindow
-                                            Dim mpt As MediaPreviewTileViewModel = mediaPreviewWindow?.MediaPreviewTileViewModel
+                                            Dim mpt As MediaPreviewView = mediaPreviewWindow?.MediaPreviewControl
                                             ' With no preview window or tile, the click does
                                             ' nothing.
                                             If mpt IsNot Nothing Then

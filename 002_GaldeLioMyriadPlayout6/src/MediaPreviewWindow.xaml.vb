@@ -8,7 +8,7 @@ Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Hardware
 Imports GaldeLio.MyriadPlayoutCore6.UI
 
-Public Class MediaPreviewWindow
+Partial Public Class MediaPreviewWindow
     Implements INotifyPropertyChanged
     Implements IJogable
 

@@ -2,7 +2,7 @@ Imports GaldeLio.MyriadCore6
 
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>A range of media ids that holds items of one type.</summary>
-    Public Class MediaRange
+    Partial Public Class MediaRange
         Public Property ItemType As MediaItemTypes
         Public Property StartId As Integer
         Public Property EndId As Integer
