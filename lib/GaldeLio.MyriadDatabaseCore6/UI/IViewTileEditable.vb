@@ -19,17 +19,6 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End Sub
         End Class
 
-        ''' <summary>Edit a part of a station's schedule.</summary>
-        Class EditScheduleElementEventArgs
-            Inherits EditItemEventArgs
-
-            Public ReadOnly Property SchedulerElement As Schedule.IScheduleElement
-
-            Public Sub New(schedulerElement As Schedule.IScheduleElement)
-                Me.SchedulerElement = schedulerElement
-            End Sub
-        End Class
-
         ''' <summary>Files to import into the database.</summary>
         Class ImportFilesEventArgs
             Inherits EventArgs
