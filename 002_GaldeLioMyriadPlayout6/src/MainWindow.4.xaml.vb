@@ -248,7 +248,7 @@ Partial Class MainWindow
         ' reports NoSuitableLicense, the application exits at once. A Nothing manager skips the
         ' check and leaves the application running.
         If My.Application?.LicenseManager IsNot Nothing Then
-            If My.Application.LicenseManager.LicenseType = LicenseType.NoSuitableLicense Then
+            If My.Application.LicenseManager.LicenseType = LicenseTypeEnum.NoSuitableLicense Then
                 ' We lost our license!
 
                 My.Application.ExitInProgress = True

@@ -10,8 +10,8 @@ Namespace GaldeLio.Common6
         End Sub
 
         ''' <summary>Tracks a measured value of the program (e.g. the number of stations on air).</summary>
-        Public Sub TrackMetric(name As String, value As Double)
-            TrackEvent(name, Nothing, New Dictionary(Of String, Double) From {{"value", value}})
+        Public Sub TrackMetric(name As String, value As Double, Optional properties As Dictionary(Of String, String) = Nothing)
+            TrackEvent(name, properties, New Dictionary(Of String, Double) From {{"value", value}})
         End Sub
     End Class
 End Namespace

@@ -23,7 +23,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.SmartInfo
             SyncLock Engines
                 Dim engine As SmartInfoEngine = Nothing
                 If Not Engines.TryGetValue(engineIndex, engine) Then
-                    engine = New SmartInfoEngine With {.StationId = stationId}
+                    engine = New SmartInfoEngine With {.StationId = stationId, .Engines = Me}
                     Engines(engineIndex) = engine
                 End If
                 Return engine
@@ -32,7 +32,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.SmartInfo
     End Class
 
     ''' <summary>One SmartInfo display: the station it follows and the item it shows (Nothing when cleared).</summary>
-    Public Class SmartInfoEngine
+    Partial Public Class SmartInfoEngine
         Public Property StationId As Integer
         Public ReadOnly Property DisplayedMediaItem As MediaItem
         Public ReadOnly Property DisplayedLogItem As LogItem

@@ -45,6 +45,13 @@ Public Class PlayoutSettingsTests
                 saved.Connections.ServiceHostHttpPort = 9190
                 saved.Connections.OpenApiReadKey = "read-key"
                 saved.MediaEngineConnection.MediaEngineType = GaldeLio.MyriadMediaEngineCore6.MediaEngine.PlayerTypeEnum.Remote
+                ' The command processor's listeners, the MIDI devices and the hardware devices the settings windows write.
+                saved.Connections.CmdProcessorTcpListenerEnabled = True
+                saved.Connections.CmdProcessorTcpListenerPort = 7000
+                saved.Connections.KnownMidiDevices.Add("X-Touch")
+                saved.Logging.LogGoPressesInDirectory = True
+                saved.HardwareDeviceConnections.Add(1, New GaldeLio.MyriadPlayoutCore6.Hardware.HardwareManagerBase.DeviceConnectionInfo With {
+                    .DeviceConnection = New GaldeLio.MyriadPlayoutCore6.Hardware.HardwareManagerBase.DeviceConnectionSettings With {.ServerAddress = "hw.local", .DeviceReference = 3}})
                 saved.MediaEngineConnection.RemoteEngineHostAddress = "enginehost:9181"
                 Assert.True(saved.SaveProfile())
                 Assert.True(saved.SaveProfile())
@@ -77,6 +84,13 @@ Public Class PlayoutSettingsTests
                 Assert.Equal("read-key", loaded.Connections.OpenApiReadKey)
                 Assert.Equal(GaldeLio.MyriadMediaEngineCore6.MediaEngine.PlayerTypeEnum.Remote, loaded.MediaEngineConnection.MediaEngineType)
                 Assert.Equal("enginehost:9181", loaded.MediaEngineConnection.RemoteEngineHostAddress)
+                Assert.True(loaded.Connections.CmdProcessorTcpListenerEnabled)
+                Assert.Equal(7000, loaded.Connections.CmdProcessorTcpListenerPort)
+                Assert.True(loaded.Connections.IsKnownMidiDevice("x-touch"))
+                Assert.False(loaded.Connections.IsKnownMidiDevice("nanoKONTROL2"))
+                Assert.True(loaded.Logging.LogGoPressesInDirectory)
+                Assert.Equal("hw.local", loaded.HardwareDeviceConnections(1).DeviceConnection.ServerAddress)
+                Assert.Equal(3, loaded.HardwareDeviceConnections(1).DeviceConnection.DeviceReference)
 
                 ' Saving twice rebuilds the mixer element instead of adding a second one.
                 Dim file = XDocument.Load(Path.Combine(Profiles.GetLocalProfileDirectory(profileName, ""), "PlayoutSettings.xml"))
