@@ -46,8 +46,8 @@ Namespace GaldeLio.Common6
         dbgHardware
         JustInternalRoutines
         Logic
-        Player
         Framework
+        Player
     End Enum
 
     ''' <summary>

@@ -2,11 +2,7 @@ Imports System.Runtime.CompilerServices
 
 Namespace GaldeLio.Common6
     Partial Public Module ModGeneral
-        ''' <summary>True when the two times are at most toleranceSeconds apart.</summary>
-        Public Function IsTimeNear(first As TimeSpan, second As TimeSpan, toleranceSeconds As Double) As Boolean
-            Return Math.Abs((first - second).TotalSeconds) <= toleranceSeconds
-        End Function
-
+        ''' <summary>The value as text, the same on every machine.</summary>
         <Extension>
         Public Function ToInvariantString(value As IConvertible) As String
             Return value.ToString(Globalization.CultureInfo.InvariantCulture)
