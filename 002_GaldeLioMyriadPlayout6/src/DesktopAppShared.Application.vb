@@ -116,4 +116,21 @@ Partial Public Class DesktopAppShared
         Await infoWindow.DisplayItemAsync(item)
         infoWindow.Show()
     End Function
+
+    ''' <summary>A tile asks for a media item to be edited: it opens in the media editor, over the tile.</summary>
+    Public Shared Async Sub EditItemEventHandler(sender As IViewTileEditable, e As IViewTileEditable.EditItemEventArgs)
+        Dim app = My.Application
+        Dim mediaIdArgs = TryCast(e, IViewTileEditable.EditMediaIdEventArgs)
+        If mediaIdArgs Is Nothing OrElse app?.MyriadDatabase Is Nothing Then Return
+        Dim item = Await Task.Run(Function() app.MyriadDatabase.Media.ReadItem(mediaIdArgs.MediaId, False))
+        If item Is Nothing Then Return
+        Dim editor As New SmoothEditWindow With {.Title = item.ItemTitle, .Owner = If(Window.GetWindow(TryCast(sender, DependencyObject)), app.MainWindow)}
+        With editor.ViewModel
+            .MediaItem = item
+            .StationId = Math.Max(If(TryCast(sender, IViewTileStation)?.StationId, app.GetFirstActiveStationId), 0)
+            .CurrentUser = app.CurrentUser
+            Await .LoadInformationAsync(app.MyriadDatabase, app.DirectoryDatabase, app.CurrentUser)
+        End With
+        editor.Show()
+    End Sub
 End Class
