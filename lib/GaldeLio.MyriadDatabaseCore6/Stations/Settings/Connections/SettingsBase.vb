@@ -6,6 +6,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
         Public Property ConnectionType As ConnectionTypeEnum
         Public Property ComputerAddress As String = ""
         Public Property Enabled As Boolean
+        ''' <summary>The connection's number among the station's connections of its kind (e.g. encoder 1, 2).</summary>
+        Public Property ConnectionNumber As Integer
 
         Public ReadOnly Property EffectiveComputerAddress As String
             Get
