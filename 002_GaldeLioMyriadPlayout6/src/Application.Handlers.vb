@@ -63,6 +63,9 @@ Partial Public Class Application
         Await Dispatcher.InvokeAsync(Sub() Shutdown())
     End Function
 
+    ''' <summary>The main window's docked progress bar, which the program's long tasks fill in.</summary>
+    Private ReadOnly _LogBrowsePane2 As New DockedProgressBarPane
+
     ''' <summary>The program's debug level (see ___BRDebug.DebugMode).</summary>
     Private ReadOnly Property DebugMode As DebugMode
         Get

@@ -133,4 +133,19 @@ Partial Public Class DesktopAppShared
         End With
         editor.Show()
     End Sub
+
+    Public Shared Async Sub ImportFilesEventHandlerAsync(sender As IViewTileEditable, e As IViewTileEditable.ImportFilesEventArgs)
+        Await ImportFilesAsync(e, False)
+    End Sub
+
+    ''' <summary>Opens the media import wizard for the first open station (overwriteExisting: the files update the items their names hold).</summary>
+    Public Shared Async Function ImportFilesAsync(e As IViewTileEditable.ImportFilesEventArgs, overwriteExisting As Boolean) As Task(Of Boolean)
+        Dim app = My.Application
+        If app?.MyriadDatabase Is Nothing Then Return False
+        Dim importer As New MyriadDatabaseCore6.MediaImportWizard.MediaImporter(app.MyriadDatabase, app.SharedSettings.ProfileName, app.MyriadDatabase.Stations(Math.Max(app.GetFirstActiveStationId, 0)), app.CurrentUser, overwriteExisting)
+        Await importer.InitialiseAsync
+        Dim wizardWindow As New MyriadDatabaseCore6.UI.MediaImportWizard.MediaImportWizardWindow(importer, Nothing, app.MediaEngine, overwriteExisting) With {.Owner = app.MainWindow}
+        wizardWindow.Show()
+        Return True
+    End Function
 End Class

@@ -2,7 +2,7 @@ Imports GaldeLio.Common6
 
 Namespace GaldeLio.MyriadPlayoutCore6.UI
     ''' <summary>The debug settings of the playout library's windows.</summary>
-    Public NotInheritable Class PlayoutCoreUIShared
+    Partial Public NotInheritable Class PlayoutCoreUIShared
         Private Sub New()
         End Sub
 
