@@ -52,6 +52,9 @@ Public Class PlayoutSettingsTests
                 saved.Logging.LogGoPressesInDirectory = True
                 saved.HardwareDeviceConnections.Add(1, New GaldeLio.MyriadPlayoutCore6.Hardware.HardwareManagerBase.DeviceConnectionInfo With {
                     .DeviceConnection = New GaldeLio.MyriadPlayoutCore6.Hardware.HardwareManagerBase.DeviceConnectionSettings With {.ServerAddress = "hw.local", .DeviceReference = 3}})
+                saved.HardwareLineAssignments.Add(New GaldeLio.MyriadPlayoutCore6.Hardware.HardwareManagerBase.LineAssignment With {
+                    .Address = New GaldeLio.MyriadPlayoutCore6.Hardware.HardwareManagerBase.LineAddress(1, 4),
+                    .Assignment = New GaldeLio.MyriadPlayoutCore6.Hardware.PlayerControl(GaldeLio.MyriadPlayoutCore6.Hardware.PlayerControl.ActionEnum.Play, 2)})
                 saved.MediaEngineConnection.RemoteEngineHostAddress = "enginehost:9181"
                 Assert.True(saved.SaveProfile())
                 Assert.True(saved.SaveProfile())
@@ -91,6 +94,12 @@ Public Class PlayoutSettingsTests
                 Assert.True(loaded.Logging.LogGoPressesInDirectory)
                 Assert.Equal("hw.local", loaded.HardwareDeviceConnections(1).DeviceConnection.ServerAddress)
                 Assert.Equal(3, loaded.HardwareDeviceConnections(1).DeviceConnection.DeviceReference)
+                Dim line = Assert.Single(loaded.HardwareLineAssignments)
+                Assert.Equal("1,4", line.Address.AddressString)
+                Dim playerControl = Assert.IsType(Of GaldeLio.MyriadPlayoutCore6.Hardware.PlayerControl)(line.Assignment)
+                Assert.Equal(GaldeLio.MyriadPlayoutCore6.Hardware.PlayerControl.ActionEnum.Play, playerControl.Action)
+                Assert.Equal(2, playerControl.PlayerIndex)
+                Assert.Equal(GaldeLio.MyriadPlayoutCore6.Hardware.HardwareManagerBase.LineAssignmentTypeEnum.Player, playerControl.AssignmentType)
 
                 ' Saving twice rebuilds the mixer element instead of adding a second one.
                 Dim file = XDocument.Load(Path.Combine(Profiles.GetLocalProfileDirectory(profileName, ""), "PlayoutSettings.xml"))
