@@ -4,9 +4,9 @@ Namespace GaldeLio.Common6
         Private Sub New()
         End Sub
 
-        ''' <summary>Whether a write that answers True or False went well.</summary>
-        Public Shared Function IsSuccess(result As Boolean) As Boolean
-            Return result
+        ''' <summary>Whether an operation went well: a result that is there and True.</summary>
+        Public Shared Function IsSuccess(result As BooleanResult) As Boolean
+            Return result IsNot Nothing AndAlso result.Result
         End Function
     End Class
 End Namespace

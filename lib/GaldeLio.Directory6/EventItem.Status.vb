@@ -21,7 +21,7 @@ Namespace GaldeLio.Directory6
         Public Sub New()
         End Sub
 
-        Public Sub New(eventId As Integer, applicationAreaId As Integer, notes As String, status As DirectoryEventStatusEnum)
+        Public Sub New(eventId As Integer, applicationAreaId As Integer, notes As String, Optional status As DirectoryEventStatusEnum = DirectoryEventStatusEnum.None)
             Me.EventId = CType(eventId, EventTemplates.CommonActivityEventIdEnum)
             Me.ApplicationAreaId = CType(applicationAreaId, EventTemplates.CommonApplicationAreaEnum)
             Me.Notes = notes

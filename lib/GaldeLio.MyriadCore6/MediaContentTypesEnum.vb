@@ -33,5 +33,6 @@ Namespace GaldeLio.MyriadCore6
         Graphic
         PlaylistFile
         SimpleAudio
+        RotatingList
     End Enum
 End Namespace

@@ -89,11 +89,11 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         ''' <summary>Keeps which of a media list's items plays next.</summary>
-        Public Async Function WriteMediaListItemNextToPlayAsync(mediaId As Integer, itemIndex As Integer) As Task(Of Boolean)
+        Public Async Function WriteMediaListItemNextToPlayAsync(mediaId As Integer, itemIndex As Integer) As Task(Of BooleanResult)
             Dim item = Await ReadEntireItemAsync(mediaId)
-            If item Is Nothing Then Return False
+            If item Is Nothing Then Return New BooleanResult(False, $"Media item {mediaId} could not be read.")
             item.SelectedRelatedMediaItemIndex = itemIndex
-            Return WriteItem(item, MediaItemAdditionalInfoEnum.None, WriteMediaItemFlags.None)
+            Return New BooleanResult(WriteItem(item, MediaItemAdditionalInfoEnum.None, WriteMediaItemFlags.None))
         End Function
 
         ''' <summary>The peak (waveform) file of the item's audio.</summary>

@@ -259,7 +259,7 @@ Partial Public Class Processor
 
                 ' The range is checked before the type, so a non-list item with no related items
                 ' reports a bad item number instead of the type error.
-                If mediaItem.ContentType <> MediaTypeEnum.RotatingList Then
+                If mediaItem.ContentType <> MediaContentTypesEnum.RotatingList Then
                     ExitMethod(THE_CMETHOD, "failed, media item is not a rotating list")
                     Return New PerformResult(PerformResult.ResultEnum.FailParameterInvalidMediaID, CommandResources.MediaItemNotRotatingListText)
                 End If

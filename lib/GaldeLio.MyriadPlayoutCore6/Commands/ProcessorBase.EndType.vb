@@ -2,6 +2,11 @@ Imports GaldeLio.MyriadMediaEngineCore6
 
 Namespace GaldeLio.MyriadPlayoutCore6.Commands
     Partial Public Class ProcessorBase
+        ''' <summary>The start modes a Recorder.Record command may name, for its help text.</summary>
+        Public Shared Function GetValidRecorderStartModeString() As String
+            Return String.Join(", ", [Enum].GetNames(GetType(SmoothStream6.AudioRecorderBase.RecordFileParams.StartModeEnum)))
+        End Function
+
         ''' <summary>The player action that ends a player command's wait: started, paused, closed or cued.</summary>
         Protected Shared Function GetEndTypeFromCommandType(commandType As PlayersCommandTypeEnum) As MediaPlayerState.PlayerEventArgs.ActionEnum
             Select Case commandType
