@@ -27,7 +27,7 @@ Public Class AudioEngineTests
 
     <Fact>
     Public Async Function AutoFollowsThePlayersItemAndCompletesItWhenThePlayerCloses() As Task
-        Dim qae = Await CreateEngineAsync(TimeSpan.FromMilliseconds(400))
+        Dim qae = Await CreateEngineAsync(TimeSpan.FromMilliseconds(800))
         Dim modes As New List(Of QaeMode), completed As New List(Of String), positions As Integer
         AddHandler qae.ModeChangedEvent, Sub(sender, e) modes.Add(e.NewMode)
         AddHandler qae.ItemCompletedEvent, Sub(sender, e) completed.Add(e.Item.ToString())
@@ -37,6 +37,10 @@ Public Class AudioEngineTests
         Assert.True(qae.QaeState.IsRunning)
         Assert.Equal({QaeMode.Auto}, modes.ToArray())
         Assert.Equal("Seven", qae.ActiveItems.GetItem(0)?.ToString())
+        ' What plays now reaches the station's now playing items, which the connections send.
+        Connections.MyriadConnectionBase.CheckAddStation(1)
+        Await qae.UpdateNowPlayingInformationAsync(True, False, QnxtAudioEngine.UpdateReasonEnum.ItemComplete)
+        Assert.Same(qae.ActiveItems.GetItem(0).LogItem, Connections.MyriadConnectionBase.GetStationCurrentInfo(1).GetCurrentOcpLogItems(False).FirstOrDefault())
 
         Assert.True(Await WaitForAsync(Function() completed.Count = 1))
         Assert.Equal("Seven", completed(0))
