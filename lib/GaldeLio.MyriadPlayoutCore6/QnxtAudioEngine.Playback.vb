@@ -75,7 +75,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             If running AndAlso Not QaeState.IsRunning Then
                 StartLog(params)
             ElseIf Not running Then
-                Await StopLogAsync().ConfigureAwait(False)
+                TerminateQae()
             End If
             QaeState.Mode = params.NewMode
             QaeState.IsRunning = running
@@ -95,12 +95,17 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Call ChangeModeAsync(New IQae.ChangeModeParams With {.StartSequence = CurrentStartSequence, .NewMode = DbCoreShared.QaeModeEnum.Standby, .Reason = reason, .SilentMode = silentMode})
         End Sub
 
-        ''' <summary>The engine lets its players go: what plays plays out, and nothing more is started.</summary>
+        ''' <summary>
+        ''' The engine lets its players go: what plays plays out, the players of the items still
+        ''' waiting are closed, and nothing more is started.
+        ''' </summary>
         Public Sub TerminateQae()
             _PositionTimer?.Dispose()
             _PositionTimer = Nothing
             For Each item In ActiveItems.GetAllItems()
-                If item.Player IsNot Nothing Then RemoveHandler item.Player.ActionEvent, AddressOf Player_ActionEvent
+                If item.Player Is Nothing Then Continue For
+                RemoveHandler item.Player.ActionEvent, AddressOf Player_ActionEvent
+                If item.HasStarted = 0 Then item.Player.CloseAsync(ActionSourceEnum.eAutomation)
             Next
             ActiveItems.Clear()
             SyncLock _PendingLogItems
@@ -119,15 +124,6 @@ Namespace GaldeLio.MyriadPlayoutCore6
             End If
             If _PositionTimer Is Nothing Then _PositionTimer = New Timer(AddressOf PositionTimer_Tick, Nothing, PositionInterval, PositionInterval)
         End Sub
-
-        ''' <summary>The cued items' players are closed; what plays plays out.</summary>
-        Private Async Function StopLogAsync() As Task
-            Dim items = ActiveItems.GetAllItems()
-            TerminateQae()
-            For Each item In items.Where(Function(i) i.HasStarted = 0 AndAlso i.Player IsNot Nothing)
-                Await item.Player.CloseAsync(ActionSourceEnum.eAutomation).ConfigureAwait(False)
-            Next
-        End Function
 
 #End Region
 
@@ -150,7 +146,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                     ActiveItems.Add(New QaeBaseItem(logItem) With {.QaeType = kind})
                 End While
                 Dim allCued = True
-                For Each item In ActiveItems.GetAllItems().Where(Function(i) i.HasStarted = 0 AndAlso i.Player Is Nothing AndAlso Not IsCommandItem(i))
+                For Each item In ActiveItems.GetAllItems().Where(Function(i) i.HasStarted = 0 AndAlso i.Player Is Nothing AndAlso Not HasNothingToPlay(i))
                     If Not Await CueItemAsync(item).ConfigureAwait(False) Then allCued = False
                 Next
                 Return allCued
@@ -164,6 +160,11 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         Private Shared Function IsCommandItem(item As QaeBaseItem) As Boolean
             Return item.LogItem?.MediaItem IsNot Nothing AndAlso item.LogItem.MediaItem.ContentType = MediaContentTypesEnum.Command
+        End Function
+
+        ''' <summary>A command, or an item with no media (a note): no player plays it.</summary>
+        Private Shared Function HasNothingToPlay(item As QaeBaseItem) As Boolean
+            Return item.LogItem?.MediaItem Is Nothing OrElse IsCommandItem(item)
         End Function
 
         ''' <summary>Cues the item in a free player; call it holding the cue lock.</summary>
@@ -192,14 +193,14 @@ Namespace GaldeLio.MyriadPlayoutCore6
         End Function
 
         ''' <summary>
-        ''' Starts the item: a command item runs through the command processor and completes at once;
-        ''' a split break also starts the splits' break.
+        ''' Starts the item: an item no player plays completes at once, a command after running
+        ''' through the command processor; a split break also starts the splits' break.
         ''' </summary>
         Private Async Function StartItemAsync(item As QaeBaseItem) As Task(Of Boolean)
-            If IsCommandItem(item) Then
+            If HasNothingToPlay(item) Then
                 item.HasStarted = 1
                 item.StartDateTimeUtc = Date.UtcNow
-                If _CommandProcessor IsNot Nothing Then Await _CommandProcessor.PerformMediaItemCommandAsync(item.LogItem.MediaItem, Commands.ProcessorBase.CommandSourceEnum.Log, item.LogItem.MediaItem.MediaId).ConfigureAwait(False)
+                If IsCommandItem(item) AndAlso _CommandProcessor IsNot Nothing Then Await _CommandProcessor.PerformMediaItemCommandAsync(item.LogItem.MediaItem, Commands.ProcessorBase.CommandSourceEnum.Log, item.LogItem.MediaItem.MediaId).ConfigureAwait(False)
                 Await CompleteItemAsync(item).ConfigureAwait(False)
                 Return True
             End If
