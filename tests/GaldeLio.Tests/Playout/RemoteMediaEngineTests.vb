@@ -31,6 +31,8 @@ Public Class RemoteMediaEngineTests
             Assert.True((Await playoutEngine.CreatePlayersAsync(Engine.PlayerTypeEnum.Remote, True)).Result)
             Assert.Equal(Engine.PlayerTypeEnum.Remote, connectedType)
             Assert.Equal(Environment.MachineName, playoutEngine.RemoteMediaEngineClient.RemoteMachineName)
+            Assert.Equal(ChannelState.Ready, playoutEngine.RemoteMediaEngineClient.ConnectionState)
+            Assert.True((Await playoutEngine.RemoteMediaEngineClient.SetNowPlayingAsync("[]")).Result)
 
             Assert.Equal(4, playoutEngine.MediaPlayers.Players.Count)
             Assert.IsType(Of MediaPlayerRemote)(playoutEngine.MediaPlayers.Players(1))
