@@ -3,12 +3,12 @@ Namespace Telerik.Windows.Controls
     Public Class SelectionChangeEventArgs
         Inherits EventArgs
 
-        Public ReadOnly Property AddedItems As IList
-        Public ReadOnly Property RemovedItems As IList
+        Public ReadOnly Property AddedItems As IList(Of Object)
+        Public ReadOnly Property RemovedItems As IList(Of Object)
 
         Public Sub New(addedItems As IList, removedItems As IList)
-            Me.AddedItems = addedItems
-            Me.RemovedItems = removedItems
+            Me.AddedItems = System.Linq.Enumerable.ToList(System.Linq.Enumerable.Cast(Of Object)(addedItems))
+            Me.RemovedItems = System.Linq.Enumerable.ToList(System.Linq.Enumerable.Cast(Of Object)(removedItems))
         End Sub
     End Class
 End Namespace
