@@ -7,8 +7,8 @@ Namespace Telerik.Windows.Controls
         Public ReadOnly Property RemovedItems As IList(Of Object)
 
         Public Sub New(addedItems As IList, removedItems As IList)
-            Me.AddedItems = System.Linq.Enumerable.ToList(System.Linq.Enumerable.Cast(Of Object)(addedItems))
-            Me.RemovedItems = System.Linq.Enumerable.ToList(System.Linq.Enumerable.Cast(Of Object)(removedItems))
+            Me.AddedItems = addedItems.Cast(Of Object).ToList()
+            Me.RemovedItems = removedItems.Cast(Of Object).ToList()
         End Sub
     End Class
 End Namespace
