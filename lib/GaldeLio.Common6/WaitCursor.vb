@@ -5,7 +5,7 @@ Namespace GaldeLio.Common6
     ''' Shows the wait cursor until disposed, then the cursor shown before. The cursor is held as an
     ''' Object so that the library's types load where WPF is missing.
     ''' </summary>
-    Public Class WaitCursor
+    Partial Public Class WaitCursor
         Implements IDisposable
 
         Private ReadOnly _PreviousCursor As Object
