@@ -219,7 +219,7 @@ Partial Public Class ActiveStationInfo
                     Case MediaPreviewControl.ActionEnum.PreviewCurrent
                         ' Preview toggles are queued on the dispatcher and are not awaited, so
                         ' this handler returns before they run.
-                        DispatchService.InvokeAsync(Sub() Me.ToggleCurrentPreview())
+                        DispatchService.InvokeAsync(Sub() Me.TogglePreviewWindow())
 
                     Case MediaPreviewControl.ActionEnum.PreviewInput
                         DispatchService.InvokeAsync(Sub() Me.TogglePreviewInput())
