@@ -1,8 +1,7 @@
 Namespace GaldeLio.MyriadPlayoutCore6.Hardware
-    ''' <summary>A line or key that previews: the station's current item, or the item on the preview input.</summary>
+    ''' <summary>A line that toggles the preview: of the current item, or of the input.</summary>
     Public Class MediaPreviewControl
         Inherits LineAssignmentBase
-
         Public Enum ActionEnum
             PreviewCurrent
             PreviewInput
