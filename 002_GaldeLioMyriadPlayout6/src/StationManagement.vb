@@ -25,6 +25,14 @@ Public Class StationManagement
         context.AutoPlayerEngine.Start()
     End Function
 
+    ''' <summary>Opens the station's clock assignments (which clock plays in which hour) to edit.</summary>
+    Public Shared Function EditClockAssignmentsAsync(owner As Window, station As ActiveStationInfo) As Task
+        If station?.StationInfo Is Nothing Then Return Task.CompletedTask
+        Dim window As New MyriadDatabaseCore6.UI.Schedule.ClockAssignmentSetWindow With {.Title = $"{station.StationInfo.StationName} clock assignments", .Owner = owner}
+        window.Show()
+        Return Task.CompletedTask
+    End Function
+
     ''' <summary>Edits the station's scheduling rules (its scheduling settings) and writes them; True when they were changed.</summary>
     Public Shared Async Function EditStationRulesAsync(sender As Object, station As StationInfo, element As MyriadDatabaseCore6.Schedule.IScheduleElement) As Task(Of Boolean)
         Dim database = My.Application.MyriadDatabase

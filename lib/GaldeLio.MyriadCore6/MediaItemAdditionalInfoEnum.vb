@@ -8,6 +8,6 @@ Namespace GaldeLio.MyriadCore6
         Attributes = 4
         ItemInfoEverything = 7
         All = ItemInfoEverything
-        AllInfo = All
+        AllInfo = ItemInfoEverything
     End Enum
 End Namespace
