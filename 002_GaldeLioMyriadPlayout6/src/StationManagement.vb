@@ -72,12 +72,4 @@ Public Class StationManagement
         Dim result = Await log.MergeAdvertLogAsync(New MyriadLog.MergeAdvertLogsParams(startHour, startHour.AddDays(1), False, owner, ScheduleReasonEnum.Auto), MyriadLog.ImportLogReportingEnum.None, owner)
         MessageBox.Show(owner, result.GetResultsString, station.StationInfo.StationName, MessageBoxButton.OK, If(result.Success, MessageBoxImage.Information, MessageBoxImage.Warning))
     End Function
-
-    ''' <summary>Opens the window the station's clock assignments are edited in.</summary>
-    Public Shared Function EditClockAssignmentsAsync(owner As Window, station As ActiveStationInfo) As Task
-        If station Is Nothing Then Return Task.CompletedTask
-        Dim window As New MyriadDatabaseCore6.UI.Schedule.ClockAssignmentSetWindow With {.Title = $"{station.StationInfo.StationName} clock assignments", .Owner = owner}
-        window.Show()
-        Return Task.CompletedTask
-    End Function
 End Class
