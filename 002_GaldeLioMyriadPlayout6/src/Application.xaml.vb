@@ -307,7 +307,7 @@ Partial Public Class Application
                                             End If
                                         Else
                                             'send to first loaded player
-                                            My.Application.MainPlayoutWindow.LayoutManager.LoadContentToExistingPlayoutPlayer(Nothing, So.Empty(), e.Item)
+                                            My.Application.MainPlayoutWindow.LayoutManager.LoadContentToExistingPlayoutPlayer(Nothing, String.Empty, e.Item)
                                         End If
                                     End Sub)
         DLog()

@@ -7,7 +7,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
     ''' The segue being edited: a log item and the items around it, played from the item's extro
     ''' through one of the engine's players, with the position played so far.
     ''' </summary>
-    Public Class SegueEditor
+    Partial Public Class SegueEditor
         Private ReadOnly _View As SegueEditorView
         Private _Player As MediaPlayerBase
         Private _PlayStartPosition As TimeSpan
@@ -29,6 +29,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
             _Item = item
             Me.RelatedItems.Clear()
             If relatedItems IsNot Nothing Then Me.RelatedItems.AddRange(relatedItems)
+            SetStatus(If(item Is Nothing, StatusEnum.None, StatusEnum.Cued))
             _View.RefreshDetails()
         End Sub
 
@@ -64,6 +65,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
                    Not Await _Player.PlayAsync(ActionSourceEnum.eAutomation) Then Return False
             End If
             _Played.Restart()
+            SetStatus(StatusEnum.Playing)
             Return True
         End Function
 
@@ -72,6 +74,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
             _Played.Reset()
             Dim player = _Player
             _Player = Nothing
+            SetStatus(StatusEnum.None)
             Return player Is Nothing OrElse Await player.CloseAsync(ActionSourceEnum.eAutomation)
         End Function
 

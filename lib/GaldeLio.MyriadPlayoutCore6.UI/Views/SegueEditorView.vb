@@ -1,6 +1,6 @@
 Namespace GaldeLio.MyriadPlayoutCore6.UI
     ''' <summary>The segue editor tile: the station's log item being edited and the items around it.</summary>
-    Public Class SegueEditorView
+    Partial Public Class SegueEditorView
         Inherits ViewTileBase
         Implements IViewTileDatabase, IViewTileEngine
 
