@@ -179,13 +179,13 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Return True
         End Function
 
-        Public Async Function RequestToCueItemAsync(itemIndex As Integer) As Task(Of Boolean)
+        Public Async Function RequestToCueItemAsync(itemIndex As Integer) As Task(Of QaeBaseItem.CueResultEnum)
             Dim item = ActiveItems.GetItem(itemIndex)
-            If item Is Nothing OrElse item.HasStarted > 0 Then Return False
-            If item.Player IsNot Nothing Then Return True
+            If item Is Nothing OrElse item.HasStarted > 0 Then Return QaeBaseItem.CueResultEnum.None
+            If item.Player IsNot Nothing Then Return QaeBaseItem.CueResultEnum.AlreadyCued
             Await _CueLock.WaitAsync().ConfigureAwait(False)
             Try
-                Return Await CueItemAsync(item).ConfigureAwait(False)
+                Return If(Await CueItemAsync(item).ConfigureAwait(False), QaeBaseItem.CueResultEnum.Cued, QaeBaseItem.CueResultEnum.None)
             Finally
                 _CueLock.Release()
             End Try
