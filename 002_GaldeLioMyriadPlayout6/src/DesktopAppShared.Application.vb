@@ -116,4 +116,36 @@ Partial Public Class DesktopAppShared
         Await infoWindow.DisplayItemAsync(item)
         infoWindow.Show()
     End Function
+
+    ''' <summary>A tile asks for a media item to be edited: it opens in the media editor, over the tile.</summary>
+    Public Shared Async Sub EditItemEventHandler(sender As IViewTileEditable, e As IViewTileEditable.EditItemEventArgs)
+        Dim app = My.Application
+        Dim mediaIdArgs = TryCast(e, IViewTileEditable.EditMediaIdEventArgs)
+        If mediaIdArgs Is Nothing OrElse app?.MyriadDatabase Is Nothing Then Return
+        Dim item = Await Task.Run(Function() app.MyriadDatabase.Media.ReadItem(mediaIdArgs.MediaId, False))
+        If item Is Nothing Then Return
+        Dim editor As New SmoothEditWindow With {.Title = item.ItemTitle, .Owner = If(Window.GetWindow(TryCast(sender, DependencyObject)), app.MainWindow)}
+        With editor.ViewModel
+            .MediaItem = item
+            .StationId = Math.Max(If(TryCast(sender, IViewTileStation)?.StationId, app.GetFirstActiveStationId), 0)
+            .CurrentUser = app.CurrentUser
+            Await .LoadInformationAsync(app.MyriadDatabase, app.DirectoryDatabase, app.CurrentUser)
+        End With
+        editor.Show()
+    End Sub
+
+    Public Shared Async Sub ImportFilesEventHandlerAsync(sender As IViewTileEditable, e As IViewTileEditable.ImportFilesEventArgs)
+        Await ImportFilesAsync(e, False)
+    End Sub
+
+    ''' <summary>Opens the media import wizard for the first open station (overwriteExisting: the files update the items their names hold).</summary>
+    Public Shared Async Function ImportFilesAsync(e As IViewTileEditable.ImportFilesEventArgs, overwriteExisting As Boolean) As Task(Of Boolean)
+        Dim app = My.Application
+        If app?.MyriadDatabase Is Nothing Then Return False
+        Dim importer As New MyriadDatabaseCore6.MediaImportWizard.MediaImporter(app.MyriadDatabase, app.SharedSettings.ProfileName, app.MyriadDatabase.Stations(Math.Max(app.GetFirstActiveStationId, 0)), app.CurrentUser, overwriteExisting)
+        Await importer.InitialiseAsync
+        Dim wizardWindow As New MyriadDatabaseCore6.UI.MediaImportWizard.MediaImportWizardWindow(importer, Nothing, app.MediaEngine, overwriteExisting) With {.Owner = app.MainWindow}
+        wizardWindow.Show()
+        Return True
+    End Function
 End Class

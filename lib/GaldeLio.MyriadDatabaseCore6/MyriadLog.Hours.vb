@@ -91,5 +91,4 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return Task.FromResult(result)
         End Function
     End Class
-
 End Namespace
