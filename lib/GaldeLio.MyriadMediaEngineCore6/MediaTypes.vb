@@ -25,7 +25,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     End Class
 
     ''' <summary>An entry of a media list: an item, or a pause where playing stops.</summary>
-    Public Class MediaListItem
+    Partial Public Class MediaListItem
         Public Property MediaItem As MediaItem
         Public Property IsPause As Boolean
     End Class
