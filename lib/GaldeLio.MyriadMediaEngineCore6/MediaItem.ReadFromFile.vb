@@ -18,10 +18,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             End Set
         End Property
 
-        ''' <summary>The item's artists' names, by the name the programs give them.</summary>
-        Public ReadOnly Property Artists As List(Of String)
+        ''' <summary>The item's artists, each naming its entry of ArtistNames (a name set here is set there).</summary>
+        Public ReadOnly Property Artists As List(Of MediaArtist)
             Get
-                Return ArtistNames
+                Return ArtistNames.Select(Function(name, index) New MediaArtist(ArtistNames, index)).ToList
             End Get
         End Property
 
