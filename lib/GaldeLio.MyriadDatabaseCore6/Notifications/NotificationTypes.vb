@@ -3,6 +3,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.Notifications
     Public Enum NotificationClassEnum
         None = 0
         Playout = 1
+        ''' <summary>Every class: all notifications.</summary>
+        GlobalNotificationClass = -1
     End Enum
 
     ''' <summary>
@@ -23,8 +25,33 @@ Namespace GaldeLio.MyriadDatabaseCore6.Notifications
 
     ''' <summary>What a notification says.</summary>
     Public Class NotificationParams
+        Inherits Common6.XMLObjectDictionary
+
         Public Property Title As String
+            Get
+                Return GetText(NameOf(Title))
+            End Get
+            Set(value As String)
+                Me(NameOf(Title)) = value
+            End Set
+        End Property
+
         Public Property SimpleText As String
+            Get
+                Return GetText(NameOf(SimpleText))
+            End Get
+            Set(value As String)
+                Me(NameOf(SimpleText)) = value
+            End Set
+        End Property
+
         Public Property LongText As String
+            Get
+                Return GetText(NameOf(LongText))
+            End Get
+            Set(value As String)
+                Me(NameOf(LongText)) = value
+            End Set
+        End Property
     End Class
 End Namespace

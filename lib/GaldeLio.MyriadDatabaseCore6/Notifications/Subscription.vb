@@ -15,5 +15,11 @@ Namespace GaldeLio.MyriadDatabaseCore6.Notifications
         Public Shared Function GetNotificationClassForType(notificationType As NotificationTypeEnum) As NotificationClassEnum
             Return CType(CInt(notificationType) \ 1000, NotificationClassEnum)
         End Function
+
+        ''' <summary>The notification types of the class (every type for GlobalNotificationClass), not the class's own round value.</summary>
+        Public Shared Function GetAllNotificationTypesForClass(notificationClass As NotificationClassEnum) As List(Of NotificationTypeEnum)
+            Return [Enum].GetValues(GetType(NotificationTypeEnum)).Cast(Of NotificationTypeEnum).
+                Where(Function(t) CInt(t) Mod 1000 <> 0 AndAlso (notificationClass = NotificationClassEnum.GlobalNotificationClass OrElse GetNotificationClassForType(t) = notificationClass)).ToList
+        End Function
     End Class
 End Namespace
