@@ -7,14 +7,6 @@ Imports GaldeLio.MyriadPlayoutStatus6.Connection
 
 Public Class PlayoutStatusTests
 
-    Private Shared Async Function WaitForAsync(condition As Func(Of Boolean)) As Task(Of Boolean)
-        Dim until = DateTime.UtcNow.AddSeconds(10)
-        While Not condition() AndAlso DateTime.UtcNow < until
-            Await Task.Delay(20)
-        End While
-        Return condition()
-    End Function
-
     <Fact>
     Public Async Function MonitorShowsTheReportedVersionComparedWithTheComparisonProgram() As Task
         ' The monitor dials each computer on port 6950; this machine stands in for one.

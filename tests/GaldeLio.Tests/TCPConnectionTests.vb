@@ -6,14 +6,6 @@ Imports GaldeLio.MyriadPlayout6
 
 Public Class TCPConnectionTests
 
-    Private Shared Async Function WaitForAsync(condition As Func(Of Boolean)) As Task(Of Boolean)
-        Dim until = DateTime.UtcNow.AddSeconds(10)
-        While Not condition() AndAlso DateTime.UtcNow < until
-            Await Task.Delay(20)
-        End While
-        Return condition()
-    End Function
-
     <Fact>
     Public Async Function ReceivesServerInformationAndMessagesAndSends() As Task
         Dim listener As New TcpListener(IPAddress.Loopback, 0)

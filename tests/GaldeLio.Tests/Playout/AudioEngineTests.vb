@@ -5,14 +5,6 @@ Imports QaeMode = GaldeLio.MyriadDatabaseCore6.DbCoreShared.QaeModeEnum
 
 ''' <summary>A station's audio engine as the program creates it, on an engine whose players nothing is heard from.</summary>
 Public Class AudioEngineTests
-    Private Shared Async Function WaitForAsync(condition As Func(Of Boolean)) As Task(Of Boolean)
-        Dim until = DateTime.UtcNow.AddSeconds(10)
-        While Not condition() AndAlso DateTime.UtcNow < until
-            Await Task.Delay(20)
-        End While
-        Return condition()
-    End Function
-
     ''' <summary>An engine whose first player plays an item of the given length; no database is open, so the log holds nothing.</summary>
     Private Shared Async Function CreateEngineAsync(length As TimeSpan) As Task(Of QnxtAudioEngine)
         Dim engine As New MediaEngine With {.Settings = New MediaEngineSettings}

@@ -57,14 +57,6 @@ Public Class EmberMixerTests
         Return Frame(Ber(&H69, Ctx(0, Ber(13, {1, 1, 1, 2})), Ctx(1, Ber(&H31, Ctx(2, Bool(value))))))
     End Function
 
-    Private Shared Async Function WaitForAsync(condition As Func(Of Boolean)) As Task(Of Boolean)
-        Dim until = DateTime.UtcNow.AddSeconds(10)
-        While Not condition() AndAlso DateTime.UtcNow < until
-            Await Task.Delay(20)
-        End While
-        Return condition()
-    End Function
-
     ''' <summary>
     ''' DHDMixer.StartConnectionAsync holds a WPF progress window, so under Mono the test joins the
     ''' console's channel as that method does: its Ember+ tree read by the consumer, then its Myriad channel.

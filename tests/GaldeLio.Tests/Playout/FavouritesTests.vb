@@ -10,14 +10,6 @@ Imports PlayerStatus = GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.StatusEn
 
 ''' <summary>The favourites and the consoles that fire them, on this machine.</summary>
 Public Class FavouritesTests
-    Private Shared Async Function WaitForAsync(condition As Func(Of Boolean)) As Task(Of Boolean)
-        Dim until = DateTime.UtcNow.AddSeconds(10)
-        While Not condition() AndAlso DateTime.UtcNow < until
-            Await Task.Delay(20)
-        End While
-        Return condition()
-    End Function
-
     <Fact>
     Public Async Function AeqRunMessageFiresTheFavouriteOnAnAvailablePlayer() As Task
         Dim engine As New MediaEngine With {.Settings = New MediaEngineSettings}

@@ -14,14 +14,6 @@ Public Class MixerTests
         Return engine
     End Function
 
-    Private Shared Async Function WaitForAsync(condition As Func(Of Boolean)) As Task(Of Boolean)
-        Dim until = DateTime.UtcNow.AddSeconds(10)
-        While Not condition() AndAlso DateTime.UtcNow < until
-            Await Task.Delay(20)
-        End While
-        Return condition()
-    End Function
-
     ''' <summary>Reads lines from the console's side of the link until one satisfies found.</summary>
     Private Shared Async Function ReadUntilAsync(reader As StreamReader, found As Func(Of String, Boolean)) As Task(Of List(Of String))
         Dim lines As New List(Of String)

@@ -10,14 +10,6 @@ Imports PlayerStatus = GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.StatusEn
 Public Class SplitsTests
     Private Shared ReadOnly BreakUtc As New Date(2026, 12, 15, 10, 15, 0, DateTimeKind.Utc)
 
-    Private Shared Async Function WaitForAsync(condition As Func(Of Boolean)) As Task(Of Boolean)
-        Dim until = DateTime.UtcNow.AddSeconds(10)
-        While Not condition() AndAlso DateTime.UtcNow < until
-            Await Task.Delay(20)
-        End While
-        Return condition()
-    End Function
-
     Private Shared Async Function NewPlayerAsync(engine As MediaEngine, stationId As Integer, splitBreaks As Boolean?) As Task(Of LocalSplitPlayer)
         Await engine.CreatePlayersAsync(MediaEngine.PlayerTypeEnum.eStandard, True)
         Dim player As New LocalSplitPlayer(Nothing, stationId, stationId, engine, New StationSettings.SplitSettingsClass, splitBreaks, Nothing)
