@@ -262,6 +262,14 @@ Class Application
                     Me.Shutdown(101)
                     Exit Sub
                 End If
+            Case SourceSystemEnum.RCSSelector
+                playoutSystem = New RCSSelectorSqlPlayoutSystem
+                sourceDatasource = Await playoutSystem.PromptForDataSourceAsync(Nothing, Me.CmdLineSilent)
+                If sourceDatasource Is Nothing Then
+                    MainSplash.Close()
+                    Me.Shutdown(101)
+                    Exit Sub
+                End If
             Case SourceSystemEnum.mAirList
                 Dim m42Sys As New mAirListPlayoutSystem
                 playoutSystem = m42Sys

@@ -734,6 +734,9 @@ Public Class MainWindow
             Case SourceSystemEnum.mAirList
                 Await Me.UpgradeMAirListAsync(False)
 
+            Case SourceSystemEnum.RCSSelector
+                Await Me.UpgradeRCSSelectorAsync(False)
+
             Case SourceSystemEnum.Myriad4
                 Await Me.ImportV4AudioWallAsync(False)
         End Select
@@ -1605,5 +1608,67 @@ Public Class MainWindow
             Me.ImportActive = False
         End Try
 
+    End Function
+
+    ''' <summary>
+    ''' RCS Selector import: its categories and codes become station attributes first, then its
+    ''' items' details are merged into the library items holding their external references.
+    ''' </summary>
+    Friend Async Function UpgradeRCSSelectorAsync(ByVal silentMode As Boolean) As Task
+        Dim platformSystem = TryCast(Me.SourcePlayoutSystem, RCSSelectorSqlPlayoutSystem)
+        Dim progressBarWindow As ProgressBarWindow = Nothing
+        If platformSystem Is Nothing Then
+            Exit Function
+        End If
+        Try
+            Me.ImportActive = True
+            If Not silentMode Then
+                If MessageBox.Show($"Are you sure you want to import all the Categories and Audio information from '{Me.SourcePlayoutDataSource.Caption}'",
+                                   GetApplicationTitle(),
+                                   MessageBoxButton.YesNo,
+                                   MessageBoxImage.Question,
+                                   MessageBoxResult.No) = MessageBoxResult.No Then
+                    Exit Function
+                End If
+            End If
+
+            progressBarWindow = New ProgressBarWindow
+            progressBarWindow.Owner = Me
+            With progressBarWindow.Progress
+                .MultiLineCaption = "Importing from RCS Selector"
+                .MultiLine = True
+                .ShowSuccess = True
+            End With
+            Me.SourcePlayoutDataSource.Progress = progressBarWindow.Progress
+            If Not Await platformSystem.ImportAttributeNamesAsync(Me,
+                                                                  Me.SourcePlayoutDataSource) Then
+                Exit Function
+            End If
+            Dim importResult As Integer =
+                    Await platformSystem.ImportMediaItemsAsync(Me,
+                                                               Me.SourcePlayoutDataSource,
+                                                               New SourcePlayoutSystemBase.ImportMediaParams() With {
+                                                                    .StartMediaID = _ImportAudioWallStartCart,
+                                                                    .EndMediaID = _ImportAudioWallEndCart},
+                                                               silentMode)
+            MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
+                                          "RCSSelectorSQLImport",
+                                          "Finished import of RCS Selector audio")
+            If Not silentMode Then
+                MessageBox.Show($"{importResult.ToString} audio item(s) were successfully imported from RCS Selector ",
+                                GetApplicationTitle(),
+                                MessageBoxButton.OK,
+                                MessageBoxImage.Information)
+            End If
+        Catch ex As Exception
+            BRDebug.ReportError($"importing data from RCS Selector",
+                                ex,
+                                False)
+        Finally
+            If progressBarWindow IsNot Nothing Then
+                progressBarWindow.Close()
+            End If
+            Me.ImportActive = False
+        End Try
     End Function
 End Class

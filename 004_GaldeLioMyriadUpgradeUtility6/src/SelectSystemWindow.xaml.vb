@@ -73,6 +73,11 @@ Public Class SelectSystemWindow
         DialogResult = True
     End Sub
 
+    Private Sub RCSSelectorButton_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles RCSSelectorButton.Click
+        My.Application.SelectedSourceSystem = SourceSystemEnum.RCSSelector
+        DialogResult = True
+    End Sub
+
 
     ''' #End Region
 

@@ -7,4 +7,5 @@ Public Enum SourceSystemEnum
     PlayoutONE
     PlayItLive
     mAirList
+    RCSSelector
 End Enum

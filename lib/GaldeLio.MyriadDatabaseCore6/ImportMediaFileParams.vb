@@ -47,6 +47,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Public Property ForceCopyrightTitle As String
             Public Property ForceCopyrightCustom2 As String
             Public Property ForceSchedulingInhibited As Boolean?
+            ''' <summary>Values of the database's custom media fields, by field Id.</summary>
+            Public Property ForceCustomFields As New Dictionary(Of Integer, String)
         End Class
     End Class
 End Namespace

@@ -213,19 +213,22 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 If .ForceCopyrightCustom2 IsNot Nothing Then item.CopyrightCustom2 = .ForceCopyrightCustom2
                 If .ForceSchedulingInhibited.HasValue Then item.SchedulingInhibited = .ForceSchedulingInhibited.Value
                 If .ForceItemType.HasValue Then item.ItemType = .ForceItemType.Value
-                If .ForceMediaLength IsNot Nothing Then item.MediaTiming = .ForceMediaLength
+                If .ForceMediaLength IsNot Nothing Then item.MediaLength = .ForceMediaLength
                 If .ForceEnding.HasValue Then item.Ending = .ForceEnding.Value
                 If .ForceNotes IsNot Nothing Then
                     item.Notes = New List(Of MediaNote)(.ForceNotes)
                     item.HasNotes = item.Notes.Count > 0
                 End If
                 If .ForceAttributes IsNot Nothing Then item.Attributes = New List(Of ItemAttribute)(.ForceAttributes)
+                For Each field In .ForceCustomFields
+                    item.CustomFields(field.Key) = field.Value
+                Next
             End With
         End Sub
 
         ''' <summary>
         ''' Brings an audio file in as the item mediaId: copies it into the Media folder (unless a
-        ''' header-only import), reads notes from a .txt file beside it (unless skipped), applies
+        ''' header-only import) and reads its length, reads notes from a .txt file beside it (unless skipped), applies
         ''' the forced settings and writes the item. overwriteExisting replaces an item already
         ''' there; otherwise that fails the import.
         ''' </summary>
@@ -258,6 +261,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
                     Using source = IO.File.OpenRead(audioFile), target = IO.File.Create(item.MediaLocation)
                         Await source.CopyToAsync(target)
                     End Using
+                    item.TotalLength = If(Multimedia6.MultimediaMethods.ReadAudioFileLength(item.MediaLocation)?.Result, TimeSpan.Zero)
                     If (params.Flags And ImportMediaFileParams.ImportFlags.PreserveLastModifiedDate) <> 0 Then IO.File.SetLastWriteTimeUtc(item.MediaLocation, IO.File.GetLastWriteTimeUtc(audioFile))
                     If Not params.SkipAdjacentMetadataFilesCheck AndAlso IO.File.Exists(Path.ChangeExtension(audioFile, "txt")) Then
                         item.Notes.Add(New MediaNote(IO.File.ReadAllText(Path.ChangeExtension(audioFile, "txt"))))

@@ -17,7 +17,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property Hook As New MediaTiming
         ''' <summary>The part of the file that is played: from its trimmed start to its trimmed end.</summary>
         Public Property MediaLength As New MediaTiming
-        Public Property MediaTiming As MediaTiming
         Public Property StartDateUtc As Date?
         Public Property EndDateUtc As Date?
         Public Property ISRC As String
@@ -30,6 +29,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property SchedulingInhibited As Boolean
         Public Property Ending As MediaEndingEnum
         Public Property Attributes As New List(Of ItemAttribute)
+        ''' <summary>Values of the database's custom media fields (table MediaCustomFieldTypes), by field Id.</summary>
+        Public Property CustomFields As New Dictionary(Of Integer, String)
         Public Property Notes As New List(Of MediaNote)
         Public Property HasNotes As Boolean
         Public Property LastModifiedDateTime As Date?

@@ -42,14 +42,20 @@ Public Class mAirListDatabaseTests
             Assert.Equal(DestinationAttribute.DestinationTypeEnum.None, database.Mappings.Mappings(2).Destination.DestinationType)
             Assert.True(Await database.ValidateMappingsAsync(database.Mappings, True, False))
 
-            With database.CreateImportParams(seven, mAirListDatabase.ImportModeEnum.ImportExternalID, False).Settings
+            Dim params = database.CreateImportParams(seven, mAirListDatabase.ImportModeEnum.ImportExternalID, False)
+            With params.Settings
                 Assert.Equal("Seven", .ForceItemTitle)
                 Assert.Equal({"Artist"}, .ForceArtistNames.ToArray)
                 Assert.Equal("EXT-7", .ForceExternalReference)
                 Assert.Equal("Someone", .ForceComposer)
-                Assert.Equal(TimeSpan.FromSeconds(15), .ForceIntroEnd.Value)
-                Assert.Equal(TimeSpan.FromSeconds(170), .ForceExtro.Value)
             End With
+            ' The item as the import writes it: cue points as positions in the file, the custom field carried.
+            Dim item As New MyriadMediaEngineCore6.MediaItem
+            Call New MyriadMedia(Nothing).ApplyImportParamsToMediaItem(item, params, "")
+            Assert.Equal({TimeSpan.FromSeconds(2), TimeSpan.FromSeconds(178)}, {item.MediaLength.Start, item.MediaLength.End})
+            Assert.Equal(TimeSpan.FromSeconds(17), item.Intro.End)
+            Assert.Equal(TimeSpan.FromSeconds(172), item.Extro.Start)
+            Assert.Equal("Up", item.CustomFields(3))
             Dim eight = database.Tracks.Single(Function(t) t.Idx = 8)
             With database.CreateImportParams(eight, mAirListDatabase.ImportModeEnum.ImportExternalReference, True)
                 Assert.True(.IsHeaderOnlyImport)

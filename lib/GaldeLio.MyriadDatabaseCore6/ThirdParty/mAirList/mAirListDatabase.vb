@@ -184,8 +184,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.ThirdParty.mAirList
                                      track.Attributes.TryGetValue(mapping.Source.Name, value) AndAlso Not String.IsNullOrWhiteSpace(value) AndAlso value <> "0" AndAlso Not value.Equals("false", StringComparison.OrdinalIgnoreCase))
                     If carries Then .AddForceAttribute(mapping.Destination.MediaAttribute)
                 Next
-                If track.RampEnd > track.CueIn Then .ForceIntroEnd = TimeSpan.FromSeconds(track.RampEnd - track.CueIn)
-                If track.FadeOut > track.CueIn Then .ForceExtro = TimeSpan.FromSeconds(track.FadeOut - track.CueIn)
+                If track.RampEnd > track.CueIn Then .ForceIntroEnd = TimeSpan.FromSeconds(track.RampEnd)
+                If track.FadeOut > track.CueIn Then .ForceExtro = TimeSpan.FromSeconds(track.FadeOut)
                 For Each mapping In Mappings.Mappings.Where(Function(m) m.Destination.DestinationType = DestinationAttribute.DestinationTypeEnum.Field AndAlso m.Destination.MediaField IsNot Nothing)
                     Dim value As String = Nothing
                     If mapping.Source.IsFolder OrElse Not track.Attributes.TryGetValue(mapping.Source.Name, value) OrElse String.IsNullOrWhiteSpace(value) Then Continue For
@@ -199,6 +199,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.ThirdParty.mAirList
                         Case "Description" : .ForceItemDescription = value
                         Case "Recording Number" : .ForceRecordingNumber = value
                         Case "Copyright Title" : .ForceCopyrightTitle = value
+                        Case Else : .ForceCustomFields(mapping.Destination.MediaField.Id) = value
                     End Select
                 Next
             End With
