@@ -257,6 +257,14 @@ Partial Friend Class MainWindow : Inherits Window : Implements INotifyPropertyCh
         End Try
     End Sub
 
+    Private Sub StatusMenu_Click(sender As Object, e As RoutedEventArgs) Handles StatusMenu.Click
+        PlayoutStatusWindow.ExecuteDisplay(Me)
+    End Sub
+
+    Private Sub DebugStatusMenu_Click(sender As Object, e As RoutedEventArgs) Handles DebugStatusMenu.Click
+        DebugStatusWindow.ExecuteDisplay(Me)
+    End Sub
+
 #End Region
 
 #Region "Active Station"

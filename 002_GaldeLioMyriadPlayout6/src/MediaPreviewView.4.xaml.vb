@@ -322,6 +322,24 @@ Partial Public Class MediaPreviewView
 #End Region
 
     Public Sub New()
+        ' The toolbar, transport, editor and zoom commands, each on its handler; seeking ones need seekable audio.
+        ReloadMediaItemCommand = New DelegateCommand(AddressOf ReloadMediaItem, AddressOf CanReloadMediaItem)
+        ClearMediaItemCommand = New DelegateCommand(AddressOf ClearMediaItem, AddressOf CanClearMediaItem)
+        AudioEditorActionCommand = New DelegateCommand(Of SmoothEditAudioEditorActionEnum?)(AddressOf ProcessAudioEditorAction, AddressOf CanExecuteAudioEditorAction)
+        ScanWaveformCommand = New DelegateCommand(AddressOf ScanWaveform, AddressOf CanScanWaveform)
+        PlayPauseCommand = New DelegateCommand(AddressOf PlayPauseToggleAsync, AddressOf CanPlayPause)
+        PlayStopCommand = New DelegateCommand(AddressOf PlayStopToggle, AddressOf CanPlayPause)
+        PlayHookCommand = New DelegateCommand(AddressOf PlayHook, AddressOf CanPlayHook)
+        PlayIntroCommand = New DelegateCommand(AddressOf PlayIntro, AddressOf CanPlayIntro)
+        PlayEndingCommand = New DelegateCommand(AddressOf PlayEnding, AddressOf IsSeekableAudio)
+        SeekStartCommand = New DelegateCommand(AddressOf SeekStartAsync, AddressOf IsSeekableAudio)
+        SeekEndCommand = New DelegateCommand(AddressOf SeekEndAsync, AddressOf IsSeekableAudio)
+        SeekForwardCommand = New DelegateCommand(AddressOf SeekForward, AddressOf IsSeekableAudio)
+        SeekBackwardCommand = New DelegateCommand(AddressOf SeekBackward, AddressOf IsSeekableAudio)
+        StopPlaybackCommand = New DelegateCommand(AddressOf StopPlaybackByUser, AddressOf CanStopPlayback)
+        FindExtroCommand = New DelegateCommand(AddressOf FindExtro, AddressOf CanFindExtro)
+        AddLoopCommand = New DelegateCommand(AddressOf AddNewLoop, AddressOf CanAddLoop)
+        ZoomCommand = New DelegateCommand(Of SmoothEditZoomModeEnum?)(AddressOf ZoomExecute, AddressOf CanZoom)
 
         ' This call is required by the designer.
         InitializeComponent()

@@ -8,5 +8,13 @@ Namespace GaldeLio.Licensing6
                 Return "Expires " & ExpiryDateUtc.Value.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
             End Get
         End Property
+
+        ''' <summary>The main window's support warning: the granted licence has ended and the warning is not put off until later.</summary>
+        Public ReadOnly Property IsSupportExpiredWarningVisible As Boolean
+            Get
+                Return ExpiryDateUtc.HasValue AndAlso ExpiryDateUtc.Value < Date.UtcNow AndAlso
+                    If(SuppressSupportExpiredWarningUntilUtc, Date.MinValue) <= Date.UtcNow
+            End Get
+        End Property
     End Class
 End Namespace

@@ -48,7 +48,16 @@ Namespace GaldeLio.Licensing6
         End Sub
 
         Public Property RequestFeaturesDelegate As EventHandler(Of RequestFeaturesEventArgs)
+        Private _SuppressSupportExpiredWarningUntilUtc As Date?
         Public Property SuppressSupportExpiredWarningUntilUtc As Date?
+            Get
+                Return _SuppressSupportExpiredWarningUntilUtc
+            End Get
+            Set(value As Date?)
+                _SuppressSupportExpiredWarningUntilUtc = value
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(IsSupportExpiredWarningVisible)))
+            End Set
+        End Property
         ''' <summary>Version, database and station of the running application, sent with each request.</summary>
         Public Property SharedLicenseApplicationData As String = ""
 
@@ -143,7 +152,7 @@ Namespace GaldeLio.Licensing6
 
         ''' <summary>
         ''' Takes the licence from the server's answer. A refusal, or an evaluation or site licence
-        ''' this application does not allow, leaves no licence and returns False.
+        ''' this application does not allow, returns False and leaves the licence held as it was.
         ''' </summary>
         Private Function ApplyResponse(response As LicenseServerResponse) As Boolean
             Dim granted = response IsNot Nothing AndAlso response.StatusCode = HttpStatusCode.OK AndAlso
@@ -156,16 +165,9 @@ Namespace GaldeLio.Licensing6
                 _ExpiryDateUtc = response.ExpiryDateUtc
                 _EvaluationFreeRunDays = response.EvaluationFreeRunDays
                 _EvaluationThisRunExpiryDateUtc = response.EvaluationThisRunExpiryDateUtc
-            Else
-                _LicenseType = LicenseTypeEnum.NoSuitableLicense
-                _FeaturesCode = ""
-                _LicenseName = ""
-                _PSQUID = ""
-                _ExpiryDateUtc = Nothing
-                _EvaluationFreeRunDays = 0
-                _EvaluationThisRunExpiryDateUtc = Nothing
             End If
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(IsEvaluationLicense)))
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(IsSupportExpiredWarningVisible)))
             Return granted
         End Function
     End Class

@@ -1,4 +1,4 @@
-' Stand-in for Telerik's RadDropDownButton: a toggle button whose drop-down content opens below it.
+' Stand-in for Telerik's RadDropDownButton: a toggle button whose drop-down content opens below it (DropDownOpening first).
 Imports System.Windows.Controls.Primitives
 
 Namespace Telerik.Windows.Controls
@@ -32,8 +32,11 @@ Namespace Telerik.Windows.Controls
             End Set
         End Property
 
+        Public Event DropDownOpening As RoutedEventHandler
+
         Protected Overrides Sub OnChecked(e As RoutedEventArgs)
             MyBase.OnChecked(e)
+            RaiseEvent DropDownOpening(Me, New RoutedEventArgs())
             _Popup.IsOpen = True
         End Sub
     End Class

@@ -19,6 +19,7 @@ Public Class LicenseManagerTests
         Assert.Equal(LicenseTypeEnum.NoSuitableLicense, manager.LicenseType)
         Assert.False(manager.HasAuthenticatedLicense OrElse manager.IsSiteLicense OrElse manager.IsEvaluationLicense)
         Assert.Contains(NameOf(LicenseManager.IsEvaluationLicense), propertyChanges)
+        Assert.False(manager.IsSupportExpiredWarningVisible)
         Assert.False(Await manager.InstallLicenseKeyAsync("ANY-KEY"))
         Assert.Equal("", manager.FeaturesCode)
     End Function
