@@ -23,7 +23,7 @@ Namespace Connections
 
             Dim config As New HttpConfiguration()
             config.Routes.MapHttpRoute("MyriadPlayoutApi", "api/{controller}/{action}")
-            ' Every caller counts as signed in for <Authorize>; AuthorizeByApiKey decides who passes.
+            ' Every caller counts as signed in for <Authorize>, as "ApiKey" (no user token); AuthorizeByApiKey decides who passes.
             config.MessageHandlers.Add(New ApiCallerAuthenticationHandler())
             ' The API is this program's controllers (Connections.Api).
             config.Services.Replace(GetType(IHttpControllerTypeResolver), New ProgramControllerTypeResolver())

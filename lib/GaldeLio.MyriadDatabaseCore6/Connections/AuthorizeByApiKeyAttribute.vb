@@ -8,7 +8,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.Connections
     ''' Lets a REST call through only with an API key from the configured lists, given in the
     ''' "ApiKey" header or the "apiKey" query value. Reading needs a read key, writing a write key;
     ''' an empty list asks for no key. With AllowAccessViaUserToken a call whose user the host has
-    ''' authenticated passes without a key.
+    ''' authenticated from a user token passes without a key; the "ApiKey" identity that the host
+    ''' gives every caller is no user token.
     ''' </summary>
     <AttributeUsage(AttributeTargets.Class Or AttributeTargets.Method, AllowMultiple:=False)>
     Public Class AuthorizeByApiKeyAttribute
@@ -23,7 +24,8 @@ Namespace GaldeLio.MyriadDatabaseCore6.Connections
         Public Overrides Sub OnAuthorization(actionContext As HttpActionContext)
             Dim keys = If(NeedsWritePermission, WriteAuthorizationApiKeys, ReadAuthorizationApiKeys)
             If keys.Count = 0 Then Return
-            If AllowAccessViaUserToken AndAlso actionContext.RequestContext?.Principal?.Identity?.IsAuthenticated Then Return
+            Dim identity = actionContext.RequestContext?.Principal?.Identity
+            If AllowAccessViaUserToken AndAlso identity IsNot Nothing AndAlso identity.IsAuthenticated AndAlso identity.AuthenticationType <> "ApiKey" Then Return
 
             Dim request = actionContext.Request
             Dim values As IEnumerable(Of String) = Nothing
