@@ -186,9 +186,12 @@ Partial Public Class Processor
                 result = True
 
             'since stop case is not being handled elsewhere this may be the best area to handled it in?
-            Case LogViewCommandTypeEnum.SelectedItemStopOnCue, LogViewCommandTypeEnum.SelectedItemStopOnContinue, LogViewCommandTypeEnum.SelectedItemStopOnThirdClick
-                My.Application.Dispatcher.Invoke(Sub()
-                                                 End Sub)
+            Case LogViewCommandTypeEnum.ShowSegueEditor, LogViewCommandTypeEnum.HideSegueEditor, LogViewCommandTypeEnum.ToggleSegueEditor,
+                 LogViewCommandTypeEnum.SelectedItemStopOnCue, LogViewCommandTypeEnum.SelectedItemStopOnContinue, LogViewCommandTypeEnum.SelectedItemStopOnThirdClick
+                ' The segue editor's state does the work on the window thread; it handles show, hide and toggle.
+                Dim segueEditorCommand As New SegueEditorCommandState With {.LogViewCommand = New LogViewCommandState With {.TargetLogView = logView, .CommandType = verb}}
+                My.Application.Dispatcher.Invoke(AddressOf segueEditorCommand.ApplyCommand)
+                result = segueEditorCommand.Handled
 
             Case Else
                 ___BRDebug.ExitMethod2(DebugMode.Auto, "failed, unknown command", "HandleLogViewCommand", "D:\Developer\Repos\MyriadPlayout6\Shared\MyriadPlayoutEngineShared6\Commands\LogViewCommands.vb", 242)

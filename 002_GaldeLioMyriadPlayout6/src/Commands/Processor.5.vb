@@ -76,6 +76,10 @@ Partial Public Class Processor
                     Case MediaItemInfoViewCommandTypeEnum.Auditions
                         result = ShowMediaItemInfoView(stationId, cartId, UIProviderProgramAuditions, Localisation.My.Resources.AuditionsResources.ProgramAuditionsText)
 
+                    Case MediaItemInfoViewCommandTypeEnum.PlayPause, MediaItemInfoViewCommandTypeEnum.PlayStop
+                        Dim playCommand As New MediaItemInfoViewCommandState With {.StationId = CInt(stationId), .CommandType = infoViewCommand, .Verb = objectVerb}
+                        result = playCommand.PerformCommand()
+
                 End Select
 
                 ' Any verb that no case below handles leaves result as Nothing, and that is

@@ -12,8 +12,8 @@ Partial Public Class Processor
     Private Const UIProviderProgramAuditions As String = "ProgramAuditions"
 
     ''' <summary>
-    ''' Opens the information window of the item with that cart id for the station, titled with the
-    ''' page asked for (optionTabs names it; Nothing for the item's properties).
+    ''' Opens the information window of the item with that cart id for the station, on the page asked
+    ''' for (optionTabs names it; Nothing for the item's properties).
     ''' </summary>
     Private Function ShowMediaItemInfoView(stationId As String, cartId As String, optionTabs As String, caption As String) As PerformResult
         Dim app = My.Application
@@ -26,6 +26,7 @@ Partial Public Class Processor
             .Owner = app.MainWindow,
             .Title = If(optionTabs Is Nothing, caption, $"{caption} ({optionTabs})")}
         infoWindow.DisplayItemAsync(item)
+        infoWindow.InfoViewControl.SelectPage(optionTabs)
         infoWindow.Show()
         Return New PerformResult(PerformResult.ResultEnum.Accepted)
     End Function
