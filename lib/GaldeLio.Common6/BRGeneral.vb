@@ -14,7 +14,8 @@ Namespace GaldeLio.Common6
 
         ''' <summary>
         ''' Returns the value that follows key and separator in text, up to the terminator or the
-        ''' end, e.g. ("a /Port=9 b", "/Port", "=") gives "9"; "" when the key is not there.
+        ''' end, e.g. ("a /Port=9 b", "/Port", "=") gives "9"; "" when the key is not there. A quoted
+        ''' value runs to its closing quote and comes without the quotes: /Profile="Studio A" gives Studio A.
         ''' </summary>
         Public Function GetStringSection2(text As String, key As String, separator As String, Optional caseSensitive As Boolean = False, Optional terminator As String = " ", Optional trimResult As Boolean = True) As String
             If String.IsNullOrEmpty(text) OrElse String.IsNullOrEmpty(key) Then Return ""
@@ -23,6 +24,10 @@ Namespace GaldeLio.Common6
             If keyAt < 0 Then Return ""
             Dim start = keyAt + key.Length + separator.Length
             Dim finish = If(String.IsNullOrEmpty(terminator), -1, text.IndexOf(terminator, start, comparison))
+            If start < text.Length AndAlso text(start) = """"c AndAlso text.IndexOf(""""c, start + 1) > 0 Then
+                start += 1
+                finish = text.IndexOf(""""c, start)
+            End If
             Dim result = If(finish < 0, text.Substring(start), text.Substring(start, finish - start))
             Return If(trimResult, result.Trim, result)
         End Function
