@@ -52,16 +52,19 @@ Namespace GaldeLio.MyriadSyncCore6
         RenameFile
     End Enum
 
-    ''' <summary>The state of a cached media item, stored as a number in t_media.Status.</summary>
+    ''' <summary>
+    ''' The state of a cached media item, stored as a number in t_media.Status. Stale is another
+    ''' name for Pending, Synced for InSync and ToDelete for MarkedForDeletionInEx (in its grace period).
+    ''' </summary>
     Public Enum ItemSyncStatusEnum
         Pending = 0
         Syncing = 1
         InSync = 2
         MarkedForDeletion = 3
         MarkedForDeletionInEx = 4
-        Stale = 5
-        Synced = 6
-        ToDelete = 7
+        Stale = Pending
+        Synced = InSync
+        ToDelete = MarkedForDeletionInEx
         Unknown = 8
     End Enum
 
