@@ -46,7 +46,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Shared Function ResolveMediaItemLocationAsync(item As MediaItem, directoryDb As DirectoryDatabase) As Task
             Dim database = UI.DbCoreUIShared.SharedPrimaryMyriadDatabase
             If item IsNot Nothing AndAlso database IsNot Nothing AndAlso item.MediaId > 0 AndAlso (String.IsNullOrEmpty(item.MediaLocation) OrElse Not IO.File.Exists(item.MediaLocation)) Then
-                Dim location = database.Media.ReadItemLocation(item.MediaId, MyriadCore6.DataLocations.LocationTypeEnum.PrimaryLocation, True)
+                Dim location = ""
+                Try
+                    location = database.Media.ReadItemLocation(item.MediaId, MyriadCore6.DataLocations.LocationTypeEnum.PrimaryLocation, True)
+                Catch ex As Exception
+                    ' A failed read leaves the item's location as it is.
+                End Try
                 If Not String.IsNullOrEmpty(location) Then item.MediaLocation = location
             End If
             Return Task.CompletedTask

@@ -36,7 +36,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         Public Function ReadItemLocation(mediaId As Integer, locationType As DataLocations.LocationTypeEnum, checkExists As Boolean) As String
-            Dim item = Task.Run(Function() ReadItemsAsync(New List(Of Integer) From {mediaId}, 0, True, MediaItemAdditionalInfoEnum.None)).Result.Result?.FirstOrDefault
+            Dim read = Task.Run(Function() ReadItemsAsync(New List(Of Integer) From {mediaId}, 0, True, MediaItemAdditionalInfoEnum.None)).Result
+            If read.Exception IsNot Nothing Then Throw read.Exception
+            Dim item = read.Result?.FirstOrDefault
             If item Is Nothing OrElse (checkExists AndAlso Not File.Exists(item.MediaLocation)) Then Return ""
             Return item.MediaLocation
         End Function
@@ -84,11 +86,15 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return (Await DeleteItemAsync(mediaId, owner, New Media.DeleteItemParams(WriteMediaItemFlags.None))).Result
         End Function
 
-        ''' <summary>Deletes the item's row, and its files when the flags say so.</summary>
+        ''' <summary>
+        ''' Deletes the item's row, and its files when the flags say so; the deletion is recorded in
+        ''' DeletedMedia, where the local sync reads it.
+        ''' </summary>
         Public Async Function DeleteItemAsync(mediaId As Integer, owner As Object, params As Media.DeleteItemParams) As Task(Of Common6.BooleanResult)
             Try
-                Using connection = Await Database.GetConnectionAsync(), command As New SqlCommand("DELETE FROM MediaAttributes WHERE MediaId = @MediaId; DELETE FROM Media WHERE MediaId = @MediaId", connection)
+                Using connection = Await Database.GetConnectionAsync(), command As New SqlCommand("DELETE FROM MediaAttributes WHERE MediaId = @MediaId; DELETE FROM Media WHERE MediaId = @MediaId; INSERT INTO DeletedMedia (MediaId, DeletedDateUtc) VALUES (@MediaId, @DeletedDateUtc)", connection)
                     command.Parameters.AddWithValue("@MediaId", mediaId)
+                    command.Parameters.AddWithValue("@DeletedDateUtc", Date.UtcNow)
                     Await command.ExecuteNonQueryAsync()
                 End Using
                 If params.Flags.HasFlag(WriteMediaItemFlags.DeleteFiles) Then
