@@ -50,6 +50,11 @@ Public Class LocalSyncSettings
     Private _NotificationSubscriptions As New List(Of Subscription)
 
     ''' <summary>
+    ''' Set once the subscriptions have been read from the database: only then are they written back.
+    ''' </summary>
+    Private _NotificationSubscriptionsRead As Boolean
+
+    ''' <summary>
     ''' Stores the name of the Myriad Database that we use to automatically login to when the application starts
     ''' </summary>
     Private _MyriadDatabaseName As String
@@ -331,6 +336,7 @@ Public Class LocalSyncSettings
             ' list it held before.
             If subscriptionsResult?.Result IsNot Nothing Then
                 Dim existingSubscriptions = subscriptionsResult.Result
+                _NotificationSubscriptionsRead = True
 
                 ' ------------
                 ' Add on missing Playout Subscriptions
@@ -472,11 +478,11 @@ Public Class LocalSyncSettings
             success = False
         End Try
 
-        ' Write out the notification subscriptions to the database
+        ' Write out the notification subscriptions to the database, when they were read from it
         Dim notificationStorage = SyncAppContext.Current?.SyncEngine?.MyriadDatabase?.NotificationManager?.Storage
         ' Subscriptions are written even when the file save above failed; the returned value
         ' reflects only the file save.
-        If notificationStorage IsNot Nothing Then
+        If notificationStorage IsNot Nothing AndAlso _NotificationSubscriptionsRead Then
             With notificationStorage
                 For Each n In Me.NotificationSubscriptions
                     ' References are cleared on the in-memory subscriptions themselves, not on
