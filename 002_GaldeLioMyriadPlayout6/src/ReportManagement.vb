@@ -7,8 +7,7 @@ Imports GaldeLio.MyriadMediaEngineCore6
 
 ''' <summary>
 ''' The program's reports, each read from the database and shown in a report window, and opening
-''' what a report's row names. The reports on schedule rules, clocks, listener requests and future
-''' moves need scheduling data this database does not keep; they open saying so.
+''' what a report's row names.
 ''' </summary>
 Public Class ReportManagement
     ''' <summary>A report's row was opened: a media item (or its id) shows its information window.</summary>
@@ -18,8 +17,6 @@ Public Class ReportManagement
         If item Is Nothing Then Return
         Await DesktopAppShared.ShowMediaItemInformationAsync(Window.GetWindow(TryCast(sender, DependencyObject)), Math.Max(My.Application.GetFirstActiveStationId, 0), item)
     End Function
-
-    Private Const NO_DATA As String = "SELECT 'No data for this report is kept in this database.' AS Report"
 
     Private Shared Async Sub ShowReport(owner As FrameworkElement, title As String, sql As String, ParamArray parameters() As SqlParameter)
         Dim database = My.Application.MyriadDatabase
@@ -77,24 +74,38 @@ Public Class ReportManagement
                    New SqlParameter("@StationId", stationId), New SqlParameter("@Type", $"%""ItemType"":{CInt(MyriadItemTypes.AiVoiceLink)},%"))
     End Sub
 
+    ''' <summary>The media items' coming moves to another category (table MediaMoves).</summary>
     Public Shared Sub RunMediaFutureMovesReport(owner As FrameworkElement)
-        ShowReport(owner, "Media Future Moves", NO_DATA)
+        ShowReport(owner, "Media Future Moves", "SELECT mv.MoveDateUtc, mv.MediaId, m.Title, mv.StationId, mv.AttributeType, mv.AttributeNumber FROM MediaMoves mv LEFT JOIN Media m ON m.MediaId = mv.MediaId WHERE mv.MoveDateUtc >= @Now ORDER BY mv.MoveDateUtc, mv.MediaId",
+                   New SqlParameter("@Now", Date.UtcNow))
     End Sub
 
+    ''' <summary>The station's listener requests, with the first coming hour of its log that holds the item asked for.</summary>
     Public Shared Sub RunScheduledLogListenerRequestsReport(owner As FrameworkElement, log As ILog)
-        ShowReport(owner, "Listener Requests", NO_DATA)
+        ShowReport(owner, "Listener Requests", "SELECT r.RequestedUtc, r.ListenerName, r.MediaId, m.Title, r.Message, (SELECT MIN(l.SequenceBase) FROM LogItems l WHERE l.StationId = r.StationId AND l.MediaId = r.MediaId AND l.IsDeleted = 0 AND l.SequenceBase >= @Now) AS ScheduledHour " &
+                   "FROM ListenerRequests r LEFT JOIN Media m ON m.MediaId = r.MediaId WHERE r.StationId = @StationId ORDER BY r.RequestedUtc DESC",
+                   New SqlParameter("@StationId", log.StationId), New SqlParameter("@Now", LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow)))
     End Sub
 
+    ''' <summary>Which clock the station plays in each hour of the week, as the clock assignment window keeps it.</summary>
     Public Shared Function RunClockAssignmentReportAsync(owner As FrameworkElement, stationId As Integer) As Task
-        ShowReport(owner, "Clock Assignments", NO_DATA)
+        ShowReport(owner, "Clock Assignments", "SELECT a.DayOfWeek, a.Hour, a.ClockId, c.Name FROM ClockAssignments a LEFT JOIN Clocks c ON c.ClockId = a.ClockId WHERE a.StationId = @StationId ORDER BY a.DayOfWeek, a.Hour",
+                   New SqlParameter("@StationId", stationId))
         Return Task.CompletedTask
     End Function
 
+    ''' <summary>The scheduling rules the station's items of this type (titles or serial links) failed most often.</summary>
     Public Shared Sub RunTopRuleFailsReport(owner As FrameworkElement, itemType As MyriadItemTypes, log As ILog)
-        ShowReport(owner, "Top Rule Fails", NO_DATA)
+        ShowReport(owner, "Top Rule Fails", "SELECT TOP 100 RuleName, COUNT(*) AS Fails, MAX(SequenceBase) AS LastHour FROM ScheduleRuleFails WHERE StationId = @StationId AND ItemType = @ItemType GROUP BY RuleName ORDER BY Fails DESC",
+                   New SqlParameter("@StationId", log.StationId), New SqlParameter("@ItemType", CInt(itemType)))
     End Sub
 
+    ''' <summary>The last day's log items that did not play, and the items played that the log did not hold.</summary>
     Public Shared Sub RunScheduleDiscrepanciesReport(owner As FrameworkElement, log As ILog)
-        ShowReport(owner, "Schedule Discrepancies", NO_DATA)
+        ShowReport(owner, "Schedule Discrepancies", "SELECT 'Not played' AS Discrepancy, l.SequenceBase AS Hour, l.MediaId, m.Title FROM LogItems l LEFT JOIN Media m ON m.MediaId = l.MediaId " &
+                   "WHERE l.StationId = @StationId AND l.IsDeleted = 0 AND l.SequenceIndex > 0 AND l.MediaId > 0 AND l.SequenceBase >= @From AND l.SequenceBase < @Now AND NOT EXISTS (SELECT 1 FROM PlayLog p WHERE p.LogReference = l.Reference) " &
+                   "UNION ALL SELECT 'Not scheduled', CAST(FORMAT(p.StartUtc, 'yyyyMMddHH') AS INT), p.MediaId, p.Title FROM PlayLog p WHERE p.StationId = @StationId AND p.LogReference = 0 AND p.StartUtc >= @FromUtc ORDER BY Hour, MediaId",
+                   New SqlParameter("@StationId", log.StationId), New SqlParameter("@Now", LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow)),
+                   New SqlParameter("@From", LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow.AddDays(-1))), New SqlParameter("@FromUtc", Date.UtcNow.AddDays(-1)))
     End Sub
 End Class

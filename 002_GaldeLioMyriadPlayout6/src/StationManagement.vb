@@ -28,7 +28,7 @@ Public Class StationManagement
     ''' <summary>Opens the station's clock assignments (which clock plays in which hour) to edit.</summary>
     Public Shared Function EditClockAssignmentsAsync(owner As Window, station As ActiveStationInfo) As Task
         If station?.StationInfo Is Nothing Then Return Task.CompletedTask
-        Dim window As New MyriadDatabaseCore6.UI.Schedule.ClockAssignmentSetWindow With {.Title = $"{station.StationInfo.StationName} clock assignments", .Owner = owner}
+        Dim window As New MyriadDatabaseCore6.UI.Schedule.ClockAssignmentSetWindow(My.Application.MyriadDatabase, station.StationInfo.StationId) With {.Title = $"{station.StationInfo.StationName} clock assignments", .Owner = owner}
         window.Show()
         Return Task.CompletedTask
     End Function
