@@ -52,7 +52,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
         End Sub
 
         ''' <summary>The assignment of this type (a class of the hardware namespace), made by its fullest constructor, with its value and reference.</summary>
-        Private Shared Function NewLineAssignment(typeName As String, value As Integer, reference As Integer) As LineAssignmentBase
+        Public Shared Function NewLineAssignment(typeName As String, value As Integer, reference As Integer) As LineAssignmentBase
             Dim assignmentType = GetType(LineAssignmentBase).Assembly.GetType($"{GetType(LineAssignmentBase).Namespace}.{typeName}")
             Dim constructor = assignmentType?.GetConstructors.OrderByDescending(Function(c) c.GetParameters.Length).FirstOrDefault
             If constructor Is Nothing OrElse Not GetType(LineAssignmentBase).IsAssignableFrom(assignmentType) Then Return Nothing
