@@ -69,6 +69,19 @@ Namespace GaldeLio.MyriadDatabaseCore6.UI
             Return New XElement("viewSettings", XmlFn.ToXElement(LockToStationId, "lockToStationId"))
         End Function
 
+        ''' <summary>Shows the element docked at that side of the tile's lines.</summary>
+        Protected Sub AddToTile(element As Windows.UIElement, side As Dock)
+            Dim panel = TryCast(Content, DockPanel)
+            If panel Is Nothing Then
+                Content = Nothing
+                panel = New DockPanel
+                panel.Children.Add(Lines)
+                Content = panel
+            End If
+            DockPanel.SetDock(element, side)
+            panel.Children.Insert(0, element)
+        End Sub
+
         ''' <summary>The lines the tile shows.</summary>
         Protected Overridable Function GetDetails() As IEnumerable(Of String)
             Return {TileTitle}

@@ -8,7 +8,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
         Public ReadOnly Property MediaLibraryControl As New MediaLibraryView
 
         Sub New(database As MyriadDatabase, stationId As Integer, user As MyriadUser)
-            Title = MediaLibraryControl.TileTitle
+            Title = "Media Report"
             MediaLibraryControl.MyriadDatabase = database
             MediaLibraryControl.StationId = stationId
             MediaLibraryControl.CurrentUser = user
