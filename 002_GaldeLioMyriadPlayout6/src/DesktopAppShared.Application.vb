@@ -131,7 +131,10 @@ Partial Public Class DesktopAppShared
             .CurrentUser = app.CurrentUser
             Await .LoadInformationAsync(app.MyriadDatabase, app.DirectoryDatabase, app.CurrentUser)
         End With
+        Dim commandEditor As New MediaCommandEditor(editor.CommandEditorGrid, app.MyriadDatabase, editor.ViewModel)
+        AddHandler editor.Closed, Sub() commandEditor.Dispose()
         editor.Show()
+        Await commandEditor.EnsureMonacoEditorAsync()
     End Sub
 
     Public Shared Async Sub ImportFilesEventHandlerAsync(sender As IViewTileEditable, e As IViewTileEditable.ImportFilesEventArgs)

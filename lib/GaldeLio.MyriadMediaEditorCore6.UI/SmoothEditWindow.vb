@@ -2,11 +2,27 @@ Imports System.Windows
 Imports GaldeLio.MyriadMediaEditorCore6.UI.SmoothEdit
 
 Namespace GaldeLio.MyriadMediaEditorCore6.UI
-    ''' <summary>The window a media item is edited in (the editor's state is its ViewModel).</summary>
+    ''' <summary>
+    ''' The window a media item is edited in (the editor's state is its ViewModel): the program puts
+    ''' the item's command script editor in CommandEditorGrid; Save writes the item and closes.
+    ''' </summary>
     Public Class SmoothEditWindow
         Inherits Window
 
         Public ReadOnly Property ViewModel As New SmoothEditViewModel
+        Public ReadOnly Property CommandEditorGrid As New Grid
+
+        Sub New()
+            Width = 800
+            Height = 600
+            Dim saveButton As New Button With {.Content = "Save", .IsDefault = True, .Margin = New Thickness(8), .MinWidth = 75, .HorizontalAlignment = HorizontalAlignment.Right}
+            AddHandler saveButton.Click, Async Sub() Await CloseMeAsync(True)
+            Dim panel As New DockPanel
+            DockPanel.SetDock(saveButton, Dock.Bottom)
+            panel.Children.Add(saveButton)
+            panel.Children.Add(CommandEditorGrid)
+            Content = panel
+        End Sub
 
         ''' <summary>When the item has been changed, asks whether to keep editing; True when the user keeps editing (the window stays).</summary>
         Public Function CancelHideAsync() As Task(Of Boolean)
@@ -14,11 +30,11 @@ Namespace GaldeLio.MyriadMediaEditorCore6.UI
             Return Task.FromResult(MessageBox.Show(Me, "The media item has been changed. Keep editing it?", Title, MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes)
         End Function
 
-        ''' <summary>Closes the editor; unsaved changes are dropped unless save.</summary>
-        Public Function CloseMeAsync(save As Boolean) As Task
-            If Not save Then ViewModel.IsEdited = False
+        ''' <summary>Closes the editor; with save the item is written first (the editor stays open when it can't be), else unsaved changes are dropped.</summary>
+        Public Async Function CloseMeAsync(save As Boolean) As Task
+            If save AndAlso Not Await ViewModel.SaveAsync() Then Return
+            ViewModel.IsEdited = False
             Close()
-            Return Task.CompletedTask
         End Function
     End Class
 End Namespace

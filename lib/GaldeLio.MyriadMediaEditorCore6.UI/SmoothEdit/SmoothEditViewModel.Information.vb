@@ -25,6 +25,12 @@ Namespace GaldeLio.MyriadMediaEditorCore6.UI.SmoothEdit
             Return Task.CompletedTask
         End Function
 
+        ''' <summary>Writes the item to the editor's database; True when it was written.</summary>
+        Public Function SaveAsync() As Task(Of Boolean)
+            If _MyriadDatabase Is Nothing OrElse MediaItem Is Nothing Then Return Task.FromResult(False)
+            Return Task.Run(Function() _MyriadDatabase.Media.WriteItem(MediaItem, MyriadCore6.MediaItemAdditionalInfoEnum.AllInfo, MyriadMedia.WriteMediaItemFlags.None))
+        End Function
+
         ''' <summary>Reads the database's stations, one set of details each.</summary>
         Public Async Function ReadAllStationsAndAttributesAsync(silentMode As Boolean) As Task
             If _MyriadDatabase Is Nothing Then Return
