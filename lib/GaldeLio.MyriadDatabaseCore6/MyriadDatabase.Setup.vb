@@ -38,7 +38,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Shared Function CreateDatabase(databaseName As String, serverConnectionString As String, silentMode As Boolean) As Boolean
             If Not Databases.CreateDatabase(serverConnectionString, databaseName, DatabaseDescription.DatabaseTypeEnum.MyriadDatabase, silentMode) Then Return False
             Dim database As New MyriadDatabase With {.DatabaseName = databaseName, .ServerConnectionString = serverConnectionString}
-            Return database.WriteStationInfo(New StationInfo With {.StationId = 0, .StationName = databaseName})
+            Return database.WriteStationInfo(New StationInfo With {.StationId = 0, .StationName = databaseName, .StationType = StationInfo.StationTypeEnum.PlayoutFull})
         End Function
 
         ''' <summary>The station's row of the Stations table with its call sign and API key settings; Nothing when it has none. It is read each time (nothing is cached).</summary>
@@ -49,13 +49,13 @@ Namespace GaldeLio.MyriadDatabaseCore6
                         command.Parameters.AddWithValue("@StationId", stationId)
                         Using reader = Await command.ExecuteReaderAsync()
                             If Not Await reader.ReadAsync() Then Return Nothing
-                            Return New StationInfo With {
+                            Return WithTypeAndParent(New StationInfo With {
                                 .StationId = stationId,
                                 .StationName = DatabaseMethods.SafeItem(reader, "StationName", ""),
                                 .Tagline = DatabaseMethods.SafeItem(reader, "Tagline", ""),
                                 .LogoFilename = DatabaseMethods.SafeItem(reader, "LogoFilename", ""),
                                 .CallSign = If(CStr(DatabaseSettings.Setting("Station.CallSign", stationId)), ""),
-                                .BRApiKey = If(CStr(DatabaseSettings.Setting("Station.BRApiKey", stationId)), "")}
+                                .BRApiKey = If(CStr(DatabaseSettings.Setting("Station.BRApiKey", stationId)), "")})
                         End Using
                     End Using
                 End Using
@@ -65,14 +65,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
             End Try
         End Function
 
-        ''' <summary>Adds or updates the station's row, and keeps its call sign and API key as its settings.</summary>
+        ''' <summary>Adds or updates the station's row, and keeps its call sign, API key and type as its settings.</summary>
         Public Function WriteStationInfo(info As StationInfo) As Boolean
             Try
                 Using connection = GetConnection()
                     Using command As New SqlCommand("UPDATE Stations SET StationName = @StationName, Tagline = @Tagline, LogoFilename = @LogoFilename WHERE StationId = @StationId; " &
                                                     "IF @@ROWCOUNT = 0 INSERT INTO Stations (StationId, StationName, Tagline, LogoFilename) VALUES (@StationId, @StationName, @Tagline, @LogoFilename); " &
-                                                    "DELETE FROM Settings WHERE SettingName IN (@CallSignName, @ApiKeyName); " &
-                                                    "INSERT INTO Settings (SettingName, SettingValue) VALUES (@CallSignName, @CallSign), (@ApiKeyName, @ApiKey)", connection)
+                                                    "DELETE FROM Settings WHERE SettingName IN (@CallSignName, @ApiKeyName, @TypeName); " &
+                                                    "INSERT INTO Settings (SettingName, SettingValue) VALUES (@CallSignName, @CallSign), (@ApiKeyName, @ApiKey), (@TypeName, @Type)", connection)
                         command.Parameters.AddWithValue("@StationId", info.StationId)
                         command.Parameters.AddWithValue("@StationName", If(info.StationName, ""))
                         command.Parameters.AddWithValue("@Tagline", If(info.Tagline, ""))
@@ -81,11 +81,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
                         command.Parameters.AddWithValue("@CallSign", If(info.CallSign, ""))
                         command.Parameters.AddWithValue("@ApiKeyName", DatabaseSettings.SettingName("Station.BRApiKey", info.StationId))
                         command.Parameters.AddWithValue("@ApiKey", If(info.BRApiKey, ""))
+                        command.Parameters.AddWithValue("@TypeName", DatabaseSettings.SettingName("Station.Type", info.StationId))
+                        command.Parameters.AddWithValue("@Type", CInt(info.StationType).ToString(Globalization.CultureInfo.InvariantCulture))
                         command.ExecuteNonQuery()
                     End Using
                 End Using
                 DatabaseSettings.Setting("Station.CallSign", info.StationId) = info.CallSign
                 DatabaseSettings.Setting("Station.BRApiKey", info.StationId) = info.BRApiKey
+                DatabaseSettings.Setting("Station.Type", info.StationId) = CInt(info.StationType)
                 Stations(info.StationId) = info
                 Return True
             Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException

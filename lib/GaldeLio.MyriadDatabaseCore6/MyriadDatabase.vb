@@ -45,8 +45,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' Opens the database on the server and, when asked, reads its settings and station
-        ''' attributes. False (reported unless silent) when it can't be reached or read.
+        ''' Opens the database on the server and reads its settings, station attributes and stations.
+        ''' False (reported unless silent) when it can't be reached or read.
         ''' </summary>
         Public Async Function OpenDatabaseAsync(databaseName As String, serverConnectionString As String, params As OpenDatabaseParams) As Task(Of Boolean)
             Me.DatabaseName = databaseName
@@ -57,6 +57,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
                     DatabaseSettings = Await ReadDatabaseSettingsAsync(connection)
                 End Using
                 Await CacheAllStationAttributesAsync()
+                Await ReadStationInfosAsync(Nothing, params IsNot Nothing AndAlso params.SilentMode, True)
                 _NotificationManager = New Notifications.NotificationManager(Me)
                 Return True
             Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is ArgumentException
