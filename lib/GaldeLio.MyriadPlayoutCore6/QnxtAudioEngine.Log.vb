@@ -9,27 +9,30 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Private _TransferDestination As LocationInfo
 
         ''' <summary>
-        ''' Reads the rest of the hour of the next read sequence into the pending items, going on
-        ''' hour by hour while the hours are empty; False when none of them holds an item.
+        ''' Reads the rest of the hour of the next read sequence into the pending items, or else the
+        ''' first of the following hours that holds items; the next read starts after the last item
+        ''' taken, so items added later are read. False when none of them holds an item.
         ''' </summary>
         Private Function ReadNextLogItems() As Boolean
+            Dim start = _NextReadSequence
             For hoursRead = 1 To ReadAheadHours
-                Dim start = _NextReadSequence
                 Dim items As LogItems = Nothing
                 Try
                     items = FullLog?.ReadItems(start, New LogItemSequence(start.SequenceBase, MyriadLog.SequenceLastHourIndex), LogItemAdditionalInfoEnum.All, "", True)
                 Catch ex As InvalidOperationException
                     ' The database isn't open.
                 End Try
-                _NextReadSequence = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(LogItemSequence.GetUtcDateTimeFromSequenceBase(start.SequenceBase).AddHours(1)), 0)
                 HasDatabaseConnectionIssue = items Is Nothing
                 If items Is Nothing Then Return False
                 If items.Count > 0 Then
                     For Each item In items
                         _PendingLogItems.Enqueue(item)
                     Next
+                    Dim last = items(items.Count - 1).ItemSequence
+                    _NextReadSequence = New LogItemSequence(last.SequenceBase, last.SequenceIndex + 1)
                     Return True
                 End If
+                start = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(LogItemSequence.GetUtcDateTimeFromSequenceBase(start.SequenceBase).AddHours(1)), 0)
             Next
             Return False
         End Function

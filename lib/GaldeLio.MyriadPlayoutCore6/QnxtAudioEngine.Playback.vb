@@ -27,7 +27,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         Private Shared Function IsRunningMode(mode As DbCoreShared.QaeModeEnum) As Boolean
             Select Case mode
-                Case DbCoreShared.QaeModeEnum.Auto, DbCoreShared.QaeModeEnum.Event, DbCoreShared.QaeModeEnum.Until, DbCoreShared.QaeModeEnum.Standby, DbCoreShared.QaeModeEnum.Frozen
+                Case DbCoreShared.QaeModeEnum.Auto, DbCoreShared.QaeModeEnum.Event, DbCoreShared.QaeModeEnum.Until
                     Return True
             End Select
             Return False
@@ -174,7 +174,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Dim player = MediaEngine.MediaPlayers.GetAvailablePlayer(media.ContentType)
             If player Is Nothing Then Return False
             player.CurrentVolume = player.DefaultVolume
-            If Not Await player.CueItemAsync(media, Nothing).ConfigureAwait(False) Then Return False
+            If Not Await player.CueItemAsync(media, New MediaPlayerBase.ItemParams With {.LogReference = item.LogItem.Reference}).ConfigureAwait(False) Then Return False
             item.Player = player
             AddHandler player.ActionEvent, AddressOf Player_ActionEvent
             Return True
@@ -200,7 +200,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             If HasNothingToPlay(item) Then
                 item.HasStarted = 1
                 item.StartDateTimeUtc = Date.UtcNow
-                If IsCommandItem(item) AndAlso _CommandProcessor IsNot Nothing Then Await _CommandProcessor.PerformMediaItemCommandAsync(item.LogItem.MediaItem, Commands.ProcessorBase.CommandSourceEnum.Log, item.LogItem.MediaItem.MediaId).ConfigureAwait(False)
+                If IsCommandItem(item) AndAlso _CommandProcessor IsNot Nothing Then Await _CommandProcessor.PerformMediaItemCommandAsync(item.LogItem.MediaItem, Commands.ProcessorBase.CommandSourceEnum.Log, item.LogItem.Reference).ConfigureAwait(False)
                 Await CompleteItemAsync(item).ConfigureAwait(False)
                 Return True
             End If
@@ -373,7 +373,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         ''' <summary>
         ''' Updates the playing items' positions and sections; in Auto the main item's extro starts
-        ''' the next item.
+        ''' the next item that plays.
         ''' </summary>
         Private Async Sub PositionTimer_Tick(state As Object)
             If Interlocked.Exchange(_InPositionTick, 1) = 1 Then Return
@@ -393,8 +393,11 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 RaiseEvent CurrentItemPositionChanged(main, New QaeItemPositionUpdate(mainArgs.PlayedTimeActual, mainArgs.ReminingTimeToNext, mainArgs.RemainingTimeActual, mainArgs.CurrentSection, mainArgs.PercentPlayedActual, mainArgs.WarningSeconds))
                 If QaeState.Mode = DbCoreShared.QaeModeEnum.Auto AndAlso main.CurrentSection = CurrentSectionEnum.PostExtro AndAlso Not main.IsPaused AndAlso main IsNot _AutoAdvancedItem Then
                     _AutoAdvancedItem = main
+                    ' An item with nothing to play completes at once, so the item after it starts too.
                     Dim item = NextItem()
-                    If item IsNot Nothing Then Await StartItemAsync(item).ConfigureAwait(False)
+                    While item IsNot Nothing AndAlso Await StartItemAsync(item).ConfigureAwait(False) AndAlso HasNothingToPlay(item)
+                        item = NextItem()
+                    End While
                 End If
             Catch ex As Exception
                 ReportError("updating the log's positions", ex, True)

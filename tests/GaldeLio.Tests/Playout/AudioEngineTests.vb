@@ -59,4 +59,61 @@ Public Class AudioEngineTests
         Assert.False(qae.QaeState.IsRunning)
         Assert.False(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
     End Function
+
+    ''' <summary>A station's log kept in memory in place of the database's table.</summary>
+    Private Class MemoryLog
+        Inherits MyriadLog
+
+        Public ReadOnly Items As New List(Of LogItem)
+
+        Public Sub New()
+            MyBase.New(New MyriadDatabase(), 1, New StationSettings)
+        End Sub
+
+        Public Overrides Function ReadItems(startSequence As LogItemSequence, endSequence As LogItemSequence, additionalInfo As LogItemAdditionalInfoEnum, titleFilter As String, silentMode As Boolean) As LogItems
+            Dim place = Function(s As LogItemSequence) s.SequenceBase * 2147483648L + s.SequenceIndex
+            Dim result As New LogItems
+            SyncLock Items
+                result.AddItems(Items.Where(Function(i) i.ItemSequence.SequenceIndex > 0 AndAlso place(i.ItemSequence) >= place(startSequence) AndAlso place(i.ItemSequence) <= place(endSequence)).ToList())
+            End SyncLock
+            Return result
+        End Function
+
+        Public Sub Add(index As Integer, title As String, length As TimeSpan, Optional extroStart As TimeSpan = Nothing)
+            Dim media = If(length = TimeSpan.Zero, Nothing, New MediaItem With {.MediaId = index, .Title = title, .Duration = length, .Extro = New MediaTiming(extroStart, length)})
+            SyncLock Items
+                Items.Add(New LogItem With {.ItemTitle = title, .MediaItem = media, .ItemSequence = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow), index, 100 + index)})
+            End SyncLock
+        End Sub
+    End Class
+
+    <Fact>
+    Public Async Function TheLogPlaysInOrderSeguesPastAnItemWithoutMediaReadsItemsAddedLaterAndStandbyLetsItGo() As Task
+        Dim engine As New MediaEngine With {.Settings = New MediaEngineSettings}
+        Await engine.CreatePlayersAsync(MediaEngine.PlayerTypeEnum.eStandard, True)
+        Dim log As New MemoryLog
+        log.Add(1, "One", TimeSpan.FromMilliseconds(1500), TimeSpan.FromMilliseconds(300))
+        log.Add(2, "No media", TimeSpan.Zero)
+        log.Add(3, "Three", TimeSpan.FromMilliseconds(400))
+        Dim qae As New QnxtAudioEngine(log.Database, engine, Nothing, Nothing, Nothing, Nothing) With {.StationId = 1, .FullLog = log}
+        Dim events As New Concurrent.ConcurrentQueue(Of String)
+        AddHandler qae.ActiveItemPromotedEvent, Sub(sender, e) events.Enqueue($"start {e.Item} {e.Item.Player.LogReference}")
+        AddHandler qae.ItemCompletedEvent, Sub(sender, e) events.Enqueue($"end {e.Item}")
+
+        Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Auto, .SilentMode = True}))
+        Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
+        Assert.True(Await WaitForAsync(Function() events.Count = 5))
+        ' The extro of One starts the item without media, which ends at once, and Three with it.
+        Assert.Equal({"start One 101", "end No media", "start Three 103", "end Three", "end One"}, events.ToArray())
+
+        ' The log ran dry; an item added to it after that plays on Go.
+        log.Add(4, "Four", TimeSpan.FromMinutes(5))
+        Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
+        Assert.Equal("start Four 104", events.Last())
+
+        ' Standby lets the log go: the engine no longer runs and what plays plays out.
+        Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Standby, .SilentMode = True}))
+        Assert.False(qae.QaeState.IsRunning)
+        Assert.True(engine.MediaPlayers.Players.Values.Any(Function(p) p.State.IsPlaying AndAlso p.LogReference = 104))
+    End Function
 End Class
