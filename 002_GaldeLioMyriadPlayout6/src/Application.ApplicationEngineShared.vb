@@ -95,8 +95,8 @@ Partial Public Class Application
         Dim OpenStartupStations As Boolean
         ' Both flags are read before any prompt because a cancelled restart below clears them,
         ' and they still decide the restart and the on-air state passed to each log start.
-        Dim WasRunning As Boolean = PlayoutSettingsCore.GetLastQaeWasRunning(LocationInfo.SoftwareTypeEnum.Remote)
-        Dim WasOnAir As Boolean = PlayoutSettingsCore.GetLastHadOnAirControl(LocationInfo.SoftwareTypeEnum.Remote)
+        Dim WasRunning As Boolean = PlayoutSettingsCore.GetLastQaeWasRunning(LocationInfo.SoftwareTypeEnum.Playout)
+        Dim WasOnAir As Boolean = PlayoutSettingsCore.GetLastHadOnAirControl(LocationInfo.SoftwareTypeEnum.Playout)
 
         ' The last station is offered only after a previous run and with multi-station off. If
         ' that is not opened, the general prompt follows.
@@ -188,8 +188,8 @@ Partial Public Class Application
                 ' The flags are cleared so that the next startup does not offer the same
                 ' restart again.
                 Await DirectoryDatabase.AddEventAsync(New EventItem(2004, 2, My.Resources.GeneralResources.UserCancelledText, DirectoryEventStatusEnum.LogPlayback))
-                PlayoutSettingsCore.SetLastQaeWasRunning(LocationInfo.SoftwareTypeEnum.Remote, False)
-                PlayoutSettingsCore.SetLastHadOnAirControl(LocationInfo.SoftwareTypeEnum.Remote, False)
+                PlayoutSettingsCore.SetLastQaeWasRunning(LocationInfo.SoftwareTypeEnum.Playout, False)
+                PlayoutSettingsCore.SetLastHadOnAirControl(LocationInfo.SoftwareTypeEnum.Playout, False)
             End If
 
         End If
