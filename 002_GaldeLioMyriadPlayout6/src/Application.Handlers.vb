@@ -63,8 +63,8 @@ Partial Public Class Application
         Await Dispatcher.InvokeAsync(Sub() Shutdown())
     End Function
 
-    ''' <summary>The main window's docked progress bar, which the program's long tasks fill in.</summary>
-    Private ReadOnly _LogBrowsePane2 As New DockedProgressBarPane
+    ''' <summary>The main window's docked progress bar, which the program's long tasks fill in (shown at the foot of MainWindow).</summary>
+    Public ReadOnly Property LogBrowsePane2 As New DockedProgressBarPane
 
     ''' <summary>The program's debug level (see ___BRDebug.DebugMode).</summary>
     Private ReadOnly Property DebugMode As DebugMode

@@ -103,11 +103,16 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             If e.ActionType = SplitActionEventArgsBase.ActionTypeEnum.DumpAll Then Await DumpBreakAsync()
         End Sub
 
-        ''' <summary>Loads the break of that reference time into a free player; False when split breaks aren't allowed or the break or a player is missing.</summary>
+        ''' <summary>Loads the break of that reference time into a free player (reading the station's breaks again when it isn't known); False when split breaks aren't allowed or the break or a player is missing.</summary>
         Public Async Function CueBreakAsync(breakDateUtc As Date) As Task(Of Boolean)
             If Not _SplitBreaks.GetValueOrDefault OrElse _MediaEngine Is Nothing Then Return False
             Dim advertBreak = GetAdvertBreaks.FirstOrDefault(Function(b) b.ReferenceDateTimeUtc = breakDateUtc)
-            If advertBreak Is Nothing Then Return False
+            If advertBreak Is Nothing Then
+                ' A break not known yet (a later hour, or added since) is looked for in the log again.
+                Await Task.Run(Sub() ReadAdvertBreaks(True))
+                advertBreak = GetAdvertBreaks.FirstOrDefault(Function(b) b.ReferenceDateTimeUtc = breakDateUtc)
+                If advertBreak Is Nothing Then Return False
+            End If
             Dim player = If(_BreakPlayer, _MediaEngine.MediaPlayers.GetAvailablePlayer(MediaContentTypesEnum.Audio))
             If player Is Nothing Then Return False
             Dim list As New MediaList
