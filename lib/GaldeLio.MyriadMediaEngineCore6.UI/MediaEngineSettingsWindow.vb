@@ -35,8 +35,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.UI
         ''' </summary>
         Public Sub New(appType As MediaEngineSettings.LoadProfileAppTypeEnum, params As SettingsWindowParams, profileName As String, filenameSuffix As String)
             _Params = If(params, New SettingsWindowParams)
-            Dim settingsFileName As String = If(filenameSuffix > "", Path.Combine(MediaEngCoreShared.GetMyriadLocalFilesDirectory(profileName, MediaEngCoreShared.MyriadVersionEnum.Myriad6), $"MediaEngineSettings{filenameSuffix}.json"), "")
-            _Settings.LoadProfile(appType, profileName, settingsFileName, False)
+            _Settings.LoadProfile(appType, profileName, filenameSuffix, False)
 
             Title = "Media Engine Settings"
             SizeToContent = SizeToContent.WidthAndHeight

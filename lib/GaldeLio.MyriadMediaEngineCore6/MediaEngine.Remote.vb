@@ -27,11 +27,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         ''' <summary>Connects to the remote engine and takes its players as this engine's.</summary>
         Private Async Function CreateRemotePlayersAsync(silentMode As Boolean) As Task(Of BooleanResult)
-            If RemoteEngineType <> MediaEngineRemote.EngineTypeEnum.Grpc Then
-                Return New BooleanResult(False, ReportError($"The remote media engine at {RemoteEngineAddress} is reached over SignalR, which this engine does not offer.", Nothing, silentMode))
-            End If
             Dim client As New MediaEngineRemote(Me)
-            Dim connected = Await client.ConnectAsync(RemoteEngineAddress, RemoteCallbackPort)
+            Dim connected = Await If(RemoteEngineType = MediaEngineRemote.EngineTypeEnum.SignalR, client.ConnectSignalRAsync(RemoteEngineAddress), client.ConnectAsync(RemoteEngineAddress, RemoteCallbackPort))
             If Not connected.Result Then
                 ReportError($"Connecting to the remote media engine at {RemoteEngineAddress}", connected.Exception, silentMode)
                 Return connected

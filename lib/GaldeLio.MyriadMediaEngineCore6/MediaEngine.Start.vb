@@ -26,9 +26,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Property
 
         ''' <summary>Loads the profile's settings, then sizes the engine to the players it is to create (0 keeps the profile's count).</summary>
-        Public Function LoadProfile(appType As MediaEngineSettings.LoadProfileAppTypeEnum, profileName As String, settingsFileName As String,
+        Public Function LoadProfile(appType As MediaEngineSettings.LoadProfileAppTypeEnum, profileName As String, settingsFilenameSuffix As String,
                                     numberOfPlayersToLoad As Integer, numberOfPlayersToCreate As Integer, silentMode As Boolean) As Boolean
-            If Not LoadProfile(appType, profileName, settingsFileName, silentMode) Then Return False
+            If Not LoadProfile(appType, profileName, settingsFilenameSuffix, silentMode) Then Return False
             If numberOfPlayersToCreate > 0 Then Settings.NumberPlayers = numberOfPlayersToCreate
             Return True
         End Function

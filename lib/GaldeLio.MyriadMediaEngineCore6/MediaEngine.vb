@@ -82,13 +82,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property Settings As MediaEngineSettings
 
         ''' <summary>
-        ''' Reads the profile's settings (settingsFileName, or MediaEngineSettings.json in the
-        ''' profile's directory); a missing file gives the defaults. False without a profile name
-        ''' or when the file can't be read.
+        ''' Reads the profile's settings (its settings file for settingsFilenameSuffix, a station's
+        ''' or ""); a missing file gives the defaults. False without a profile name or when the
+        ''' file can't be read.
         ''' </summary>
-        Public Function LoadProfile(appType As MediaEngineSettings.LoadProfileAppTypeEnum, profileName As String, settingsFileName As String, silentMode As Boolean) As Boolean
+        Public Function LoadProfile(appType As MediaEngineSettings.LoadProfileAppTypeEnum, profileName As String, settingsFilenameSuffix As String, silentMode As Boolean) As Boolean
             If String.IsNullOrEmpty(profileName) Then Return False
-            If settingsFileName = "" Then settingsFileName = IO.Path.Combine(MediaEngCoreShared.GetMyriadLocalFilesDirectory(profileName, MediaEngCoreShared.MyriadVersionEnum.Myriad6), "MediaEngineSettings.json")
+            Dim settingsFileName = MediaEngineSettings.GetSettingsFileName(profileName, settingsFilenameSuffix)
             Try
                 Settings = If(IO.File.Exists(settingsFileName), JsonConvert.DeserializeObject(Of MediaEngineSettings)(IO.File.ReadAllText(settingsFileName)), New MediaEngineSettings)
             Catch ex As Exception

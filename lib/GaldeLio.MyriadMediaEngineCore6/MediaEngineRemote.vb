@@ -108,12 +108,17 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         ''' <summary>Takes the items the host played since it was last asked into the engine's play logs.</summary>
         Public Async Function RetrievePlayLogsAsync() As Task
+            If _Hub IsNot Nothing Then
+                _Engine.AddRemotePlayLogs(If((Await _Hub.Invoke(Of ObjectResult(Of List(Of PlayLogItem)))("GetPlayLogs", True)).Result, New List(Of PlayLogItem)))
+                Return
+            End If
             Dim response = Await _Client.GetPlayLogsAsync(New GetPlayLogsRequest With {.ClearPlayLogCache = True})
             _Engine.AddRemotePlayLogs(response.PlayLogItemJsons.Select(Function(j) JsonConvert.DeserializeObject(Of PlayLogItem)(j)).ToList)
         End Function
 
         Friend Async Function DisconnectAsync() As Task
             _CallbackCancellation.Cancel()
+            _HubConnection?.Stop()
             If _Channel IsNot Nothing Then Await _Channel.ShutdownAsync()
         End Function
     End Class

@@ -8,9 +8,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     Partial Public Class MediaEngineSettings
         Private _SettingsFileName As String
 
-        ''' <summary>Reads the profile's settings (settingsFileName, or the profile's MediaEngineSettings.json); a missing file keeps the defaults.</summary>
-        Public Function LoadProfile(appType As LoadProfileAppTypeEnum, profileName As String, settingsFileName As String, silentMode As Boolean) As Boolean
-            _SettingsFileName = If(settingsFileName > "", settingsFileName, Path.Combine(MediaEngCoreShared.GetMyriadLocalFilesDirectory(profileName, MediaEngCoreShared.MyriadVersionEnum.Myriad6), "MediaEngineSettings.json"))
+        ''' <summary>The profile's settings file: MediaEngineSettings{filenameSuffix}.json in its folder (a station's suffix, or "" for the profile's own).</summary>
+        Public Shared Function GetSettingsFileName(profileName As String, filenameSuffix As String) As String
+            Return Path.Combine(MediaEngCoreShared.GetMyriadLocalFilesDirectory(profileName, MediaEngCoreShared.MyriadVersionEnum.Myriad6), $"MediaEngineSettings{filenameSuffix}.json")
+        End Function
+
+        ''' <summary>Reads the profile's settings (its settings file for filenameSuffix); a missing file keeps the defaults.</summary>
+        Public Function LoadProfile(appType As LoadProfileAppTypeEnum, profileName As String, filenameSuffix As String, silentMode As Boolean) As Boolean
+            _SettingsFileName = GetSettingsFileName(profileName, filenameSuffix)
             Me.ProfileName = profileName
             ApplicationType = appType
             Try

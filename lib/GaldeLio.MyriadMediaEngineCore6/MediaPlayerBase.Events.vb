@@ -3,6 +3,22 @@ Imports GaldeLio.SmoothStream6
 
 Namespace GaldeLio.MyriadMediaEngineCore6
     Partial Public Class MediaPlayerBase
+        ''' <summary>The player has opened another item (cued, or the next of its list).</summary>
+        Public Event MediaItemChangedEvent(sender As MediaPlayerBase, item As MediaItem)
+        Public Event ItemCuedEvent(sender As MediaPlayerBase, e As ItemCuedEventArgs)
+        ''' <summary>The position of the playing item, every tenth of a second of it.</summary>
+        Public Event PositionLevelsChangedEvent(sender As MediaPlayerBase, e As PositionLevelChangedEventArgs)
+
+        Private Shared ReadOnly PositionReportInterval As TimeSpan = TimeSpan.FromMilliseconds(100)
+        Private _LastPositionReport As TimeSpan
+
+        ''' <summary>Reports the position once it has moved (on, or back by a loop or seek) by the interval since the last report.</summary>
+        Private Sub ReportPosition(position As TimeSpan)
+            If (position - _LastPositionReport).Duration < PositionReportInterval Then Return
+            _LastPositionReport = position
+            RaiseEvent PositionLevelsChangedEvent(Me, New PositionLevelChangedEventArgs With {.Position = position})
+        End Sub
+
         ''' <summary>Lets a player whose work is done elsewhere (a remote player) report what happened.</summary>
         Protected Sub RaiseActionEvent(e As PlayerEventArgs)
             RaiseEvent ActionEvent(Me, e)

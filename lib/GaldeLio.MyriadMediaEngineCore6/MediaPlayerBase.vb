@@ -31,7 +31,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Event PositionNotificationEvent(sender As MediaPlayerBase, notification As AudioPlayer.PositionNotification)
 
         Private ReadOnly _Lock As New Object
-        Private ReadOnly _Audio As New AudioPlayer
+        Private _Audio As New AudioPlayer
         Private ReadOnly _Engine As MediaEngine
         Private _Ticker As Timer
         Private _List As New MediaList
@@ -89,7 +89,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Property
 
         ''' <summary>The position in the item (in the part, for a part of one).</summary>
-        Public ReadOnly Property Position As TimeSpan
+        Public Overridable ReadOnly Property Position As TimeSpan
             Get
                 Return _Audio.Position - If(_Segment?.Start, TimeSpan.Zero)
             End Get
@@ -110,6 +110,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Property
 
         Private Sub RaiseAction(action As ActionEnum, Optional source As ActionSourceEnum = ActionSourceEnum.eNone)
+            If action = ActionEnum.eOpened OrElse action = ActionEnum.eItemChanged Then RaiseEvent MediaItemChangedEvent(Me, State.MediaItem)
+            If action = ActionEnum.eCued Then RaiseEvent ItemCuedEvent(Me, New ItemCuedEventArgs With {.MediaItem = State.MediaItem})
             RaiseEvent ActionEvent(Me, New PlayerEventArgs With {.Action = action, .MediaItem = _List.SummaryMediaItem, .ActionSource = source, .LogReference = LogReference})
         End Sub
 
@@ -254,24 +256,43 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return Task.CompletedTask
         End Function
 
-        ''' <summary>Fades the item out over fadeOutPrevious and plays the next one at once.</summary>
+        ''' <summary>Fades the item out over fadeOutPrevious and plays the next one at once; the item's play ends with its fade.</summary>
         Public Async Function PlayNextListItemAsync(fadeOutPrevious As TimeSpan) As Task(Of Boolean)
+            Dim outgoing As AudioPlayer, outgoingLog As PlayLogItem
             SyncLock _Lock
-                If _Index < 0 OrElse Not OpenItem(_Index + 1, Nothing) Then Return False
+                If _Index < 0 Then Return False
+                outgoing = _Audio
+                outgoingLog = _PlayingLog
+                _Audio = New AudioPlayer
+                _PlayingLog = Nothing
+                If Not OpenItem(_Index + 1, Nothing) Then
+                    _Audio = outgoing
+                    _PlayingLog = outgoingLog
+                    Return False
+                End If
                 StopTicker()
                 State.Status = StatusEnum.eCued
             End SyncLock
+            Dim fading = RampAsync(Function() outgoing.Volume, Sub(v) outgoing.Volume = v, 0, fadeOutPrevious).ContinueWith(
+                Sub(faded)
+                    outgoing.Pause()
+                    FinishPlayLog(outgoingLog)
+                End Sub)
             RaiseAction(ActionEnum.eItemChanged)
             Return Await PlayAsync(ActionSourceEnum.eNone)
         End Function
 
         ''' <summary>The item that was playing has ended: its play, with how long it played, goes to the engine's play logs.</summary>
         Private Sub FinishPlayLog()
-            If _PlayingLog Is Nothing Then Return
-            _PlayingLog.EndDateTimeUtc = Date.UtcNow
-            _PlayingLog.PlayedDuration = _PlayingLog.EndDateTimeUtc - _PlayingLog.StartDateTimeUtc
-            _Engine?.AddPlayLog(_PlayingLog)
+            FinishPlayLog(_PlayingLog)
             _PlayingLog = Nothing
+        End Sub
+
+        Private Sub FinishPlayLog(log As PlayLogItem)
+            If log Is Nothing Then Return
+            log.EndDateTimeUtc = Date.UtcNow
+            log.PlayedDuration = log.EndDateTimeUtc - log.StartDateTimeUtc
+            _Engine?.AddPlayLog(log)
         End Sub
 
         Private Sub StopTicker()
@@ -307,6 +328,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             For Each notification In passed
                 RaiseEvent PositionNotificationEvent(Me, notification)
             Next
+            ReportPosition(Me.State.PlayedTimeActual)
             If Not atEnd Then Return
             Dim nextIndex = _Index + 1
             Dim pauseFollows = nextIndex < _List.Items.Count AndAlso _List.Items(nextIndex).IsPause

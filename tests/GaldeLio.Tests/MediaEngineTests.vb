@@ -51,6 +51,49 @@ Public Class MediaEngineTests
     End Function
 
     <Fact>
+    Public Async Function NextListItemPlaysAtOnceWhileTheItemPlaysOnOverItsFade() As Task
+        Dim engine As New Engine
+        Assert.True(engine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Host, "EngineTest", "", True))
+        Await engine.CreatePlayersAsync(Engine.PlayerTypeEnum.eStandard, True)
+        Dim player = engine.MediaPlayers.Players(1)
+        Dim list As New MediaList With {.MediaId = 5}
+        list.AddRange({1, 2}.Select(Function(id) New MediaListItem With {.MediaItem = New MediaItem With {.MediaId = id, .Duration = TimeSpan.FromMinutes(1)}}))
+        Await player.CueListAsync(list, Nothing)
+        Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eNone)
+
+        Assert.True(Await player.PlayNextListItemAsync(TimeSpan.FromMilliseconds(300)))
+        Assert.Equal(2, player.State.MediaItem.MediaId)
+        Assert.Equal(PlayerStatus.ePlaying, player.State.Status)
+        Assert.Empty(engine.GetPlayLogs(False))
+        Await WaitForAsync(Function() engine.GetPlayLogs(False).Any)
+        Dim faded = engine.GetPlayLogs(False).Single
+        Assert.Equal(1, faded.MediaId)
+        Assert.InRange(faded.PlayedDuration, TimeSpan.FromMilliseconds(200), TimeSpan.FromSeconds(2))
+    End Function
+
+    <Fact>
+    Public Sub StationEngineReadsTheSettingsFileOfItsSuffix()
+        Dim profileName = "SuffixTest" & Guid.NewGuid.ToString("N")
+        Dim folder = MediaEngCoreShared.GetMyriadLocalFilesDirectory(profileName, MediaEngCoreShared.MyriadVersionEnum.Myriad6)
+        Try
+            ' As the media engine settings window loads and saves a station's settings.
+            Dim stationSettings As New MediaEngineSettings
+            Assert.True(stationSettings.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Playout, profileName, "Main-S007", True))
+            stationSettings.NumberPlayers = 6
+            Assert.True(stationSettings.SaveProfile())
+
+            Dim stationEngine As New Engine
+            Assert.True(stationEngine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Playout, profileName, "Main-S007", True))
+            Assert.Equal(6, stationEngine.Settings.NumberPlayers)
+            Dim profileEngine As New Engine
+            Assert.True(profileEngine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Playout, profileName, "", True))
+            Assert.Equal(4, profileEngine.Settings.NumberPlayers)
+        Finally
+            If IO.Directory.Exists(folder) Then IO.Directory.Delete(IO.Path.GetDirectoryName(folder), True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Async Function FadeToMovesTheVolumeAndFadeClosesThePlayer() As Task
         Dim player = Await CreatePlayerAsync()
         Await player.PlayItemAsync(New MediaItem With {.MediaId = 1, .Duration = TimeSpan.FromMinutes(1)}, Nothing)

@@ -21,8 +21,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
     End Class
 
     ''' <summary>
-    ''' Passes a player's actions to the hub's clients in the station's media engine group, as
-    ''' Action(playerReference, eventArgs).
+    ''' Passes a player's actions, items, volumes and position notifications to the hub's clients in
+    ''' the station's media engine group, as Action(playerReference, eventArgs) and so on, and its
+    ''' positions to the group of the rapid updates.
     ''' </summary>
     Public Class MediaPlayerHost(Of THub As Hub)
         Implements IDisposable
@@ -42,15 +43,59 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
                 Return _MediaPlayer
             End Get
             Set(value As MediaPlayerBase)
-                If _MediaPlayer IsNot Nothing Then RemoveHandler _MediaPlayer.ActionEvent, AddressOf Player_ActionEvent
+                If _MediaPlayer IsNot Nothing Then
+                    RemoveHandler _MediaPlayer.ActionEvent, AddressOf Player_ActionEvent
+                    RemoveHandler _MediaPlayer.MediaItemChangedEvent, AddressOf Player_MediaItemChanged
+                    RemoveHandler _MediaPlayer.ItemCuedEvent, AddressOf Player_ItemCued
+                    RemoveHandler _MediaPlayer.PositionLevelsChangedEvent, AddressOf Player_PositionLevelsChanged
+                    RemoveHandler _MediaPlayer.CurrentVolumeChangedEvent, AddressOf Player_CurrentVolumeChanged
+                    RemoveHandler _MediaPlayer.DefaultVolumeChangedEvent, AddressOf Player_DefaultVolumeChanged
+                    RemoveHandler _MediaPlayer.PositionNotificationEvent, AddressOf Player_PositionNotification
+                End If
                 _MediaPlayer = value
-                If _MediaPlayer IsNot Nothing Then AddHandler _MediaPlayer.ActionEvent, AddressOf Player_ActionEvent
+                If _MediaPlayer IsNot Nothing Then
+                    AddHandler _MediaPlayer.ActionEvent, AddressOf Player_ActionEvent
+                    AddHandler _MediaPlayer.MediaItemChangedEvent, AddressOf Player_MediaItemChanged
+                    AddHandler _MediaPlayer.ItemCuedEvent, AddressOf Player_ItemCued
+                    AddHandler _MediaPlayer.PositionLevelsChangedEvent, AddressOf Player_PositionLevelsChanged
+                    AddHandler _MediaPlayer.CurrentVolumeChangedEvent, AddressOf Player_CurrentVolumeChanged
+                    AddHandler _MediaPlayer.DefaultVolumeChangedEvent, AddressOf Player_DefaultVolumeChanged
+                    AddHandler _MediaPlayer.PositionNotificationEvent, AddressOf Player_PositionNotification
+                End If
             End Set
         End Property
 
+        ''' <summary>The hub's clients in the station's media engine group; rapid, in the group that also gets the positions.</summary>
+        Private Function Group(rapid As Boolean) As Object
+            Return GlobalHost.ConnectionManager.GetHubContext(Of THub).Clients.Group(MyriadCore6.Connections.SharedFn.GetMediaEngineGroupName(_StationId, rapid))
+        End Function
+
         Private Sub Player_ActionEvent(sender As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs)
-            Dim clients As Object = GlobalHost.ConnectionManager.GetHubContext(Of THub).Clients.Group(MyriadCore6.Connections.SharedFn.GetMediaEngineGroupName(_StationId, False))
-            clients.Action(sender.Reference, e)
+            Group(False).Action(sender.Reference, e)
+        End Sub
+
+        Private Sub Player_MediaItemChanged(sender As MediaPlayerBase, item As MediaItem)
+            Group(False).MediaItemChanged(sender.Reference, item)
+        End Sub
+
+        Private Sub Player_ItemCued(sender As MediaPlayerBase, e As ItemCuedEventArgs)
+            Group(False).ItemCued(sender.Reference, e)
+        End Sub
+
+        Private Sub Player_PositionLevelsChanged(sender As MediaPlayerBase, e As PositionLevelChangedEventArgs)
+            Group(True).PositionLevelsChanged(sender.Reference, e)
+        End Sub
+
+        Private Sub Player_CurrentVolumeChanged(sender As MediaPlayerBase, volume As Single)
+            Group(False).CurrentVolumeChanged(sender.Reference, volume)
+        End Sub
+
+        Private Sub Player_DefaultVolumeChanged(sender As MediaPlayerBase, volume As Single)
+            Group(False).DefaultVolumeChanged(sender.Reference, volume)
+        End Sub
+
+        Private Sub Player_PositionNotification(sender As MediaPlayerBase, notification As SmoothStream6.AudioPlayer.PositionNotification)
+            Group(False).PositionNotification(sender.Reference, notification)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

@@ -6,8 +6,8 @@ Imports Newtonsoft.Json
 
 Namespace GaldeLio.MyriadMediaEngineCore6.Connections.GrpcConnections
     ''' <summary>
-    ''' Passes a player's actions, volumes and position notifications to a client's callback
-    ''' service, once that client is connected.
+    ''' Passes a player's actions, items, positions, volumes and position notifications to a
+    ''' client's callback service, once that client is connected.
     ''' </summary>
     Public Class MediaPlayerHostGrpc
         Implements IDisposable
@@ -27,6 +27,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.GrpcConnections
             AddHandler player.CurrentVolumeChangedEvent, AddressOf Player_CurrentVolumeChanged
             AddHandler player.DefaultVolumeChangedEvent, AddressOf Player_DefaultVolumeChanged
             AddHandler player.PositionNotificationEvent, AddressOf Player_PositionNotification
+            AddHandler player.MediaItemChangedEvent, AddressOf Player_MediaItemChanged
+            AddHandler player.ItemCuedEvent, AddressOf Player_ItemCued
+            AddHandler player.PositionLevelsChangedEvent, AddressOf Player_PositionLevelsChanged
         End Sub
 
         ''' <summary>Calls the client, in the order of the player's events; a failed call is logged.</summary>
@@ -56,11 +59,26 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.GrpcConnections
             Send(Sub(client) client.PositionNotification(New PositionNotificationRequest With {.PlayerReference = sender.Reference, .PositionNotificationJson = JsonConvert.SerializeObject(notification)}))
         End Sub
 
+        Private Sub Player_MediaItemChanged(sender As MediaPlayerBase, item As MediaItem)
+            Send(Sub(client) client.MediaItemChanged(New ItemChangedRequest With {.PlayerReference = sender.Reference, .MediaItemJson = JsonConvert.SerializeObject(item)}))
+        End Sub
+
+        Private Sub Player_ItemCued(sender As MediaPlayerBase, e As ItemCuedEventArgs)
+            Send(Sub(client) client.ItemCued(New ItemCuedRequest With {.PlayerReference = sender.Reference, .InfoJson = JsonConvert.SerializeObject(e)}))
+        End Sub
+
+        Private Sub Player_PositionLevelsChanged(sender As MediaPlayerBase, e As PositionLevelChangedEventArgs)
+            Send(Sub(client) client.PositionLevelsChanged(New PositionLevelsChangedRequest With {.PlayerReference = sender.Reference, .PositionLevelsJson = JsonConvert.SerializeObject(e)}))
+        End Sub
+
         Public Sub Dispose() Implements IDisposable.Dispose
             RemoveHandler _Player.ActionEvent, AddressOf Player_ActionEvent
             RemoveHandler _Player.CurrentVolumeChangedEvent, AddressOf Player_CurrentVolumeChanged
             RemoveHandler _Player.DefaultVolumeChangedEvent, AddressOf Player_DefaultVolumeChanged
             RemoveHandler _Player.PositionNotificationEvent, AddressOf Player_PositionNotification
+            RemoveHandler _Player.MediaItemChangedEvent, AddressOf Player_MediaItemChanged
+            RemoveHandler _Player.ItemCuedEvent, AddressOf Player_ItemCued
+            RemoveHandler _Player.PositionLevelsChangedEvent, AddressOf Player_PositionLevelsChanged
         End Sub
     End Class
 End Namespace

@@ -2,25 +2,38 @@ Imports GaldeLio.MyriadCoreGrpc6
 Imports GaldeLio.MyriadMediaEngineCore6.MediaPlayerState
 Imports GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.PlayerEventArgs
 Imports GaldeLio.SmoothStream6
+Imports Microsoft.AspNet.SignalR.Client
 Imports Newtonsoft.Json
 
 Namespace GaldeLio.MyriadMediaEngineCore6.Connections
     ''' <summary>
-    ''' A player of a media engine host: cue, play, pause and close go to the host over gRPC, and
-    ''' its state follows what the host calls back.
+    ''' A player of a media engine host: cue, play, pause and close go to the host over gRPC (or to
+    ''' its SignalR hub), and its state follows what the host calls back.
     ''' </summary>
     Public Class MediaPlayerRemote
         Inherits MediaPlayerBase
 
         Private ReadOnly _Client As MyriadCoreGrpc6.MediaEngine.MediaEngineClient
+        Private ReadOnly _Hub As IHubProxy
 
         Public Sub New(engine As MediaEngine, reference As Integer, client As MyriadCoreGrpc6.MediaEngine.MediaEngineClient)
             MyBase.New(engine, reference)
             _Client = client
         End Sub
 
+        Public Sub New(engine As MediaEngine, reference As Integer, hub As IHubProxy)
+            MyBase.New(engine, reference)
+            _Hub = hub
+        End Sub
+
         ''' <summary>The position the host last reported.</summary>
         Public Property RemotePosition As TimeSpan
+
+        Public Overrides ReadOnly Property Position As TimeSpan
+            Get
+                Return RemotePosition
+            End Get
+        End Property
 
         Friend Sub ReadSummaryState(summary As MediaPlayerSummaryState)
             State.Status = summary.Status
@@ -33,21 +46,33 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
 
 #Region "Commands to the host"
 
+        ''' <summary>Cues the item on the host; the player is cued as soon as the host says so, so that no one else takes it.</summary>
         Public Overrides Async Function CueItemAsync(item As MediaItem, params As ItemParams) As Task(Of Boolean)
             LogReference = If(params?.LogReference, 0)
-            Return (Await _Client.CueItemAsync(New PlayerItemRequest With {.PlayerReference = Reference, .MediaItemJson = JsonConvert.SerializeObject(item), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result
+            Dim cued = If(_Hub IsNot Nothing, Await InvokeAsync("CueItem", Reference, item, params),
+                (Await _Client.CueItemAsync(New PlayerItemRequest With {.PlayerReference = Reference, .MediaItemJson = JsonConvert.SerializeObject(item), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result)
+            If cued Then State.Status = StatusEnum.eCued
+            Return cued
         End Function
 
         Public Overrides Async Function PlayAsync(source As ActionSourceEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("Play", Reference, source)
             Return (Await _Client.PlayAsync(New PlayerBasicRequest With {.PlayerReference = Reference, .ActionSource = source})).Result
         End Function
 
         Public Overrides Async Function PauseAsync(source As ActionSourceEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("Pause", Reference, source)
             Return (Await _Client.PauseAsync(New PlayerBasicRequest With {.PlayerReference = Reference, .ActionSource = source})).Result
         End Function
 
         Public Overrides Async Function CloseAsync(Optional source As ActionSourceEnum = ActionSourceEnum.eNone) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("Close", Reference, source)
             Return (Await _Client.CloseAsync(New PlayerBasicRequest With {.PlayerReference = Reference, .ActionSource = source})).Result
+        End Function
+
+        ''' <summary>Calls the player's method on the host's hub; its result.</summary>
+        Private Async Function InvokeAsync(method As String, ParamArray args() As Object) As Task(Of Boolean)
+            Return (Await _Hub.Invoke(Of Common6.BooleanResult)(method, args)).Result
         End Function
 
 #End Region
@@ -67,14 +92,15 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
                 Case ActionEnum.eClosed
                     State.Status = StatusEnum.eReady
             End Select
-            State.MediaItem = If(e.Action = ActionEnum.eClosed, Nothing, If(e.MediaItem, State.MediaItem))
+            ' The item comes with MediaItemChanged and ItemCued; the action's is the list's summary.
+            If e.Action = ActionEnum.eClosed Then State.MediaItem = Nothing
             RaiseActionEvent(e)
         End Sub
 
-        ''' <summary>A preview player's action; the player does not handle it itself.</summary>
+        ''' <summary>A preview player's action; whether a handler has dealt with it.</summary>
         Public Function PreviewAction(e As PlayerEventArgs) As Boolean
             RaiseActionEvent(e)
-            Return False
+            Return e.Handled
         End Function
 
         Public Sub MediaItemChanged(item As MediaItem)

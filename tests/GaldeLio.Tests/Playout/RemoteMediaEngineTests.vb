@@ -1,6 +1,14 @@
+Imports GaldeLio.MyriadCore6
+Imports GaldeLio.MyriadCore6.Connections
+Imports GaldeLio.MyriadCoreGrpc6
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadMediaEngineCore6.Connections
+Imports GaldeLio.MyriadMediaEngineCore6.Connections.GrpcConnections
+Imports GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
+Imports GaldeLio.MyriadMediaEngineHost6.Connections
 Imports GaldeLio.MyriadMediaEngineHost6.Connections.GrpcConnections
+Imports GaldeLio.MyriadMediaEngineHost6.Connections.SignalR
+Imports GaldeLio.MyriadPlayout6
 Imports Grpc.Core
 Imports Engine = GaldeLio.MyriadMediaEngineCore6.MediaEngine
 Imports PlayerStatus = GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.StatusEnum
@@ -8,9 +16,31 @@ Imports ActionSource = GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.PlayerEv
 
 ''' <summary>
 ''' The playout program's remote engine (as CreateSharedMediaEngineAsync makes it for
-''' /remoteengine) reaching the media engine host's gRPC service (part 005).
+''' /remoteengine) reaching the media engine host (part 005) over gRPC and over SignalR.
 ''' </summary>
 Public Class RemoteMediaEngineTests
+    Private Shared ReadOnly Song As New MediaItem With {.MediaId = 7, .Title = "Song", .Duration = TimeSpan.FromMinutes(3)}
+    Private Shared ReadOnly Advert As New MediaItem With {.MediaId = 8, .Title = "Advert", .Duration = TimeSpan.FromSeconds(30)}
+
+    ''' <summary>
+    ''' A log of two items as the audio engine plays it: each cued on a free player, then played
+    ''' in turn; each player reports its own item and its position back.
+    ''' </summary>
+    Private Shared Async Function PlayTwoItemLogAsync(engine As Engine) As Task
+        Dim first = engine.MediaPlayers.GetAvailablePlayer(MediaContentTypesEnum.eUnknown)
+        Assert.True(Await first.CueItemAsync(Song, Nothing))
+        Dim second = engine.MediaPlayers.GetAvailablePlayer(MediaContentTypesEnum.eUnknown)
+        Assert.True(Await second.CueItemAsync(Advert, Nothing))
+        Assert.Equal({2, 3}, {first.Reference, second.Reference})
+        For Each played In {first, second}
+            Dim item = If(played Is first, Song, Advert)
+            Assert.True(Await played.PlayAsync(ActionSource.eAutomation))
+            Assert.True(Await WaitForAsync(Function() played.Position > TimeSpan.FromMilliseconds(300) AndAlso played.State.Status = PlayerStatus.ePlaying))
+            Assert.Equal(item.MediaId, played.State.MediaItem.MediaId)
+            Assert.Equal(item.Duration, played.State.MediaItem.Duration)
+            Assert.True(Await played.CloseAsync(ActionSource.eAutomation))
+        Next
+    End Function
 
     <Fact>
     Public Async Function PlayoutDrivesTheHostsPlayersOverGrpc() As Task
@@ -24,6 +54,14 @@ Public Class RemoteMediaEngineTests
         server.Start()
 
         Dim playoutEngine As New Engine With {.RemoteEngineType = MediaEngineRemote.EngineTypeEnum.Grpc, .RemoteEngineAddress = $"127.0.0.1:{port}"}
+        ' The playout program's callback service, and the host's callers to it as its
+        ' MediaEngineGrpcClient makes them (whose ActivateAsync reads My.Application: WPF).
+        Dim callbackServer As New Server
+        callbackServer.Services.Add(MediaEngineCallback.BindService(New EngineCallbackHostGrpc(playoutEngine)))
+        Dim callbackPort = callbackServer.Ports.Add(New ServerPort("127.0.0.1", 0, ServerCredentials.Insecure))
+        callbackServer.Start()
+        Dim callbackClient As New MediaEngineCallback.MediaEngineCallbackClient(New Channel("127.0.0.1", callbackPort, ChannelCredentials.Insecure))
+        Dim callers = hostEngine.MediaPlayers.Players.Values.Select(Function(p) New MediaPlayerHostGrpc(-1, p, False) With {.GetGrpcCallbackClientHandler = Function() callbackClient}).ToList
         Dim connectedType As Engine.PlayerTypeEnum? = Nothing
         AddHandler playoutEngine.EngineConnectedEvent, Sub(sender, engineType) connectedType = engineType
         Try
@@ -39,17 +77,17 @@ Public Class RemoteMediaEngineTests
             Assert.Equal(PlayerStatus.eCued, playoutEngine.MediaPlayers.Players(1).State.Status)
             Assert.Equal(3, playoutEngine.MediaPlayers.Players(1).State.MediaItem.MediaId)
 
-            Dim second = playoutEngine.MediaPlayers.Players(2)
-            Assert.True(Await second.CueItemAsync(New MediaItem With {.MediaId = 7, .Title = "Song", .Duration = TimeSpan.FromMinutes(3)}, Nothing))
-            Assert.True(Await second.PlayAsync(ActionSource.eUser))
-            Assert.Equal(PlayerStatus.ePlaying, hostEngine.MediaPlayers.Players(2).State.Status)
-            Assert.Equal(7, hostEngine.MediaPlayers.Players(2).State.MediaItem.MediaId)
-            Assert.False(Await playoutEngine.MediaPlayers.Players(3).PauseAsync(ActionSource.eUser))
-
-            Assert.True(Await second.CloseAsync(ActionSource.eUser))
+            Await PlayTwoItemLogAsync(playoutEngine)
+            Assert.False(Await playoutEngine.MediaPlayers.Players(4).PauseAsync(ActionSource.eUser))
             Await playoutEngine.RemoteMediaEngineClient.RetrievePlayLogsAsync()
             Assert.Contains(playoutEngine.GetPlayLogs(False), Function(log) log.MediaId = 7)
+
+            ' A handler that deals with a previewed action tells the host so.
+            AddHandler playoutEngine.PreviewActionEvent, Sub(sender, player, e) e.Handled = True
+            Assert.True((Await callbackClient.PreviewActionAsync(New ActionRequest With {.PlayerReference = 2, .PlayerEventArgsJson = "{}"})).Handled)
         Finally
+            callers.ForEach(Sub(caller) caller.Dispose())
+            callbackServer.ShutdownAsync()
             playoutEngine.TerminatePlayersAsync().Wait()
             hostEngine.TerminatePlayersAsync().Wait()
             server.ShutdownAsync().Wait()
@@ -57,12 +95,51 @@ Public Class RemoteMediaEngineTests
     End Function
 
     <Fact>
-    Public Async Function NoHostFailsTheEngineStart() As Task
+    Public Async Function PlayoutDrivesTheHostsPlayersOverSignalR() As Task
+        Dim hostEngine As New Engine
+        Assert.True(hostEngine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Host, "RemoteEngineTest", "", True))
+        Assert.True((Await hostEngine.CreatePlayersAsync(Engine.PlayerTypeEnum.eStandard, True)).Result)
+        Assert.True(Await hostEngine.MediaPlayers.Players(1).CueItemAsync(New MediaItem With {.MediaId = 3, .Duration = TimeSpan.FromSeconds(20)}, Nothing))
+        ' The host's player callers, as the hub's MediaEngineStartEvents makes them (it finds the engine through My.Application: WPF).
+        For Each player In hostEngine.MediaPlayers.Players.Values
+            WebServiceHost.MediaPlayerHostCache(player.Reference) = New MediaPlayerHost(Of EngineHostManager)(-1, player)
+        Next
+        Dim port = FreePort()
+        Dim playoutEngine As New Engine With {.RemoteEngineType = MediaEngineRemote.EngineTypeEnum.SignalR, .RemoteEngineAddress = $"127.0.0.1:{port}"}
+        Using webApp = Microsoft.Owin.Hosting.WebApp.Start(Of StartupWebApp)($"http://127.0.0.1:{port}/{SharedFn.MediaEngineHostServiceBasePath}/")
+            Try
+                Assert.True(playoutEngine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Playout, "RemoteEngineTest", "", True))
+                Assert.True((Await playoutEngine.CreatePlayersAsync(Engine.PlayerTypeEnum.Remote, True)).Result)
+                ' ... and the groups it joins the client to.
+                Dim connection = CType(GetType(MediaEngineRemote).GetField("_HubConnection", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(playoutEngine.RemoteMediaEngineClient), Microsoft.AspNet.SignalR.Client.HubConnection)
+                For Each rapid In {False, True}
+                    Await Microsoft.AspNet.SignalR.GlobalHost.ConnectionManager.GetHubContext(Of EngineHostManager).Groups.Add(connection.ConnectionId, SharedFn.GetMediaEngineGroupName(-1, rapid))
+                Next
+
+                Assert.Equal(4, playoutEngine.MediaPlayers.Players.Count)
+                Assert.Equal(PlayerStatus.eCued, playoutEngine.MediaPlayers.Players(1).State.Status)
+                Await PlayTwoItemLogAsync(playoutEngine)
+                Assert.Equal(PlayerStatus.eReady, hostEngine.MediaPlayers.Players(3).State.Status)
+            Finally
+                playoutEngine.TerminatePlayersAsync().Wait()
+                For Each caller In WebServiceHost.MediaPlayerHostCache.Values
+                    caller.Dispose()
+                Next
+                WebServiceHost.MediaPlayerHostCache.Clear()
+            End Try
+        End Using
+    End Function
+
+    Private Shared Function FreePort() As Integer
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         listener.Start()
-        Dim port = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        FreePort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
         listener.Stop()
-        Dim playoutEngine As New Engine With {.RemoteEngineType = MediaEngineRemote.EngineTypeEnum.Grpc, .RemoteEngineAddress = $"127.0.0.1:{port}"}
+    End Function
+
+    <Fact>
+    Public Async Function NoHostFailsTheEngineStart() As Task
+        Dim playoutEngine As New Engine With {.RemoteEngineType = MediaEngineRemote.EngineTypeEnum.Grpc, .RemoteEngineAddress = $"127.0.0.1:{FreePort()}"}
         Assert.True(playoutEngine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Playout, "RemoteEngineTest", "", True))
         Assert.False((Await playoutEngine.CreatePlayersAsync(Engine.PlayerTypeEnum.Remote, True)).Result)
         Assert.Null(playoutEngine.RemoteMediaEngineClient)
