@@ -56,6 +56,8 @@ Partial Public Class ActiveStationInfo
     Private Async Sub _OnAir_IsControllerChangedEvent(sender As OnAirControl) Handles _OnAir.IsControllerChangedEvent
 
 
+        HardwareManager?.SetHardwareStatusLines(Of OACStatus)(OACStatus.DisplayEnum.IsPlayoutOnAirController, If(sender.IsController, GaldeLio.HardCoreClient6.HardwareLineStateEnum.On, GaldeLio.HardCoreClient6.HardwareLineStateEnum.Off), TimeSpan.Zero, "OnAirControllerChanged")
+
         ''Update API key on media engine
         Dim SI = StationInfo
         ' Without station info nothing follows: no key update, no split change and no directory

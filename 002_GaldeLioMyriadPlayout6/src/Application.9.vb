@@ -100,7 +100,7 @@ Partial Public Class Application
                     Dim player = players.Players(playerControl.PlayerIndex)
 
                     Select Case playerControl.Action
-                        Case PlayerControl.ActionEnum.Stop
+                        Case PlayerControl.ActionEnum.Stop, PlayerControl.ActionEnum.CueoutOpenml
                             ' When the user's preference forbids closing running media, a playing
                             ' player is left open.
                             If CurrentUser?.Preferences?.Players?.PreventRunningMediaBeingClosed = True AndAlso player.State.IsPlaying Then Return
@@ -109,7 +109,7 @@ Partial Public Class Application
                             Await player.ReCueAsync(PlayerEventArgs.ActionSourceEnum.HardwareInput)
                         Case PlayerControl.ActionEnum.Pause
                             Await player.PauseAsync(PlayerEventArgs.ActionSourceEnum.HardwareInput)
-                        Case PlayerControl.ActionEnum.Play
+                        Case PlayerControl.ActionEnum.Play, PlayerControl.ActionEnum.PlayOnml
                             ' While playing inside an active loop, Play releases the loop instead
                             ' of restarting playback.
                             If player.State.IsPlaying AndAlso player.State.HasActiveLoop Then
@@ -130,7 +130,7 @@ Partial Public Class Application
                             Await player.SeekPositionAsync(player.State.PlayedTimeActual - TimeSpan.FromSeconds(5), PlayerEventArgs.ActionSourceEnum.HardwareInput)
                         Case PlayerControl.ActionEnum.Preview
                             player.PreviewMode = isOn
-                        Case PlayerControl.ActionEnum.TogglePreview
+                        Case PlayerControl.ActionEnum.TogglePreview, PlayerControl.ActionEnum.TogglePfl
                             player.PreviewMode = Not player.PreviewMode
                         Case PlayerControl.ActionEnum.ShowInPlayPopup
                             ' This only opens the popup when the player has a media item loaded.
@@ -146,7 +146,7 @@ Partial Public Class Application
                         If IsInRange(recorderIndex, 1, recorders.Devices.Count) Then
                             Dim recorder = CType(recorders.Devices(recorderIndex), MediaRecorderAudio)
                             Select Case recorderControl.Action
-                                Case RecorderControl.ActionEnum.Record
+                                Case RecorderControl.ActionEnum.Record, RecorderControl.ActionEnum.RecPlay
                                     ' Record starts a new item when idle and resumes when the
                                     ' source is paused or stopped. Any other state ignores the
                                     ' press.
@@ -161,7 +161,7 @@ Partial Public Class Application
                                     recorder.ResumeRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.HardwareInput)
                                 Case RecorderControl.ActionEnum.Abandon
                                     recorder.AbandonRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.HardwareInput)
-                                Case RecorderControl.ActionEnum.SaveStop
+                                Case RecorderControl.ActionEnum.SaveStop, RecorderControl.ActionEnum.Cueout
                                     ' Nothing recorded yet means the recording is abandoned
                                     ' instead of saving an empty item.
                                     If recorder.RecordedTimeActual > TimeSpan.Zero Then
@@ -172,6 +172,14 @@ Partial Public Class Application
                             End Select
                         End If
                     Next
+                Case HardwareManagerBase.LineAssignmentTypeEnum.LogControl
+                    ' A device's log in and log out keys do what the main menu's do.
+                    Select Case CType(assignment, LogControl).Action
+                        Case LogControl.ActionEnum.LogIn
+                            Await DispatchService.InvokeAsync(Sub() PromptForLoginAsync(LoginReasonEnum.MainMenuLogin, Nothing, False))
+                        Case LogControl.ActionEnum.LogOut
+                            Await DispatchService.InvokeAsync(Sub() LogoutAsync(LogoutReasonEnum.MainMenuLogout, False))
+                    End Select
                 Case HardwareManagerBase.LineAssignmentTypeEnum.CommandProcessor
                     Dim controlToBeProcessed = CType(assignment, CommandProcessorControl)
                     ' Turning the line on runs CommandText. Clearing it, which is only reached

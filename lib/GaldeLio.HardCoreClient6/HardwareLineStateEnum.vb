@@ -1,8 +1,9 @@
 Namespace GaldeLio.HardCoreClient6
     ''' <summary>
-    ''' The state of a hardware line: a GPI/GPO line (Off/On/Pulse), a lamp or key LED (LedOff/LedOn/
-    ''' LedFlash, the display colours) or a status a line shows (Idle/Busy/Playing/Fadeout).
-    ''' Names that the callers use for one state share its value.
+    ''' The state of a hardware line: a GPI/GPO line (Off/On, Active for a pulse of a given length,
+    ''' Pulse), a lamp or key LED (LedOff/LedOn/LedFlash, the display colours) or a status a line
+    ''' shows (Idle/Busy/Playing/Fadeout). The lamp names that stand for a plain off, on or flash
+    ''' share its value; the display colours have their own.
     ''' </summary>
     Public Enum HardwareLineStateEnum
         Unknown = -1
@@ -17,11 +18,11 @@ Namespace GaldeLio.HardCoreClient6
         LedFlash = Flash
         Flashing = Flash
         OnFlash = Flash
-        Active = [On]
+        Active = 15
         Executing = 14
-        DisplayOFF = Off
+        DisplayOFF = 16
         DisplayON = [On]
-        DisplayRED = [On]
+        DisplayRED = 17
         DisplayYELLOW = 6
         Green = 7
         StrobeOff = 8

@@ -8,6 +8,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             RaiseEvent ActionEvent(Me, e)
         End Sub
 
+        ''' <summary>Raises each action in turn, for the item the player holds.</summary>
+        Private Sub RaiseActions(source As PlayerEventArgs.ActionSourceEnum, ParamArray actions() As PlayerEventArgs.ActionEnum)
+            For Each action In actions
+                RaiseAction(action, source)
+            Next
+        End Sub
+
         Protected Sub RaisePositionNotificationEvent(notification As AudioPlayer.PositionNotification)
             RaiseEvent PositionNotificationEvent(Me, notification)
         End Sub

@@ -41,8 +41,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Private ReadOnly _Notifications As New List(Of AudioPlayer.PositionNotification)
         Private _LastTickPosition As TimeSpan
         Private _PlayingLog As PlayLogItem
-        Private _CurrentVolume As Single = 1
-        Private _DefaultVolume As Single = 1
+        Private _CurrentVolume As Single = 100
+        Private _DefaultVolume As Single = 100
         Private _MuteScale As Single = 1
 
         Public Sub New(engine As MediaEngine, reference As Integer)
@@ -52,7 +52,6 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Sub
 
         Public ReadOnly Property State As New MediaPlayerState
-        Public Property PreviewMode As Boolean
         Public Property ReportErrors As Boolean = True
         Public Property DuckedVolumeScaleFactor As Single = 0.5
         Public Property PlayerIsDucked As Boolean
@@ -81,10 +80,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             End Set
         End Property
 
-        ''' <summary>The volume the item plays at.</summary>
+        ''' <summary>The volume the item plays at, from 0 to 1 (the current volume is from 0 to 100).</summary>
         Public ReadOnly Property OutputVolume As Single
             Get
-                Return _CurrentVolume * If(PlayerIsDucked, DuckedVolumeScaleFactor, 1) * _MuteScale
+                Return _CurrentVolume / 100 * If(PlayerIsDucked, DuckedVolumeScaleFactor, 1) * _MuteScale
             End Get
         End Property
 
@@ -161,8 +160,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                     Return False
                 End If
             End SyncLock
-            RaiseAction(ActionEnum.eOpened)
-            RaiseAction(ActionEnum.eCued)
+            RaiseActions(ActionSourceEnum.eNone, ActionEnum.PlayerInitialise, ActionEnum.eOpened, ActionEnum.PlayerLoad, ActionEnum.LoadedForPlayback, ActionEnum.Cued, ActionEnum.eCued)
             Return True
         End Function
 
@@ -186,8 +184,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Function
 
         Public Overridable Function PlayAsync(source As ActionSourceEnum) As Task(Of Boolean)
+            Return Task.FromResult(StartPlaying(source, True))
+        End Function
+
+        ''' <summary>Plays the cued or paused item, announced before it starts unless the list goes on to its next item.</summary>
+        Private Function StartPlaying(source As ActionSourceEnum, announce As Boolean) As Boolean
+            If announce AndAlso (State.Status And (StatusEnum.eCued Or StatusEnum.ePaused)) <> 0 Then RaiseActions(source, ActionEnum.AboutToPlay, ActionEnum.Start)
             SyncLock _Lock
-                If (State.Status And (StatusEnum.eCued Or StatusEnum.ePaused)) = 0 Then Return Task.FromResult(False)
+                If (State.Status And (StatusEnum.eCued Or StatusEnum.ePaused)) = 0 Then Return False
                 If State.Status = StatusEnum.eCued Then
                     FirstPlayStartDate = Date.UtcNow
                     _PlayingLog = New PlayLogItem(State.MediaItem) With {.PlayerReference = Reference, .LogReference = LogReference, .StartDateTimeUtc = FirstPlayStartDate}
@@ -197,8 +201,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 _Audio.Play()
                 _Ticker = New Timer(AddressOf Tick, Nothing, 20, 20)
             End SyncLock
-            RaiseAction(ActionEnum.ePlaying, source)
-            Return Task.FromResult(True)
+            RaiseActions(source, ActionEnum.ePlaying, ActionEnum.Play, ActionEnum.PlayAudio, ActionEnum.Playing, ActionEnum.Started, ActionEnum.ResumeCue, ActionEnum.MediaLoad, ActionEnum.FadeToPlayCommand)
+            Return True
         End Function
 
         Public Overridable Function PauseAsync(source As ActionSourceEnum) As Task(Of Boolean)
@@ -208,7 +212,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 _Audio.Pause()
                 State.Status = StatusEnum.ePaused
             End SyncLock
-            RaiseAction(ActionEnum.ePaused, source)
+            RaiseActions(source, ActionEnum.Pausing, ActionEnum.ActionPause, ActionEnum.ePaused, ActionEnum.Paused, ActionEnum.Pause, ActionEnum.PauseAudio, ActionEnum.StopCommand)
             Return Task.FromResult(True)
         End Function
 
@@ -220,7 +224,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 _Audio.Pause()
                 OpenItem(_Index, _Segment)
             End SyncLock
-            RaiseAction(ActionEnum.eCued, source)
+            RaiseActions(source, ActionEnum.StoppedWithoutClosing, ActionEnum.eCued, ActionEnum.Cued)
             Return Task.FromResult(True)
         End Function
 
@@ -229,19 +233,27 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Function
 
         Private Function Close(source As ActionSourceEnum) As Boolean
-            Dim closed As PlayerEventArgs
+            Dim closed As PlayerEventArgs, closing As New List(Of PlayerEventArgs)
             SyncLock _Lock
                 If _Index < 0 Then Return False
                 StopTicker()
                 _Audio.Pause()
                 FinishPlayLog()
                 closed = New PlayerEventArgs With {.Action = ActionEnum.eClosed, .MediaItem = _List.SummaryMediaItem, .ActionSource = source, .LogReference = LogReference}
+                For Each closingAction In {ActionEnum.Stopping, ActionEnum.Closing, ActionEnum.ActionStop, ActionEnum.Stop, ActionEnum.StopAudio, ActionEnum.PlayerClosed, ActionEnum.Stopped}
+                    closing.Add(New PlayerEventArgs With {.Action = closingAction, .MediaItem = closed.MediaItem, .ActionSource = source, .LogReference = LogReference})
+                Next
                 _Index = -1
                 _List = New MediaList
                 State.MediaItem = Nothing
                 State.ActiveLoop = Nothing
                 State.Status = StatusEnum.eReady
             End SyncLock
+            State.ClosingInProgress = True
+            For Each e In closing
+                RaiseEvent ActionEvent(Me, e)
+            Next
+            State.ClosingInProgress = False
             RaiseEvent ActionEvent(Me, closed)
             Return True
         End Function
@@ -315,15 +327,20 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 ' Told while the lock is held, so the cued item can't be played before it is reported cued.
                 If nextIndex >= 0 AndAlso pauseFollows Then
                     StopTicker()
-                    RaiseAction(ActionEnum.eCued, ActionSourceEnum.eAutomation)
+                    RaiseActions(ActionSourceEnum.eAutomation, ActionEnum.eCued, ActionEnum.PausedAtEnd)
                 End If
             End SyncLock
             If nextIndex < 0 Then
+                RaiseActions(ActionSourceEnum.eAutomation, ActionEnum.OnPlayEnded, ActionEnum.Complete)
+                Dim ended As New PlayerEventArgs With {.Action = ActionEnum.Ended, .MediaItem = _List.SummaryMediaItem, .ActionSource = ActionSourceEnum.eAutomation, .LogReference = LogReference}
+                RaiseEvent ActionEvent(Me, ended)
+                ' A handler that dealt with the end itself (paused the player) keeps it open.
+                If ended.Handled Then Return
                 If AutoCloseAtEnd Then Close(ActionSourceEnum.eAutomation) Else ReCueAsync(ActionSourceEnum.eAutomation)
             ElseIf Not pauseFollows Then
                 StopTicker()
                 RaiseAction(ActionEnum.eItemChanged, ActionSourceEnum.eAutomation)
-                PlayAsync(ActionSourceEnum.eAutomation)
+                StartPlaying(ActionSourceEnum.eAutomation, False)
             End If
         End Sub
 

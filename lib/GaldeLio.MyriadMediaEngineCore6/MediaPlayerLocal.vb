@@ -35,7 +35,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Me.Reference = reference
             PlayerSettings = settings
             Me.ContentType = contentType
-            DefaultVolume = volumePercent / 100.0F
+            DefaultVolume = volumePercent
             CurrentVolume = DefaultVolume
         End Sub
 

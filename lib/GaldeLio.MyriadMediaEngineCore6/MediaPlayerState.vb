@@ -53,6 +53,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Class PlayerEventArgs
             Inherits System.EventArgs
 
+            ''' <summary>
+            ''' What happened. A cue raises PlayerInitialise, eOpened, PlayerLoad, LoadedForPlayback, Cued and
+            ''' eCued; a play AboutToPlay and Start, then ePlaying, Play, PlayAudio, Playing, Started, ResumeCue,
+            ''' MediaLoad and FadeToPlayCommand; a pause Pausing and ActionPause, then ePaused, Paused (32),
+            ''' Pause, PauseAudio and StopCommand; a close Stopping, Closing, ActionStop, Stop, StopAudio,
+            ''' PlayerClosed and Stopped (48) while ClosingInProgress, then eClosed. At the end of the list come
+            ''' OnPlayEnded, Ended and Complete; PreviewModeChanged (8193) carries the new preview mode in NewValue.
+            ''' </summary>
             Public Enum ActionEnum
                 eOpened
                 eCued
@@ -60,44 +68,45 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 ePaused
                 eItemChanged
                 eClosed
-                [Stop] = ePaused
-                Stopped = ePaused
-                Pause = ePaused
-                PauseAudio = ePaused
-                StopAudio = ePaused
-                StopCommand = ePaused
-                StopAndFadeOut = ePaused
-                Play = ePlaying
-                PlayAudio = ePlaying
-                Start = ePlaying
-                FadeToPlayCommand = ePlaying
-                Playing = ePlaying
-                Paused = ePaused
-                PlayerInitialise = eOpened
-                PlayerLoad = eCued
-                PlayerLoadCd = eCued
-                MediaLoad = eItemChanged
-                Complete = eClosed
-                PlayerClosed = eClosed
-                StoppedWithoutClosing = ePaused
-                PausedAtEnd = ePaused
-                ResumeCue = eCued
-                ActionStop = eClosed
-                ActionPause = ePaused
-                Ended = eClosed
-                OnPlayEnded = eClosed
                 OnPositionNotification = 6
-                Stopping = ePaused
-                Pausing = ePaused
-                StopInterrupted = ePaused
-                Closing = eClosed
-                Started = ePlaying
-                AboutToPlay = ePlaying
-                AboutToPlayFromFade = ePlaying
-                LoadedForPlayback = eCued
-                Cued = eCued
                 TransitionToFading = 7
                 CurrentSectionPositionChanged = 8
+                PlayerInitialise = 64
+                PlayerLoad
+                PlayerLoadCd
+                LoadedForPlayback
+                Cued
+                AboutToPlay
+                AboutToPlayFromFade
+                Start
+                Play
+                PlayAudio
+                Playing
+                Started
+                ResumeCue
+                MediaLoad
+                FadeToPlayCommand
+                Pausing
+                ActionPause
+                Pause
+                PauseAudio
+                StopCommand
+                StoppedWithoutClosing
+                PausedAtEnd
+                Stopping
+                Closing
+                ActionStop
+                [Stop]
+                StopAudio
+                StopAndFadeOut
+                StopInterrupted
+                PlayerClosed
+                OnPlayEnded
+                Ended
+                Complete
+                Paused = 32
+                Stopped = 48
+                PreviewModeChanged = 8193
             End Enum
 
             Public Enum ActionSourceEnum

@@ -29,12 +29,21 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Return New DoubleResult With {.FailMessage = NotSupported("read a mic channel's fader").FailMessage}
         End Function
 
+        ''' <summary>Whether the PFL of the player's channel (from 1) is on, as the console last reported it.</summary>
         Public Overridable Function ReadMyriadChannelPFL(playerNumber As Integer) As BooleanResult
-            Return NotSupported("read a player channel's PFL")
+            If playerNumber < 1 OrElse playerNumber > NumberMyriadChannels Then Return New BooleanResult(False, $"The {MixerType} mixer has no channel for player {playerNumber}.")
+            Return ReadChannelPFL(FirstMyriadChannel + playerNumber - 1)
         End Function
 
+        ''' <summary>Whether the PFL of the microphone's channel (from 1) is on, as the console last reported it.</summary>
         Public Overridable Function ReadMicChannelPFL(micNumber As Integer) As BooleanResult
-            Return NotSupported("read a mic channel's PFL")
+            If micNumber < 1 OrElse micNumber > NumberMicChannels Then Return New BooleanResult(False, $"The {MixerType} mixer has no microphone channel {micNumber}.")
+            Return ReadChannelPFL(FirstMicChannel + micNumber - 1)
+        End Function
+
+        Private Function ReadChannelPFL(index As Integer) As BooleanResult
+            If index < 0 OrElse index >= ChannelStates.Count Then Return New BooleanResult(False, $"The {MixerType} mixer has not reported channel {index + 1}.")
+            Return New BooleanResult(ChannelStates(index).IsPreFadeActive)
         End Function
 
         Public Overridable Function WriteConsoleChannelOnOff(channelIdentifier As String, newState As Boolean) As BooleanResult

@@ -189,7 +189,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Dim state = ChannelStates(index)
             Dim wasLive = (state.FaderState And ChannelState.FaderStateFlags.Open) <> 0
             Dim isLive = channelOn AndAlso (FaderOpenIsOnOff OrElse faderAboveMinimum)
-            state.FaderState = If(isLive, ChannelState.FaderStateFlags.Open, ChannelState.FaderStateFlags.None) Or
+            state.FaderState = If(isLive, ChannelState.FaderStateFlags.Open Or ChannelState.FaderStateFlags.FaderLive, ChannelState.FaderStateFlags.None) Or
                 If(faderAboveMinimum, ChannelState.FaderStateFlags.FaderAboveMinimum, ChannelState.FaderStateFlags.None)
             state.FaderStateRecieved = True
             NotifyChannelFaderStateChange(index)
@@ -227,17 +227,18 @@ Namespace GaldeLio.MyriadPlayoutCore6
         End Sub
 
         ''' <summary>
-        ''' A channel's button was pressed: where buttons trigger, a playing player pauses (and recues
-        ''' when Behaviour says so), any other loaded player plays.
+        ''' A channel's button was pressed or its on state changed: where buttons trigger, isOn True
+        ''' plays a cued or paused player, False pauses a playing one (and recues it when Behaviour
+        ''' says so), Nothing toggles between the two.
         ''' </summary>
         Public Sub ChannelButtonPressed(index As Integer, isOn As Boolean?)
             If Not UseChannelButtonsAsTrigger Then Return
             Dim player = GetChannelPlayer(index)
             If player Is Nothing Then Return
-            If player.State.Status = StatusEnum.ePlaying Then
+            If player.State.Status = StatusEnum.ePlaying AndAlso Not isOn.GetValueOrDefault(False) Then
                 Dim paused = If(If(player.PreviewMode, Behaviour.RecuePreviewPlayersOnButtonPress, Behaviour.RecuePlayersOnButtonPress),
                                 player.ReCueAsync(PlayerEventArgs.ActionSourceEnum.eUser), player.PauseAsync(PlayerEventArgs.ActionSourceEnum.eUser))
-            ElseIf (player.State.Status And (StatusEnum.eCued Or StatusEnum.ePaused)) <> 0 Then
+            ElseIf (player.State.Status And (StatusEnum.eCued Or StatusEnum.ePaused)) <> 0 AndAlso isOn.GetValueOrDefault(True) Then
                 Dim started = player.PlayAsync(PlayerEventArgs.ActionSourceEnum.eUser)
             End If
         End Sub

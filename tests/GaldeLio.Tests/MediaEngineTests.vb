@@ -47,7 +47,7 @@ Public Class MediaEngineTests
         Assert.True(Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eNone))
         Await WaitForAsync(Function() player.State.Status = PlayerStatus.eReady)
         Assert.Equal(PlayerStatus.eReady, player.State.Status)
-        Assert.Equal({Action.eOpened, Action.eCued, Action.ePlaying, Action.eItemChanged, Action.ePlaying, Action.eCued, Action.ePlaying, Action.eClosed}, actions.ToArray)
+        Assert.Equal({Action.eOpened, Action.eCued, Action.ePlaying, Action.eItemChanged, Action.ePlaying, Action.eCued, Action.ePlaying, Action.eClosed}, actions.Where(Function(a) a <= Action.eClosed).ToArray)
     End Function
 
     <Fact>

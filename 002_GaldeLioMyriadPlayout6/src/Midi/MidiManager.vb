@@ -61,9 +61,9 @@ Namespace Midi
                     Select Case device.Manufacturer
                         Case Else
                             If (device.ProductName.StartsWith("X-Touch", StringComparison.InvariantCultureIgnoreCase)) Then
-                                result.Devices.Add(New SupportedMidiDevice With {.DeviceType = ConnectionSettings.MidiControllerDeviceTypeEnum.XTouch, .InDeviceInfo = device, .InDeviceIndex = n})
+                                result.Devices.Add(New SupportedMidiDevice With {.DeviceType = ConnectionSettings.MidiControllerDeviceTypeEnum.XTouch, .InDeviceInfo = device, .InDeviceIndex = n, .MidiDevice = New XTouchMidiDevice(My.Application.MediaEngine) With {.Name = device.ProductName}})
                             ElseIf (device.ProductName.IndexOf("nanoKONTROL2", StringComparison.InvariantCultureIgnoreCase) >= 0) Then
-                                result.Devices.Add(New SupportedMidiDevice With {.DeviceType = ConnectionSettings.MidiControllerDeviceTypeEnum.KorgNanoKontrol2, .InDeviceInfo = device, .InDeviceIndex = n})
+                                result.Devices.Add(New SupportedMidiDevice With {.DeviceType = ConnectionSettings.MidiControllerDeviceTypeEnum.KorgNanoKontrol2, .InDeviceInfo = device, .InDeviceIndex = n, .MidiDevice = New KorgMidiDevice(My.Application.MediaEngine) With {.Name = device.ProductName}})
                             End If
                     End Select
 
@@ -138,8 +138,8 @@ Namespace Midi
         End Function
 
         ''' <summary>
-        ''' Returns False for Nothing, an unknown type or any exception. Any handler already set on
-        ''' the device is replaced.
+        ''' Starts the device made when it was found; returns False for Nothing, an unknown type or
+        ''' any exception.
         ''' </summary>
         Public Async Function StartupAsync(ByVal device As SupportedMidiDevice, ByVal silentMode As Boolean) As Task(Of Boolean)
 
@@ -152,13 +152,9 @@ Namespace Midi
                 Select Case device.DeviceType
                     Case ConnectionSettings.MidiControllerDeviceTypeEnum.KorgNanoKontrol2
 
-                        device.MidiDevice = New KorgMidiDevice(My.Application.MediaEngine)
-
                         Return Await device.MidiDevice.StartupAsync(device, silentMode)
 
                     Case ConnectionSettings.MidiControllerDeviceTypeEnum.XTouch
-
-                        device.MidiDevice = New XTouchMidiDevice(My.Application.MediaEngine)
 
                         Return Await device.MidiDevice.StartupAsync(device, silentMode)
 

@@ -9,7 +9,16 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
     Partial Public Class HardwareManager
         Inherits HardwareManagerBase
 
+        Private WithEvents _MediaEngine As MediaEngine
+        ''' <summary>The engine whose players' status lamps the manager sets.</summary>
         Public Property MediaEngine As MediaEngine
+            Get
+                Return _MediaEngine
+            End Get
+            Set(value As MediaEngine)
+                _MediaEngine = value
+            End Set
+        End Property
 
         Private ReadOnly _OtherDevices As New List(Of OtherDeviceBase)
         Public ReadOnly Property OtherDevices As List(Of OtherDeviceBase)
@@ -40,17 +49,38 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         End Sub
 
         ''' <summary>
-        ''' Shows newState on every device line whose status is of type T with the display value
-        ''' display (pulsed for pulseDuration where the state pulses). source names the caller.
+        ''' Shows newState on every device line and hardware line whose status is of type T with the
+        ''' display value display, and the reference where one is given (pulsed for pulseDuration
+        ''' where the state pulses). source names the caller.
         ''' </summary>
-        Public Sub SetHardwareStatusLines(Of T As LineAssignmentBase)(display As Integer, newState As HardwareLineStateEnum, pulseDuration As TimeSpan, source As String)
+        Public Sub SetHardwareStatusLines(Of T As LineAssignmentBase)(display As Integer, newState As HardwareLineStateEnum, pulseDuration As TimeSpan, source As String, Optional reference As Integer? = Nothing)
             For Each device In OtherDevices
                 Try
-                    device.SetStatusLines(Of T)(display, newState, pulseDuration)
+                    device.SetStatusLines(Of T)(display, newState, pulseDuration, reference)
                 Catch ex As Exception
                     ReportError($"setting the {GetType(T).Name} status lines of {device.Name} ({source})", ex, True)
                 End Try
             Next
+            For Each line In LineAssignments.Where(Function(l) TypeOf l.Assignment Is T AndAlso l.Assignment.Value = display AndAlso (Not reference.HasValue OrElse l.Assignment.Reference = reference.Value) AndAlso l.State <> newState).ToList
+                If newState <> HardwareLineStateEnum.Pulse Then line.State = newState
+                Dim setting = SetHardwareLineAsync(line.Address, newState, pulseDuration)
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' A player's status lamps follow it: on while it plays, flashing while it holds an item
+        ''' cued or paused, off when it holds none; its PFL lamp follows its preview mode.
+        ''' </summary>
+        Private Sub _MediaEngine_ActionEvent(sender As MediaEngine, player As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs) Handles _MediaEngine.ActionEvent
+            Select Case e.Action
+                Case MediaPlayerState.PlayerEventArgs.ActionEnum.eCued, MediaPlayerState.PlayerEventArgs.ActionEnum.ePlaying, MediaPlayerState.PlayerEventArgs.ActionEnum.ePaused, MediaPlayerState.PlayerEventArgs.ActionEnum.eClosed
+                    Dim state = If(player.State.IsPlaying, HardwareLineStateEnum.On, If(player.State.HasContent, HardwareLineStateEnum.Flash, HardwareLineStateEnum.Off))
+                    For Each display In {PlayerStatus.DisplayEnum.Status, PlayerStatus.DisplayEnum.StatusChip, PlayerStatus.DisplayEnum.PlayerState}
+                        SetHardwareStatusLines(Of PlayerStatus)(display, state, TimeSpan.Zero, "PlayerAction", player.Reference)
+                    Next
+                Case MediaPlayerState.PlayerEventArgs.ActionEnum.PreviewModeChanged
+                    SetHardwareStatusLines(Of PlayerStatus)(PlayerStatus.DisplayEnum.Pfl, If(player.PreviewMode, HardwareLineStateEnum.On, HardwareLineStateEnum.Off), TimeSpan.Zero, "PlayerPreviewMode", player.Reference)
+            End Select
         End Sub
     End Class
 End Namespace

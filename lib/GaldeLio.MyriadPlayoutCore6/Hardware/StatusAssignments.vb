@@ -174,7 +174,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         End Enum
 
         Public Sub New(display As DisplayEnum)
-            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.OnAirControl, display, -1)
+            MyBase.New(HardwareManagerBase.LineAssignmentTypeEnum.Automation, display, -1)
         End Sub
 
         Public Property Display As DisplayEnum

@@ -49,7 +49,13 @@ Public Class MixerTests
 
                 Await writer.WriteLineAsync("GPO 2 HHHHL")
                 Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePaused))
-                Assert.Contains("GPI 2 LHxxL", Await ReadUntilAsync(reader, Function(l) l = "GPI 2 LHxxL"))
+                Assert.Contains("GPI 2 HLxxL", Await ReadUntilAsync(reader, Function(l) l = "GPI 2 HLxxL"))
+
+                ' A preview the program asks for lights the pre-fade lamp; the console's PFL reads back.
+                player.PreviewMode = True
+                Assert.Contains("GPI 2 xxLxx", Await ReadUntilAsync(reader, Function(l) l = "GPI 2 xxLxx"))
+                Await writer.WriteLineAsync("GPO 2 HHLHH")
+                Assert.True(Await WaitForAsync(Function() mixer.ReadMyriadChannelPFL(2).Result))
             End Using
         Finally
             mixer.StopConnectionAsync().Wait()
