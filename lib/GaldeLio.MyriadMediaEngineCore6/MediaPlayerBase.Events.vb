@@ -8,6 +8,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             RaiseEvent ActionEvent(Me, e)
         End Sub
 
+        ''' <summary>The actions a close raises, while State.ClosingInProgress, before eClosed.</summary>
+        Protected Shared ReadOnly ClosingActions As PlayerEventArgs.ActionEnum() = {PlayerEventArgs.ActionEnum.Stopping, PlayerEventArgs.ActionEnum.Closing, PlayerEventArgs.ActionEnum.ActionStop,
+            PlayerEventArgs.ActionEnum.Stop, PlayerEventArgs.ActionEnum.StopAudio, PlayerEventArgs.ActionEnum.PlayerClosed, PlayerEventArgs.ActionEnum.Stopped}
+
         ''' <summary>Raises each action in turn, for the item the player holds.</summary>
         Private Sub RaiseActions(source As PlayerEventArgs.ActionSourceEnum, ParamArray actions() As PlayerEventArgs.ActionEnum)
             For Each action In actions

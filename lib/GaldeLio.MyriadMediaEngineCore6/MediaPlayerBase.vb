@@ -240,7 +240,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 _Audio.Pause()
                 FinishPlayLog()
                 closed = New PlayerEventArgs With {.Action = ActionEnum.eClosed, .MediaItem = _List.SummaryMediaItem, .ActionSource = source, .LogReference = LogReference}
-                For Each closingAction In {ActionEnum.Stopping, ActionEnum.Closing, ActionEnum.ActionStop, ActionEnum.Stop, ActionEnum.StopAudio, ActionEnum.PlayerClosed, ActionEnum.Stopped}
+                For Each closingAction In ClosingActions
                     closing.Add(New PlayerEventArgs With {.Action = closingAction, .MediaItem = closed.MediaItem, .ActionSource = source, .LogReference = LogReference})
                 Next
                 _Index = -1

@@ -68,6 +68,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
                     State.Status = StatusEnum.eReady
             End Select
             State.MediaItem = If(e.Action = ActionEnum.eClosed, Nothing, If(e.MediaItem, State.MediaItem))
+            State.ClosingInProgress = ClosingActions.Contains(e.Action)
             RaiseActionEvent(e)
         End Sub
 
