@@ -94,6 +94,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             End Select
             ' The item comes with MediaItemChanged and ItemCued; the action's is the list's summary.
             If e.Action = ActionEnum.eClosed Then State.MediaItem = Nothing
+            State.ClosingInProgress = ClosingActions.Contains(e.Action)
             RaiseActionEvent(e)
         End Sub
 
