@@ -269,10 +269,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Function
 
         ''' <summary>Fades the item out over fadeOutPrevious and plays the next one at once; the item's play ends with its fade.</summary>
-        Public Async Function PlayNextListItemAsync(fadeOutPrevious As TimeSpan) As Task(Of Boolean)
+        Public Function PlayNextListItemAsync(fadeOutPrevious As TimeSpan) As Task(Of Boolean)
             Dim outgoing As AudioPlayer, outgoingLog As PlayLogItem
             SyncLock _Lock
-                If _Index < 0 Then Return False
+                If _Index < 0 Then Return Task.FromResult(False)
                 outgoing = _Audio
                 outgoingLog = _PlayingLog
                 _Audio = New AudioPlayer
@@ -280,18 +280,19 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 If Not OpenItem(_Index + 1, Nothing) Then
                     _Audio = outgoing
                     _PlayingLog = outgoingLog
-                    Return False
+                    Return Task.FromResult(False)
                 End If
                 StopTicker()
                 State.Status = StatusEnum.eCued
             End SyncLock
-            Dim fading = RampAsync(Function() outgoing.Volume, Sub(v) outgoing.Volume = v, 0, fadeOutPrevious).ContinueWith(
+            RampAsync(Function() outgoing.Volume, Sub(v) outgoing.Volume = v, 0, fadeOutPrevious).ContinueWith(
                 Sub(faded)
                     outgoing.Pause()
                     FinishPlayLog(outgoingLog)
                 End Sub)
             RaiseAction(ActionEnum.eItemChanged)
-            Return Await PlayAsync(ActionSourceEnum.eNone)
+            ' The list goes on to its next item, so it is not announced (as at the end of an item in Tick).
+            Return Task.FromResult(StartPlaying(ActionSourceEnum.eNone, False))
         End Function
 
         ''' <summary>The item that was playing has ended: its play, with how long it played, goes to the engine's play logs.</summary>
