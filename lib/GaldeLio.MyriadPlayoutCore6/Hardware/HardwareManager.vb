@@ -9,16 +9,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
     Partial Public Class HardwareManager
         Inherits HardwareManagerBase
 
-        Private WithEvents _MediaEngine As MediaEngine
         ''' <summary>The engine whose players' status lamps the manager sets.</summary>
-        Public Property MediaEngine As MediaEngine
-            Get
-                Return _MediaEngine
-            End Get
-            Set(value As MediaEngine)
-                _MediaEngine = value
-            End Set
-        End Property
+        Public WithEvents MediaEngine As MediaEngine
 
         Private ReadOnly _OtherDevices As New List(Of OtherDeviceBase)
         Public ReadOnly Property OtherDevices As List(Of OtherDeviceBase)
@@ -71,7 +63,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
         ''' A player's status lamps follow it: on while it plays, flashing while it holds an item
         ''' cued or paused, off when it holds none; its PFL lamp follows its preview mode.
         ''' </summary>
-        Private Sub _MediaEngine_ActionEvent(sender As MediaEngine, player As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs) Handles _MediaEngine.ActionEvent
+        Private Sub MediaEngine_ActionEvent(sender As MediaEngine, player As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs) Handles MediaEngine.ActionEvent
             Select Case e.Action
                 Case MediaPlayerState.PlayerEventArgs.ActionEnum.eCued, MediaPlayerState.PlayerEventArgs.ActionEnum.ePlaying, MediaPlayerState.PlayerEventArgs.ActionEnum.ePaused, MediaPlayerState.PlayerEventArgs.ActionEnum.eClosed
                     Dim state = If(player.State.IsPlaying, HardwareLineStateEnum.On, If(player.State.HasContent, HardwareLineStateEnum.Flash, HardwareLineStateEnum.Off))
