@@ -1,3 +1,4 @@
+Imports Newtonsoft.Json
 Imports GaldeLio.Common6
 Imports System.IO
 
@@ -19,6 +20,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Property
 
         ''' <summary>The item's artists, each naming its entry of ArtistNames (a name set here is set there).</summary>
+        <JsonIgnore>
         Public ReadOnly Property Artists As List(Of MediaArtist)
             Get
                 Return ArtistNames.Select(Function(name, index) New MediaArtist(ArtistNames, index)).ToList
