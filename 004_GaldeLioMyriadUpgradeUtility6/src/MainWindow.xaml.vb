@@ -1644,12 +1644,13 @@ Public Class MainWindow
                                                                   Me.SourcePlayoutDataSource) Then
                 Exit Function
             End If
+            ' As for PlayoutONE, 'Import everything' means 1 to MaxMediaId.
             Dim importResult As Integer =
                     Await platformSystem.ImportMediaItemsAsync(Me,
                                                                Me.SourcePlayoutDataSource,
                                                                New SourcePlayoutSystemBase.ImportMediaParams() With {
-                                                                    .StartMediaID = _ImportAudioWallStartCart,
-                                                                    .EndMediaID = _ImportAudioWallEndCart},
+                                                                    .StartMediaID = If(Me.ImportEntireAudioWall, 1, Me.ImportAudioWallStartCart),
+                                                                    .EndMediaID = If(Me.ImportEntireAudioWall, Me.MyriadDatabase.MaxMediaId, Me.ImportAudioWallEndCart)},
                                                                silentMode)
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
                                           "RCSSelectorSQLImport",

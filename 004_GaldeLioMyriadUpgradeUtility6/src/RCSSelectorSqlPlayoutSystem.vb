@@ -564,7 +564,7 @@ WHERE  (ProgramElement.programElementID<>0)"
 
                 ' Import media items into music library
                 Dim mediaId As Integer = DatabaseMethods.SafeItem(Of Integer)(dataReader, "MediaId", 0)
-                If sourceSettings.Progress IsNot Nothing Then
+                If sourceSettings.Progress IsNot Nothing AndAlso params.EndMediaID >= params.StartMediaID Then
                   ' The divisor uses floating-point division. For example, with StartMediaID 1,
                   ' EndMediaID 100 and mediaId 50, the result is 100 * 49 / 100 = 49.
                   Dim percentageRead As Double = 100 * ((mediaId - params.StartMediaID) / (params.EndMediaID - params.StartMediaID + 1))
