@@ -57,6 +57,12 @@ Namespace GaldeLio.MyriadMediaEngineCore6.UI
                 _NumberPlayersComboBox.Items.Add(count)
             Next
             _NumberPlayersComboBox.SelectedItem = Math.Max(_Params.MinimumNumberPlayers, Math.Min(_Params.MaximumNumberPlayers, _Settings.NumberPlayers))
+            ' A local profile's players are those its engine makes, each with its own settings.
+            If _Params.RemotePlayers Is Nothing Then
+                For reference = 1 To _Settings.NumberPlayers
+                    _Settings.GetPlayerSettings(reference)
+                Next
+            End If
             _Players = If(_Params.RemotePlayers, _Settings.Players)
             _PlayerOrders = If(_Params.RemotePlayerOrders, _Settings.PlayerOrders)
             For Each reference In _PlayerOrders.Concat(_Players.Keys.Except(_PlayerOrders)).Where(AddressOf _Players.ContainsKey)
