@@ -2,21 +2,22 @@ Namespace GaldeLio.MyriadDatabaseCore6
     Partial Public Class StationInfo
         ''' <summary>What a station is, which decides how the playout program opens it.</summary>
         Public Enum StationTypeEnum
-            Playout
-            PlayoutFull
+            PlayoutFull = 1
             PlayoutSplitteSimpel
             SplitPlayer
             Splits
             Model
-            Standard
-            Main
+            Main = 7
             StationMecc
             Studio
             FM
-            Automation
-            Media
+            Media = 12
             LAM
             PlayoutFex
+            ''' <summary>The playout station, by the other names the program gives it: one value, so that each opens it.</summary>
+            Playout = PlayoutFull
+            Standard = PlayoutFull
+            Automation = PlayoutFull
         End Enum
 
         Public Property StationType As StationTypeEnum = StationTypeEnum.Playout
