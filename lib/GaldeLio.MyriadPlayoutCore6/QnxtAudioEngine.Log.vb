@@ -10,8 +10,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
 
         ''' <summary>
         ''' Reads the rest of the hour of the next read sequence into the pending items, or else the
-        ''' first of the following hours that holds items; the next read starts after the last item
-        ''' taken, so items added later are read. False when none of them holds an item.
+        ''' first of the following hours that holds items; the next read goes on after the last item
+        ''' read. False when none of them holds an item.
         ''' </summary>
         Private Function ReadNextLogItems() As Boolean
             Dim start = _NextReadSequence

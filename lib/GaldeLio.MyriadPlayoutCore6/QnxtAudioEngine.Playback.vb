@@ -20,6 +20,10 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Private ReadOnly _PendingLogItems As New Queue(Of LogItem)
         Private ReadOnly _CueLock As New SemaphoreSlim(1)
         Private _NextReadSequence As LogItemSequence
+        ''' <summary>Where the log started; it is read from there until an item of it has started.</summary>
+        Private _LogStartSequence As LogItemSequence
+        ''' <summary>The log items taken since the log started, so that none is taken twice.</summary>
+        Private ReadOnly _TakenReferences As New HashSet(Of Integer)
         Private _PositionTimer As Timer
         Private _InPositionTick As Integer
         ''' <summary>The main item whose extro has started the next item, so that it does so once.</summary>
@@ -114,8 +118,9 @@ Namespace GaldeLio.MyriadPlayoutCore6
         End Sub
 
         Private Sub StartLog(params As IQae.ChangeModeParams)
-            _NextReadSequence = params.StartSequence
-            If _NextReadSequence.SequenceBase = 0 Then _NextReadSequence = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow), 0)
+            ' With no start given, the log goes on after the item still leading, else at the top of the hour.
+            _LogStartSequence = If(params.StartSequence.SequenceBase > 0, params.StartSequence, SequenceAfter(QaeState.MainItemSequence, New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow), 0)))
+            _TakenReferences.Clear()
             Dim player As MediaPlayerBase = Nothing
             If params.StartAfterItemInPlayer > 0 AndAlso MediaEngine.MediaPlayers.Players.TryGetValue(params.StartAfterItemInPlayer, player) AndAlso player.State.IsPlaying Then
                 ' The item playing in the player leads the log; the log follows when it ends.
@@ -138,12 +143,28 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Await _CueLock.WaitAsync().ConfigureAwait(False)
             Try
                 Dim waiting = Math.Max(1, If(Log?.StationSettings?.Qae?.MaxNumberCuedActiveItems, 1))
-                While ActiveItems.GetAllItems().Where(Function(i) i.HasStarted = 0).Count < waiting
+                ' The log is read again as it stands, after the main item: an item not taken yet goes in
+                ' after the waiting items before it in the log, so inserts play in their place.
+                SyncLock _PendingLogItems
+                    _PendingLogItems.Clear()
+                    _NextReadSequence = If(_TakenReferences.Contains(QaeState.MainItemSequence.Reference), SequenceAfter(QaeState.MainItemSequence, _LogStartSequence), _LogStartSequence)
+                End SyncLock
+                Dim items = ActiveItems.GetAllItems()
+                Dim place = items.FindLastIndex(Function(i) i.HasStarted > 0) + 1
+                Dim unseen = items.Skip(place).ToList()
+                While unseen.Count > 0 OrElse ActiveItems.GetAllItems().Where(Function(i) i.HasStarted = 0).Count < waiting
                     Dim logItem = TakeNextLogItem()
                     If logItem Is Nothing Then Exit While
-                    ' With splits, an advert of the log is a break the splits play their own adverts in.
-                    Dim kind = If(_SplitManager IsNot Nothing AndAlso logItem.ItemType = MyriadItemTypes.Advert, DbCoreShared.QaeTypeEnum.SplitBreak, DbCoreShared.QaeTypeEnum.LogItem)
-                    ActiveItems.Add(New QaeBaseItem(logItem) With {.QaeType = kind})
+                    Dim known = unseen.FirstOrDefault(Function(i) i.LogItem.Reference = logItem.Reference)
+                    If known IsNot Nothing Then
+                        unseen.RemoveRange(0, unseen.IndexOf(known) + 1)
+                        place = ActiveItems.GetAllItems().IndexOf(known) + 1
+                    ElseIf _TakenReferences.Add(logItem.Reference) Then
+                        ' With splits, an advert of the log is a break the splits play their own adverts in.
+                        Dim kind = If(_SplitManager IsNot Nothing AndAlso logItem.ItemType = MyriadItemTypes.Advert, DbCoreShared.QaeTypeEnum.SplitBreak, DbCoreShared.QaeTypeEnum.LogItem)
+                        ActiveItems.Insert(place, New QaeBaseItem(logItem) With {.QaeType = kind})
+                        place += 1
+                    End If
                 End While
                 Dim allCued = True
                 For Each item In ActiveItems.GetAllItems().Where(Function(i) i.HasStarted = 0 AndAlso i.Player Is Nothing AndAlso Not HasNothingToPlay(i))
@@ -156,6 +177,12 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Finally
                 _CueLock.Release()
             End Try
+        End Function
+
+        ''' <summary>The place just after the item, found by its reference as inserts move it on; the fallback when the log doesn't hold it.</summary>
+        Private Function SequenceAfter(item As LogItemSequence, fallback As LogItemSequence) As LogItemSequence
+            Dim found = If(item.Reference > 0, FullLog.ReadItemSequence(item.Reference), New LogItemSequence)
+            Return If(found.SequenceBase > 0, New LogItemSequence(found.SequenceBase, found.SequenceIndex + 1), fallback)
         End Function
 
         Private Shared Function IsCommandItem(item As QaeBaseItem) As Boolean
@@ -247,7 +274,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
         ''' <summary>Starts the next item; False when the log isn't running or nothing waits.</summary>
         Public Async Function GoPressedAsync(reason As QaeGoReasonEnum) As Task(Of Boolean)
             If Not QaeState.IsRunning Then Return False
-            If NextItem() Is Nothing Then Await CheckEnoughMediaItemsFullyCuedAsync(True).ConfigureAwait(False)
+            Await CheckEnoughMediaItemsFullyCuedAsync(True).ConfigureAwait(False)
             Return Await PlayItemNowAsync(NextItem(), reason).ConfigureAwait(False)
         End Function
 
@@ -278,6 +305,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
         ''' <summary>In Auto, with nothing playing, the next item starts.</summary>
         Private Async Function ContinueAutoAsync() As Task
             If QaeState.Mode <> DbCoreShared.QaeModeEnum.Auto OrElse PlayingItems().Count > 0 Then Return
+            Await CheckEnoughMediaItemsFullyCuedAsync(True).ConfigureAwait(False)
             Dim item = NextItem()
             If item IsNot Nothing Then Await StartItemAsync(item).ConfigureAwait(False)
         End Function
@@ -394,6 +422,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 If QaeState.Mode = DbCoreShared.QaeModeEnum.Auto AndAlso main.CurrentSection = CurrentSectionEnum.PostExtro AndAlso Not main.IsPaused AndAlso main IsNot _AutoAdvancedItem Then
                     _AutoAdvancedItem = main
                     ' An item with nothing to play completes at once, so the item after it starts too.
+                    Await CheckEnoughMediaItemsFullyCuedAsync(True).ConfigureAwait(False)
                     Dim item = NextItem()
                     While item IsNot Nothing AndAlso Await StartItemAsync(item).ConfigureAwait(False) AndAlso HasNothingToPlay(item)
                         item = NextItem()

@@ -15,7 +15,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
     ''' </summary>
     Partial Public Class LogView
         Inherits UserControl
-        Implements IViewTileStation, IViewTileDatabase, IViewTileScheduledLog, IViewTileMediaPreviewSource, INotifyPropertyChanged
+        Implements IViewTileStation, IViewTileDatabase, IViewTileScheduledLog, IViewTileMediaPreviewSource, IViewTileQae, INotifyPropertyChanged
 
         ''' <summary>The items shown, and the one highlit.</summary>
         Public Class LogViewItems
@@ -43,6 +43,9 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
         Public Property LockToStationId As Integer = -1 Implements IViewTileStation.LockToStationId
         Public Property AttributesStationId As Integer Implements IViewTileStation.AttributesStationId
         Public Property MyriadDatabase As MyriadDatabase Implements IViewTileDatabase.MyriadDatabase
+        ''' <summary>The station's audio engine: the log starts at the item highlit last when it isn't running.</summary>
+        Public Property Qae As QnxtAudioEngine Implements IViewTileQae.Qae
+        Public Property StationRecentInfo As StationRecentInformation Implements IViewTileQae.StationRecentInfo
         Public Property AppCallback As IAppCallback Implements IViewTileDatabase.AppCallback
         Public Property CurrentUser As MyriadUser Implements IViewTile.CurrentUser
         Public Property SharedSettings As SharedSettings Implements IViewTile.SharedSettings
@@ -71,7 +74,10 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
                 _Grid.Columns.Add(New DataGridTextColumn With {.Header = column, .Binding = New Data.Binding(column)})
             Next
             _Grid.ItemsSource = VisibleLogViewItems
-            AddHandler _Grid.SelectionChanged, Sub() VisibleLogViewItems.HighlitItem = TryCast(_Grid.SelectedItem, LogItem)
+            AddHandler _Grid.SelectionChanged, Sub()
+                                                   VisibleLogViewItems.HighlitItem = TryCast(_Grid.SelectedItem, LogItem)
+                                                   If Qae IsNot Nothing AndAlso VisibleLogViewItems.HighlitItem IsNot Nothing Then Qae.LastHighlightedLogItemSequence = VisibleLogViewItems.HighlitItem.ItemSequence
+                                               End Sub
             Content = _Grid
         End Sub
 

@@ -74,28 +74,48 @@ Public Class AudioEngineTests
             Dim place = Function(s As LogItemSequence) s.SequenceBase * 2147483648L + s.SequenceIndex
             Dim result As New LogItems
             SyncLock Items
-                result.AddItems(Items.Where(Function(i) i.ItemSequence.SequenceIndex > 0 AndAlso place(i.ItemSequence) >= place(startSequence) AndAlso place(i.ItemSequence) <= place(endSequence)).ToList())
+                result.AddItems(Items.Where(Function(i) i.ItemSequence.SequenceIndex > 0 AndAlso place(i.ItemSequence) >= place(startSequence) AndAlso place(i.ItemSequence) <= place(endSequence)).OrderBy(Function(i) place(i.ItemSequence)).ToList())
             End SyncLock
             Return result
         End Function
 
-        Public Sub Add(index As Integer, title As String, length As TimeSpan, Optional extroStart As TimeSpan = Nothing)
+        Public Overrides Function ReadItemSequence(reference As Integer) As LogItemSequence
+            SyncLock Items
+                Return If(Items.FirstOrDefault(Function(i) i.Reference = reference)?.ItemSequence, New LogItemSequence)
+            End SyncLock
+        End Function
+
+        Public Sub Add(index As Integer, title As String, length As TimeSpan, Optional extroStart As TimeSpan = Nothing, Optional reference As Integer = 0)
             Dim media = If(length = TimeSpan.Zero, Nothing, New MediaItem With {.MediaId = index, .Title = title, .Duration = length, .Extro = New MediaTiming(extroStart, length)})
             SyncLock Items
-                Items.Add(New LogItem With {.ItemTitle = title, .MediaItem = media, .ItemSequence = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow), index, 100 + index)})
+                Items.Add(New LogItem With {.ItemTitle = title, .MediaItem = media, .ItemSequence = New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow), index, If(reference > 0, reference, 100 + index))})
+            End SyncLock
+        End Sub
+
+        ''' <summary>Puts an item in at the index, moving the items from there on, as the log's inserts do.</summary>
+        Public Sub Insert(index As Integer, reference As Integer, title As String, length As TimeSpan)
+            SyncLock Items
+                For Each item In Items.Where(Function(i) i.ItemSequence.SequenceIndex >= index)
+                    item.ItemSequence = New LogItemSequence(item.ItemSequence.SequenceBase, item.ItemSequence.SequenceIndex + 1, item.Reference)
+                Next
+                Add(index, title, length, reference:=reference)
             End SyncLock
         End Sub
     End Class
 
-    <Fact>
-    Public Async Function TheLogPlaysInOrderSeguesPastAnItemWithoutMediaReadsItemsAddedLaterAndStandbyLetsItGo() As Task
+    Private Shared Async Function CreateLogEngineAsync(log As MemoryLog) As Task(Of QnxtAudioEngine)
         Dim engine As New MediaEngine With {.Settings = New MediaEngineSettings}
         Await engine.CreatePlayersAsync(MediaEngine.PlayerTypeEnum.eStandard, True)
+        Return New QnxtAudioEngine(log.Database, engine, Nothing, Nothing, Nothing, Nothing) With {.StationId = 1, .FullLog = log}
+    End Function
+
+    <Fact>
+    Public Async Function TheLogPlaysInOrderSeguesPastAnItemWithoutMediaReadsItemsAddedLaterAndStandbyLetsItGoOnLater() As Task
         Dim log As New MemoryLog
         log.Add(1, "One", TimeSpan.FromMilliseconds(1500), TimeSpan.FromMilliseconds(300))
         log.Add(2, "No media", TimeSpan.Zero)
         log.Add(3, "Three", TimeSpan.FromMilliseconds(400))
-        Dim qae As New QnxtAudioEngine(log.Database, engine, Nothing, Nothing, Nothing, Nothing) With {.StationId = 1, .FullLog = log}
+        Dim qae = Await CreateLogEngineAsync(log)
         Dim events As New Concurrent.ConcurrentQueue(Of String)
         AddHandler qae.ActiveItemPromotedEvent, Sub(sender, e) events.Enqueue($"start {e.Item} {e.Item.Player.LogReference}")
         AddHandler qae.ItemCompletedEvent, Sub(sender, e) events.Enqueue($"end {e.Item}")
@@ -114,6 +134,31 @@ Public Class AudioEngineTests
         ' Standby lets the log go: the engine no longer runs and what plays plays out.
         Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Standby, .SilentMode = True}))
         Assert.False(qae.QaeState.IsRunning)
-        Assert.True(engine.MediaPlayers.Players.Values.Any(Function(p) p.State.IsPlaying AndAlso p.LogReference = 104))
+        Assert.True(qae.MediaEngine.MediaPlayers.Players.Values.Any(Function(p) p.State.IsPlaying AndAlso p.LogReference = 104))
+
+        ' Auto again goes on after the item that played last, not at the top of the hour.
+        log.Add(5, "Five", TimeSpan.FromMinutes(5))
+        Assert.True(Await qae.ToggleModeAsync())
+        Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
+        Assert.Equal("start Five 105", events.Last())
+    End Function
+
+    <Fact>
+    Public Async Function ItemsInsertedWhileTheLogPlaysPlayOnceInTheLogsOrder() As Task
+        Dim log As New MemoryLog
+        log.Add(1, "One", TimeSpan.FromMilliseconds(1000))
+        log.Add(2, "Two", TimeSpan.FromMilliseconds(300))
+        log.Add(3, "Three", TimeSpan.FromMilliseconds(300))
+        Dim qae = Await CreateLogEngineAsync(log)
+        Dim started As New Concurrent.ConcurrentQueue(Of String)
+        AddHandler qae.ActiveItemPromotedEvent, Sub(sender, e) started.Enqueue(e.Item.ToString())
+        Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Auto, .SilentMode = True}))
+        Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
+
+        ' While One plays, an item goes in after it, where the REST "play next" puts it, and one before Three.
+        log.Insert(qae.QaeState.MainItemSequence.SequenceIndex + 1, 110, "Next", TimeSpan.FromMilliseconds(300))
+        log.Insert(log.ReadItemSequence(103).SequenceIndex, 111, "X", TimeSpan.FromMilliseconds(300))
+        Assert.True(Await WaitForAsync(Function() started.Count = 5 AndAlso qae.ActiveItems.ItemsCount = 0))
+        Assert.Equal({"One", "Next", "Two", "X", "Three"}, started.ToArray())
     End Function
 End Class
