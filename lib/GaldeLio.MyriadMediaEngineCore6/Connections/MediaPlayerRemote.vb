@@ -26,7 +26,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             _Hub = hub
         End Sub
 
-        ''' <summary>The position the host last reported.</summary>
+        ''' <summary>The position the host last reported for the item; from zero once an item is cued, changed or closed.</summary>
         Public Property RemotePosition As TimeSpan
 
         Public Overrides ReadOnly Property Position As TimeSpan
@@ -51,7 +51,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             LogReference = If(params?.LogReference, 0)
             Dim cued = If(_Hub IsNot Nothing, Await InvokeAsync("CueItem", Reference, item, params),
                 (Await _Client.CueItemAsync(New PlayerItemRequest With {.PlayerReference = Reference, .MediaItemJson = JsonConvert.SerializeObject(item), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result)
-            If cued Then State.Status = StatusEnum.eCued
+            If cued Then
+                State.Status = StatusEnum.eCued
+                RemotePosition = TimeSpan.Zero
+            End If
             Return cued
         End Function
 
@@ -93,7 +96,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
                     State.Status = StatusEnum.eReady
             End Select
             ' The item comes with MediaItemChanged and ItemCued; the action's is the list's summary.
-            If e.Action = ActionEnum.eClosed Then State.MediaItem = Nothing
+            If e.Action = ActionEnum.eClosed Then
+                State.MediaItem = Nothing
+                RemotePosition = TimeSpan.Zero
+            End If
             State.ClosingInProgress = ClosingActions.Contains(e.Action)
             RaiseActionEvent(e)
         End Sub
@@ -106,11 +112,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
 
         Public Sub MediaItemChanged(item As MediaItem)
             State.MediaItem = item
+            RemotePosition = TimeSpan.Zero
         End Sub
 
         Public Sub ItemCued(e As ItemCuedEventArgs)
             State.MediaItem = e.MediaItem
             State.Status = StatusEnum.eCued
+            RemotePosition = TimeSpan.Zero
         End Sub
 
         Public Sub CurrentVolumeChanged(volume As Single)

@@ -40,6 +40,9 @@ Public Class RemoteMediaEngineTests
             Assert.Equal(item.Duration, played.State.MediaItem.Duration)
             Assert.True(Await played.CloseAsync(ActionSource.eAutomation))
         Next
+        ' A player that played starts its next item from zero, not from the last position reported.
+        Assert.True(Await first.CueItemAsync(Advert, Nothing))
+        Assert.Equal(TimeSpan.Zero, first.Position)
     End Function
 
     <Fact>
