@@ -62,7 +62,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public ReadOnly Property SummaryMediaItem As MediaItem
             Get
                 Dim first = Items.FirstOrDefault(Function(i) i.MediaItem IsNot Nothing)?.MediaItem
-                Return New MediaItem With {.MediaId = MediaId, .ContentType = If(first?.ContentType, MediaContentTypesEnum.eUnknown), .Title = first?.Title}
+                Return New MediaItem With {.MediaId = MediaId, .ContentType = If(first?.ContentType, MediaContentTypesEnum.eUnknown), .ItemType = If(first?.ItemType, MediaItemTypes.NotSet), .Title = first?.Title}
             End Get
         End Property
     End Class

@@ -7,7 +7,7 @@ Imports Newtonsoft.Json
 Namespace GaldeLio.MyriadMediaEngineCore6.Connections.GrpcConnections
     ''' <summary>
     ''' Passes a player's actions, items, positions, volumes and position notifications to a
-    ''' client's callback service, once that client is connected.
+    ''' client's callback service, once that client is connected; an ended item is its to handle.
     ''' </summary>
     Public Class MediaPlayerHostGrpc
         Implements IDisposable
@@ -43,8 +43,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.GrpcConnections
             End Try
         End Sub
 
+        ''' <summary>An ended item is previewed by the client, which may deal with it itself (keep it paused): its answer is the player's.</summary>
         Private Sub Player_ActionEvent(sender As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs)
-            Send(Sub(client) client.Action(New ActionRequest With {.PlayerReference = sender.Reference, .PlayerEventArgsJson = JsonConvert.SerializeObject(e)}))
+            Dim request As New ActionRequest With {.PlayerReference = sender.Reference, .PlayerEventArgsJson = JsonConvert.SerializeObject(e)}
+            If e.Action = MediaPlayerState.PlayerEventArgs.ActionEnum.Ended Then
+                Send(Sub(client) e.Handled = e.Handled OrElse client.PreviewAction(request).Handled)
+            Else
+                Send(Sub(client) client.Action(request))
+            End If
         End Sub
 
         Private Sub Player_CurrentVolumeChanged(sender As MediaPlayerBase, volume As Single)

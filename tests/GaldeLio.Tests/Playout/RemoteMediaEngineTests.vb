@@ -85,9 +85,16 @@ Public Class RemoteMediaEngineTests
             Await playoutEngine.RemoteMediaEngineClient.RetrievePlayLogsAsync()
             Assert.Contains(playoutEngine.GetPlayLogs(False), Function(log) log.MediaId = 7)
 
-            ' A handler that deals with a previewed action tells the host so.
-            AddHandler playoutEngine.PreviewActionEvent, Sub(sender, player, e) e.Handled = True
-            Assert.True((Await callbackClient.PreviewActionAsync(New ActionRequest With {.PlayerReference = 2, .PlayerEventArgsJson = "{}"})).Handled)
+            ' The host asks about an ended item: a hand-played voice track that the program keeps paused stays in the host's player.
+            AddHandler playoutEngine.PreviewActionEvent,
+                Sub(sender, player, e)
+                    If e.Action <> MediaPlayerState.PlayerEventArgs.ActionEnum.Ended OrElse e.MediaItem.ItemType <> MediaItemTypes.VoiceByTracking Then Return
+                    e.Handled = True
+                    player.PauseAsync(ActionSource.None)
+                End Sub
+            Assert.True(Await playoutEngine.MediaPlayers.Players(4).PlayItemAsync(New MediaItem With {.MediaId = 9, .Duration = TimeSpan.FromMilliseconds(300), .ItemType = MediaItemTypes.VoiceByTracking}, Nothing))
+            Assert.True(Await WaitForAsync(Function() hostEngine.MediaPlayers.Players(4).State.Status = PlayerStatus.ePaused))
+            Assert.Equal(9, hostEngine.MediaPlayers.Players(4).State.MediaItem.MediaId)
         Finally
             callers.ForEach(Sub(caller) caller.Dispose())
             callbackServer.ShutdownAsync()
