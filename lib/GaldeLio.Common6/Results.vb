@@ -6,7 +6,10 @@ Namespace GaldeLio.Common6
         Public Property FailMessage As String
         Public Property Exception As Exception
 
-        Public Sub New(Optional failMessage As String = Nothing)
+        Public Sub New()
+        End Sub
+
+        Public Sub New(failMessage As String)
             Me.FailMessage = failMessage
         End Sub
 

@@ -54,7 +54,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             NAudio
             Local
             MediaEngine = Remote
-            MediaList
+            MediaList = Remote
             UseRemotePlayers = Remote
             GrpcRemote = Remote
             Showy

@@ -73,6 +73,8 @@ Public Class RemoteMediaEngineTests
             Assert.Equal(Engine.PlayerTypeEnum.Remote, connectedType)
             Assert.Equal(Environment.MachineName, playoutEngine.RemoteMediaEngineClient.RemoteMachineName)
             Assert.Equal(ChannelState.Ready, playoutEngine.RemoteMediaEngineClient.ConnectionState)
+            ' The kind on which an auto-restart's Go stops the host's fallback list.
+            Assert.Equal(Engine.PlayerTypeEnum.MediaList, playoutEngine.PlayersType)
             Assert.True((Await playoutEngine.RemoteMediaEngineClient.SetNowPlayingAsync("[]")).Result)
 
             Assert.Equal(4, playoutEngine.MediaPlayers.Players.Count)
@@ -130,6 +132,8 @@ Public Class RemoteMediaEngineTests
                 Assert.Equal(PlayerStatus.eCued, playoutEngine.MediaPlayers.Players(1).State.Status)
                 Await PlayTwoItemLogAsync(playoutEngine)
                 Assert.Equal(PlayerStatus.eReady, hostEngine.MediaPlayers.Players(3).State.Status)
+                ' The hub's VoidResult answers (StopAndClearFallbackList's) read as the client reads them.
+                Assert.Null(Newtonsoft.Json.Linq.JToken.FromObject(New GaldeLio.Common6.VoidResult).ToObject(Of GaldeLio.Common6.VoidResult).FailOrExceptionMessage)
             Finally
                 playoutEngine.TerminatePlayersAsync().Wait()
                 For Each caller In WebServiceHost.MediaPlayerHostCache.Values
