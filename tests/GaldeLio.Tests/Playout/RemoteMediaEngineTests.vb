@@ -40,6 +40,9 @@ Public Class RemoteMediaEngineTests
             Assert.Equal(item.Duration, played.State.MediaItem.Duration)
             Assert.True(Await played.CloseAsync(ActionSource.eAutomation))
         Next
+        ' A player that played starts its next item from zero, not from the last position reported.
+        Assert.True(Await first.CueItemAsync(Advert, Nothing))
+        Assert.Equal(TimeSpan.Zero, first.Position)
     End Function
 
     <Fact>
@@ -70,6 +73,8 @@ Public Class RemoteMediaEngineTests
             Assert.Equal(Engine.PlayerTypeEnum.Remote, connectedType)
             Assert.Equal(Environment.MachineName, playoutEngine.RemoteMediaEngineClient.RemoteMachineName)
             Assert.Equal(ChannelState.Ready, playoutEngine.RemoteMediaEngineClient.ConnectionState)
+            ' The kind on which an auto-restart's Go stops the host's fallback list.
+            Assert.Equal(Engine.PlayerTypeEnum.MediaList, playoutEngine.PlayersType)
             Assert.True((Await playoutEngine.RemoteMediaEngineClient.SetNowPlayingAsync("[]")).Result)
 
             Assert.Equal(4, playoutEngine.MediaPlayers.Players.Count)
@@ -82,9 +87,16 @@ Public Class RemoteMediaEngineTests
             Await playoutEngine.RemoteMediaEngineClient.RetrievePlayLogsAsync()
             Assert.Contains(playoutEngine.GetPlayLogs(False), Function(log) log.MediaId = 7)
 
-            ' A handler that deals with a previewed action tells the host so.
-            AddHandler playoutEngine.PreviewActionEvent, Sub(sender, player, e) e.Handled = True
-            Assert.True((Await callbackClient.PreviewActionAsync(New ActionRequest With {.PlayerReference = 2, .PlayerEventArgsJson = "{}"})).Handled)
+            ' The host asks about an ended item: a hand-played voice track that the program keeps paused stays in the host's player.
+            AddHandler playoutEngine.PreviewActionEvent,
+                Sub(sender, player, e)
+                    If e.Action <> MediaPlayerState.PlayerEventArgs.ActionEnum.Ended OrElse e.MediaItem.ItemType <> MediaItemTypes.VoiceByTracking Then Return
+                    e.Handled = True
+                    player.PauseAsync(ActionSource.None)
+                End Sub
+            Assert.True(Await playoutEngine.MediaPlayers.Players(4).PlayItemAsync(New MediaItem With {.MediaId = 9, .Duration = TimeSpan.FromMilliseconds(300), .ItemType = MediaItemTypes.VoiceByTracking}, Nothing))
+            Assert.True(Await WaitForAsync(Function() hostEngine.MediaPlayers.Players(4).State.Status = PlayerStatus.ePaused))
+            Assert.Equal(9, hostEngine.MediaPlayers.Players(4).State.MediaItem.MediaId)
         Finally
             callers.ForEach(Sub(caller) caller.Dispose())
             callbackServer.ShutdownAsync()
@@ -120,6 +132,8 @@ Public Class RemoteMediaEngineTests
                 Assert.Equal(PlayerStatus.eCued, playoutEngine.MediaPlayers.Players(1).State.Status)
                 Await PlayTwoItemLogAsync(playoutEngine)
                 Assert.Equal(PlayerStatus.eReady, hostEngine.MediaPlayers.Players(3).State.Status)
+                ' The hub's VoidResult answers (StopAndClearFallbackList's) read as the client reads them.
+                Assert.Null(Newtonsoft.Json.Linq.JToken.FromObject(New GaldeLio.Common6.VoidResult).ToObject(Of GaldeLio.Common6.VoidResult).FailOrExceptionMessage)
             Finally
                 playoutEngine.TerminatePlayersAsync().Wait()
                 For Each caller In WebServiceHost.MediaPlayerHostCache.Values
