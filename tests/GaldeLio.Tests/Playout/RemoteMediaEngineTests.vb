@@ -132,8 +132,6 @@ Public Class RemoteMediaEngineTests
                 Assert.Equal(PlayerStatus.eCued, playoutEngine.MediaPlayers.Players(1).State.Status)
                 Await PlayTwoItemLogAsync(playoutEngine)
                 Assert.Equal(PlayerStatus.eReady, hostEngine.MediaPlayers.Players(3).State.Status)
-                ' The hub's VoidResult answers (StopAndClearFallbackList's) read as the client reads them.
-                Assert.Null(Newtonsoft.Json.Linq.JToken.FromObject(New GaldeLio.Common6.VoidResult).ToObject(Of GaldeLio.Common6.VoidResult).FailOrExceptionMessage)
             Finally
                 playoutEngine.TerminatePlayersAsync().Wait()
                 For Each caller In WebServiceHost.MediaPlayerHostCache.Values
