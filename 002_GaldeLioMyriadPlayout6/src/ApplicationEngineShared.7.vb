@@ -117,13 +117,13 @@ Partial Public Class Application
                         For Each hardwareLine As MyriadPlayoutCore6.Hardware.HardwareManagerBase.LineAssignment In assigns
                             Select Case CType(hardwareLine.Assignment, MyriadPlayoutCore6.Hardware.OACControl).Action
                                 Case MyriadPlayoutCore6.Hardware.OACControl.ActionEnum.Enable
-                                    .IsSendingInformationUpdatesEnabled = (hardwareLine.State = GaldeLio.HardCoreClient6.HardwareLineStateEnum.Active)
+                                    .IsSendingInformationUpdatesEnabled = (hardwareLine.State = GaldeLio.HardCoreClient6.HardwareLineStateEnum.On)
                                 Case MyriadPlayoutCore6.Hardware.OACControl.ActionEnum.Enabled
-                                    If hardwareLine.State = GaldeLio.HardCoreClient6.HardwareLineStateEnum.Active Then
+                                    If hardwareLine.State = GaldeLio.HardCoreClient6.HardwareLineStateEnum.On Then
                                         .IsSendingInformationUpdatesEnabled = False
                                     End If
                                 Case MyriadPlayoutCore6.Hardware.OACControl.ActionEnum.Disable
-                                    If hardwareLine.State = GaldeLio.HardCoreClient6.HardwareLineStateEnum.Active Then
+                                    If hardwareLine.State = GaldeLio.HardCoreClient6.HardwareLineStateEnum.On Then
                                         .IsSendingInformationUpdatesEnabled = True
                                     End If
                                 Case Else

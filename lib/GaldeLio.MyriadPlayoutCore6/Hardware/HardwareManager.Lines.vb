@@ -99,6 +99,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             Dim deviceIndex = DeviceConnections.FindIndex(Function(d) d.ServerConnection Is sender AndAlso d.DeviceReference = e.DeviceReference) + 1
             For Each line In LineAssignments.Where(Function(l) l.Address.DeviceConnectionIndex = deviceIndex AndAlso l.Address.LineIndex = e.LineIndex).ToList
                 line.State = e.State
+                ' A status line (StatusAssignments.vb) is one the program sets; its change is no key press.
+                If line.Assignment.GetType.Name.EndsWith("Status") Then Continue For
                 RaiseEvent LineEvent(Me, line, e)
             Next
         End Sub

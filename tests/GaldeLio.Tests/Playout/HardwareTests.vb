@@ -15,12 +15,16 @@ Public Class HardwareTests
     Public Async Function PlayerStatusLinesFollowThePlayerAndReadBackTheirState() As Task
         Dim engine = Await CreateEngineAsync()
         Dim manager As New HardwareManager With {.MediaEngine = engine}
-        Dim status As New HardwareManagerBase.LineAddress(1, 5), pfl As New HardwareManagerBase.LineAddress(1, 6)
+        Dim status As New HardwareManagerBase.LineAddress(1, 5), pfl As New HardwareManagerBase.LineAddress(1, 6), oacEnable As New HardwareManagerBase.LineAddress(1, 7)
         Await manager.StartHardwareManagerAsync(New Dictionary(Of Integer, HardwareManagerBase.DeviceConnectionInfo) From {
             {0, New HardwareManagerBase.DeviceConnectionInfo With {.DeviceConnection = New HardwareManagerBase.DeviceConnectionSettings With {.ServerAddress = "127.0.0.1", .DeviceReference = 1}}}},
             {New HardwareManagerBase.LineAssignment With {.Address = status, .Assignment = New PlayerStatus(PlayerStatus.DisplayEnum.Status, 1)},
-             New HardwareManagerBase.LineAssignment With {.Address = pfl, .Assignment = New PlayerStatus(PlayerStatus.DisplayEnum.Pfl, 1)}}, "test", True)
+             New HardwareManagerBase.LineAssignment With {.Address = pfl, .Assignment = New PlayerStatus(PlayerStatus.DisplayEnum.Pfl, 1)},
+             New HardwareManagerBase.LineAssignment With {.Address = oacEnable, .Assignment = New OACControl(OACControl.ActionEnum.Enable)}}, "test", True)
         Dim player = engine.MediaPlayers.Players(1)
+        ' The program's line handlers take each LineEvent as a key press: the status lines it sets raise none.
+        Dim lineEvents As New List(Of HardwareManagerBase.LineAssignment)
+        AddHandler manager.LineEvent, Sub(sender, line, e) lineEvents.Add(line)
 
         Await player.PlayItemAsync(New MediaItem With {.MediaId = 2, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
         player.PreviewMode = True
@@ -29,6 +33,11 @@ Public Class HardwareTests
 
         Await player.CloseAsync()
         Assert.Equal("Off", (Await manager.GetHardwareLineStateAsync(status)).ToString)
+        Assert.Empty(lineEvents)
+
+        ' An OACControl line switched on reads On, as the on-air control's Enable rule reads it.
+        Assert.True(Await manager.SetHardwareLineAsync(oacEnable, HardwareLineStateEnum.On, TimeSpan.Zero))
+        Assert.Equal(HardwareLineStateEnum.On, lineEvents.Single.State)
     End Function
 
     <Fact>
