@@ -1,7 +1,8 @@
 ' Stand-in for Lawo's EmberPlusSharp: the typed Ember+ model a consumer fills from a provider's
 ' tree. Nodes and parameters map by identifier onto the properties and fields of the program's
 ' FieldNode / Root classes; a collection node's children become its Children. Values set by the
-' program are sent to the provider; values the provider sends raise PropertyChanged.
+' program are sent to the provider; values the provider sends raise PropertyChanged, but for its
+' report of a value the program set.
 Imports System.ComponentModel
 Imports System.Reflection
 Imports System.Text
@@ -33,6 +34,8 @@ Namespace Lawo.EmberPlusSharp.Model
         Implements IProviderValue
 
         Private _Value As T
+        ''' <summary>The values set here that the provider hasn't yet reported back, oldest first.</summary>
+        Private ReadOnly _Sent As New List(Of T)
 
         ''' <summary>The parameter's value; setting it sends it to the provider.</summary>
         Public Property Value As T
@@ -43,7 +46,11 @@ Namespace Lawo.EmberPlusSharp.Model
                 If Equals(_Value, value) Then Return
                 _Value = value
                 RaisePropertyChanged(NameOf(Me.Value))
-                Owner?.SendValue(Path, Encode(value))
+                If Owner Is Nothing Then Return
+                SyncLock _Sent
+                    _Sent.Add(value)
+                End SyncLock
+                Owner.SendValue(Path, Encode(value))
             End Set
         End Property
 
@@ -54,6 +61,12 @@ Namespace Lawo.EmberPlusSharp.Model
             SetLimits(minimum, maximum)
             If value Is Nothing Then Return
             Dim decoded = Decode(value)
+            ' The provider reporting back a value set here confirms that set: it is no change of its own.
+            SyncLock _Sent
+                Dim sentIndex = _Sent.IndexOf(decoded)
+                _Sent.RemoveRange(0, sentIndex + 1)
+                If sentIndex >= 0 Then Return
+            End SyncLock
             If Equals(_Value, decoded) Then Return
             _Value = decoded
             RaisePropertyChanged(NameOf(Me.Value))

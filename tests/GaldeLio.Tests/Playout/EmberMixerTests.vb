@@ -150,6 +150,17 @@ Public Class EmberMixerTests
                     Node(1, "1", Parameter(1, "name", Ber(12, Encoding.UTF8.GetBytes("Mic 1"))), Parameter(2, "level", Int(100)), Writable(3, "active", Bool(False))),
                     Node(2, "2", Parameter(1, "name", Ber(12, Encoding.UTF8.GetBytes("Player 1"))), Parameter(2, "level", Int(0)), Writable(3, "active", Bool(False)))))))
                 Dim consumer = Await reading
+                ' The console sends back each value the playout sets, as an Ember+ provider does.
+                Dim echoing = Task.Run(Async Function()
+                                           Dim buffer(4095) As Byte
+                                           Dim count = Await stream.ReadAsync(buffer, 0, buffer.Length)
+                                           While count > 0
+                                               Await stream.WriteAsync(buffer, 0, count)
+                                               count = Await stream.ReadAsync(buffer, 0, buffer.Length)
+                                           End While
+                                       End Function)
+                Dim actions = 0
+                AddHandler engine.ActionEvent, Sub() Threading.Interlocked.Increment(actions)
                 JoinConsumer(mixer, "_DRAuronConsumerRoot", consumer)
                 Dim modules = consumer.Root.Auron.Channels.Children
                 For Each channel In modules
@@ -169,14 +180,22 @@ Public Class EmberMixerTests
                 Await Task.Delay(100)
                 Assert.True(mixer.MicLiveActive)
 
+                ' A console press and a program play after a pause each leave the player playing
+                ' and its channel on, once the echoes of the playout's own writes are back.
+                Dim playerChannel = modules.Single(Function(c) c.Identifier = "2")
                 Await setActive(2, True)
                 Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying))
+                Await Task.Delay(500)
+                Assert.Equal(PlayerStatus.ePlaying, player.State.Status)
+                Assert.True(playerChannel.Active.Value)
                 Await setActive(2, False)
                 Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePaused))
 
                 Assert.True(Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eUser))
-                Assert.True(modules.Single(Function(c) c.Identifier = "2").Active.Value)
+                Await Task.Delay(500)
+                Assert.True(playerChannel.Active.Value)
                 Assert.Equal(PlayerStatus.ePlaying, player.State.Status)
+                Assert.InRange(actions, 1, 40)
             End Using
         End Using
         listener.Stop()
