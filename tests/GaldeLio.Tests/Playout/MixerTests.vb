@@ -152,4 +152,51 @@ Public Class MixerTests
             listener.Stop()
         End Try
     End Function
+
+    <Fact>
+    Public Async Function WheatstoneLampsShowEachPlayAndPauseOfThePlayer() As Task
+        Dim engine = Await CreateEngineAsync()
+        Dim player = engine.MediaPlayers.Players(1)
+        Await player.CueItemAsync(New MediaItem With {.MediaId = 8, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim mixer As New Mixers.Wheatstone.WheatstoneMixer(engine, New HardwareManager) With {
+            .ConnectionSettings = $"{{""Host"":""127.0.0.1"",""Port"":{port},""SlioChannels"":[{{""PlayerNumber"":1,""onss"":11,""ofss"":12}}]}}"}
+        Try
+            mixer.Initialise()
+            Assert.True((Await mixer.StartConnectionAsync(False)).Result)
+            Using console = Await listener.AcceptTcpClientAsync()
+                ' The console keeps each SLIO's level. Under Mono the mixer's reader of replies (which names
+                ' the WPF application) doesn't load, so its two requests on connecting each wait out their
+                ' 5 seconds before the starting lamps go out.
+                Dim levels As New Concurrent.ConcurrentDictionary(Of Integer, Integer)
+                Dim stream = console.GetStream
+                Dim reading = Task.Run(Async Function()
+                                           Dim buffer(4095) As Byte
+                                           Dim count = Await stream.ReadAsync(buffer, 0, buffer.Length)
+                                           While count > 0
+                                               For Each slio As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(Text.Encoding.ASCII.GetString(buffer, 0, count), "<SLIO:(\d+)\|LVL:(\d+)>")
+                                                   levels(CInt(slio.Groups(1).Value)) = CInt(slio.Groups(2).Value)
+                                               Next
+                                               count = Await stream.ReadAsync(buffer, 0, buffer.Length)
+                                           End While
+                                       End Function)
+                Dim lamps = Function() $"{levels.GetOrAdd(11, -1)}{levels.GetOrAdd(12, -1)}"
+                Await Task.Delay(TimeSpan.FromSeconds(10))
+                Assert.True(Await WaitForAsync(Function() lamps() = "01"))
+
+                For play = 1 To 6
+                    Assert.True(Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eUser))
+                    Await Task.Delay(200)
+                    Assert.Equal("10", lamps())
+                    Await player.PauseAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eUser)
+                    Assert.True(Await WaitForAsync(Function() lamps() = "01"))
+                Next
+            End Using
+        Finally
+            mixer.StopConnectionAsync().Wait()
+            listener.Stop()
+        End Try
+    End Function
 End Class

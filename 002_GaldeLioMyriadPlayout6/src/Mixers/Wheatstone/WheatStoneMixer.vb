@@ -394,25 +394,28 @@ Namespace Mixers.Wheatstone
         Private Async Sub _MediaEngine_ActionEvent(sender As MediaEngine, player As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs) Handles _MediaEngine.ActionEvent
             If _MyriadChannelsByPlayer.ContainsKey(player.Reference) Then
                 Dim channel As WheatStoneChannel = _MyriadChannelsByPlayer(player.Reference)
+                ' The action's lamps go in one message, so that those of two actions raised back to
+                ' back (Start, then FadeToPlayCommand) are sent in turn and don't interleave.
+                Dim lamps As String = ""
                 Select Case e.Action
                     Case MediaPlayerState.PlayerEventArgs.ActionEnum.Start
                         ' On Start the local fader state is cleared and both lamps are turned off.
                         ProcessFaderStateChangeNotification(channel.MixerChannelIndex, ChannelState.FaderStateFlags.None)
                         If channel.SlioChannelSettings.OffStatusSlio > 0 Then
-                            Await SendMessageIgnoreResponseAsync($"<SLIO:{channel.SlioChannelSettings.OffStatusSlio}|LVL:0>")
+                            lamps &= $"<SLIO:{channel.SlioChannelSettings.OffStatusSlio}|LVL:0>"
                         End If
                         If channel.SlioChannelSettings.OnStatusSlio <> 0 Then
-                            Await SendMessageIgnoreResponseAsync($"<SLIO:{channel.SlioChannelSettings.OnStatusSlio}|LVL:0>")
+                            lamps &= $"<SLIO:{channel.SlioChannelSettings.OnStatusSlio}|LVL:0>"
                         End If
 
                     ' On Complete the off lamp is lit and the on lamp is cleared.
                     Case MediaPlayerState.PlayerEventArgs.ActionEnum.Complete
                         ProcessFaderStateChangeNotification(channel.MixerChannelIndex, ChannelState.FaderStateFlags.None)
                         If channel.SlioChannelSettings.OffStatusSlio > 0 Then
-                            Await SendMessageIgnoreResponseAsync($"<SLIO:{channel.SlioChannelSettings.OffStatusSlio}|LVL:1>")
+                            lamps &= $"<SLIO:{channel.SlioChannelSettings.OffStatusSlio}|LVL:1>"
                         End If
                         If channel.SlioChannelSettings.OnStatusSlio <> 0 Then
-                            Await SendMessageIgnoreResponseAsync($"<SLIO:{channel.SlioChannelSettings.OnStatusSlio}|LVL:0>")
+                            lamps &= $"<SLIO:{channel.SlioChannelSettings.OnStatusSlio}|LVL:0>"
                         End If
 
                     Case MediaPlayerState.PlayerEventArgs.ActionEnum.Stop, MediaPlayerState.PlayerEventArgs.ActionEnum.StopCommand
@@ -421,10 +424,10 @@ Namespace Mixers.Wheatstone
                         If channel.ChannelState.FaderState.HasFlag(ChannelState.FaderStateFlags.SignalOn) Then
                             ProcessFaderStateChangeNotification(channel.MixerChannelIndex, ChannelState.FaderStateFlags.None)
                             If channel.SlioChannelSettings.OffStatusSlio > 0 Then
-                                Await SendMessageIgnoreResponseAsync($"<SLIO:{channel.SlioChannelSettings.OffStatusSlio}|LVL:1>")
+                                lamps &= $"<SLIO:{channel.SlioChannelSettings.OffStatusSlio}|LVL:1>"
                             End If
                             If channel.SlioChannelSettings.OnStatusSlio <> 0 Then
-                                Await SendMessageIgnoreResponseAsync($"<SLIO:{channel.SlioChannelSettings.OnStatusSlio}|LVL:0>")
+                                lamps &= $"<SLIO:{channel.SlioChannelSettings.OnStatusSlio}|LVL:0>"
                             End If
                         End If
 
@@ -434,13 +437,14 @@ Namespace Mixers.Wheatstone
                         If Not channel.ChannelState.FaderState.HasFlag(ChannelState.FaderStateFlags.SignalOn) Then
                             ProcessFaderStateChangeNotification(channel.MixerChannelIndex, ChannelState.FaderStateFlags.SignalOn)
                             If channel.SlioChannelSettings.OnStatusSlio <> 0 Then
-                                Await SendMessageIgnoreResponseAsync($"<SLIO:{channel.SlioChannelSettings.OnStatusSlio}|LVL:1>")
+                                lamps &= $"<SLIO:{channel.SlioChannelSettings.OnStatusSlio}|LVL:1>"
                             End If
                             If channel.SlioChannelSettings.OffStatusSlio > 0 Then
-                                Await SendMessageIgnoreResponseAsync($"<SLIO:{channel.SlioChannelSettings.OffStatusSlio}|LVL:0>")
+                                lamps &= $"<SLIO:{channel.SlioChannelSettings.OffStatusSlio}|LVL:0>"
                             End If
                         End If
                 End Select
+                If lamps <> "" Then Await SendMessageIgnoreResponseAsync(lamps)
             End If
         End Sub
 
