@@ -120,6 +120,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Private Sub StartLog(params As IQae.ChangeModeParams)
             ' With no start given, the log goes on after the item still leading, else at the top of the hour.
             _LogStartSequence = If(params.StartSequence.SequenceBase > 0, params.StartSequence, SequenceAfter(QaeState.MainItemSequence, New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow), 0)))
+            ' A highlight starts the log once; after that the log goes on from where it was.
+            LastHighlightedLogItemSequence = New LogItemSequence
             _TakenReferences.Clear()
             Dim player As MediaPlayerBase = Nothing
             If params.StartAfterItemInPlayer > 0 AndAlso MediaEngine.MediaPlayers.Players.TryGetValue(params.StartAfterItemInPlayer, player) AndAlso player.State.IsPlaying Then

@@ -120,7 +120,9 @@ Public Class AudioEngineTests
         AddHandler qae.ActiveItemPromotedEvent, Sub(sender, e) events.Enqueue($"start {e.Item} {e.Item.Player.LogReference}")
         AddHandler qae.ItemCompletedEvent, Sub(sender, e) events.Enqueue($"end {e.Item}")
 
-        Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Auto, .SilentMode = True}))
+        ' The log view highlights the item due as it opens: Auto starts the log there.
+        qae.LastHighlightedLogItemSequence = log.ReadItemSequence(101)
+        Assert.True(Await qae.ToggleModeAsync())
         Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
         Assert.True(Await WaitForAsync(Function() events.Count = 5))
         ' The extro of One starts the item without media, which ends at once, and Three with it.
