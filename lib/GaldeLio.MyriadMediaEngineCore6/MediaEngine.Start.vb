@@ -33,9 +33,12 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return True
         End Function
 
-        ''' <summary>Makes the recorders: there is no audio input device here, so none is made and the start goes on.</summary>
+        ''' <summary>Makes the profile's recorders, numbered from 1.</summary>
         Public Function CreateRecorders(silentMode As Boolean) As Boolean
             MediaRecorders.Devices.Clear()
+            For reference = 1 To Settings.NumberRecorders
+                MediaRecorders.Devices(reference) = New MediaRecorderAudio(Me, reference)
+            Next
             Return True
         End Function
     End Class

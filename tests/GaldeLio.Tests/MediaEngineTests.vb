@@ -125,6 +125,21 @@ Public Class MediaEngineTests
         Assert.Equal(0.3F, player.CurrentVolume)
     End Function
 
+    <Fact>
+    Public Sub TheProfilesRecordersAreMadeAndARecordingEndsAsAnItemToSave()
+        Dim created As New Engine With {.Settings = New MediaEngineSettings(4, 2)}
+        Assert.True(created.CreateRecorders(True))
+        Assert.Equal(2, created.MediaRecorders.NumberDevices)
+        Dim stopped As MediaRecorderAudio.RecorderEventArgs = Nothing
+        AddHandler created.RecorderActionEvent, Sub(sender, device, e) stopped = e
+        Dim recorder = CType(created.MediaRecorders.Devices(created.MediaRecorders.GetAvailableDeviceIndex(GaldeLio.MyriadCore6.MediaContentTypesEnum.Audio)), MediaRecorderAudio)
+        Assert.True(recorder.RequestRecordItem(New MediaRecorderAudio.RequestRecordItemParams, MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.Command))
+        Assert.Equal(2, created.MediaRecorders.GetAvailableDeviceIndex(GaldeLio.MyriadCore6.MediaContentTypesEnum.Audio))
+        Assert.True(recorder.CloseAndSaveRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.Command))
+        Assert.Equal(MediaRecorderAudio.RecorderEventArgs.ActionEnum.Stopped, stopped.Action)
+        Assert.NotNull(stopped.MediaItem)
+    End Sub
+
     ''' <summary>Records what the engine host calls back, as a playout client's callback service would.</summary>
     Private Class CallbackRecorder
         Inherits MediaEngineCallback.MediaEngineCallbackBase
