@@ -118,8 +118,9 @@ Namespace GaldeLio.MyriadPlayoutCore6
         End Sub
 
         Private Sub StartLog(params As IQae.ChangeModeParams)
-            ' With no start given, the log goes on after the item still leading, else at the top of the hour.
-            _LogStartSequence = If(params.StartSequence.SequenceBase > 0, params.StartSequence, SequenceAfter(QaeState.MainItemSequence, New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow), 0)))
+            ' With no start given, or the main item given (it has started), the log goes on after the main item, else at the start given or the top of the hour.
+            Dim start = If(params.StartSequence.SequenceBase > 0, params.StartSequence, New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow), 0))
+            _LogStartSequence = If(params.StartSequence.SequenceBase > 0 AndAlso params.StartSequence.Reference <> QaeState.MainItemSequence.Reference, start, SequenceAfter(QaeState.MainItemSequence, start))
             ' A highlight starts the log once; after that the log goes on from where it was.
             LastHighlightedLogItemSequence = New LogItemSequence
             _TakenReferences.Clear()

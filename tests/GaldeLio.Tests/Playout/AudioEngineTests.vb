@@ -143,6 +143,12 @@ Public Class AudioEngineTests
         Assert.True(Await qae.ToggleModeAsync())
         Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
         Assert.Equal("start Five 105", events.Last())
+        ' So does Auto from the main item, as the REST and SignalR mode changes give it.
+        log.Add(6, "Six", TimeSpan.FromMinutes(5))
+        Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Standby, .SilentMode = True}))
+        Assert.True(Await qae.ChangeModeAsync(qae.QaeState.MainItemSequence, QaeMode.Auto, IQae.ChangeModeReasonEnum.Api, True, False, True))
+        Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
+        Assert.Equal("start Six 106", events.Last())
     End Function
 
     <Fact>
