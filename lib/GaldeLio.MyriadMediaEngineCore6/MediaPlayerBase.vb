@@ -412,7 +412,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Function
 
         ''' <summary>After start, fades the item out over duration and closes the player.</summary>
-        Public Function FadeAsync(start As TimeSpan, duration As TimeSpan, notifyVolume As Boolean, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
+        Public Overridable Function FadeAsync(start As TimeSpan, duration As TimeSpan, notifyVolume As Boolean, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
             If _Index < 0 Then Return Task.FromResult(False)
             Dim fading = Task.Run(Async Function()
                                       Await Task.Delay(start)

@@ -38,6 +38,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
             Return OnPlayerAsync(playerReference, Function(player) player.CloseAsync(source))
         End Function
 
+        Public Function Fade(playerReference As Integer, start As TimeSpan, duration As TimeSpan, notifyVolume As Boolean, reason As MediaPlayerState.VolumeChangeReasonEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.FadeAsync(start, duration, notifyVolume, reason))
+        End Function
+
         ''' <summary>Runs the call on the player; not logged in, no such player or a failure comes back as the result's message.</summary>
         Private Async Function OnPlayerAsync(playerReference As Integer, work As Func(Of MediaPlayerBase, Task(Of Boolean))) As Task(Of BooleanResult)
             If Not IsAuthenticated() Then Return New BooleanResult(False, Localisation.My.Resources.GeneralResources.NotLoggedInText)

@@ -73,6 +73,12 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             Return (Await _Client.CloseAsync(New PlayerBasicRequest With {.PlayerReference = Reference, .ActionSource = source})).Result
         End Function
 
+        ''' <summary>The host fades the item out and closes its player.</summary>
+        Public Overrides Async Function FadeAsync(start As TimeSpan, duration As TimeSpan, notifyVolume As Boolean, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("Fade", Reference, start, duration, notifyVolume, reason)
+            Return (Await _Client.FadeAsync(New FadeRequest With {.PlayerReference = Reference, .StartTimeSeconds = start.TotalSeconds, .DurationSeconds = duration.TotalSeconds, .NotifyVolume = notifyVolume, .ChangeReference = reason})).Result
+        End Function
+
         ''' <summary>Calls the player's method on the host's hub; its result.</summary>
         Private Async Function InvokeAsync(method As String, ParamArray args() As Object) As Task(Of Boolean)
             Return (Await _Hub.Invoke(Of Common6.BooleanResult)(method, args)).Result

@@ -38,7 +38,9 @@ Public Class RemoteMediaEngineTests
             Assert.True(Await WaitForAsync(Function() played.Position > TimeSpan.FromMilliseconds(300) AndAlso played.State.Status = PlayerStatus.ePlaying))
             Assert.Equal(item.MediaId, played.State.MediaItem.MediaId)
             Assert.Equal(item.Duration, played.State.MediaItem.Duration)
-            Assert.True(Await played.CloseAsync(ActionSource.eAutomation))
+            ' The second goes as the audio engine's Go takes it off: the host fades it out and closes its player.
+            Assert.True(Await If(played Is first, played.CloseAsync(ActionSource.eAutomation), played.FadeAsync(TimeSpan.Zero, TimeSpan.FromMilliseconds(100), True, MediaPlayerState.VolumeChangeReasonEnum.eFade)))
+            Assert.True(Await WaitForAsync(Function() played.State.Status = PlayerStatus.eReady))
         Next
         ' A player that played starts its next item from zero, not from the last position reported.
         Assert.True(Await first.CueItemAsync(Advert, Nothing))
