@@ -38,6 +38,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
             Return OnPlayerAsync(playerReference, Function(player) player.CloseAsync(source))
         End Function
 
+        Public Function SetCurrentVolume(playerReference As Integer, volume As Single) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player)
+                                                      player.CurrentVolume = volume
+                                                      Return Task.FromResult(True)
+                                                  End Function)
+        End Function
+
         Public Function Fade(playerReference As Integer, start As TimeSpan, duration As TimeSpan, notifyVolume As Boolean, reason As MediaPlayerState.VolumeChangeReasonEnum) As Task(Of BooleanResult)
             Return OnPlayerAsync(playerReference, Function(player) player.FadeAsync(start, duration, notifyVolume, reason))
         End Function

@@ -54,6 +54,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             If cued Then
                 State.Status = StatusEnum.eCued
                 RemotePosition = TimeSpan.Zero
+                ' The item plays at the volume set here (the audio engine's default), not at the one a fade left on the host.
+                If _Hub IsNot Nothing Then Await InvokeAsync("SetCurrentVolume", Reference, CurrentVolume) Else Await _Client.SetCurrentVolumeAsync(New SetVolumeRequest With {.PlayerReference = Reference, .NewVolume = CurrentVolume})
             End If
             Return cued
         End Function

@@ -42,9 +42,12 @@ Public Class RemoteMediaEngineTests
             Assert.True(Await If(played Is first, played.CloseAsync(ActionSource.eAutomation), played.FadeAsync(TimeSpan.Zero, TimeSpan.FromMilliseconds(100), True, MediaPlayerState.VolumeChangeReasonEnum.eFade)))
             Assert.True(Await WaitForAsync(Function() played.State.Status = PlayerStatus.eReady))
         Next
-        ' A player that played starts its next item from zero, not from the last position reported.
+        ' A player that played starts its next item from zero, not from the last position reported;
+        ' one that faded plays the next at the volume the audio engine sets, not at the fade's.
         Assert.True(Await first.CueItemAsync(Advert, Nothing))
         Assert.Equal(TimeSpan.Zero, first.Position)
+        second.CurrentVolume = second.DefaultVolume
+        Assert.True(Await second.CueItemAsync(Song, Nothing))
     End Function
 
     <Fact>
@@ -85,6 +88,7 @@ Public Class RemoteMediaEngineTests
             Assert.Equal(3, playoutEngine.MediaPlayers.Players(1).State.MediaItem.MediaId)
 
             Await PlayTwoItemLogAsync(playoutEngine)
+            Assert.Equal(100.0F, hostEngine.MediaPlayers.Players(3).CurrentVolume)
             Assert.False(Await playoutEngine.MediaPlayers.Players(4).PauseAsync(ActionSource.eUser))
             Await playoutEngine.RemoteMediaEngineClient.RetrievePlayLogsAsync()
             Assert.Contains(playoutEngine.GetPlayLogs(False), Function(log) log.MediaId = 7)
@@ -133,7 +137,7 @@ Public Class RemoteMediaEngineTests
                 Assert.Equal(4, playoutEngine.MediaPlayers.Players.Count)
                 Assert.Equal(PlayerStatus.eCued, playoutEngine.MediaPlayers.Players(1).State.Status)
                 Await PlayTwoItemLogAsync(playoutEngine)
-                Assert.Equal(PlayerStatus.eReady, hostEngine.MediaPlayers.Players(3).State.Status)
+                Assert.Equal(100.0F, hostEngine.MediaPlayers.Players(3).CurrentVolume)
             Finally
                 playoutEngine.TerminatePlayersAsync().Wait()
                 For Each caller In WebServiceHost.MediaPlayerHostCache.Values
