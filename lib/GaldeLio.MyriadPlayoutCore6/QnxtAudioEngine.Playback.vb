@@ -305,9 +305,9 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Return True
         End Function
 
-        ''' <summary>In Auto, with nothing playing, the next item starts.</summary>
+        ''' <summary>In Auto, with nothing playing but an item whose extro has started the next, the next item starts.</summary>
         Private Async Function ContinueAutoAsync() As Task
-            If QaeState.Mode <> DbCoreShared.QaeModeEnum.Auto OrElse PlayingItems().Count > 0 Then Return
+            If QaeState.Mode <> DbCoreShared.QaeModeEnum.Auto OrElse PlayingItems().Any(Function(i) i IsNot _AutoAdvancedItem) Then Return
             Await CheckEnoughMediaItemsFullyCuedAsync(True).ConfigureAwait(False)
             Dim item = NextItem()
             If item IsNot Nothing Then Await StartItemAsync(item).ConfigureAwait(False)
@@ -424,12 +424,10 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 RaiseEvent CurrentItemPositionChanged(main, New QaeItemPositionUpdate(mainArgs.PlayedTimeActual, mainArgs.ReminingTimeToNext, mainArgs.RemainingTimeActual, mainArgs.CurrentSection, mainArgs.PercentPlayedActual, mainArgs.WarningSeconds))
                 If QaeState.Mode = DbCoreShared.QaeModeEnum.Auto AndAlso main.CurrentSection = CurrentSectionEnum.PostExtro AndAlso Not main.IsPaused AndAlso main IsNot _AutoAdvancedItem Then
                     _AutoAdvancedItem = main
-                    ' An item with nothing to play completes at once, so the item after it starts too.
+                    ' An item with nothing to play completes at once, and its completion starts the item after it.
                     Await CheckEnoughMediaItemsFullyCuedAsync(True).ConfigureAwait(False)
                     Dim item = NextItem()
-                    While item IsNot Nothing AndAlso Await StartItemAsync(item).ConfigureAwait(False) AndAlso HasNothingToPlay(item)
-                        item = NextItem()
-                    End While
+                    If item IsNot Nothing Then Await StartItemAsync(item).ConfigureAwait(False)
                 End If
             Catch ex As Exception
                 ReportError("updating the log's positions", ex, True)

@@ -154,19 +154,21 @@ Public Class AudioEngineTests
     <Fact>
     Public Async Function ItemsInsertedWhileTheLogPlaysPlayOnceInTheLogsOrder() As Task
         Dim log As New MemoryLog
-        log.Add(1, "One", TimeSpan.FromMilliseconds(1000))
+        log.Add(1, "One", TimeSpan.FromMilliseconds(2500), TimeSpan.FromMilliseconds(300))
         log.Add(2, "Two", TimeSpan.FromMilliseconds(300))
         log.Add(3, "Three", TimeSpan.FromMilliseconds(300))
         Dim qae = Await CreateLogEngineAsync(log)
         Dim started As New Concurrent.ConcurrentQueue(Of String)
         AddHandler qae.ActiveItemPromotedEvent, Sub(sender, e) started.Enqueue(e.Item.ToString())
+        AddHandler qae.ItemCompletedEvent, Sub(sender, e) If e.Item.ToString() = "One" Then started.Enqueue("end One")
         Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Auto, .SilentMode = True}))
         Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
 
         ' While One plays, an item goes in after it, where the REST "play next" puts it, and one before Three.
         log.Insert(qae.QaeState.MainItemSequence.SequenceIndex + 1, 110, "Next", TimeSpan.FromMilliseconds(300))
         log.Insert(log.ReadItemSequence(103).SequenceIndex, 111, "X", TimeSpan.FromMilliseconds(300))
-        Assert.True(Await WaitForAsync(Function() started.Count = 5 AndAlso qae.ActiveItems.ItemsCount = 0))
-        Assert.Equal({"One", "Next", "Two", "X", "Three"}, started.ToArray())
+        ' From One's extro each item starts as the one before ends, while One plays out.
+        Assert.True(Await WaitForAsync(Function() started.Count = 6 AndAlso qae.ActiveItems.ItemsCount = 0))
+        Assert.Equal({"One", "Next", "Two", "X", "Three", "end One"}, started.ToArray())
     End Function
 End Class
