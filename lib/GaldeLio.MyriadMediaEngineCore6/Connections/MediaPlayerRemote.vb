@@ -26,7 +26,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             _Hub = hub
         End Sub
 
-        ''' <summary>The position the host last reported for the item; from zero once an item is cued, changed or closed.</summary>
+        ''' <summary>The position the host last reported for the item; from zero once an item is cued, changed or closed (the state's played time too, but at a close).</summary>
         Public Property RemotePosition As TimeSpan
 
         Public Overrides ReadOnly Property Position As TimeSpan
@@ -54,6 +54,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             If cued Then
                 State.Status = StatusEnum.eCued
                 RemotePosition = TimeSpan.Zero
+                State.PlayedTimeActual = TimeSpan.Zero
                 ' The item plays at the volume set here (the audio engine's default), not at the one a fade left on the host.
                 If _Hub IsNot Nothing Then Await InvokeAsync("SetCurrentVolume", Reference, CurrentVolume) Else Await _Client.SetCurrentVolumeAsync(New SetVolumeRequest With {.PlayerReference = Reference, .NewVolume = CurrentVolume})
             End If
@@ -121,12 +122,14 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
         Public Sub MediaItemChanged(item As MediaItem)
             State.MediaItem = item
             RemotePosition = TimeSpan.Zero
+            State.PlayedTimeActual = TimeSpan.Zero
         End Sub
 
         Public Sub ItemCued(e As ItemCuedEventArgs)
             State.MediaItem = e.MediaItem
             State.Status = StatusEnum.eCued
             RemotePosition = TimeSpan.Zero
+            State.PlayedTimeActual = TimeSpan.Zero
         End Sub
 
         Public Sub CurrentVolumeChanged(volume As Single)

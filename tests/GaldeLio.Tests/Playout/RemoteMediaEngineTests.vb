@@ -46,6 +46,7 @@ Public Class RemoteMediaEngineTests
         ' one that faded plays the next at the volume the audio engine sets, not at the fade's.
         Assert.True(Await first.CueItemAsync(Advert, Nothing))
         Assert.Equal(TimeSpan.Zero, first.Position)
+        Assert.Equal(TimeSpan.Zero, first.State.PlayedTimeActual)
         second.CurrentVolume = second.DefaultVolume
         Assert.True(Await second.CueItemAsync(Song, Nothing))
     End Function
