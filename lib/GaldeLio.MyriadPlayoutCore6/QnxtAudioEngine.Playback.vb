@@ -118,15 +118,19 @@ Namespace GaldeLio.MyriadPlayoutCore6
         End Sub
 
         Private Sub StartLog(params As IQae.ChangeModeParams)
-            ' With no start given, or the main item given (it has started), the log goes on after the main item, else at the start given or the top of the hour.
+            ' The start given (with none, the main item) that has started, as the main item or one still
+            ' playing, is gone on after; else the log starts at the start given or the top of the hour.
+            Dim startItem = If(params.StartSequence.SequenceBase > 0, params.StartSequence, QaeState.MainItemSequence)
+            Dim playing = MediaEngine.MediaPlayers.Players.Values.FirstOrDefault(Function(p) p.State.IsPlaying AndAlso p.LogReference > 0 AndAlso p.LogReference = startItem.Reference)
             Dim start = If(params.StartSequence.SequenceBase > 0, params.StartSequence, New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow), 0))
-            _LogStartSequence = If(params.StartSequence.SequenceBase > 0 AndAlso params.StartSequence.Reference <> QaeState.MainItemSequence.Reference, start, SequenceAfter(QaeState.MainItemSequence, start))
+            _LogStartSequence = If(params.StartSequence.SequenceBase > 0 AndAlso startItem.Reference <> QaeState.MainItemSequence.Reference AndAlso playing Is Nothing, start, SequenceAfter(startItem, start))
             ' A highlight starts the log once; after that the log goes on from where it was.
             LastHighlightedLogItemSequence = New LogItemSequence
             _TakenReferences.Clear()
             Dim player As MediaPlayerBase = Nothing
-            If params.StartAfterItemInPlayer > 0 AndAlso MediaEngine.MediaPlayers.Players.TryGetValue(params.StartAfterItemInPlayer, player) AndAlso player.State.IsPlaying Then
-                ' The item playing in the player leads the log; the log follows when it ends.
+            If Not (params.StartAfterItemInPlayer > 0 AndAlso MediaEngine.MediaPlayers.Players.TryGetValue(params.StartAfterItemInPlayer, player) AndAlso player.State.IsPlaying) Then player = playing
+            If player IsNot Nothing Then
+                ' The item playing in the player (or the start item still playing) leads the log; the log follows when it ends.
                 AddHandler player.ActionEvent, AddressOf Player_ActionEvent
                 ActiveItems.Add(New QaeBaseItem(New LogItem With {.MediaItem = player.State.MediaItem}) With {.Player = player, .HasStarted = 1, .StartDateTimeUtc = Date.UtcNow})
             End If

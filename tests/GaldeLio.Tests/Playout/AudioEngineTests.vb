@@ -143,12 +143,13 @@ Public Class AudioEngineTests
         Assert.True(Await qae.ToggleModeAsync())
         Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
         Assert.Equal("start Five 105", events.Last())
-        ' So does Auto from the main item, as the REST and SignalR mode changes give it.
+        ' So does Auto from the main item, as the REST and SignalR mode changes give it: the main item
+        ' still playing leads the log, which follows when it ends.
         log.Add(6, "Six", TimeSpan.FromMinutes(5))
         Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Standby, .SilentMode = True}))
         Assert.True(Await qae.ChangeModeAsync(qae.QaeState.MainItemSequence, QaeMode.Auto, IQae.ChangeModeReasonEnum.Api, True, False, True))
-        Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
-        Assert.Equal("start Six 106", events.Last())
+        Assert.True(Await qae.MediaEngine.MediaPlayers.Players.Values.First(Function(p) p.State.IsPlaying AndAlso p.LogReference = 105).CloseAsync())
+        Assert.True(Await WaitForAsync(Function() events.Last() = "start Six 106"))
     End Function
 
     <Fact>
