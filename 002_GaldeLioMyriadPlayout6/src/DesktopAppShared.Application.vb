@@ -15,12 +15,11 @@ Partial Public Class DesktopAppShared
         Public Property ForceStartMode As RecordFileParams.StartModeEnum
     End Class
 
-    ''' <summary>Records into the media item with this id: the engine's first free recorder takes it. False when none can.</summary>
+    ''' <summary>Records into the media item with this id (a new item, titled Recording, for a free id): the engine's first free recorder takes it. False when none can.</summary>
     Public Shared Async Function RecordMediaItemAsync(mediaId As Integer, params As RecordMediaItemParams) As Task(Of Boolean)
         Dim app = My.Application
         If app?.MyriadDatabase Is Nothing OrElse app.MediaEngine Is Nothing Then Return False
-        Dim item = Await Task.Run(Function() app.MyriadDatabase.Media.ReadItem(mediaId, True))
-        If item Is Nothing Then Return False
+        Dim item = If(Await Task.Run(Function() app.MyriadDatabase.Media.ReadItem(mediaId, True)), New MediaItem With {.MediaId = mediaId, .Title = "Recording"})
         Dim recorder = app.MediaEngine.MediaRecorders.Devices.Values.OfType(Of MediaRecorderAudio).FirstOrDefault(Function(r) r.Status = MediaRecorderAudio.StatusEnum.Idle)
         If recorder Is Nothing OrElse Not recorder.RequestRecordItem(New MediaRecorderAudio.RequestRecordItemParams, params.ActionSource) Then Return False
         recorder.MediaItem = item

@@ -55,10 +55,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return If(MediaItem Is Nothing, MediaDeviceState.StatusEnum.Closed, MediaDeviceState.StatusEnum.Open)
         End Function
 
-        ''' <summary>Starts a new recording; False while one is held.</summary>
+        ''' <summary>Starts a new recording (titled Recording until it is saved); False while one is held.</summary>
         Public Function RequestRecordItem(params As RequestRecordItemParams, source As RecorderEventArgs.ActionSourceEnum) As Boolean
             If Status <> StatusEnum.Idle Then Return False
-            MediaItem = New MediaItem
+            MediaItem = New MediaItem With {.Title = "Recording"}
             _RecordedTime.Restart()
             Status = StatusEnum.Recording
             Return True
@@ -67,7 +67,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         ''' <summary>Arms a new recording that starts when the source's level rises; False while one is held.</summary>
         Public Function WaitForLevel(source As RecorderEventArgs.ActionSourceEnum) As Boolean
             If Status <> StatusEnum.Idle Then Return False
-            MediaItem = New MediaItem
+            MediaItem = New MediaItem With {.Title = "Recording"}
             _RecordedTime.Reset()
             Status = StatusEnum.SourceStopped
             Return True
@@ -87,9 +87,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return True
         End Function
 
-        ''' <summary>Ends the recording and hands its item on to be saved (RecorderActionEvent Stopped).</summary>
+        ''' <summary>Ends the recording and hands its item on to be saved (RecorderActionEvent Recorded).</summary>
         Public Function CloseAndSaveRecording(source As RecorderEventArgs.ActionSourceEnum) As Boolean
-            Return EndRecording(RecorderEventArgs.ActionEnum.Stopped, source)
+            Return EndRecording(RecorderEventArgs.ActionEnum.Recorded, source)
         End Function
 
         ''' <summary>Ends the recording and drops it (RecorderActionEvent Deleted).</summary>

@@ -136,8 +136,8 @@ Public Class MediaEngineTests
         Assert.True(recorder.RequestRecordItem(New MediaRecorderAudio.RequestRecordItemParams, MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.Command))
         Assert.Equal(2, created.MediaRecorders.GetAvailableDeviceIndex(GaldeLio.MyriadCore6.MediaContentTypesEnum.Audio))
         Assert.True(recorder.CloseAndSaveRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.Command))
-        Assert.Equal(MediaRecorderAudio.RecorderEventArgs.ActionEnum.Stopped, stopped.Action)
-        Assert.NotNull(stopped.MediaItem)
+        Assert.Equal(MediaRecorderAudio.RecorderEventArgs.ActionEnum.Recorded, stopped.Action)
+        Assert.Equal("Recording", stopped.MediaItem.ItemTitle)
     End Sub
 
     ''' <summary>Records what the engine host calls back, as a playout client's callback service would.</summary>
