@@ -756,10 +756,10 @@ WHERE  (ProgramElement.programElementID<>0)"
 
 
                   .ForceISRC = DatabaseMethods.SafeItem(dataReader, "ISRC", "")
-                  .ForceComposer = DatabaseMethods.SafeItem(dataReader, "Composer", "")
-                  .ForcePublisher = DatabaseMethods.SafeItem(dataReader, "Publisher", "")
+                  .ForceComposer = DatabaseMethods.SafeItem(dataReader, "Composers", "")
+                  .ForcePublisher = DatabaseMethods.SafeItem(dataReader, "Publishers", "")
                   .ForceRecordLabel = DatabaseMethods.SafeItem(dataReader, "RecordLabel", "")
-                  .ForceRecordingNumber = DatabaseMethods.SafeItem(dataReader, "RecordingNumber", "")
+                  .ForceRecordingNumber = DatabaseMethods.SafeItem(dataReader, "RecordNumber", "")
                   .ForceCopyrightTitle = DatabaseMethods.SafeItem(dataReader, "CopyrightTitle", "")
 
                 End With
