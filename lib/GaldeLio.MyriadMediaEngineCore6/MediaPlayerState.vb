@@ -1,6 +1,8 @@
 Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>What a player is doing: its status, the item and the loop that is active.</summary>
     Public Class MediaPlayerState
+        Implements ComponentModel.INotifyPropertyChanged
+
         <Flags>
         Public Enum StatusEnum
             eReady = 1
@@ -45,7 +47,22 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             PauseFaded
         End Enum
 
-        Public Property Status As StatusEnum = StatusEnum.eReady
+        Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+
+        Private _Status As StatusEnum = StatusEnum.eReady
+
+        ''' <summary>The player's status; a change is notified, so the status windows follow it.</summary>
+        Public Property Status As StatusEnum
+            Get
+                Return _Status
+            End Get
+            Set(value As StatusEnum)
+                If _Status = value Then Return
+                _Status = value
+                RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(NameOf(Status)))
+            End Set
+        End Property
+
         Public Property MediaItem As MediaItem
         Public Property ActiveLoop As MediaTiming
 

@@ -4,6 +4,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     ''' resumed, then saved or abandoned; the engine tells the program through RecorderActionEvent.
     ''' </summary>
     Partial Public Class MediaRecorderAudio
+        Implements ComponentModel.INotifyPropertyChanged
+
+        Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+
         ''' <summary>Where the recorder is: free to take a recording, recording, or holding one whose source has stopped or paused.</summary>
         Public Enum StatusEnum
             Idle
@@ -34,7 +38,19 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Me.Reference = reference
         End Sub
 
-        Public Property Status As StatusEnum = StatusEnum.Idle
+        Private _Status As StatusEnum = StatusEnum.Idle
+
+        ''' <summary>Where the recorder is; a change is notified, so the debug status window follows it.</summary>
+        Public Property Status As StatusEnum
+            Get
+                Return _Status
+            End Get
+            Set(value As StatusEnum)
+                If _Status = value Then Return
+                _Status = value
+                RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(NameOf(Status)))
+            End Set
+        End Property
         ''' <summary>The item being recorded; Nothing when none is.</summary>
         Public Property MediaItem As MediaItem
 

@@ -133,7 +133,10 @@ Public Class MediaEngineTests
         Dim stopped As MediaRecorderAudio.RecorderEventArgs = Nothing
         AddHandler created.RecorderActionEvent, Sub(sender, device, e) stopped = e
         Dim recorder = CType(created.MediaRecorders.Devices(created.MediaRecorders.GetAvailableDeviceIndex(GaldeLio.MyriadCore6.MediaContentTypesEnum.Audio)), MediaRecorderAudio)
+        Dim changed As String = Nothing
+        AddHandler recorder.PropertyChanged, Sub(sender, e) changed = e.PropertyName
         Assert.True(recorder.RequestRecordItem(New MediaRecorderAudio.RequestRecordItemParams, MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.Command))
+        Assert.Equal("Status", changed)
         Assert.Equal(2, created.MediaRecorders.GetAvailableDeviceIndex(GaldeLio.MyriadCore6.MediaContentTypesEnum.Audio))
         Assert.True(recorder.CloseAndSaveRecording(MediaRecorderAudio.RecorderEventArgs.ActionSourceEnum.Command))
         Assert.Equal(MediaRecorderAudio.RecorderEventArgs.ActionEnum.Recorded, stopped.Action)
