@@ -4,6 +4,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
     ''' resumed, then saved or abandoned; the engine tells the program through RecorderActionEvent.
     ''' </summary>
     Partial Public Class MediaRecorderAudio
+        Implements ComponentModel.INotifyPropertyChanged
+
+        Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
+
         ''' <summary>Where the recorder is: free to take a recording, recording, or holding one whose source has stopped or paused.</summary>
         Public Enum StatusEnum
             Idle
@@ -34,7 +38,19 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Me.Reference = reference
         End Sub
 
-        Public Property Status As StatusEnum = StatusEnum.Idle
+        Private _Status As StatusEnum = StatusEnum.Idle
+
+        ''' <summary>Where the recorder is; a change is notified, so the debug status window follows it.</summary>
+        Public Property Status As StatusEnum
+            Get
+                Return _Status
+            End Get
+            Set(value As StatusEnum)
+                If _Status = value Then Return
+                _Status = value
+                RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(NameOf(Status)))
+            End Set
+        End Property
         ''' <summary>The item being recorded; Nothing when none is.</summary>
         Public Property MediaItem As MediaItem
 
@@ -55,10 +71,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return If(MediaItem Is Nothing, MediaDeviceState.StatusEnum.Closed, MediaDeviceState.StatusEnum.Open)
         End Function
 
-        ''' <summary>Starts a new recording; False while one is held.</summary>
+        ''' <summary>Starts a new recording (titled Recording until it is saved); False while one is held.</summary>
         Public Function RequestRecordItem(params As RequestRecordItemParams, source As RecorderEventArgs.ActionSourceEnum) As Boolean
             If Status <> StatusEnum.Idle Then Return False
-            MediaItem = New MediaItem
+            MediaItem = New MediaItem With {.Title = "Recording"}
             _RecordedTime.Restart()
             Status = StatusEnum.Recording
             Return True
@@ -67,7 +83,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         ''' <summary>Arms a new recording that starts when the source's level rises; False while one is held.</summary>
         Public Function WaitForLevel(source As RecorderEventArgs.ActionSourceEnum) As Boolean
             If Status <> StatusEnum.Idle Then Return False
-            MediaItem = New MediaItem
+            MediaItem = New MediaItem With {.Title = "Recording"}
             _RecordedTime.Reset()
             Status = StatusEnum.SourceStopped
             Return True
@@ -87,9 +103,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return True
         End Function
 
-        ''' <summary>Ends the recording and hands its item on to be saved (RecorderActionEvent Stopped).</summary>
+        ''' <summary>Ends the recording and hands its item on to be saved (RecorderActionEvent Recorded).</summary>
         Public Function CloseAndSaveRecording(source As RecorderEventArgs.ActionSourceEnum) As Boolean
-            Return EndRecording(RecorderEventArgs.ActionEnum.Stopped, source)
+            Return EndRecording(RecorderEventArgs.ActionEnum.Recorded, source)
         End Function
 
         ''' <summary>Ends the recording and drops it (RecorderActionEvent Deleted).</summary>
