@@ -177,6 +177,9 @@ Namespace GaldeLio.MyriadDatabaseCore6
 
         ''' <summary>The place for a new item after the item (moving the items after it on when makeRoom); an empty sequence when there is none.</summary>
         Public Overrides Function GetInsertSequenceAfter(sequence As LogItemSequence, allowNextHour As Boolean, makeRoom As Boolean) As LogItemSequence
+            ' The item is found by its reference, where an insert before it has moved it on.
+            Dim current = If(sequence.Reference > 0, ReadItemSequence(sequence.Reference), New LogItemSequence)
+            If current.SequenceBase > 0 Then sequence = current
             Return GetInsertSequence(New LogItemSequence(sequence.SequenceBase, sequence.SequenceIndex + 1), makeRoom)
         End Function
 
