@@ -5,6 +5,9 @@ Namespace GaldeLio.Common6
 
         Public Property Result As T
 
+        Public Sub New()
+        End Sub
+
         Public Sub New(result As T, Optional failMessage As String = Nothing)
             MyBase.New(failMessage)
             Me.Result = result

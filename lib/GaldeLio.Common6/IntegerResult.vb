@@ -5,6 +5,9 @@ Namespace GaldeLio.Common6
 
         Public Property Result As Integer
 
+        Public Sub New()
+        End Sub
+
         Public Sub New(result As Integer, Optional failMessage As String = Nothing)
             MyBase.New(failMessage)
             Me.Result = result
