@@ -19,8 +19,8 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             End Sub
 
             Public Sub New(item As LogItem)
-                MediaId = If(item.MediaItem?.MediaId, 0)
-                Title = item.MediaItem?.Title
+                MediaId = item.MediaId
+                Title = item.ItemTitle
                 Artist = String.Join(", ", item.Artists.Select(Function(a) a.ArtistName))
                 ItemType = item.ItemType
                 Duration = If(item.MediaItem?.Duration, TimeSpan.Zero)
@@ -29,7 +29,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             ''' <summary>Puts the values given over the log item's.</summary>
             Public Sub FillLogItem(item As LogItem)
                 If item.MediaItem Is Nothing Then item.MediaItem = New MediaItem With {.MediaId = MediaId}
-                If Title > "" Then item.MediaItem.Title = Title
+                If Title > "" Then item.ItemTitle = Title
                 If Duration > TimeSpan.Zero Then item.MediaItem.Duration = Duration
                 If Artist > "" Then
                     item.Artists.Clear()
