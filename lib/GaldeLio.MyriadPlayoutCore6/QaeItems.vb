@@ -1,4 +1,5 @@
 Imports System.Collections.Specialized
+Imports Newtonsoft.Json
 
 Namespace GaldeLio.MyriadPlayoutCore6
     ''' <summary>
@@ -17,9 +18,11 @@ Namespace GaldeLio.MyriadPlayoutCore6
             _IsEngineList = True
         End Sub
 
-        Public Sub New(items As IEnumerable(Of QaeBaseItem), Optional isEngineList As Boolean = False)
+        ''' <summary>Also how a copy sent as JSON (the REST API, the hub) is read back, from its QaeItems.</summary>
+        <JsonConstructor>
+        Public Sub New(qaeItems As IEnumerable(Of QaeBaseItem), Optional isEngineList As Boolean = False)
             _IsEngineList = isEngineList
-            If items IsNot Nothing Then _Items.AddRange(items)
+            If qaeItems IsNot Nothing Then _Items.AddRange(qaeItems)
             If isEngineList Then
                 For Each item In _Items
                     AddHandler item.StateChangeEvent, AddressOf Item_StateChangeEvent

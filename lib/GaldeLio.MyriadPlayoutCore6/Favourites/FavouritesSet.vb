@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Threading.Tasks
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadMediaEngineCore6
+Imports Newtonsoft.Json
 
 Namespace GaldeLio.MyriadPlayoutCore6
     ''' <summary>
@@ -27,6 +28,11 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Public Property SetType As DbCoreShared.FavouritesTypeEnum
         Public Property ItemReference As Integer
         Public ReadOnly Property FavouritesList As New List(Of FavouriteItemViewModel)
+
+        ''' <summary>A set read back from JSON (the REST API, the hub): its slots are the ones it was sent with.</summary>
+        <JsonConstructor>
+        Private Sub New()
+        End Sub
 
         Public Sub New(setType As DbCoreShared.FavouritesTypeEnum, database As MyriadDatabase, stationId As Integer, Optional itemReference As Integer = 0)
             Me.SetType = setType
