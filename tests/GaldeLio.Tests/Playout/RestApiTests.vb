@@ -4,6 +4,8 @@ Imports System.Net.Sockets
 Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadDatabaseCore6.Connections
 Imports GaldeLio.MyriadPlayout6.Connections
+Imports GaldeLio.MyriadPlayoutCore6
+Imports Newtonsoft.Json
 
 <Collection("ApiKeys")>
 Public Class RestApiTests
@@ -37,5 +39,25 @@ Public Class RestApiTests
             AuthorizeByApiKeyAttribute.WriteAuthorizationApiKeys.Clear()
         End Try
     End Function
+
+    ''' <summary>
+    ''' The answers of the REST API and the PlayoutManager hub read back as a client reads them with
+    ''' Json.NET: a player's reference, the QAE's items, the current favourites set's slots.
+    ''' </summary>
+    <Fact>
+    Public Sub AnswersReadBackAsSent()
+        Dim player = JsonConvert.DeserializeObject(Of Common6.IntegerResult)(JsonConvert.SerializeObject(New Common6.IntegerResult(3)))
+        Assert.Equal(3, player.Result)
+
+        Dim items = New QaeItems({New QaeBaseItem(New MyriadDatabaseCore6.LogItem With {.ItemTitle = "One"})})
+        Dim itemsRead = JsonConvert.DeserializeObject(Of QaeItems)(JsonConvert.SerializeObject(items))
+        Assert.Equal("One", itemsRead.QaeItems.Single().LogItem.ItemTitle)
+
+        Dim favourites As New FavouritesSet(MyriadDatabaseCore6.DbCoreShared.FavouritesTypeEnum.Personal, Nothing, 1)
+        favourites.SetFavourite(3, New MyriadMediaEngineCore6.MediaItem With {.MediaId = 33})
+        Dim favouritesRead = JsonConvert.DeserializeObject(Of FavouritesSet)(JsonConvert.SerializeObject(favourites))
+        Assert.Equal(FavouritesSet.NumberFavourites, favouritesRead.FavouritesList.Count)
+        Assert.Equal(33, favouritesRead.FavouritesList(2).MediaId)
+    End Sub
 
 End Class
