@@ -21,3 +21,22 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Property
     End Class
 End Namespace
+
+Namespace GaldeLio.MyriadMediaEngineCore6
+    ''' <summary>A media item's artists, one for each of its ArtistNames; clearing them clears the names.</summary>
+    Public Class MediaArtistList
+        Inherits ObjectModel.Collection(Of MediaArtist)
+
+        Private ReadOnly _Names As List(Of String)
+
+        Public Sub New(names As List(Of String))
+            MyBase.New(names.Select(Function(name, index) New MediaArtist(names, index)).ToList)
+            _Names = names
+        End Sub
+
+        Protected Overrides Sub ClearItems()
+            MyBase.ClearItems()
+            _Names.Clear()
+        End Sub
+    End Class
+End Namespace

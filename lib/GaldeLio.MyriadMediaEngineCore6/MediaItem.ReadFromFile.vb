@@ -21,9 +21,9 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         ''' <summary>The item's artists, each naming its entry of ArtistNames (a name set here is set there).</summary>
         <JsonIgnore>
-        Public ReadOnly Property Artists As List(Of MediaArtist)
+        Public ReadOnly Property Artists As MediaArtistList
             Get
-                Return ArtistNames.Select(Function(name, index) New MediaArtist(ArtistNames, index)).ToList
+                Return New MediaArtistList(ArtistNames)
             End Get
         End Property
 

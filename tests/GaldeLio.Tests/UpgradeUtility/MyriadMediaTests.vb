@@ -22,6 +22,10 @@ Public Class MyriadMediaTests
             Dim copy = CType(readItemRow.Invoke(Nothing, {reader}), MediaItem)
             Assert.Equal({"First", "Second"}, copy.Artists.Select(Function(a) a.ArtistName).ToArray)
             Assert.Equal("Seven", copy.Title)
+            ' New artists in their place, as REST Media.SetItemTitling and a myriad:// link give them.
+            copy.Artists.Clear()
+            copy.AddArtist(0, "New")
+            Assert.Equal({"New"}, copy.ArtistNames.ToArray)
         End Using
     End Sub
 End Class
