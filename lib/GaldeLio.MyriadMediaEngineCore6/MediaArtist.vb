@@ -20,9 +20,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             End Set
         End Property
     End Class
-End Namespace
 
-Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>A media item's artists, one for each of its ArtistNames; clearing them clears the names.</summary>
     Public Class MediaArtistList
         Inherits ObjectModel.Collection(Of MediaArtist)
