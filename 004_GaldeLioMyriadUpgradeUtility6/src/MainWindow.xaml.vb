@@ -917,7 +917,7 @@ Public Class MainWindow
                        FortyTwoNetPlayoutSystem.ImportDataSourceInfoFortyTwoNet)
                 .Progress = progressBarWindow.Progress
                 .ImportUsingExtIdAsMediaId = Me.FortyTwoNetImportExtIDAsMediaId.IsChecked
-                .ImportUsingDatabaseRanges = Me.ImportEntireAudioWall
+                .ImportUsingDatabaseRanges = Not Me.ImportEntireAudioWall
             End With
 
             ' Category names are imported before media items. If that step returns False, the
@@ -927,14 +927,14 @@ Public Class MainWindow
                 Exit Function
             End If
 
-            ' The start and end fields are passed whether or not 'Import everything' is checked;
-            ' ImportUsingDatabaseRanges above carries that choice instead.
+            ' 'Import everything' reads every row (no range filter above); as for PlayoutONE, its
+            ' progress runs over 1 to MaxMediaId.
             Dim result As Integer =
                 Await fortyTwoNetSystem.ImportMediaItemsAsync(Me,
                                                               Me.SourcePlayoutDataSource,
                                                               New SourcePlayoutSystemBase.ImportMediaParams() With {
-                                                                .StartMediaID = _ImportAudioWallStartCart,
-                                                                .EndMediaID = _ImportAudioWallEndCart},
+                                                                .StartMediaID = If(Me.ImportEntireAudioWall, 1, _ImportAudioWallStartCart),
+                                                                .EndMediaID = If(Me.ImportEntireAudioWall, Me.MyriadDatabase.MaxMediaId, _ImportAudioWallEndCart)},
                                                               silentMode)
 
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
@@ -1099,8 +1099,8 @@ Public Class MainWindow
                 Await System.Threading.Tasks.Task.Run(Async Function() Await platformSystem.ImportMediaItemsAsync(Me,
                                                                                                                   Me.SourcePlayoutDataSource,
                                                                                                                   New SourcePlayoutSystemBase.ImportMediaParams() With {
-                                                                                                                    .StartMediaID = _ImportAudioWallStartCart,
-                                                                                                                    .EndMediaID = _ImportAudioWallEndCart},
+                                                                                                                    .StartMediaID = If(Me.ImportEntireAudioWall, 1, _ImportAudioWallStartCart),
+                                                                                                                    .EndMediaID = If(Me.ImportEntireAudioWall, Me.MyriadDatabase.MaxMediaId, _ImportAudioWallEndCart)},
                                                                                                                   silentMode))
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
                                           "mAirList Import",
@@ -1225,8 +1225,8 @@ Public Class MainWindow
                     Await System.Threading.Tasks.Task.Run(Async Function() Await daletSystem.ImportMediaItemsAsync(Me,
                                                                                                                    Me.SourcePlayoutDataSource,
                                                                                                                    New SourcePlayoutSystemBase.ImportMediaParams() With {
-                                                                                                                     .StartMediaID = _ImportAudioWallStartCart,
-                                                                                                                     .EndMediaID = _ImportAudioWallEndCart},
+                                                                                                                     .StartMediaID = If(Me.ImportEntireAudioWall, 1, _ImportAudioWallStartCart),
+                                                                                                                     .EndMediaID = If(Me.ImportEntireAudioWall, Me.MyriadDatabase.MaxMediaId, _ImportAudioWallEndCart)},
                                                                                                                    silentMode))
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
                                           "DaletSqlAnywhereImport",
@@ -1576,8 +1576,8 @@ Public Class MainWindow
                     Await platformSystem.ImportMediaItemsAsync(Me,
                                                                Me.SourcePlayoutDataSource,
                                                                New SourcePlayoutSystemBase.ImportMediaParams() With {
-                                                                    .StartMediaID = _ImportAudioWallStartCart,
-                                                                    .EndMediaID = _ImportAudioWallEndCart},
+                                                                    .StartMediaID = If(Me.ImportEntireAudioWall, 1, _ImportAudioWallStartCart),
+                                                                    .EndMediaID = If(Me.ImportEntireAudioWall, Me.MyriadDatabase.MaxMediaId, _ImportAudioWallEndCart)},
                                                                silentMode)
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
                                           "PlayItLiveImport",
