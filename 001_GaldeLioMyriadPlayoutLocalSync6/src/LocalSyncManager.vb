@@ -136,7 +136,7 @@ Public Class LocalSyncManager
                                              _databaseSQLiteConn)
                             _updateSQLiteCommand.Parameters.AddWithValue("@MediaId", mediaId)
                             _updateSQLiteCommand.Parameters.AddWithValue("@LastCheckedUtc", Date.UtcNow)
-                            _updateSQLiteCommand.Parameters.Add("@Status", System.Data.DbType.Binary)
+                            _updateSQLiteCommand.Parameters.AddWithValue("@Status", ItemSyncStatusEnum.Pending)
 
                             Await _updateSQLiteCommand.ExecuteNonQueryAsync()
                         End Using
