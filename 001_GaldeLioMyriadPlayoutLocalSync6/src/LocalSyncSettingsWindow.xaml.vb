@@ -72,6 +72,13 @@ Public Class LocalSyncSettingsWindow
         End Get
     End Property
 
+    ''' <summary>The program's version, shown at the foot of the window.</summary>
+    Public ReadOnly Property Version As String
+        Get
+            Return GetApplicationInformationalVersion(True)
+        End Get
+    End Property
+
     Public ReadOnly Property AvailableProviderTypes As List(Of EnumerationExtension.EnumerationMember)
         Get
             Return New List(Of EnumerationExtension.EnumerationMember) From {
