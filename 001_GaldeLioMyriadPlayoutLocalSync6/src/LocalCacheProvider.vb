@@ -362,7 +362,7 @@ Public Class LocalCacheProvider
                 ' SpecificItemsOnly then makes the next pass handle only _syncNowItems.
                 If _syncType <> CurrentSyncTypeEnum.None Then
                     'Interrupt the Current sync
-                    _cancellationToken.Cancel()
+                    _cancellationToken?.Cancel()
                 End If
 
                 _syncType = CurrentSyncTypeEnum.SpecificItemsOnly
