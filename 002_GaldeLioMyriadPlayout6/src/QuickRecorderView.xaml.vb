@@ -649,6 +649,7 @@ EndFunction:
             If Not _IsLoading.Equals(value) Then
                 _IsLoading = value
                 NotifyPropertyChanged(NameOf(IsLoading))
+                NotifyPropertyChanged(NameOf(IsNotLoading))
                 RaiseAllDelegateCommandCanExecutes(Me)
                 ' Every public property whose type derives from DelegateCommandBase is found by
                 ' reflection and told to re-query. Commands added later pick up the loading state
@@ -662,9 +663,11 @@ EndFunction:
             End If
         End Set
     End Property
-    Private Function IsNotLoading() As Boolean
-        Return Not _IsLoading
-    End Function
+    Public ReadOnly Property IsNotLoading As Boolean
+        Get
+            Return Not _IsLoading
+        End Get
+    End Property
 #End Region
     Private _PreAutoProcessTempFilename As String
     Private Sub CleanupPreAutoProcessTempFile()
