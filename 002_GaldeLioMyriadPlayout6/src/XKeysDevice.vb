@@ -555,7 +555,7 @@ Public Class XKeysDevice
                                 Select Case newState
                                     Case HardwareLineStateEnum.DisplayRED, HardwareLineStateEnum.DisplayON
                                         buffer(3) = &H1
-                                    Case HardwareLineStateEnum.DisplayYELLOW
+                                    Case HardwareLineStateEnum.DisplayYELLOW, HardwareLineStateEnum.Flash
                                         buffer(3) = &H2
                                     Case HardwareLineStateEnum.DisplayOFF
                                         buffer(3) = &H0
@@ -612,7 +612,7 @@ Public Class XKeysDevice
             Select Case newState
                 Case HardwareLineStateEnum.DisplayRED, HardwareLineStateEnum.DisplayON
                     buffer(3) = 1
-                Case HardwareLineStateEnum.DisplayYELLOW
+                Case HardwareLineStateEnum.DisplayYELLOW, HardwareLineStateEnum.Flash
                     buffer(3) = 2
                 Case HardwareLineStateEnum.DisplayOFF
                     buffer(3) = 0
