@@ -263,6 +263,12 @@ Public Class MainWindow
                 AddressOf StartUpgrade,
                 AddressOf CanStartUpgrade)
 
+    ''' <summary>The media ids to import: as for PlayoutONE, 1 to MaxMediaId when 'Import everything' is checked, else the range typed.</summary>
+    Private Function ImportMediaRangeParams() As SourcePlayoutSystemBase.ImportMediaParams
+        If Me.ImportEntireAudioWall Then Return New SourcePlayoutSystemBase.ImportMediaParams() With {.StartMediaID = 1, .EndMediaID = Me.MyriadDatabase.MaxMediaId}
+        Return New SourcePlayoutSystemBase.ImportMediaParams() With {.StartMediaID = Me.ImportAudioWallStartCart, .EndMediaID = Me.ImportAudioWallEndCart}
+    End Function
+
     ''' <summary>
     ''' Only a running import disables Start Upgrade. Outstanding v4 issues are checked inside
     ''' ImportV4AudioWallAsync instead.
@@ -927,14 +933,11 @@ Public Class MainWindow
                 Exit Function
             End If
 
-            ' 'Import everything' reads every row (no range filter above); as for PlayoutONE, its
-            ' progress runs over 1 to MaxMediaId.
+            ' 'Import everything' reads every row (no range filter above).
             Dim result As Integer =
                 Await fortyTwoNetSystem.ImportMediaItemsAsync(Me,
                                                               Me.SourcePlayoutDataSource,
-                                                              New SourcePlayoutSystemBase.ImportMediaParams() With {
-                                                                .StartMediaID = If(Me.ImportEntireAudioWall, 1, _ImportAudioWallStartCart),
-                                                                .EndMediaID = If(Me.ImportEntireAudioWall, Me.MyriadDatabase.MaxMediaId, _ImportAudioWallEndCart)},
+                                                              ImportMediaRangeParams(),
                                                               silentMode)
 
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
@@ -1098,9 +1101,7 @@ Public Class MainWindow
             result =
                 Await System.Threading.Tasks.Task.Run(Async Function() Await platformSystem.ImportMediaItemsAsync(Me,
                                                                                                                   Me.SourcePlayoutDataSource,
-                                                                                                                  New SourcePlayoutSystemBase.ImportMediaParams() With {
-                                                                                                                    .StartMediaID = If(Me.ImportEntireAudioWall, 1, _ImportAudioWallStartCart),
-                                                                                                                    .EndMediaID = If(Me.ImportEntireAudioWall, Me.MyriadDatabase.MaxMediaId, _ImportAudioWallEndCart)},
+                                                                                                                  ImportMediaRangeParams(),
                                                                                                                   silentMode))
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
                                           "mAirList Import",
@@ -1224,9 +1225,7 @@ Public Class MainWindow
             result =
                     Await System.Threading.Tasks.Task.Run(Async Function() Await daletSystem.ImportMediaItemsAsync(Me,
                                                                                                                    Me.SourcePlayoutDataSource,
-                                                                                                                   New SourcePlayoutSystemBase.ImportMediaParams() With {
-                                                                                                                     .StartMediaID = If(Me.ImportEntireAudioWall, 1, _ImportAudioWallStartCart),
-                                                                                                                     .EndMediaID = If(Me.ImportEntireAudioWall, Me.MyriadDatabase.MaxMediaId, _ImportAudioWallEndCart)},
+                                                                                                                   ImportMediaRangeParams(),
                                                                                                                    silentMode))
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
                                           "DaletSqlAnywhereImport",
@@ -1575,9 +1574,7 @@ Public Class MainWindow
             Dim importResult As Integer =
                     Await platformSystem.ImportMediaItemsAsync(Me,
                                                                Me.SourcePlayoutDataSource,
-                                                               New SourcePlayoutSystemBase.ImportMediaParams() With {
-                                                                    .StartMediaID = If(Me.ImportEntireAudioWall, 1, _ImportAudioWallStartCart),
-                                                                    .EndMediaID = If(Me.ImportEntireAudioWall, Me.MyriadDatabase.MaxMediaId, _ImportAudioWallEndCart)},
+                                                               ImportMediaRangeParams(),
                                                                silentMode)
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
                                           "PlayItLiveImport",
@@ -1644,13 +1641,10 @@ Public Class MainWindow
                                                                   Me.SourcePlayoutDataSource) Then
                 Exit Function
             End If
-            ' As for PlayoutONE, 'Import everything' means 1 to MaxMediaId.
             Dim importResult As Integer =
                     Await platformSystem.ImportMediaItemsAsync(Me,
                                                                Me.SourcePlayoutDataSource,
-                                                               New SourcePlayoutSystemBase.ImportMediaParams() With {
-                                                                    .StartMediaID = If(Me.ImportEntireAudioWall, 1, Me.ImportAudioWallStartCart),
-                                                                    .EndMediaID = If(Me.ImportEntireAudioWall, Me.MyriadDatabase.MaxMediaId, Me.ImportAudioWallEndCart)},
+                                                               ImportMediaRangeParams(),
                                                                silentMode)
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
                                           "RCSSelectorSQLImport",
