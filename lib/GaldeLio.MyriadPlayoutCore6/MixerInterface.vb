@@ -190,7 +190,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Dim wasLive = (state.FaderState And ChannelState.FaderStateFlags.Open) <> 0
             Dim isLive = channelOn AndAlso (FaderOpenIsOnOff OrElse faderAboveMinimum)
             state.FaderState = If(isLive, ChannelState.FaderStateFlags.Open Or ChannelState.FaderStateFlags.FaderLive, ChannelState.FaderStateFlags.None) Or
-                If(faderAboveMinimum, ChannelState.FaderStateFlags.FaderAboveMinimum, ChannelState.FaderStateFlags.None)
+                If(faderAboveMinimum, ChannelState.FaderStateFlags.FaderAboveMinimum, ChannelState.FaderStateFlags.None) Or (state.FaderState And ChannelState.FaderStateFlags.SignalOn)
             state.FaderStateRecieved = True
             NotifyChannelFaderStateChange(index)
             If Not isLive OrElse wasLive Then Return
@@ -212,7 +212,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
             If index < 0 OrElse index >= NumberChannels Then Return
             Dim state = ChannelStates(index)
             Dim wasLive = (state.FaderState And ChannelState.FaderStateFlags.Open) <> 0
-            state.FaderState = If(faderAboveMinimum, ChannelState.FaderStateFlags.FaderAboveMinimum, ChannelState.FaderStateFlags.None)
+            ' The fader's flags change; the channel's signal (SignalOn) is kept.
+            state.FaderState = If(faderAboveMinimum, ChannelState.FaderStateFlags.FaderAboveMinimum, ChannelState.FaderStateFlags.None) Or (state.FaderState And ChannelState.FaderStateFlags.SignalOn)
             state.FaderStateRecieved = True
             NotifyChannelFaderStateChange(index)
             If Not wasLive Then Return

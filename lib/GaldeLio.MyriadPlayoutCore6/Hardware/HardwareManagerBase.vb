@@ -19,7 +19,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Hardware
             Other
             Automation
             OnAirControl
-            OACControl
+            OACControl = OnAirControl
             PreviewControl
             MyriadNetworkControl
             MyriadNetworkStatus

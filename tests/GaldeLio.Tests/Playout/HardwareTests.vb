@@ -35,9 +35,11 @@ Public Class HardwareTests
         Assert.Equal("Off", (Await manager.GetHardwareLineStateAsync(status)).ToString)
         Assert.Empty(lineEvents)
 
-        ' An OACControl line switched on reads On, as the on-air control's Enable rule reads it.
+        ' An OACControl line switched on reads On, as the on-air control's Enable rule reads it, and is of
+        ' the type the station's key handler acts on.
         Assert.True(Await manager.SetHardwareLineAsync(oacEnable, HardwareLineStateEnum.On, TimeSpan.Zero))
         Assert.Equal(HardwareLineStateEnum.On, lineEvents.Single.State)
+        Assert.Equal(HardwareManagerBase.LineAssignmentTypeEnum.OnAirControl, lineEvents.Single.Assignment.AssignmentType)
     End Function
 
     <Fact>

@@ -193,6 +193,18 @@ Public Class MixerTests
                     Await player.PauseAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eUser)
                     Assert.True(Await WaitForAsync(Function() lamps() = "01"))
                 Next
+
+                ' With fader start, the console's stop key (its SLIO event closes the fader) pauses the player
+                ' after the program's play and after the console's start key, and the lamps follow.
+                mixer.Behaviour.ForceUseFaderStart = True
+                Assert.True(Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eUser))
+                Assert.True(Await WaitForAsync(Function() lamps() = "10"))
+                For Each consoleStart In {False, True}
+                    If consoleStart Then mixer.FaderOpened(0, True, True)
+                    Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying AndAlso lamps() = "10"))
+                    mixer.FaderClosed(0, True, False)
+                    Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePaused AndAlso lamps() = "01"))
+                Next
             End Using
         Finally
             mixer.StopConnectionAsync().Wait()

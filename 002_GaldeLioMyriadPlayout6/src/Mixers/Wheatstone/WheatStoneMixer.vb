@@ -433,9 +433,9 @@ Namespace Mixers.Wheatstone
 
                     Case MediaPlayerState.PlayerEventArgs.ActionEnum.FadeToPlayCommand
                         ' Fade-to-play acts only if the channel is not already signalled on, so a
-                        ' repeat command sends nothing.
+                        ' repeat command sends nothing. The channel signalled on is live for the stop key.
                         If Not channel.ChannelState.FaderState.HasFlag(ChannelState.FaderStateFlags.SignalOn) Then
-                            ProcessFaderStateChangeNotification(channel.MixerChannelIndex, ChannelState.FaderStateFlags.SignalOn)
+                            ProcessFaderStateChangeNotification(channel.MixerChannelIndex, ChannelState.FaderStateFlags.SignalOn Or ChannelState.FaderStateFlags.Open)
                             If channel.SlioChannelSettings.OnStatusSlio <> 0 Then
                                 lamps &= $"<SLIO:{channel.SlioChannelSettings.OnStatusSlio}|LVL:1>"
                             End If
