@@ -14,7 +14,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Private _HubConnection As HubConnection
         Private _Hub As IHubProxy
 
-        ''' <summary>Connects to the hub at address ("host:port"), asks for the players' events, and makes a remote player for each of the host's players.</summary>
+        ''' <summary>Connects to the hub at address ("host:port"), asks for the players' events, makes a remote player for each of the host's players, and reads whether it plays its fallback list.</summary>
         Friend Async Function ConnectSignalRAsync(address As String) As Task(Of BooleanResult)
             Try
                 _HubConnection = New HubConnection($"http://{address}/{SharedFn.MediaEngineHostServiceBasePath}/", useDefaultUrl:=False)
@@ -43,6 +43,11 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                     RemoteMediaPlayers.Players(state.Reference) = player
                     _Engine.MediaPlayers.Players(state.Reference) = player
                 Next
+                Try
+                    FallbackMediaListIsRunning = (Await _Hub.Invoke(Of BooleanResult)("GetFallbackListRunningState")).Result
+                Catch ex As Exception
+                    Append($"The remote media engine's fallback list state could not be read: {ex.Message}")
+                End Try
                 Return BooleanResult.TrueResult
             Catch ex As Exception
                 Return New BooleanResult(ex)

@@ -38,7 +38,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Sub
 
         Public ReadOnly Property RemoteMediaPlayers As New RemoteMediaPlayersCollection
-        ''' <summary>Whether the host plays its fallback list, as it last called back.</summary>
+        ''' <summary>Whether the host plays its fallback list, as read at connect and as it last called back.</summary>
         Public Property FallbackMediaListIsRunning As Boolean
         Public ReadOnly Property RemoteMachineName As String
         Public ReadOnly Property RemoteApplicationInformation As GetApplicationInformationResult
@@ -46,8 +46,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public ReadOnly Property InstanceVersion As GetVersionResponse
 
         ''' <summary>
-        ''' Reads the host's players and their states, makes a remote player for each, and asks the
-        ''' host to call back on callbackPort.
+        ''' Reads the host's players and their states and whether it plays its fallback list, makes a
+        ''' remote player for each, and asks the host to call back on callbackPort.
         ''' </summary>
         Friend Async Function ConnectAsync(address As String, callbackPort As Integer) As Task(Of BooleanResult)
             Try
@@ -64,6 +64,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                     RemoteMediaPlayers.Players(playerReference) = player
                     _Engine.MediaPlayers.Players(playerReference) = player
                 Next
+                FallbackMediaListIsRunning = (Await _Client.GetFallbackListRunningStateAsync(New NoArgs)).Result
                 _RemoteMachineName = (Await _Client.GetMachineNameAsync(New NoArgs)).Result
                 _RemoteApplicationInformation = Await _Client.GetApplicationInformationAsync(New NoArgs)
                 Try

@@ -57,6 +57,8 @@ Public Class RemoteMediaEngineTests
         Assert.True(hostEngine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Host, "RemoteEngineTest", "", True))
         Assert.True((Await hostEngine.CreatePlayersAsync(Engine.PlayerTypeEnum.eStandard, True)).Result)
         Assert.True(Await hostEngine.MediaPlayers.Players(1).CueItemAsync(New MediaItem With {.MediaId = 3, .Title = "Jingle", .Duration = TimeSpan.FromSeconds(20)}, Nothing))
+        ' The host plays its fallback list, as it starts it while no client is connected.
+        hostEngine.FallbackListIsRunning = True
         Dim server As New Server(MediaEngCoreShared.GetGrpcOptions(MediaEngCoreShared.GetGrpcOptionsEnum.ForServer))
         server.Services.Add(GaldeLio.MyriadCoreGrpc6.MediaEngine.BindService(New EngineHostManagerGrpc(hostEngine)))
         Dim port = server.Ports.Add(New ServerPort("127.0.0.1", 0, ServerCredentials.Insecure))
@@ -79,8 +81,9 @@ Public Class RemoteMediaEngineTests
             Assert.Equal(Engine.PlayerTypeEnum.Remote, connectedType)
             Assert.Equal(Environment.MachineName, playoutEngine.RemoteMediaEngineClient.RemoteMachineName)
             Assert.Equal(ChannelState.Ready, playoutEngine.RemoteMediaEngineClient.ConnectionState)
-            ' The kind on which an auto-restart's Go stops the host's fallback list.
+            ' The kind on which an auto-restart's Go stops the host's fallback list, and the state it reads.
             Assert.Equal(Engine.PlayerTypeEnum.MediaList, playoutEngine.PlayersType)
+            Assert.True(playoutEngine.RemoteMediaEngineClient.FallbackMediaListIsRunning)
             Assert.True((Await playoutEngine.RemoteMediaEngineClient.SetNowPlayingAsync("[]")).Result)
 
             Assert.Equal(4, playoutEngine.MediaPlayers.Players.Count)
