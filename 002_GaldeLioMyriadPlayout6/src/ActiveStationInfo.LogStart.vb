@@ -17,7 +17,7 @@ Partial Public Class ActiveStationInfo
         Dim playing = Qae.MediaEngine.MediaPlayers.Players.FirstOrDefault(Function(p) p.Value.State.IsPlaying AndAlso p.Value.LogReference <> 0)
         Dim playingSequence = If(playing.Value Is Nothing, New LogItemSequence, MyriadLog.ReadItemSequence(playing.Value.LogReference))
         If playingSequence.SequenceBase > 0 Then
-            params.StartSequence = New LogItemSequence(playingSequence.SequenceBase, playingSequence.SequenceIndex + 1)
+            params.StartSequence = playingSequence
             params.StartAfterItemInPlayer = playing.Key
         Else
             params.StartSequence = MyriadLog.ReadFirstItemSequenceAfterTime(Date.UtcNow)

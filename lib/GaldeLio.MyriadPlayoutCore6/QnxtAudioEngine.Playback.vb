@@ -22,6 +22,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
         Private _NextReadSequence As LogItemSequence
         ''' <summary>Where the log started; it is read from there until an item of it has started.</summary>
         Private _LogStartSequence As LogItemSequence
+        ''' <summary>The item the log started after (none when it started at a place): it is read after it, found by its reference as inserts move it.</summary>
+        Private _LogStartAfter As LogItemSequence
         ''' <summary>The log items taken since the log started, so that none is taken twice.</summary>
         Private ReadOnly _TakenReferences As New HashSet(Of Integer)
         Private _PositionTimer As Timer
@@ -123,7 +125,9 @@ Namespace GaldeLio.MyriadPlayoutCore6
             Dim startItem = If(params.StartSequence.SequenceBase > 0, params.StartSequence, QaeState.MainItemSequence)
             Dim playing = MediaEngine.MediaPlayers.Players.Values.FirstOrDefault(Function(p) p.State.IsPlaying AndAlso p.LogReference > 0 AndAlso p.LogReference = startItem.Reference)
             Dim start = If(params.StartSequence.SequenceBase > 0, params.StartSequence, New LogItemSequence(LogItemSequence.GetSequenceBaseFromUtcDateTime(Date.UtcNow), 0))
-            _LogStartSequence = If(params.StartSequence.SequenceBase > 0 AndAlso startItem.Reference <> QaeState.MainItemSequence.Reference AndAlso playing Is Nothing, start, SequenceAfter(startItem, start))
+            Dim goesOnAfter = Not (params.StartSequence.SequenceBase > 0 AndAlso startItem.Reference <> QaeState.MainItemSequence.Reference AndAlso playing Is Nothing)
+            _LogStartSequence = If(goesOnAfter, SequenceAfter(startItem, start), start)
+            _LogStartAfter = If(goesOnAfter, startItem, New LogItemSequence)
             ' A highlight starts the log once; after that the log goes on from where it was.
             LastHighlightedLogItemSequence = New LogItemSequence
             _TakenReferences.Clear()
@@ -132,7 +136,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
             If player IsNot Nothing Then
                 ' The item playing in the player (or the start item still playing) leads the log; the log follows when it ends.
                 AddHandler player.ActionEvent, AddressOf Player_ActionEvent
-                ActiveItems.Add(New QaeBaseItem(New LogItem With {.MediaItem = player.State.MediaItem}) With {.Player = player, .HasStarted = 1, .StartDateTimeUtc = Date.UtcNow})
+                ActiveItems.Add(New QaeBaseItem(New LogItem With {.MediaItem = player.State.MediaItem, .ItemSequence = New LogItemSequence(0, 0, player.LogReference)}) With {.Player = player, .HasStarted = 1, .StartDateTimeUtc = Date.UtcNow})
             End If
             If _PositionTimer Is Nothing Then _PositionTimer = New Timer(AddressOf PositionTimer_Tick, Nothing, PositionInterval, PositionInterval)
         End Sub
@@ -154,7 +158,7 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 ' after the waiting items before it in the log, so inserts play in their place.
                 SyncLock _PendingLogItems
                     _PendingLogItems.Clear()
-                    _NextReadSequence = If(_TakenReferences.Contains(QaeState.MainItemSequence.Reference), SequenceAfter(QaeState.MainItemSequence, _LogStartSequence), _LogStartSequence)
+                    _NextReadSequence = SequenceAfter(If(_TakenReferences.Contains(QaeState.MainItemSequence.Reference), QaeState.MainItemSequence, _LogStartAfter), _LogStartSequence)
                 End SyncLock
                 Dim items = ActiveItems.GetAllItems()
                 Dim place = items.FindLastIndex(Function(i) i.HasStarted > 0) + 1

@@ -171,5 +171,25 @@ Public Class AudioEngineTests
         ' From One's extro each item starts as the one before ends, while One plays out.
         Assert.True(Await WaitForAsync(Function() started.Count = 6 AndAlso qae.ActiveItems.ItemsCount = 0))
         Assert.Equal({"One", "Next", "Two", "X", "Three", "end One"}, started.ToArray())
+
+        ' An item put in before the item that leads the log, after Standby and Auto or an auto-restart,
+        ' is not played, nor is the leading item again: Go starts the item after it.
+        For index = 6 To 8
+            log.Add(index, "Item" & index, TimeSpan.FromMinutes(5))
+        Next
+        Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
+        Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Standby, .SilentMode = True}))
+        Assert.True(Await qae.ToggleModeAsync())
+        log.Insert(log.ReadItemSequence(106).SequenceIndex, 112, "B", TimeSpan.FromMinutes(5))
+        Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
+        ' The auto-restart: a new engine starts after the item still playing, as LogStartAsync gives it.
+        Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Standby, .SilentMode = True}))
+        Dim restarted = New QnxtAudioEngine(log.Database, qae.MediaEngine, Nothing, Nothing, Nothing, Nothing) With {.StationId = 1, .FullLog = log}
+        AddHandler restarted.ActiveItemPromotedEvent, Sub(sender, e) started.Enqueue(e.Item.ToString())
+        Dim playing = qae.MediaEngine.MediaPlayers.Players.First(Function(p) p.Value.LogReference = 107)
+        Assert.True(Await restarted.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Auto, .StartSequence = log.ReadItemSequence(107), .StartAfterItemInPlayer = playing.Key, .SilentMode = True}))
+        log.Insert(log.ReadItemSequence(107).SequenceIndex, 113, "C", TimeSpan.FromMinutes(5))
+        Assert.True(Await restarted.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
+        Assert.Equal({"Item6", "Item7", "Item8"}, started.Skip(6).ToArray())
     End Function
 End Class
