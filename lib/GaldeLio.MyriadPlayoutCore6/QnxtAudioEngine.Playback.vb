@@ -163,20 +163,26 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 Dim items = ActiveItems.GetAllItems()
                 Dim place = items.FindLastIndex(Function(i) i.HasStarted > 0) + 1
                 Dim unseen = items.Skip(place).ToList()
-                While unseen.Count > 0 OrElse ActiveItems.GetAllItems().Where(Function(i) i.HasStarted = 0).Count < waiting
+                Dim found = 0
+                While found < waiting
                     Dim logItem = TakeNextLogItem()
                     If logItem Is Nothing Then Exit While
                     Dim known = unseen.FirstOrDefault(Function(i) i.LogItem.Reference = logItem.Reference)
                     If known IsNot Nothing Then
+                        ' The waiting items not met before it are no longer there (deleted, or moved on).
+                        unseen.Take(unseen.IndexOf(known)).ToList().ForEach(AddressOf LetGo)
                         unseen.RemoveRange(0, unseen.IndexOf(known) + 1)
                         place = ActiveItems.GetAllItems().IndexOf(known) + 1
+                        found += 1
                     ElseIf _TakenReferences.Add(logItem.Reference) Then
                         ' With splits, an advert of the log is a break the splits play their own adverts in.
                         Dim kind = If(_SplitManager IsNot Nothing AndAlso logItem.ItemType = MyriadItemTypes.Advert, DbCoreShared.QaeTypeEnum.SplitBreak, DbCoreShared.QaeTypeEnum.LogItem)
                         ActiveItems.Insert(place, New QaeBaseItem(logItem) With {.QaeType = kind})
                         place += 1
+                        found += 1
                     End If
                 End While
+                If Not HasDatabaseConnectionIssue Then unseen.ForEach(AddressOf LetGo)
                 Dim allCued = True
                 For Each item In ActiveItems.GetAllItems().Where(Function(i) i.HasStarted = 0 AndAlso i.Player Is Nothing AndAlso Not HasNothingToPlay(i))
                     If Not Await CueItemAsync(item).ConfigureAwait(False) Then allCued = False
@@ -189,6 +195,15 @@ Namespace GaldeLio.MyriadPlayoutCore6
                 _CueLock.Release()
             End Try
         End Function
+
+        ''' <summary>A waiting item the log no longer holds there leaves, its player closed; read again further on, it is taken again.</summary>
+        Private Sub LetGo(item As QaeBaseItem)
+            ActiveItems.Remove(item)
+            _TakenReferences.Remove(item.LogItem.Reference)
+            If item.Player Is Nothing Then Return
+            RemoveHandler item.Player.ActionEvent, AddressOf Player_ActionEvent
+            item.Player.CloseAsync(ActionSourceEnum.eAutomation)
+        End Sub
 
         ''' <summary>The place just after the item, found by its reference as inserts move it on; the fallback when the log doesn't hold it.</summary>
         Private Function SequenceAfter(item As LogItemSequence, fallback As LogItemSequence) As LogItemSequence

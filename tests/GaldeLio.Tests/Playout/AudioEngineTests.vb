@@ -190,6 +190,16 @@ Public Class AudioEngineTests
         Assert.True(Await restarted.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Auto, .StartSequence = log.ReadItemSequence(107), .StartAfterItemInPlayer = playing.Key, .SilentMode = True}))
         log.Insert(log.ReadItemSequence(107).SequenceIndex, 113, "C", TimeSpan.FromMinutes(5))
         Assert.True(Await restarted.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
-        Assert.Equal({"Item6", "Item7", "Item8"}, started.Skip(6).ToArray())
+        ' Items deleted from the log while they wait (the next and the last) are not played.
+        For index = 11 To 13
+            log.Add(index, "Item" & index, TimeSpan.FromMinutes(5), reference:=200 + index)
+        Next
+        Await restarted.CheckEnoughMediaItemsFullyCuedAsync(True)
+        SyncLock log.Items
+            log.Items.RemoveAll(Function(i) i.Reference = 211 OrElse i.Reference = 213)
+        End SyncLock
+        Assert.True(Await restarted.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
+        Assert.Equal({"Item6", "Item7", "Item8", "Item12"}, started.Skip(6).ToArray())
+        Assert.DoesNotContain(restarted.ActiveItems.GetAllItems(), Function(i) i.HasStarted = 0)
     End Function
 End Class
