@@ -274,6 +274,8 @@ Namespace GaldeLio.MyriadPlayoutCore6
             End If
             If item.QaeType = DbCoreShared.QaeTypeEnum.SplitBreak Then Await _SplitManager.PlaySplitBreakAsync(item.LogItem.ReferenceDateTimeUtc, item.LogItem.Reference).ConfigureAwait(False)
             RaiseEvent ActiveItemPromotedEvent(Me, New QaeItemEventArgs(item))
+            ' The item that starts is the station's now playing item.
+            Call UpdateNowPlayingInformationAsync(True, False, UpdateReasonEnum.MediaEngine)
             Return True
         End Function
 

@@ -128,10 +128,12 @@ Public Class AudioEngineTests
         ' The extro of One starts the item without media, which ends at once, and Three with it.
         Assert.Equal({"start One 101", "end No media", "start Three 103", "end Three", "end One"}, events.ToArray())
 
-        ' The log ran dry; an item added to it after that plays on Go.
+        ' The log ran dry; an item added to it after that plays on Go, and is the station's now playing item.
         log.Add(4, "Four", TimeSpan.FromMinutes(5))
+        Connections.MyriadConnectionBase.CheckAddStation(1)
         Assert.True(Await qae.GoPressedAsync(QnxtAudioEngine.QaeGoReasonEnum.Command))
         Assert.Equal("start Four 104", events.Last())
+        Assert.Equal("Four", Connections.MyriadConnectionBase.GetStationCurrentInfo(1).GetCurrentOcpLogItems(False).FirstOrDefault()?.ItemTitle)
 
         ' Standby lets the log go: the engine no longer runs and what plays plays out.
         Assert.True(Await qae.ChangeModeAsync(New IQae.ChangeModeParams With {.NewMode = QaeMode.Standby, .SilentMode = True}))
