@@ -139,6 +139,11 @@ Public Class MixerTests
                 Dim closed = CscpFrame(&H80, 0, 0, 6, 0, 0)
                 Await stream.WriteAsync(closed, 0, closed.Length)
                 Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePaused))
+                ' The fader raised while the channel is off, then the channel switched on, starts it too.
+                For Each sent In {CscpFrame(&H80, 1, 0, 6, 0), CscpFrame(&H80, 0, 0, 6, 2, 0), CscpFrame(&H80, 1, 0, 6, 1)}
+                    Await stream.WriteAsync(sent, 0, sent.Length)
+                Next
+                Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying))
 
                 Assert.True((Await mixer.WriteMyriadChannelOnOffAsync(1, True)).Result)
                 Do

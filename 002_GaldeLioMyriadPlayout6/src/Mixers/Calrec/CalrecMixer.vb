@@ -260,7 +260,7 @@ Public Class CalrecMixer
 
     Private Sub _Mixer_FaderChannelOnOffChanged(fader As CalrecFaderState, isOn As Boolean) Handles _Mixer.FaderChannelOnOffChanged
         If isOn Then
-            FaderOpened(fader.MyriadMixerChannelIndex, False, True)
+            FaderOpened(fader.MyriadMixerChannelIndex, fader.Level.GetValueOrDefault > 0, True)
         Else
             FaderClosed(fader.MyriadMixerChannelIndex, False, False)
         End If
