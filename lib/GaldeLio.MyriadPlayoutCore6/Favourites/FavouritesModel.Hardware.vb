@@ -21,15 +21,16 @@ Namespace GaldeLio.MyriadPlayoutCore6
             If control IsNot Nothing AndAlso e.IsOn Then FireFavouriteByIndex(control.FavouriteIndex)
         End Sub
 
-        ''' <summary>A device key of each favourite of the current set is on while it holds something to play.</summary>
+        ''' <summary>A device key of each favourite of the current set (its status chip, name or, on the X-Touch, player name line) is on while it holds something to play.</summary>
         Private Sub ShowFavouritesOnDevices() Handles Me.CurrentSetChanged, Me.CurrentSetFavouriteChanged
             If _HardwareManager Is Nothing Then Return
             For index = 1 To FavouritesSet.NumberFavourites
                 Dim item = GetFavourite(index)
                 Dim state = If(item IsNot Nothing AndAlso item.HasPlayableContent, HardwareLineStateEnum.On, HardwareLineStateEnum.Off)
                 For Each device In _HardwareManager.OtherDevices
-                    device.SetStatusLines(Of FavouriteStatus)(FavouriteStatus.DisplayEnum.StatusChip, state, TimeSpan.Zero, index)
-                    device.SetStatusLines(Of FavouriteStatus)(FavouriteStatus.DisplayEnum.FavouriteName, state, TimeSpan.Zero, index)
+                    For Each display In {FavouriteStatus.DisplayEnum.StatusChip, FavouriteStatus.DisplayEnum.FavouriteName, FavouriteStatus.DisplayEnum.PlayerNameTop}
+                        device.SetStatusLines(Of FavouriteStatus)(display, state, TimeSpan.Zero, index)
+                    Next
                 Next
             Next
         End Sub
