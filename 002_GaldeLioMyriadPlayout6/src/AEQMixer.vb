@@ -364,7 +364,7 @@ Public Class AEQMixer
 
 						Dim indexOfCr As Integer = _TcpBuffer.FindIndex(Function(b) b = 0)
 						If indexOfCr < 0 Then Exit Sub
-						If Me._TcpBuffer.Count < indexOfCr + 2 Then Exit Sub
+						If Me._TcpBuffer.Count < indexOfCr + 3 Then Exit Sub
 
 						Dim labelBytes() As Byte = Me._TcpBuffer.GetRange(1, indexOfCr - 1).ToArray
 						Dim label As String = ""
@@ -404,7 +404,7 @@ Public Class AEQMixer
 
 						Dim indexOfCr As Integer = _TcpBuffer.FindIndex(Function(b) b = 0)
 						If indexOfCr < 0 Then Exit Sub
-						If Me._TcpBuffer.Count < indexOfCr + 2 Then Exit Sub
+						If Me._TcpBuffer.Count < indexOfCr + 3 Then Exit Sub
 
 						'Slider attributes are 1 (Open), 0 (Closed)
 						Dim faderAttributes As Byte = Me._TcpBuffer(1)

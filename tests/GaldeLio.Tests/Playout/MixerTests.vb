@@ -88,6 +88,26 @@ Public Class MixerTests
         Assert.True(mixer.MicLiveActive)
     End Function
 
+    <Fact>
+    Public Async Function AeqFaderPacketsStartAndStopThePlayerOfTheirChannel() As Task
+        Dim engine = Await CreateEngineAsync()
+        Dim player = engine.MediaPlayers.Players(1)
+        Await player.CueItemAsync(New MediaItem With {.MediaId = 6, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
+        Dim mixer As New AEQMixer(engine, New HardwareManager, Nothing)
+        mixer.Behaviour.ForceUseFaderStart = True
+        mixer.Initialise()
+        Dim packet = Function(bytes As Byte()) bytes.Concat({mixer.GetChecksum(bytes)}).ToArray
+
+        ' Fader 4 is the first player channel.
+        mixer.ProcessBytes(packet({CByte(AscW("F"c)), 4, 1}))
+        Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying))
+        ' A labelled fader's packet whose checksum comes in a later read.
+        Dim closed = packet({CByte(AscW("C"c))}.Concat(Text.Encoding.ASCII.GetBytes("Myr 1")).Concat({CByte(0), CByte(0)}).ToArray)
+        mixer.ProcessBytes(closed.Take(closed.Length - 1).ToArray)
+        mixer.ProcessBytes(closed.Skip(closed.Length - 1).ToArray)
+        Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePaused))
+    End Function
+
     ''' <summary>A CSCP frame as a console sends it: SOH, length, size, command and data, checksum.</summary>
     Private Shared Function CscpFrame(ParamArray commandAndData() As Byte) As Byte()
         Dim checksum = CByte((-commandAndData.Sum(Function(b) CInt(b))) And &HFF)
