@@ -219,7 +219,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Function
 
         ''' <summary>Back to the start of the item, cued.</summary>
-        Public Function ReCueAsync(source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function ReCueAsync(source As ActionSourceEnum) As Task(Of Boolean)
             SyncLock _Lock
                 If _Index < 0 Then Return Task.FromResult(False)
                 StopTicker()
@@ -371,12 +371,12 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
 #Region "Seek"
 
-        Public Function SeekPositionAsync(position As TimeSpan, source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function SeekPositionAsync(position As TimeSpan, source As ActionSourceEnum) As Task(Of Boolean)
             Return SeekActualPositionAsync(position + If(_Segment?.Start, TimeSpan.Zero), source)
         End Function
 
         ''' <summary>Seeks to a position in the whole file, whatever part of it is cued.</summary>
-        Public Function SeekActualPositionAsync(position As TimeSpan, Optional source As ActionSourceEnum = ActionSourceEnum.eNone) As Task(Of Boolean)
+        Public Overridable Function SeekActualPositionAsync(position As TimeSpan, Optional source As ActionSourceEnum = ActionSourceEnum.eNone) As Task(Of Boolean)
             SyncLock _Lock
                 If _Index < 0 OrElse position < TimeSpan.Zero OrElse position > State.MediaItem.Duration Then Return Task.FromResult(False)
                 _Audio.Position = position
@@ -386,12 +386,12 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return Task.FromResult(True)
         End Function
 
-        Public Function SeekPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function SeekPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
             If _Index < 0 Then Return Task.FromResult(False)
             Return SeekPositionAsync(TimeSpan.FromTicks(CLng(ItemLength.Ticks * percent / 100)), source)
         End Function
 
-        Public Function SeekActualPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function SeekActualPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
             If _Index < 0 Then Return Task.FromResult(False)
             Return SeekActualPositionAsync(TimeSpan.FromTicks(CLng(State.MediaItem.Duration.Ticks * percent / 100)), source)
         End Function

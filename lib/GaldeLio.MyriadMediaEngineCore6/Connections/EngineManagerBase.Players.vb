@@ -49,6 +49,26 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
             Return OnPlayerAsync(playerReference, Function(player) player.FadeAsync(start, duration, notifyVolume, reason))
         End Function
 
+        Public Function ReCue(playerReference As Integer, source As ActionSourceEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.ReCueAsync(source))
+        End Function
+
+        Public Function SeekPosition(playerReference As Integer, position As TimeSpan, source As ActionSourceEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.SeekPositionAsync(position, source))
+        End Function
+
+        Public Function SeekActualPosition(playerReference As Integer, position As TimeSpan, source As ActionSourceEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.SeekActualPositionAsync(position, source))
+        End Function
+
+        Public Function SeekPercent(playerReference As Integer, percent As Double, source As ActionSourceEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.SeekPercentAsync(percent, source))
+        End Function
+
+        Public Function SeekActualPercent(playerReference As Integer, percent As Double, source As ActionSourceEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.SeekActualPercentAsync(percent, source))
+        End Function
+
         ''' <summary>Runs the call on the player; not logged in, no such player or a failure comes back as the result's message.</summary>
         Private Async Function OnPlayerAsync(playerReference As Integer, work As Func(Of MediaPlayerBase, Task(Of Boolean))) As Task(Of BooleanResult)
             If Not IsAuthenticated() Then Return New BooleanResult(False, Localisation.My.Resources.GeneralResources.NotLoggedInText)

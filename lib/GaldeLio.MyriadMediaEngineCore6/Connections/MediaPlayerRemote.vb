@@ -7,7 +7,7 @@ Imports Newtonsoft.Json
 
 Namespace GaldeLio.MyriadMediaEngineCore6.Connections
     ''' <summary>
-    ''' A player of a media engine host: cue, play, pause and close go to the host over gRPC (or to
+    ''' A player of a media engine host: cue, play, pause, close, re-cue and seek go to the host over gRPC (or to
     ''' its SignalR hub), and its state follows what the host calls back.
     ''' </summary>
     Public Class MediaPlayerRemote
@@ -80,6 +80,32 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
         Public Overrides Async Function FadeAsync(start As TimeSpan, duration As TimeSpan, notifyVolume As Boolean, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
             If _Hub IsNot Nothing Then Return Await InvokeAsync("Fade", Reference, start, duration, notifyVolume, reason)
             Return (Await _Client.FadeAsync(New FadeRequest With {.PlayerReference = Reference, .StartTimeSeconds = start.TotalSeconds, .DurationSeconds = duration.TotalSeconds, .NotifyVolume = notifyVolume, .ChangeReference = reason})).Result
+        End Function
+
+        ''' <summary>The host cues its item again from the start; it reports the cue back.</summary>
+        Public Overrides Async Function ReCueAsync(source As ActionSourceEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("ReCue", Reference, source)
+            Return (Await _Client.ReCueAsync(New PlayerBasicRequest With {.PlayerReference = Reference, .ActionSource = source})).Result
+        End Function
+
+        Public Overrides Async Function SeekPositionAsync(position As TimeSpan, source As ActionSourceEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("SeekPosition", Reference, position, source)
+            Return (Await _Client.SeekPositionAsync(New SeekPositionRequest With {.PlayerReference = Reference, .PositionSeconds = position.TotalSeconds, .ActionSource = source})).Result
+        End Function
+
+        Public Overrides Async Function SeekActualPositionAsync(position As TimeSpan, Optional source As ActionSourceEnum = ActionSourceEnum.eNone) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("SeekActualPosition", Reference, position, source)
+            Return (Await _Client.SeekActualPositionAsync(New SeekPositionRequest With {.PlayerReference = Reference, .PositionSeconds = position.TotalSeconds, .ActionSource = source})).Result
+        End Function
+
+        Public Overrides Async Function SeekPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("SeekPercent", Reference, percent, source)
+            Return (Await _Client.SeekPercentAsync(New SeekPositionPercentageRequest With {.PlayerReference = Reference, .PositionPercentage = percent, .ActionSource = source})).Result
+        End Function
+
+        Public Overrides Async Function SeekActualPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("SeekActualPercent", Reference, percent, source)
+            Return (Await _Client.SeekActualPercentAsync(New SeekPositionPercentageRequest With {.PlayerReference = Reference, .PositionPercentage = percent, .ActionSource = source})).Result
         End Function
 
         ''' <summary>Calls the player's method on the host's hub; its result.</summary>

@@ -47,6 +47,12 @@ Public Class RemoteMediaEngineTests
         Assert.True(Await first.CueItemAsync(Advert, Nothing))
         Assert.Equal(TimeSpan.Zero, first.Position)
         Assert.Equal(TimeSpan.Zero, first.State.PlayedTimeActual)
+        ' A seek and a re-cue (the REST API's, the keys') move the host's player.
+        Assert.True(Await first.SeekPositionAsync(TimeSpan.FromSeconds(20), ActionSource.eUser))
+        Assert.True(Await first.PlayAsync(ActionSource.eUser))
+        Assert.True(Await WaitForAsync(Function() first.Position > TimeSpan.FromSeconds(20)))
+        Assert.True(Await first.ReCueAsync(ActionSource.eUser))
+        Assert.True(Await WaitForAsync(Function() first.State.Status = PlayerStatus.eCued AndAlso first.Position = TimeSpan.Zero))
         second.CurrentVolume = second.DefaultVolume
         Assert.True(Await second.CueItemAsync(Song, Nothing))
     End Function
