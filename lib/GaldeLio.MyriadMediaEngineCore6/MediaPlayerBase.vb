@@ -116,7 +116,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
 #Region "Cue, play, pause, close"
 
-        Public Function CueListAsync(list As MediaList, params As ItemParams) As Task(Of Boolean)
+        Public Overridable Function CueListAsync(list As MediaList, params As ItemParams) As Task(Of Boolean)
             LogReference = If(params?.LogReference, 0)
             Return Task.FromResult(Cue(list, Nothing))
         End Function

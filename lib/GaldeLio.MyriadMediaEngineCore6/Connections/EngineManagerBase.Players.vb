@@ -26,6 +26,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
                                                   End Function)
         End Function
 
+        Public Function CueList(playerReference As Integer, mediaList As MediaList, itemParams As MediaPlayerBase.ItemParams) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player)
+                                                      MediaEngCoreShared.ValidateReceivedMediaList(mediaList)
+                                                      Return player.CueListAsync(mediaList, itemParams)
+                                                  End Function)
+        End Function
+
         Public Function Play(playerReference As Integer, source As ActionSourceEnum) As Task(Of BooleanResult)
             Return OnPlayerAsync(playerReference, Function(player) player.PlayAsync(source))
         End Function

@@ -7,8 +7,9 @@ Imports Newtonsoft.Json
 
 Namespace GaldeLio.MyriadMediaEngineCore6.Connections
     ''' <summary>
-    ''' A player of a media engine host: cue, play, pause, close, re-cue and seek go to the host over gRPC (or to
-    ''' its SignalR hub), and its state follows what the host calls back.
+    ''' A player of a media engine host: cue (an item or a list), play, pause, close, re-cue and
+    ''' seek go to the host over gRPC (or to its SignalR hub), and its state follows what the host
+    ''' calls back.
     ''' </summary>
     Public Class MediaPlayerRemote
         Inherits MediaPlayerBase
@@ -49,8 +50,18 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
         ''' <summary>Cues the item on the host; the player is cued as soon as the host says so, so that no one else takes it.</summary>
         Public Overrides Async Function CueItemAsync(item As MediaItem, params As ItemParams) As Task(Of Boolean)
             LogReference = If(params?.LogReference, 0)
-            Dim cued = If(_Hub IsNot Nothing, Await InvokeAsync("CueItem", Reference, item, params),
-                (Await _Client.CueItemAsync(New PlayerItemRequest With {.PlayerReference = Reference, .MediaItemJson = JsonConvert.SerializeObject(item), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result)
+            Return Await CuedAsync(If(_Hub IsNot Nothing, Await InvokeAsync("CueItem", Reference, item, params),
+                (Await _Client.CueItemAsync(New PlayerItemRequest With {.PlayerReference = Reference, .MediaItemJson = JsonConvert.SerializeObject(item), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result))
+        End Function
+
+        ''' <summary>Cues the list (the pad's) on the host, as an item.</summary>
+        Public Overrides Async Function CueListAsync(list As MediaList, params As ItemParams) As Task(Of Boolean)
+            LogReference = If(params?.LogReference, 0)
+            Return Await CuedAsync(If(_Hub IsNot Nothing, Await InvokeAsync("CueList", Reference, list, params),
+                (Await _Client.CueListAsync(New CueListRequest With {.PlayerReference = Reference, .MediaListJson = JsonConvert.SerializeObject(list), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result))
+        End Function
+
+        Private Async Function CuedAsync(cued As Boolean) As Task(Of Boolean)
             If cued Then
                 State.Status = StatusEnum.eCued
                 RemotePosition = TimeSpan.Zero

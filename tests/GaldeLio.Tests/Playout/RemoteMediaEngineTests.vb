@@ -43,8 +43,11 @@ Public Class RemoteMediaEngineTests
             Assert.True(Await WaitForAsync(Function() played.State.Status = PlayerStatus.eReady))
         Next
         ' A player that played starts its next item from zero, not from the last position reported;
-        ' one that faded plays the next at the volume the audio engine sets, not at the fade's.
-        Assert.True(Await first.CueItemAsync(Advert, Nothing))
+        ' one that faded plays the next at the volume the audio engine sets, not at the fade's. A list
+        ' (the pad's) is cued on the host.
+        Dim list As New MediaList
+        list.AddItem(New MediaListItem With {.MediaItem = Advert})
+        Assert.True(Await first.CueListAsync(list, Nothing))
         Assert.Equal(TimeSpan.Zero, first.Position)
         Assert.Equal(TimeSpan.Zero, first.State.PlayedTimeActual)
         ' A seek and a re-cue (the REST API's, the keys') move the host's player.
