@@ -411,21 +411,21 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Next
         End Function
 
-        ''' <summary>After start, fades the item out over duration and closes the player.</summary>
+        ''' <summary>From the item's position start (at once where it has passed it), fades the item out over duration and closes the player.</summary>
         Public Overridable Function FadeAsync(start As TimeSpan, duration As TimeSpan, notifyVolume As Boolean, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
             If _Index < 0 Then Return Task.FromResult(False)
             Dim fading = Task.Run(Async Function()
-                                      Await Task.Delay(start)
+                                      Await Task.Delay(TimeSpan.FromTicks(Math.Max(0, (start - Position).Ticks)))
                                       Await RampAsync(Function() _CurrentVolume, Sub(v) SetFadeVolume(v, notifyVolume), 0, duration)
                                       Close(ActionSourceEnum.eNone)
                                   End Function)
             Return Task.FromResult(True)
         End Function
 
-        ''' <summary>After start, moves the current volume to toVolume over duration.</summary>
+        ''' <summary>From the item's position start (at once where it has passed it), moves the current volume to toVolume over duration.</summary>
         Public Function FadeToAsync(start As TimeSpan, duration As TimeSpan, toVolume As Single, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
             Dim fading = Task.Run(Async Function()
-                                      Await Task.Delay(start)
+                                      Await Task.Delay(TimeSpan.FromTicks(Math.Max(0, (start - Position).Ticks)))
                                       Await RampAsync(Function() _CurrentVolume, Sub(v) SetFadeVolume(v, True), toVolume, duration)
                                   End Function)
             Return Task.FromResult(True)

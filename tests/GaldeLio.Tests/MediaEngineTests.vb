@@ -98,11 +98,13 @@ Public Class MediaEngineTests
         Dim player = Await CreatePlayerAsync()
         Await player.PlayItemAsync(New MediaItem With {.MediaId = 1, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
 
-        Assert.True(Await player.FadeToAsync(TimeSpan.Zero, TimeSpan.FromMilliseconds(100), 0.5F, MediaPlayerState.VolumeChangeReasonEnum.eFade))
+        ' The fade commands start a fade at the item's position now (its played time).
+        Assert.True(Await player.SeekPositionAsync(TimeSpan.FromSeconds(30), MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eUser))
+        Assert.True(Await player.FadeToAsync(player.State.PlayedTimeActual, TimeSpan.FromMilliseconds(100), 0.5F, MediaPlayerState.VolumeChangeReasonEnum.eFade))
         Await WaitForAsync(Function() player.CurrentVolume = 0.5F)
         Assert.Equal(0.5F, player.CurrentVolume)
 
-        Assert.True(Await player.FadeAsync(TimeSpan.Zero, TimeSpan.FromMilliseconds(100), True, MediaPlayerState.VolumeChangeReasonEnum.eFade))
+        Assert.True(Await player.FadeAsync(player.State.PlayedTimeActual, TimeSpan.FromMilliseconds(100), True, MediaPlayerState.VolumeChangeReasonEnum.eFade))
         Await WaitForAsync(Function() player.State.Status = PlayerStatus.eReady)
         Assert.Equal(0F, player.CurrentVolume)
         Assert.Equal(PlayerStatus.eReady, player.State.Status)
