@@ -423,7 +423,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Function
 
         ''' <summary>From the item's position start (at once where it has passed it), moves the current volume to toVolume over duration.</summary>
-        Public Function FadeToAsync(start As TimeSpan, duration As TimeSpan, toVolume As Single, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
+        Public Overridable Function FadeToAsync(start As TimeSpan, duration As TimeSpan, toVolume As Single, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
             Dim fading = Task.Run(Async Function()
                                       Await Task.Delay(TimeSpan.FromTicks(Math.Max(0, (start - Position).Ticks)))
                                       Await RampAsync(Function() _CurrentVolume, Sub(v) SetFadeVolume(v, True), toVolume, duration)
@@ -436,13 +436,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             _Audio.Volume = OutputVolume
         End Sub
 
-        Public Async Function MuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
+        Public Overridable Async Function MuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
             Await RampAsync(Function() _MuteScale, Sub(v) _MuteScale = v, 0, duration)
             _Audio.Volume = OutputVolume
             Return True
         End Function
 
-        Public Async Function UnMuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
+        Public Overridable Async Function UnMuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
             Await RampAsync(Function() _MuteScale, Sub(v) _MuteScale = v, 1, duration)
             _Audio.Volume = OutputVolume
             Return True

@@ -56,6 +56,18 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
             Return OnPlayerAsync(playerReference, Function(player) player.FadeAsync(start, duration, notifyVolume, reason))
         End Function
 
+        Public Function FadeTo(playerReference As Integer, start As TimeSpan, duration As TimeSpan, toVolume As Single, reason As MediaPlayerState.VolumeChangeReasonEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.FadeToAsync(start, duration, toVolume, reason))
+        End Function
+
+        Public Function Mute(playerReference As Integer, duration As TimeSpan) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.MuteOutputAsync(duration))
+        End Function
+
+        Public Function UnMute(playerReference As Integer, duration As TimeSpan) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.UnMuteOutputAsync(duration))
+        End Function
+
         Public Function ReCue(playerReference As Integer, source As ActionSourceEnum) As Task(Of BooleanResult)
             Return OnPlayerAsync(playerReference, Function(player) player.ReCueAsync(source))
         End Function

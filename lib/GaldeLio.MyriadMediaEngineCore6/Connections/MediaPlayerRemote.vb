@@ -7,9 +7,9 @@ Imports Newtonsoft.Json
 
 Namespace GaldeLio.MyriadMediaEngineCore6.Connections
     ''' <summary>
-    ''' A player of a media engine host: cue (an item or a list), play, pause, close, re-cue and
-    ''' seek go to the host over gRPC (or to its SignalR hub), and its state follows what the host
-    ''' calls back.
+    ''' A player of a media engine host: cue (an item or a list), play, pause, close, re-cue, seek,
+    ''' fades and mutes go to the host over gRPC (or to its SignalR hub), and its state follows what
+    ''' the host calls back.
     ''' </summary>
     Public Class MediaPlayerRemote
         Inherits MediaPlayerBase
@@ -91,6 +91,21 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
         Public Overrides Async Function FadeAsync(start As TimeSpan, duration As TimeSpan, notifyVolume As Boolean, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
             If _Hub IsNot Nothing Then Return Await InvokeAsync("Fade", Reference, start, duration, notifyVolume, reason)
             Return (Await _Client.FadeAsync(New FadeRequest With {.PlayerReference = Reference, .StartTimeSeconds = start.TotalSeconds, .DurationSeconds = duration.TotalSeconds, .NotifyVolume = notifyVolume, .ChangeReference = reason})).Result
+        End Function
+
+        Public Overrides Async Function FadeToAsync(start As TimeSpan, duration As TimeSpan, toVolume As Single, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("FadeTo", Reference, start, duration, toVolume, reason)
+            Return (Await _Client.FadeToAsync(New FadeToRequest With {.PlayerReference = Reference, .StartTimeSeconds = start.TotalSeconds, .DurationSeconds = duration.TotalSeconds, .ToVolume = toVolume, .ChangeReference = reason})).Result
+        End Function
+
+        Public Overrides Async Function MuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("Mute", Reference, duration)
+            Return (Await _Client.MuteAsync(New MuteRequest With {.PlayerReference = Reference, .DurationSeconds = duration.TotalSeconds})).Result
+        End Function
+
+        Public Overrides Async Function UnMuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("UnMute", Reference, duration)
+            Return (Await _Client.UnMuteAsync(New UnMuteRequest With {.PlayerReference = Reference, .DurationSeconds = duration.TotalSeconds})).Result
         End Function
 
         ''' <summary>The host cues its item again from the start; it reports the cue back.</summary>

@@ -102,6 +102,10 @@ Public Class RemoteMediaEngineTests
 
             Await PlayTwoItemLogAsync(playoutEngine)
             Assert.Equal(100.0F, hostEngine.MediaPlayers.Players(3).CurrentVolume)
+            ' The FADETO and MUTE commands reach the host's player.
+            Assert.True(Await playoutEngine.MediaPlayers.Players(2).FadeToAsync(TimeSpan.Zero, TimeSpan.FromMilliseconds(50), 40, MediaPlayerState.VolumeChangeReasonEnum.User))
+            Assert.True(Await playoutEngine.MediaPlayers.Players(2).MuteOutputAsync(TimeSpan.Zero))
+            Assert.True(Await WaitForAsync(Function() hostEngine.MediaPlayers.Players(2).CurrentVolume = 40 AndAlso hostEngine.MediaPlayers.Players(2).OutputVolume = 0))
             Assert.False(Await playoutEngine.MediaPlayers.Players(4).PauseAsync(ActionSource.eUser))
             Await playoutEngine.RemoteMediaEngineClient.RetrievePlayLogsAsync()
             Assert.Contains(playoutEngine.GetPlayLogs(False), Function(log) log.MediaId = 7)
