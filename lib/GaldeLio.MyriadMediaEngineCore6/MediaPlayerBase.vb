@@ -116,7 +116,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
 #Region "Cue, play, pause, close"
 
-        Public Function CueListAsync(list As MediaList, params As ItemParams) As Task(Of Boolean)
+        Public Overridable Function CueListAsync(list As MediaList, params As ItemParams) As Task(Of Boolean)
             LogReference = If(params?.LogReference, 0)
             Return Task.FromResult(Cue(list, Nothing))
         End Function
@@ -219,7 +219,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Function
 
         ''' <summary>Back to the start of the item, cued.</summary>
-        Public Function ReCueAsync(source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function ReCueAsync(source As ActionSourceEnum) As Task(Of Boolean)
             SyncLock _Lock
                 If _Index < 0 Then Return Task.FromResult(False)
                 StopTicker()
@@ -371,12 +371,12 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
 #Region "Seek"
 
-        Public Function SeekPositionAsync(position As TimeSpan, source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function SeekPositionAsync(position As TimeSpan, source As ActionSourceEnum) As Task(Of Boolean)
             Return SeekActualPositionAsync(position + If(_Segment?.Start, TimeSpan.Zero), source)
         End Function
 
         ''' <summary>Seeks to a position in the whole file, whatever part of it is cued.</summary>
-        Public Function SeekActualPositionAsync(position As TimeSpan, Optional source As ActionSourceEnum = ActionSourceEnum.eNone) As Task(Of Boolean)
+        Public Overridable Function SeekActualPositionAsync(position As TimeSpan, Optional source As ActionSourceEnum = ActionSourceEnum.eNone) As Task(Of Boolean)
             SyncLock _Lock
                 If _Index < 0 OrElse position < TimeSpan.Zero OrElse position > State.MediaItem.Duration Then Return Task.FromResult(False)
                 _Audio.Position = position
@@ -386,12 +386,12 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Return Task.FromResult(True)
         End Function
 
-        Public Function SeekPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function SeekPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
             If _Index < 0 Then Return Task.FromResult(False)
             Return SeekPositionAsync(TimeSpan.FromTicks(CLng(ItemLength.Ticks * percent / 100)), source)
         End Function
 
-        Public Function SeekActualPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
+        Public Overridable Function SeekActualPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
             If _Index < 0 Then Return Task.FromResult(False)
             Return SeekActualPositionAsync(TimeSpan.FromTicks(CLng(State.MediaItem.Duration.Ticks * percent / 100)), source)
         End Function
@@ -411,21 +411,21 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Next
         End Function
 
-        ''' <summary>After start, fades the item out over duration and closes the player.</summary>
+        ''' <summary>From the item's position start (at once where it has passed it), fades the item out over duration and closes the player.</summary>
         Public Overridable Function FadeAsync(start As TimeSpan, duration As TimeSpan, notifyVolume As Boolean, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
             If _Index < 0 Then Return Task.FromResult(False)
             Dim fading = Task.Run(Async Function()
-                                      Await Task.Delay(start)
+                                      Await Task.Delay(TimeSpan.FromTicks(Math.Max(0, (start - Position).Ticks)))
                                       Await RampAsync(Function() _CurrentVolume, Sub(v) SetFadeVolume(v, notifyVolume), 0, duration)
                                       Close(ActionSourceEnum.eNone)
                                   End Function)
             Return Task.FromResult(True)
         End Function
 
-        ''' <summary>After start, moves the current volume to toVolume over duration.</summary>
-        Public Function FadeToAsync(start As TimeSpan, duration As TimeSpan, toVolume As Single, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
+        ''' <summary>From the item's position start (at once where it has passed it), moves the current volume to toVolume over duration.</summary>
+        Public Overridable Function FadeToAsync(start As TimeSpan, duration As TimeSpan, toVolume As Single, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
             Dim fading = Task.Run(Async Function()
-                                      Await Task.Delay(start)
+                                      Await Task.Delay(TimeSpan.FromTicks(Math.Max(0, (start - Position).Ticks)))
                                       Await RampAsync(Function() _CurrentVolume, Sub(v) SetFadeVolume(v, True), toVolume, duration)
                                   End Function)
             Return Task.FromResult(True)
@@ -436,13 +436,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             _Audio.Volume = OutputVolume
         End Sub
 
-        Public Async Function MuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
+        Public Overridable Async Function MuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
             Await RampAsync(Function() _MuteScale, Sub(v) _MuteScale = v, 0, duration)
             _Audio.Volume = OutputVolume
             Return True
         End Function
 
-        Public Async Function UnMuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
+        Public Overridable Async Function UnMuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
             Await RampAsync(Function() _MuteScale, Sub(v) _MuteScale = v, 1, duration)
             _Audio.Volume = OutputVolume
             Return True

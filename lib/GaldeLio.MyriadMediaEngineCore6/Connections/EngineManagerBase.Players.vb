@@ -26,6 +26,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
                                                   End Function)
         End Function
 
+        Public Function CueList(playerReference As Integer, mediaList As MediaList, itemParams As MediaPlayerBase.ItemParams) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player)
+                                                      MediaEngCoreShared.ValidateReceivedMediaList(mediaList)
+                                                      Return player.CueListAsync(mediaList, itemParams)
+                                                  End Function)
+        End Function
+
         Public Function Play(playerReference As Integer, source As ActionSourceEnum) As Task(Of BooleanResult)
             Return OnPlayerAsync(playerReference, Function(player) player.PlayAsync(source))
         End Function
@@ -47,6 +54,38 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections.SignalR
 
         Public Function Fade(playerReference As Integer, start As TimeSpan, duration As TimeSpan, notifyVolume As Boolean, reason As MediaPlayerState.VolumeChangeReasonEnum) As Task(Of BooleanResult)
             Return OnPlayerAsync(playerReference, Function(player) player.FadeAsync(start, duration, notifyVolume, reason))
+        End Function
+
+        Public Function FadeTo(playerReference As Integer, start As TimeSpan, duration As TimeSpan, toVolume As Single, reason As MediaPlayerState.VolumeChangeReasonEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.FadeToAsync(start, duration, toVolume, reason))
+        End Function
+
+        Public Function Mute(playerReference As Integer, duration As TimeSpan) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.MuteOutputAsync(duration))
+        End Function
+
+        Public Function UnMute(playerReference As Integer, duration As TimeSpan) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.UnMuteOutputAsync(duration))
+        End Function
+
+        Public Function ReCue(playerReference As Integer, source As ActionSourceEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.ReCueAsync(source))
+        End Function
+
+        Public Function SeekPosition(playerReference As Integer, position As TimeSpan, source As ActionSourceEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.SeekPositionAsync(position, source))
+        End Function
+
+        Public Function SeekActualPosition(playerReference As Integer, position As TimeSpan, source As ActionSourceEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.SeekActualPositionAsync(position, source))
+        End Function
+
+        Public Function SeekPercent(playerReference As Integer, percent As Double, source As ActionSourceEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.SeekPercentAsync(percent, source))
+        End Function
+
+        Public Function SeekActualPercent(playerReference As Integer, percent As Double, source As ActionSourceEnum) As Task(Of BooleanResult)
+            Return OnPlayerAsync(playerReference, Function(player) player.SeekActualPercentAsync(percent, source))
         End Function
 
         ''' <summary>Runs the call on the player; not logged in, no such player or a failure comes back as the result's message.</summary>

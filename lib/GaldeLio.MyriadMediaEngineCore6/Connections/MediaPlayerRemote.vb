@@ -7,8 +7,9 @@ Imports Newtonsoft.Json
 
 Namespace GaldeLio.MyriadMediaEngineCore6.Connections
     ''' <summary>
-    ''' A player of a media engine host: cue, play, pause and close go to the host over gRPC (or to
-    ''' its SignalR hub), and its state follows what the host calls back.
+    ''' A player of a media engine host: cue (an item or a list), play, pause, close, re-cue, seek,
+    ''' fades and mutes go to the host over gRPC (or to its SignalR hub), and its state follows what
+    ''' the host calls back.
     ''' </summary>
     Public Class MediaPlayerRemote
         Inherits MediaPlayerBase
@@ -49,8 +50,18 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
         ''' <summary>Cues the item on the host; the player is cued as soon as the host says so, so that no one else takes it.</summary>
         Public Overrides Async Function CueItemAsync(item As MediaItem, params As ItemParams) As Task(Of Boolean)
             LogReference = If(params?.LogReference, 0)
-            Dim cued = If(_Hub IsNot Nothing, Await InvokeAsync("CueItem", Reference, item, params),
-                (Await _Client.CueItemAsync(New PlayerItemRequest With {.PlayerReference = Reference, .MediaItemJson = JsonConvert.SerializeObject(item), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result)
+            Return Await CuedAsync(If(_Hub IsNot Nothing, Await InvokeAsync("CueItem", Reference, item, params),
+                (Await _Client.CueItemAsync(New PlayerItemRequest With {.PlayerReference = Reference, .MediaItemJson = JsonConvert.SerializeObject(item), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result))
+        End Function
+
+        ''' <summary>Cues the list (the pad's) on the host, as an item.</summary>
+        Public Overrides Async Function CueListAsync(list As MediaList, params As ItemParams) As Task(Of Boolean)
+            LogReference = If(params?.LogReference, 0)
+            Return Await CuedAsync(If(_Hub IsNot Nothing, Await InvokeAsync("CueList", Reference, list, params),
+                (Await _Client.CueListAsync(New CueListRequest With {.PlayerReference = Reference, .MediaListJson = JsonConvert.SerializeObject(list), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result))
+        End Function
+
+        Private Async Function CuedAsync(cued As Boolean) As Task(Of Boolean)
             If cued Then
                 State.Status = StatusEnum.eCued
                 RemotePosition = TimeSpan.Zero
@@ -80,6 +91,47 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
         Public Overrides Async Function FadeAsync(start As TimeSpan, duration As TimeSpan, notifyVolume As Boolean, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
             If _Hub IsNot Nothing Then Return Await InvokeAsync("Fade", Reference, start, duration, notifyVolume, reason)
             Return (Await _Client.FadeAsync(New FadeRequest With {.PlayerReference = Reference, .StartTimeSeconds = start.TotalSeconds, .DurationSeconds = duration.TotalSeconds, .NotifyVolume = notifyVolume, .ChangeReference = reason})).Result
+        End Function
+
+        Public Overrides Async Function FadeToAsync(start As TimeSpan, duration As TimeSpan, toVolume As Single, reason As VolumeChangeReasonEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("FadeTo", Reference, start, duration, toVolume, reason)
+            Return (Await _Client.FadeToAsync(New FadeToRequest With {.PlayerReference = Reference, .StartTimeSeconds = start.TotalSeconds, .DurationSeconds = duration.TotalSeconds, .ToVolume = toVolume, .ChangeReference = reason})).Result
+        End Function
+
+        Public Overrides Async Function MuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("Mute", Reference, duration)
+            Return (Await _Client.MuteAsync(New MuteRequest With {.PlayerReference = Reference, .DurationSeconds = duration.TotalSeconds})).Result
+        End Function
+
+        Public Overrides Async Function UnMuteOutputAsync(duration As TimeSpan) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("UnMute", Reference, duration)
+            Return (Await _Client.UnMuteAsync(New UnMuteRequest With {.PlayerReference = Reference, .DurationSeconds = duration.TotalSeconds})).Result
+        End Function
+
+        ''' <summary>The host cues its item again from the start; it reports the cue back.</summary>
+        Public Overrides Async Function ReCueAsync(source As ActionSourceEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("ReCue", Reference, source)
+            Return (Await _Client.ReCueAsync(New PlayerBasicRequest With {.PlayerReference = Reference, .ActionSource = source})).Result
+        End Function
+
+        Public Overrides Async Function SeekPositionAsync(position As TimeSpan, source As ActionSourceEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("SeekPosition", Reference, position, source)
+            Return (Await _Client.SeekPositionAsync(New SeekPositionRequest With {.PlayerReference = Reference, .PositionSeconds = position.TotalSeconds, .ActionSource = source})).Result
+        End Function
+
+        Public Overrides Async Function SeekActualPositionAsync(position As TimeSpan, Optional source As ActionSourceEnum = ActionSourceEnum.eNone) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("SeekActualPosition", Reference, position, source)
+            Return (Await _Client.SeekActualPositionAsync(New SeekPositionRequest With {.PlayerReference = Reference, .PositionSeconds = position.TotalSeconds, .ActionSource = source})).Result
+        End Function
+
+        Public Overrides Async Function SeekPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("SeekPercent", Reference, percent, source)
+            Return (Await _Client.SeekPercentAsync(New SeekPositionPercentageRequest With {.PlayerReference = Reference, .PositionPercentage = percent, .ActionSource = source})).Result
+        End Function
+
+        Public Overrides Async Function SeekActualPercentAsync(percent As Double, source As ActionSourceEnum) As Task(Of Boolean)
+            If _Hub IsNot Nothing Then Return Await InvokeAsync("SeekActualPercent", Reference, percent, source)
+            Return (Await _Client.SeekActualPercentAsync(New SeekPositionPercentageRequest With {.PlayerReference = Reference, .PositionPercentage = percent, .ActionSource = source})).Result
         End Function
 
         ''' <summary>Calls the player's method on the host's hub; its result.</summary>

@@ -43,10 +43,19 @@ Public Class RemoteMediaEngineTests
             Assert.True(Await WaitForAsync(Function() played.State.Status = PlayerStatus.eReady))
         Next
         ' A player that played starts its next item from zero, not from the last position reported;
-        ' one that faded plays the next at the volume the audio engine sets, not at the fade's.
-        Assert.True(Await first.CueItemAsync(Advert, Nothing))
+        ' one that faded plays the next at the volume the audio engine sets, not at the fade's. A list
+        ' (the pad's) is cued on the host.
+        Dim list As New MediaList
+        list.AddItem(New MediaListItem With {.MediaItem = Advert})
+        Assert.True(Await first.CueListAsync(list, Nothing))
         Assert.Equal(TimeSpan.Zero, first.Position)
         Assert.Equal(TimeSpan.Zero, first.State.PlayedTimeActual)
+        ' A seek and a re-cue (the REST API's, the keys') move the host's player.
+        Assert.True(Await first.SeekPositionAsync(TimeSpan.FromSeconds(20), ActionSource.eUser))
+        Assert.True(Await first.PlayAsync(ActionSource.eUser))
+        Assert.True(Await WaitForAsync(Function() first.Position > TimeSpan.FromSeconds(20)))
+        Assert.True(Await first.ReCueAsync(ActionSource.eUser))
+        Assert.True(Await WaitForAsync(Function() first.State.Status = PlayerStatus.eCued AndAlso first.Position = TimeSpan.Zero))
         second.CurrentVolume = second.DefaultVolume
         Assert.True(Await second.CueItemAsync(Song, Nothing))
     End Function
@@ -93,6 +102,10 @@ Public Class RemoteMediaEngineTests
 
             Await PlayTwoItemLogAsync(playoutEngine)
             Assert.Equal(100.0F, hostEngine.MediaPlayers.Players(3).CurrentVolume)
+            ' The FADETO and MUTE commands reach the host's player.
+            Assert.True(Await playoutEngine.MediaPlayers.Players(2).FadeToAsync(TimeSpan.Zero, TimeSpan.FromMilliseconds(50), 40, MediaPlayerState.VolumeChangeReasonEnum.User))
+            Assert.True(Await playoutEngine.MediaPlayers.Players(2).MuteOutputAsync(TimeSpan.Zero))
+            Assert.True(Await WaitForAsync(Function() hostEngine.MediaPlayers.Players(2).CurrentVolume = 40 AndAlso hostEngine.MediaPlayers.Players(2).OutputVolume = 0))
             Assert.False(Await playoutEngine.MediaPlayers.Players(4).PauseAsync(ActionSource.eUser))
             Await playoutEngine.RemoteMediaEngineClient.RetrievePlayLogsAsync()
             Assert.Contains(playoutEngine.GetPlayLogs(False), Function(log) log.MediaId = 7)
