@@ -59,7 +59,7 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public Sub RefreshStationSettings(stationId As Integer, silentMode As Boolean)
             Try
                 Using connection = GetConnection()
-                    DatabaseSettings = ReadDatabaseSettingsAsync(connection).GetAwaiter.GetResult()
+                    DatabaseSettings = Task.Run(Function() ReadDatabaseSettingsAsync(connection)).GetAwaiter.GetResult()
                 End Using
             Catch ex As SqlException
                 ReportError("reading the station settings", ex, silentMode)
