@@ -193,6 +193,11 @@ Partial Public Class ActiveStationInfo
         NotifyPropertyChanged("EnabledExternalConnections")
         NotifyPropertyChanged("Encoders")
         NotifyPropertyChanged("Ocps")
+        ' A connection added while the station is on air (the station open adds them after taking
+        ' control) connects at once.
+        For Each connection In If(e.NewItems, New List(Of Object)).OfType(Of MyriadConnectionBase)()
+            If _OnAir IsNot Nothing AndAlso _OnAir.IsController Then connection.RequestConnection(True)
+        Next
     End Sub
 
     Public Property WebServiceHost As Connections.WebServiceHost

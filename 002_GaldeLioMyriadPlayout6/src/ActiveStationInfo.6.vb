@@ -58,6 +58,16 @@ Partial Public Class ActiveStationInfo
 
         HardwareManager?.SetHardwareStatusLines(Of OACStatus)(OACStatus.DisplayEnum.IsPlayoutOnAirController, If(sender.IsController, GaldeLio.HardCoreClient6.HardwareLineStateEnum.On, GaldeLio.HardCoreClient6.HardwareLineStateEnum.Off), TimeSpan.Zero, "OnAirControllerChanged")
 
+        ' The station's outside connections (encoders, OCP) connect while it is on air and are let
+        ' go when it no longer is.
+        For Each connection In ExternalConnections.ToList()
+            If sender.IsController Then
+                connection.RequestConnection(True)
+            Else
+                Await connection.ReleaseConnectionAsync(OnAirControl.ReleaseReasonEnum.Relinquished)
+            End If
+        Next
+
         ''Update API key on media engine
         Dim SI = StationInfo
         ' Without station info nothing follows: no key update, no split change and no directory
