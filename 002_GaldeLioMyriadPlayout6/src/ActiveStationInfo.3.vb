@@ -194,8 +194,9 @@ Partial Public Class ActiveStationInfo
         NotifyPropertyChanged("Encoders")
         NotifyPropertyChanged("Ocps")
         ' A connection added while the station is on air (the station open adds them after taking
-        ' control) connects at once.
+        ' control) connects at once; an OCP connection's status drives the OCP status lines.
         For Each connection In If(e.NewItems, New List(Of Object)).OfType(Of MyriadConnectionBase)()
+            If TypeOf connection Is Connections.Ocp6Connection Then AddHandler connection.ConnectionStatusChangedEvent, AddressOf _OcpSE_ConnectionStatusChangedEvent
             If _OnAir IsNot Nothing AndAlso _OnAir.IsController Then connection.RequestConnection(True)
         Next
     End Sub
