@@ -24,7 +24,7 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
         Private ReadOnly _SplitBreaks As Boolean?
         Private ReadOnly _SplitGroups As Boolean?
         Private ReadOnly _AdvertBreaks As New List(Of AdvertBreak)
-        Private _BreakPlayer As MediaPlayerBase
+        Private WithEvents _BreakPlayer As MediaPlayerBase
         Private _CuedBreakDateTimeUtc As Date = Date.MinValue
 
         Sub New(database As MyriadDatabase, stationId As Integer, attributesStationId As Integer, mediaEngine As MediaEngine, settings As StationSettings.SplitSettingsClass, splitBreaks As Boolean?, splitGroups As Boolean?)
@@ -143,13 +143,18 @@ Namespace GaldeLio.MyriadPlayoutCore6.Splits
             Next
         End Function
 
+        ''' <summary>A break that plays to its end ends as a dump ends it (its player closes itself).</summary>
+        Private Async Sub BreakPlayer_ActionEvent(sender As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs) Handles _BreakPlayer.ActionEvent
+            If e.Action = ActionEnum.Ended Then Await DumpBreakAsync(False)
+        End Sub
+
         ''' <summary>Stops and unloads the break; a break that played is reported as ended.</summary>
-        Public Async Function DumpBreakAsync() As Task(Of Boolean)
+        Public Async Function DumpBreakAsync(Optional closePlayer As Boolean = True) As Task(Of Boolean)
             Dim player = _BreakPlayer
             If player Is Nothing Then Return False
             _BreakPlayer = Nothing
             _CuedBreakDateTimeUtc = Date.MinValue
-            Await player.CloseAsync(ActionSourceEnum.eAutomation)
+            If closePlayer Then Await player.CloseAsync(ActionSourceEnum.eAutomation)
             Dim playedBreak = _CurrentAdvertBreakDateTimeUtc
             _CurrentAdvertBreakDateTimeUtc = Date.MinValue
             If MyriadConnectionBase.ClearCurrentLogItemOverride(Me, StationId) Then Await SendCurrentAndNextLogItemsAsync()

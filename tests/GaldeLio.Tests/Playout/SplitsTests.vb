@@ -42,6 +42,13 @@ Public Class SplitsTests
         Assert.NotEqual(PlayerStatus.ePlaying, enginePlayer.State.Status)
         Assert.Equal(Date.MinValue, player.CurrentAdvertBreakDateTimeUtc)
 
+        ' A break that plays to its end is reported ended, as a dumped one is.
+        Dim shortAdvert As New LogItem With {.MediaItem = New MediaItem With {.MediaId = 13, .FileName = "13.wav", .Duration = TimeSpan.FromSeconds(1)}, .ReferenceDateTimeUtc = BreakUtc}
+        player.SetAdvertBreaks({New AdvertBreak With {.ReferenceDateTimeUtc = BreakUtc, .Items = {shortAdvert}.ToList}})
+        Assert.True(Await manager.PlaySplitBreakAsync(BreakUtc, 0))
+        Assert.True(Await WaitForAsync(Function() notices.Count = 4))
+        Assert.Equal(Date.MinValue, player.CurrentAdvertBreakDateTimeUtc)
+
         ' A break the player doesn't know plays nothing.
         Assert.False(Await player.PlayBreakAsync(BreakUtc.AddHours(1)))
         manager.RemoveSplit(player)
