@@ -139,8 +139,10 @@ Namespace Commands
                 ' not missed.
                 AddHandler player.ActionEvent, handler
                 ' Checked again because the media may have changed before the handler was
-                ' attached.
-                If player.MediaId.Equals(playingMediaId) AndAlso player.State.Status <> Nothing Then
+                ' attached. A player that has already started (its play raised before the wait
+                ' began) has nothing left to wait for.
+                If player.MediaId.Equals(playingMediaId) AndAlso player.State.Status <> Nothing AndAlso
+                   Not (GetEndTypeFromCommandType(commandType) = MediaPlayerState.PlayerEventArgs.ActionEnum.ePlaying AndAlso player.State.IsPlaying) Then
                     Try
                         Await playSemaphore.WaitAsync(cts.Token)
                     Catch ex As OperationCanceledException

@@ -7,10 +7,14 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
             Return String.Join(", ", [Enum].GetNames(GetType(SmoothStream6.AudioRecorderBase.RecordFileParams.StartModeEnum)))
         End Function
 
-        ''' <summary>The player action that ends a player command's wait: started, paused, closed or cued.</summary>
+        ''' <summary>
+        ''' The player action that ends a player command's wait: started, paused, closed or cued. The
+        ''' play verbs (Play, PlayPause, and PausePlay and QuickPause, which quick play the item) wait
+        ''' for their player to start.
+        ''' </summary>
         Protected Shared Function GetEndTypeFromCommandType(commandType As PlayersCommandTypeEnum) As MediaPlayerState.PlayerEventArgs.ActionEnum
             Select Case commandType
-                Case PlayersCommandTypeEnum.Pause, PlayersCommandTypeEnum.PausePlay, PlayersCommandTypeEnum.QuickPause, PlayersCommandTypeEnum.PauseAtItem
+                Case PlayersCommandTypeEnum.Pause, PlayersCommandTypeEnum.PauseAtItem
                     Return MediaPlayerState.PlayerEventArgs.ActionEnum.ePaused
                 Case PlayersCommandTypeEnum.Close, PlayersCommandTypeEnum.CloseAll, PlayersCommandTypeEnum.CloseAtItem
                     Return MediaPlayerState.PlayerEventArgs.ActionEnum.eClosed

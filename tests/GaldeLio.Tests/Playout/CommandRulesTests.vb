@@ -3,6 +3,7 @@ Imports System.Net.Http
 Imports System.Security.Claims
 Imports System.Web.Http.Controllers
 Imports GaldeLio.MyriadDatabaseCore6.Connections
+Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6.Commands
 
 <Collection("ApiKeys")>
@@ -51,6 +52,26 @@ Public Class CommandRulesTests
         Assert.Equal(PerformResult.ResultEnum.invalidCommand, PerformResult.ResultEnum.verb_missing)
         Assert.False(New PerformResult(PerformResult.ResultEnum.NoError).IsSuccess)
     End Sub
+
+    ''' <summary>
+    ''' Players.Play and the quick play verbs that wait (PausePlay, QuickPause) play the item, then wait
+    ''' for their player to start; the program's players raise that start within the play itself.
+    ''' </summary>
+    <Fact>
+    Public Async Function PlayerCommandsReturnOnceTheirPlayerHasStarted() As Task
+        Dim engine As New MediaEngine
+        Assert.True(engine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Host, "EngineTest", "", True))
+        Await engine.CreatePlayersAsync(MediaEngine.PlayerTypeEnum.eStandard, True)
+        Dim player = engine.MediaPlayers.Players(1)
+        Dim waitForPlayer = GetType(MyriadPlayout6.Commands.Processor).GetMethod("WaitForPlayerAsync", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        For Each verb In {ProcessorBase.PlayersCommandTypeEnum.Play, ProcessorBase.PlayersCommandTypeEnum.QuickPause}
+            Assert.True(Await player.CueItemAsync(New MediaItem With {.MediaId = 7, .Duration = TimeSpan.FromMinutes(1)}, Nothing))
+            Assert.True(Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User))
+            Dim wait = CType(waitForPlayer.Invoke(New MyriadPlayout6.Commands.Processor(), {verb, player, 7, New Threading.CancellationTokenSource()}), Task)
+            Assert.Same(wait, Await Task.WhenAny(wait, Task.Delay(5000)))
+            Assert.True(Await player.CloseAsync())
+        Next
+    End Function
 
     Private Shared Function Authorize(attribute As AuthorizeByApiKeyAttribute, url As String, Optional headerKey As String = Nothing, Optional authenticated As Boolean = False) As Integer
         Dim request As New HttpRequestMessage(HttpMethod.Get, url)
