@@ -8,14 +8,16 @@ Namespace GaldeLio.MyriadPlayoutCore6.Commands
         End Function
 
         ''' <summary>
-        ''' The player action that ends a player command's wait: started, paused, closed or cued. The
-        ''' play verbs (Play, PlayPause, and PausePlay and QuickPause, which quick play the item) wait
-        ''' for their player to start.
+        ''' The player action that ends a player command's wait: started, paused, closed or cued. PausePlay
+        ''' and QuickPause play the item and wait for it to play to its end (as QuickPause of a command
+        ''' item waits for the command's outcome, where QuickPlay doesn't wait).
         ''' </summary>
         Protected Shared Function GetEndTypeFromCommandType(commandType As PlayersCommandTypeEnum) As MediaPlayerState.PlayerEventArgs.ActionEnum
             Select Case commandType
                 Case PlayersCommandTypeEnum.Pause, PlayersCommandTypeEnum.PauseAtItem
                     Return MediaPlayerState.PlayerEventArgs.ActionEnum.ePaused
+                Case PlayersCommandTypeEnum.PausePlay, PlayersCommandTypeEnum.QuickPause
+                    Return MediaPlayerState.PlayerEventArgs.ActionEnum.Complete
                 Case PlayersCommandTypeEnum.Close, PlayersCommandTypeEnum.CloseAll, PlayersCommandTypeEnum.CloseAtItem
                     Return MediaPlayerState.PlayerEventArgs.ActionEnum.eClosed
                 Case PlayersCommandTypeEnum.QuickCue, PlayersCommandTypeEnum.Recue

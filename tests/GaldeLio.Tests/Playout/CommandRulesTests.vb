@@ -54,22 +54,23 @@ Public Class CommandRulesTests
     End Sub
 
     ''' <summary>
-    ''' Players.Play and the quick play verbs that wait (PausePlay, QuickPause) play the item, then wait
-    ''' for their player to start; the program's players raise that start within the play itself.
+    ''' Players.Play waits for its player to start, which the program's players raise within the play
+    ''' itself; QuickPause (and PausePlay) waits for the item to play to its end.
     ''' </summary>
     <Fact>
-    Public Async Function PlayerCommandsReturnOnceTheirPlayerHasStarted() As Task
+    Public Async Function PlayerCommandsWaitForTheirPlayersStartOrEnd() As Task
         Dim engine As New MediaEngine
         Assert.True(engine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Host, "EngineTest", "", True))
         Await engine.CreatePlayersAsync(MediaEngine.PlayerTypeEnum.eStandard, True)
         Dim player = engine.MediaPlayers.Players(1)
         Dim waitForPlayer = GetType(MyriadPlayout6.Commands.Processor).GetMethod("WaitForPlayerAsync", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         For Each verb In {ProcessorBase.PlayersCommandTypeEnum.Play, ProcessorBase.PlayersCommandTypeEnum.QuickPause}
-            Assert.True(Await player.CueItemAsync(New MediaItem With {.MediaId = 7, .Duration = TimeSpan.FromMinutes(1)}, Nothing))
+            Assert.True(Await player.CueItemAsync(New MediaItem With {.MediaId = 7, .Duration = TimeSpan.FromSeconds(1)}, Nothing))
             Assert.True(Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User))
             Dim wait = CType(waitForPlayer.Invoke(New MyriadPlayout6.Commands.Processor(), {verb, player, 7, New Threading.CancellationTokenSource()}), Task)
+            Assert.Equal(verb = ProcessorBase.PlayersCommandTypeEnum.Play, Await Task.WhenAny(wait, Task.Delay(300)) Is wait)
             Assert.Same(wait, Await Task.WhenAny(wait, Task.Delay(5000)))
-            Assert.True(Await player.CloseAsync())
+            Await player.CloseAsync()
         Next
     End Function
 
