@@ -3,6 +3,7 @@ Imports System.Net.Http
 Imports System.Security.Claims
 Imports System.Web.Http.Controllers
 Imports GaldeLio.MyriadDatabaseCore6.Connections
+Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6.Commands
 
 <Collection("ApiKeys")>
@@ -51,6 +52,27 @@ Public Class CommandRulesTests
         Assert.Equal(PerformResult.ResultEnum.invalidCommand, PerformResult.ResultEnum.verb_missing)
         Assert.False(New PerformResult(PerformResult.ResultEnum.NoError).IsSuccess)
     End Sub
+
+    ''' <summary>
+    ''' Players.Play waits for its player to start, which the program's players raise within the play
+    ''' itself; QuickPause (and PausePlay) waits for the item to play to its end.
+    ''' </summary>
+    <Fact>
+    Public Async Function PlayerCommandsWaitForTheirPlayersStartOrEnd() As Task
+        Dim engine As New MediaEngine
+        Assert.True(engine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Host, "EngineTest", "", True))
+        Await engine.CreatePlayersAsync(MediaEngine.PlayerTypeEnum.eStandard, True)
+        Dim player = engine.MediaPlayers.Players(1)
+        Dim waitForPlayer = GetType(MyriadPlayout6.Commands.Processor).GetMethod("WaitForPlayerAsync", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        For Each verb In {ProcessorBase.PlayersCommandTypeEnum.Play, ProcessorBase.PlayersCommandTypeEnum.QuickPause}
+            Assert.True(Await player.CueItemAsync(New MediaItem With {.MediaId = 7, .Duration = TimeSpan.FromSeconds(1)}, Nothing))
+            Assert.True(Await player.PlayAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.User))
+            Dim wait = CType(waitForPlayer.Invoke(New MyriadPlayout6.Commands.Processor(), {verb, player, 7, New Threading.CancellationTokenSource()}), Task)
+            Assert.Equal(verb = ProcessorBase.PlayersCommandTypeEnum.Play, Await Task.WhenAny(wait, Task.Delay(300)) Is wait)
+            Assert.Same(wait, Await Task.WhenAny(wait, Task.Delay(5000)))
+            Await player.CloseAsync()
+        Next
+    End Function
 
     Private Shared Function Authorize(attribute As AuthorizeByApiKeyAttribute, url As String, Optional headerKey As String = Nothing, Optional authenticated As Boolean = False) As Integer
         Dim request As New HttpRequestMessage(HttpMethod.Get, url)
