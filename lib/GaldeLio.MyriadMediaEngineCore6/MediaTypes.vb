@@ -1,4 +1,5 @@
 Imports GaldeLio.MyriadCore6
+Imports Newtonsoft.Json
 
 Namespace GaldeLio.MyriadMediaEngineCore6
     ''' <summary>An item a player can play: a file with its length, or a choice of items.</summary>
@@ -6,7 +7,16 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Public Property MediaId As Integer
         Public Property ContentType As MediaContentTypesEnum
         Public Property Title As String
+        ''' <summary>The item's file: its MediaLocation, where the database and the resolver put it.</summary>
+        <JsonIgnore>
         Public Property FileName As String
+            Get
+                Return MediaLocation
+            End Get
+            Set(value As String)
+                MediaLocation = value
+            End Set
+        End Property
         Public Property Duration As TimeSpan
         ''' <summary>The part that repeats until the loop is completed, if any.</summary>
         Public Property LoopTiming As MediaTiming

@@ -16,7 +16,7 @@ Public Class FavouritesTests
         Await engine.CreatePlayersAsync(MediaEngine.PlayerTypeEnum.eStandard, True)
         Dim favourites As New FavouritesModel(Nothing, Nothing) With {.MediaEngine = engine}
         Dim favouriteSet As New FavouritesSet(DbCoreShared.FavouritesTypeEnum.SharedSet, Nothing, 0)
-        favouriteSet.SetFavourite(3, New MediaItem With {.MediaId = 12, .FileName = "12.wav", .Duration = TimeSpan.FromMinutes(1)})
+        favouriteSet.SetFavourite(3, New MediaItem With {.MediaId = 12, .MediaLocation = "12.wav", .Duration = TimeSpan.FromMinutes(1)})
         favourites.CurrentSet = favouriteSet
         Dim listener As New TcpListener(IPAddress.Loopback, 2600)
         listener.Start()
