@@ -7,7 +7,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
     ''' Fills a station's missing log hours. A station that is part of another (a split) takes the
     ''' hours from its parent's log; any other station schedules an hour from the clock assigned to
     ''' it (table ClockAssignments). Log imports need data this database does not keep, so the hours
-    ''' left stay missing and the result says so.
+    ''' left stay missing and the result says so. The station's advert logs, where it imports them,
+    ''' are then merged into the hours.
     ''' </summary>
     Public Class AutoSchedule
         ''' <summary>Which hours to fill (UTC, inclusive), why, and the ways that may be tried.</summary>
@@ -86,6 +87,12 @@ Namespace GaldeLio.MyriadDatabaseCore6
                 End If
                 hour = hour.AddHours(1)
             End While
+            ' A station whose advert logs are imported gets them merged into the hours not merged yet.
+            If log.StationSettings?.AdvertLogs.IsImportEnabled Then
+                Dim merged = log.MergeAdvertLogAsync(New MyriadLog.MergeAdvertLogsParams(params.StartHourUtc, params.EndHourUtc, False, params.Owner, params.Reason), MyriadLog.ImportLogReportingEnum.None, params.Owner).GetAwaiter.GetResult()
+                result.Messages.AddRange(merged.Messages)
+                If Not merged.Success Then result.SchedulingResult = False
+            End If
             Return result
         End Function
 
