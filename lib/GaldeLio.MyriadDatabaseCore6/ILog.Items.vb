@@ -70,9 +70,8 @@ Namespace GaldeLio.MyriadDatabaseCore6
         Public MustOverride Function ReadLastSequence() As LogItemSequence
         Public MustOverride Function ReadHourStartItem(sequenceBase As Integer, silentMode As Boolean) As LogHourStartItem
 
-        ''' <summary>The start item of the hour holding the time (a local time is taken to UTC, as the log copy's check gives it).</summary>
         Public Function ReadHourStartItem(utc As Date, silentMode As Boolean) As LogHourStartItem
-            Return ReadHourStartItem(LogItemSequence.GetSequenceBaseFromUtcDateTime(utc.ToUniversalTime), silentMode)
+            Return ReadHourStartItem(LogItemSequence.GetSequenceBaseFromUtcDateTime(utc), silentMode)
         End Function
 
         Public MustOverride Function ReadHourStartItemsAsync(startUtc As Date, endUtc As Date, cancellationToken As CancellationToken, silentMode As Boolean) As Task(Of List(Of LogHourStartItem))

@@ -102,7 +102,7 @@ Partial Public Class Processor
 
                     ' The destination hour must not exist yet. Any hour start item there stops the
                     ' copy.
-                    Dim destHourStart = destLog.ReadHourStartItem(destDateTime, True)
+                    Dim destHourStart = destLog.ReadHourStartItem(destDateTime.ToUniversalTime, True)
                     If destHourStart IsNot Nothing Then
                         ___BRDebug.ExitMethod2(DebugMode, "failed, dest hour already exists")
                         Return New PerformResult(PerformResult.ResultEnum.CommandFailed, String.Format(My.Resources.SchedulingResources.HourAlreadyExistInDestinationStation0Text, destHourStart.ToString()))
