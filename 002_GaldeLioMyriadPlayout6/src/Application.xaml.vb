@@ -1,4 +1,4 @@
-Imports System.Data.SqlClient
+﻿Imports System.Data.SqlClient
 Imports System.Threading
 Imports System.Timers
 Imports System.Windows
@@ -298,12 +298,11 @@ Partial Public Class Application
                                             'send to preview player
                                             Dim mediaPreviewWindow As MediaPreviewWindow = MediaPreviewWindow.AnyMainWindow
                                             Dim mpt As MediaPreviewView = mediaPreviewWindow?.MediaPreviewControl
-                                            ' With no preview window or tile, the click does
-                                            ' nothing.
                                             If mpt IsNot Nothing Then
                                                 mediaPreviewWindow.Show()
                                                 mediaPreviewWindow.Activate()
                                                 mpt.StationId = e.StationId
+                                                If e.MediaId > 0 Then mediaPreviewWindow.DisplayItemAsync(e.MediaId)
                                             End If
                                         Else
                                             'send to first loaded player
