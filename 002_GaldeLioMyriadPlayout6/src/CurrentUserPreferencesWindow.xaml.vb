@@ -206,6 +206,7 @@ Implements INotifyPropertyChanged
                 If .General IsNot Nothing Then
                     With .General
                         GeneralPreferences.PlayoutTheme = .PlayoutTheme
+                        GeneralPreferences.ScheduleTheme = .ScheduleTheme
                         ' The setter writes PlayoutTheme only when the value differs from the
                         ' field, which starts at the enum default. The assignment above therefore
                         ' still matters when the stored theme is that default.
