@@ -39,7 +39,18 @@ Namespace GaldeLio.MyriadPlayoutCore6.UI
         ''' <summary>The tile shows now when it starts.</summary>
         Public Property AutoJumpToNowOnStartup As Boolean = True
 
+        Private _StationId As Integer
+        ''' <summary>The station whose log is shown: a tile already running shows the new station's log at once (a station opened after the layout).</summary>
         Public Property StationId As Integer Implements IViewTileStation.StationId
+            Get
+                Return _StationId
+            End Get
+            Set(value As Integer)
+                If _StationId = value Then Return
+                _StationId = value
+                If CurrentUser IsNot Nothing Then StartTile()
+            End Set
+        End Property
         Public Property LockToStationId As Integer = -1 Implements IViewTileStation.LockToStationId
         Public Property AttributesStationId As Integer Implements IViewTileStation.AttributesStationId
         Public Property MyriadDatabase As MyriadDatabase Implements IViewTileDatabase.MyriadDatabase
