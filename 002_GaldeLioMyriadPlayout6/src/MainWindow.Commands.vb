@@ -52,6 +52,15 @@ Partial Class MainWindow
         _DisplayAdvertManagementCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf DisplayAdvertManagement, AddressOf CanDisplayAdvertManagement)
         _ReplicateCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf Replicate, AddressOf CanReplicate)
         _BrowseRemoteMediaCommand = New DelegateCommand(Of MainWindowActiveStation)(AddressOf BrowseRemoteMedia, AddressOf CanBrowseRemoteMedia)
+
+        ' The reports on the first open station are offered while a station is open.
+        AddHandler _ActiveStations.CollectionChanged,
+            Sub()
+                For Each reportCommand As DelegateCommand In {RunScheduleWarningsReportCommand, RunScheduledLogListenerRequestsReportCommand, RunClockAssignmentReportCommand, RunTopSongRuleFailsReportCommand,
+                                     RunTopLinkRuleFailsReportCommand, RunScheduleDiscrepanciesReportCommand, RunAiVoiceLinkCreationReportCommand, RunScheduledHourInfoReportCommand}
+                    reportCommand.RaiseCanExecuteChanged()
+                Next
+            End Sub
     End Sub
 
     ''' <summary>An opened station as the station menu shows it, with the window's station commands.</summary>
