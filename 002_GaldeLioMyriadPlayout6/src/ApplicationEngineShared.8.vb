@@ -69,7 +69,8 @@ Partial Public Class Application
           Return True
         End If
 
-        .AllMainWindows.ForEach(Sub(w) DirectCast(w, Window).Close())
+        .AllMainWindows.OfType(Of IMainWindow).ToList.ForEach(Sub(w) w.ProcessStationClosing(activeStation))
+        .AllMainWindows.ForEach(Sub(w) w.CloseMainWindow(True))
 
         'Close any other windows that are no longer valid due to database conditions
         'e.g. SegueEditor window

@@ -74,6 +74,7 @@ Partial Class MainWindow
                                    If closedStation IsNot Nothing Then
                                        LoggedOutActiveStations.Remove(closedStation)
                                    End If
+                                   ActiveStations.Remove(ActiveStations.FirstOrDefault(Function(s) s.StationId = stationId))
                                End Sub)
         DesktopAppShared.UpdateWindowTitleAsync(Me)
 
