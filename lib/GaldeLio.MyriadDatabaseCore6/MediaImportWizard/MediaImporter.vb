@@ -50,7 +50,7 @@ Namespace GaldeLio.MyriadDatabaseCore6.MediaImportWizard
         End Function
 
         ''' <summary>Sets the item's length and audio format from the audio file; False, leaving the item as it was, when the file can't be read.</summary>
-        Public Shared Function UpdateItemFromFile(item As MyriadMediaEngineCore6.MediaItem, fileName As String) As Boolean
+        Private Shared Function UpdateItemFromFile(item As MyriadMediaEngineCore6.MediaItem, fileName As String) As Boolean
             Dim length = Multimedia6.MultimediaMethods.ReadAudioFileLength(fileName)
             If length Is Nothing Then Return False
             item.TotalLength = length.Result
