@@ -44,8 +44,14 @@ Namespace GaldeLio.MyriadDatabaseCore6
             Return item
         End Function
 
-        ''' <summary>The item, or Nothing when there is none (or it can't be read).</summary>
+        ''' <summary>The item, or Nothing when there is none (or it can't be read); a list holds its related items, as read, in RotationItems.</summary>
         Public Function ReadItem(mediaId As Integer, silentMode As Boolean) As MediaItem
+            Dim item = ReadItemRow(mediaId, silentMode)
+            If item IsNot Nothing AndAlso item.RelatedMediaItems.Count > 0 Then item.RotationItems = item.RelatedMediaItems.Select(Function(id) ReadItemRow(id, silentMode)).Where(Function(related) related IsNot Nothing).ToList
+            Return item
+        End Function
+
+        Private Function ReadItemRow(mediaId As Integer, silentMode As Boolean) As MediaItem
             Try
                 Using connection = Database.GetConnection()
                     Using command As New SqlCommand("SELECT MediaId, ItemData FROM Media WHERE MediaId = @MediaId", connection)

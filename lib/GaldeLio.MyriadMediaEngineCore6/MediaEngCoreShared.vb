@@ -81,11 +81,12 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         Private Shared ReadOnly _LastPlayedUtc As New Dictionary(Of Integer, DateTime)
 
         ''' <summary>
-        ''' A collection plays all its items; a rotation plays the one of its items played least
-        ''' recently, which counts as played at utcNow.
+        ''' A collection plays all its items; a list plays its related item that is next to play; a
+        ''' rotation plays the one of its items played least recently, which counts as played at utcNow.
         ''' </summary>
         Public Shared Function ResolveActualMediaToPlay(item As MediaItem, station As Object, log As Object, utcNow As DateTime, options As ResolveActualMediaToPlayOptionsEnum) As ResolveResult
             Dim candidates = If(item.RotationItems, New List(Of MediaItem))
+            If item.SelectedRelatedMediaItemIndex >= 0 AndAlso item.SelectedRelatedMediaItemIndex < item.RelatedMediaItems.Count Then candidates = candidates.Where(Function(c) c.MediaId = item.RelatedMediaItems(item.SelectedRelatedMediaItemIndex)).ToList
             Select Case item.ContentType
                 Case MediaContentTypesEnum.eCustomSelectRotationCollection, MediaContentTypesEnum.eCustomSelectTypeCollection
                     Return New ResolveResult With {.ItemsList = candidates.Select(Function(c) New MediaListItem With {.MediaItem = c}).ToList}

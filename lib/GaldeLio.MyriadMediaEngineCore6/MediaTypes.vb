@@ -68,9 +68,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             End Get
         End Property
 
-        ''' <summary>The list as one item: its id, with the first item's kind and title.</summary>
+        ''' <summary>The list item whose related item the list plays, if any.</summary>
+        Public Property ListMediaItem As MediaItem
+
+        ''' <summary>The list as one item: the list item it plays, else its id with the first item's kind and title.</summary>
         Public ReadOnly Property SummaryMediaItem As MediaItem
             Get
+                If ListMediaItem IsNot Nothing Then Return ListMediaItem
                 Dim first = Items.FirstOrDefault(Function(i) i.MediaItem IsNot Nothing)?.MediaItem
                 Return New MediaItem With {.MediaId = MediaId, .ContentType = If(first?.ContentType, MediaContentTypesEnum.eUnknown), .ItemType = If(first?.ItemType, MediaItemTypes.NotSet), .Title = first?.Title}
             End Get

@@ -51,6 +51,25 @@ Public Class MediaEngineTests
     End Function
 
     <Fact>
+    Public Async Function AMediaListPlaysItsRelatedItemNextToPlayAndEndsAsTheList() As Task
+        ' As MyriadMedia.ReadItem gives a list: its related ids, the index next to play, the related items read.
+        Dim list As New MediaItem With {.MediaId = 50, .ContentType = MyriadCore6.MediaContentTypesEnum.MediaList, .RelatedMediaItems = New List(Of Integer) From {11, 12, 13}, .SelectedRelatedMediaItemIndex = 1,
+                                        .RotationItems = {11, 12, 13}.Select(Function(id) Entry(id).MediaItem).ToList}
+        Assert.Equal(12, MediaEngCoreShared.ResolveActualMediaToPlay(list, Nothing, Nothing, Date.UtcNow, MediaEngCoreShared.ResolveActualMediaToPlayOptionsEnum.eNone).ItemToPlay.MediaItem.MediaId)
+
+        ' The play-ended handler finds the played item among the list's related items to move the index on.
+        Dim player = Await CreatePlayerAsync()
+        Dim endedIndex = -1
+        AddHandler player.ActionEvent, Sub(sender, e)
+                                           If e.Action = Action.OnPlayEnded AndAlso e.MediaItem.ContentType = MediaItem.ContentTypeEnum.Multiple Then endedIndex = e.MediaItem.RelatedMediaItems.IndexOf(player.MediaId)
+                                       End Sub
+        Assert.True(Await player.PlayItemAsync(list, Nothing))
+        Assert.Equal(12, player.State.MediaItem.MediaId)
+        Await WaitForAsync(Function() endedIndex >= 0)
+        Assert.Equal(1, endedIndex)
+    End Function
+
+    <Fact>
     Public Async Function NextListItemPlaysAtOnceWhileTheItemPlaysOnOverItsFade() As Task
         Dim engine As New Engine
         Assert.True(engine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Host, "EngineTest", "", True))
