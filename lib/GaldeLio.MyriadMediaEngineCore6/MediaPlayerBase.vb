@@ -145,7 +145,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         ''' <summary>The item as a list; a list item plays its related item next to play, under that item's id, and is told as the list.</summary>
         Private Shared Function ListOf(item As MediaItem) As MediaList
-            Dim isList = {MediaContentTypesEnum.MediaList, MediaContentTypesEnum.SmartList, MediaContentTypesEnum.RandomList, MediaContentTypesEnum.SequenceList}.Contains(item.ContentType)
+            Dim isList = {MyriadCore6.MediaContentTypesEnum.MediaList, MyriadCore6.MediaContentTypesEnum.SmartList, MyriadCore6.MediaContentTypesEnum.RandomList, MyriadCore6.MediaContentTypesEnum.SequenceList}.Contains(item.ContentType)
             Dim toPlay = If(isList AndAlso item.RelatedMediaItems.Count > 0, MediaEngCoreShared.ResolveActualMediaToPlay(item, Nothing, Nothing, Date.UtcNow, MediaEngCoreShared.ResolveActualMediaToPlayOptionsEnum.eNone).ItemToPlay?.MediaItem, Nothing)
             Dim list As New MediaList With {.MediaId = If(toPlay?.MediaId, item.MediaId), .ListMediaItem = If(toPlay Is Nothing, Nothing, item)}
             list.AddItem(New MediaListItem With {.MediaItem = If(toPlay, item)})
