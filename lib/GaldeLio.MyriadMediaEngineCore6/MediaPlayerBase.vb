@@ -95,7 +95,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
         End Property
 
         ''' <summary>The list's id, for a player whose list holds items.</summary>
-        Public ReadOnly Property MediaId As Integer?
+        Public Overridable ReadOnly Property MediaId As Integer?
             Get
                 Return If(_Index >= 0, _List.MediaId, CType(Nothing, Integer?))
             End Get

@@ -36,6 +36,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             End Get
         End Property
 
+        ''' <summary>The id of the item the host's player holds, as it last told (Nothing once closed).</summary>
+        Public Overrides ReadOnly Property MediaId As Integer?
+            Get
+                Return State.MediaItem?.MediaId
+            End Get
+        End Property
+
         Friend Sub ReadSummaryState(summary As MediaPlayerSummaryState)
             State.Status = summary.Status
             State.MediaItem = summary.MediaItem

@@ -37,6 +37,7 @@ Public Class RemoteMediaEngineTests
             Assert.True(Await played.PlayAsync(ActionSource.eAutomation))
             Assert.True(Await WaitForAsync(Function() played.Position > TimeSpan.FromMilliseconds(300) AndAlso played.State.Status = PlayerStatus.ePlaying))
             Assert.Equal(item.MediaId, played.State.MediaItem.MediaId)
+            Assert.Equal(item.MediaId, played.MediaId)
             Assert.Equal(item.Duration, played.State.MediaItem.Duration)
             ' The second goes as the audio engine's Go takes it off: the host fades it out and closes its player.
             Assert.True(Await If(played Is first, played.CloseAsync(ActionSource.eAutomation), played.FadeAsync(TimeSpan.Zero, TimeSpan.FromMilliseconds(100), True, MediaPlayerState.VolumeChangeReasonEnum.eFade)))
