@@ -170,8 +170,9 @@ Namespace GaldeLio.MyriadPlayoutCore6
                     Dim known = unseen.FirstOrDefault(Function(i) i.LogItem.Reference = logItem.Reference)
                     If known IsNot Nothing Then
                         ' The waiting items not met before it are no longer there (deleted, or moved on).
-                        unseen.Take(unseen.IndexOf(known)).ToList().ForEach(AddressOf LetGo)
-                        unseen.RemoveRange(0, unseen.IndexOf(known) + 1)
+                        Dim knownAt = unseen.IndexOf(known)
+                        unseen.Take(knownAt).ToList().ForEach(AddressOf LetGo)
+                        unseen.RemoveRange(0, knownAt + 1)
                         place = ActiveItems.GetAllItems().IndexOf(known) + 1
                         found += 1
                     ElseIf _TakenReferences.Add(logItem.Reference) Then

@@ -9,7 +9,7 @@ Imports PlayerStatus = GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.StatusEn
 
 ''' <summary>The engine's players: lists, pauses, fades, and their events passed on over gRPC.</summary>
 Public Class MediaEngineTests
-    Private Shared Async Function CreatePlayerAsync() As Task(Of MediaPlayerBase)
+    Friend Shared Async Function CreatePlayerAsync() As Task(Of MediaPlayerBase)
         Dim created As New Engine
         Assert.True(created.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Host, "EngineTest", "", True))
         Await created.CreatePlayersAsync(Engine.PlayerTypeEnum.eStandard, True)

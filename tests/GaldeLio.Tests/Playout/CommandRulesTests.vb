@@ -59,10 +59,7 @@ Public Class CommandRulesTests
     ''' </summary>
     <Fact>
     Public Async Function PlayerCommandsWaitForTheirPlayersStartOrEnd() As Task
-        Dim engine As New MediaEngine
-        Assert.True(engine.LoadProfile(MediaEngineSettings.LoadProfileAppTypeEnum.Host, "EngineTest", "", True))
-        Await engine.CreatePlayersAsync(MediaEngine.PlayerTypeEnum.eStandard, True)
-        Dim player = engine.MediaPlayers.Players(1)
+        Dim player = Await MediaEngineTests.CreatePlayerAsync()
         Dim waitForPlayer = GetType(MyriadPlayout6.Commands.Processor).GetMethod("WaitForPlayerAsync", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
         For Each verb In {ProcessorBase.PlayersCommandTypeEnum.Play, ProcessorBase.PlayersCommandTypeEnum.QuickPause}
             Assert.True(Await player.CueItemAsync(New MediaItem With {.MediaId = 7, .Duration = TimeSpan.FromSeconds(1)}, Nothing))
