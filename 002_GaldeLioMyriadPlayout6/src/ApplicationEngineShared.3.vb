@@ -40,7 +40,7 @@ Partial Public Class Application
                     ' IndexOf gives -1 when the finished player's media is not in the list, so
                     ' the index becomes 0 and the list restarts at its first item. With 3
                     ' related items and the player on index 2, ix becomes 3 and wraps to 0.
-                    Dim ix As Integer = mi.RelatedMediaItems.IndexOf(If(player.MediaId, 0)) + 1
+                    Dim ix As Integer = mi.RelatedMediaItems.IndexOf(player.MediaId) + 1
                     If ix >= mi.RelatedMediaItems.Count Then ix = 0
                     mi.SelectedRelatedMediaItemIndex = ix
                     ' Timing is refreshed from the newly selected item before that index is

@@ -326,7 +326,7 @@ Partial Public Class Application
         ' With multi-station enabled, each station gets its own web service host. Otherwise
         ' all stations use the shared host.
         If Me.PlayoutSettings.MultiStationEnabled Then
-            currentStation.WebServiceHost = New Connections.WebServiceHost(Me.PlayoutSettings, currentStation.MyriadDatabase, currentStation.MediaEngine, currentStation.StationInfo.StationId, Me.SmartInfoEngines.GetEngine(currentStation.StationInfo.StationId, currentStation.StationInfo.StationId, Me.CmdLineSilent))
+            currentStation.WebServiceHost = New Connections.WebServiceHost(Me.PlayoutSettings, currentStation.MyriadDatabase, currentStation.MediaEngine, currentStation.StationInfo.StationId, Me.SmartInfoEngines?.GetEngine(currentStation.StationInfo.StationId, currentStation.StationInfo.StationId, Me.CmdLineSilent))
         Else
             currentStation.WebServiceHost = My.Application.SharedWebServiceHost
         End If

@@ -3,6 +3,7 @@ Imports System.IO
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
 
 Namespace GaldeLio.MyriadDatabaseCore6
     ''' <summary>
@@ -167,7 +168,10 @@ Namespace GaldeLio.MyriadDatabaseCore6
                             command.Parameters.AddWithValue("@ExternalReference", If(CObj(item.ExternalReference), DBNull.Value))
                             command.Parameters.AddWithValue("@MediaLocation", If(item.MediaLocation, ""))
                             command.Parameters.AddWithValue("@LastModifiedUtc", item.LastModifiedDateTime.Value)
-                            command.Parameters.AddWithValue("@ItemData", JsonConvert.SerializeObject(item))
+                            ' A list's related items are read from their own rows (ReadItem), not kept in its row.
+                            Dim data = JObject.FromObject(item)
+                            data.Remove(NameOf(MediaItem.RotationItems))
+                            command.Parameters.AddWithValue("@ItemData", data.ToString(Formatting.None))
                             command.ExecuteNonQuery()
                         End Using
                         For Each attribute In item.Attributes

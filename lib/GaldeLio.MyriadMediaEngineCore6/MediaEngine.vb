@@ -30,7 +30,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         ''' <summary>The player whose list has the id and whose status is one of statusFlags.</summary>
         Public Function GetPlayerByMediaId(mediaId As Integer, Optional stationId As Integer = -1, Optional statusFlags As MediaPlayerState.StatusEnum = MediaPlayerState.StatusEnum.eAny) As MediaPlayerBase
-            Return Players.Values.FirstOrDefault(Function(p) p.MediaId.HasValue AndAlso p.MediaId.Value = mediaId AndAlso (p.State.Status And statusFlags) <> 0)
+            Return Players.Values.FirstOrDefault(Function(p) p.State.MediaItem IsNot Nothing AndAlso p.MediaId = mediaId AndAlso (p.State.Status And statusFlags) <> 0)
         End Function
 
         Public Function GetAvailablePlayerCount(statusFlags As MediaPlayerState.StatusEnum) As Integer

@@ -17,7 +17,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
 
         Private Function ListPlayers() As List(Of MediaPlayerBase)
             If MediaList Is Nothing OrElse MediaPlayers Is Nothing Then Return New List(Of MediaPlayerBase)
-            Return MediaPlayers.Players.Values.Where(Function(p) p.MediaId.HasValue AndAlso p.MediaId.Value = MediaList.MediaId).ToList()
+            Return MediaPlayers.Players.Values.Where(Function(p) p.State.MediaItem IsNot Nothing AndAlso p.MediaId = MediaList.MediaId).ToList()
         End Function
 
         Public ReadOnly Property IsListRunning As Boolean

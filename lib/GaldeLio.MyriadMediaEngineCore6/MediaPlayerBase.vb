@@ -94,10 +94,10 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             End Get
         End Property
 
-        ''' <summary>The list's id, for a player whose list holds items.</summary>
-        Public Overridable ReadOnly Property MediaId As Integer?
+        ''' <summary>The list's id, for a player whose list holds items; 0 (no media id) for an empty player.</summary>
+        Public Overridable ReadOnly Property MediaId As Integer
             Get
-                Return If(_Index >= 0, _List.MediaId, CType(Nothing, Integer?))
+                Return If(_Index >= 0, _List.MediaId, 0)
             End Get
         End Property
 
@@ -324,7 +324,8 @@ Namespace GaldeLio.MyriadMediaEngineCore6
             Dim passed As New List(Of AudioPlayer.PositionNotification)
             Dim atEnd As Boolean, volume As Single? = Nothing
             SyncLock _Lock
-                If Me.State.Status <> StatusEnum.ePlaying Then Return
+                ' A tick due while the end is told (its ticker stopped there) does nothing.
+                If Me.State.Status <> StatusEnum.ePlaying OrElse _Ticker Is Nothing Then Return
                 Dim position = Me.Position
                 Dim loopTiming = Me.State.ActiveLoop
                 If loopTiming IsNot Nothing AndAlso loopTiming.End > loopTiming.Start AndAlso position >= loopTiming.End Then
@@ -338,6 +339,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6
                 _LastTickPosition = position
                 Me.State.PlayedTimeActual = position
                 atEnd = position >= ItemLength
+                If atEnd Then StopTicker()
             End SyncLock
             If volume.HasValue Then CurrentVolume = volume.Value
             _Audio.Volume = OutputVolume

@@ -140,7 +140,7 @@ Public Class MediaEngineHostTests
         Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying)
 
         Assert.Equal(PlayerStatus.ePlaying, player.State.Status)
-        Assert.Equal(-99, player.MediaId.Value)
+        Assert.Equal(-99, player.MediaId)
         Assert.Equal(11, player.State.MediaItem.MediaId)
         Assert.True(host.MediaEngine.FallbackListIsRunning)
     End Function

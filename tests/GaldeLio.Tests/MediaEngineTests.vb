@@ -35,6 +35,8 @@ Public Class MediaEngineTests
                                            SyncLock actions
                                                actions.Add(e.Action)
                                            End SyncLock
+                                           ' The end's listeners take their time, as a host's call to the playout program does.
+                                           If e.Action = Action.OnPlayEnded OrElse e.Action = Action.Complete OrElse e.Action = Action.Ended Then Threading.Thread.Sleep(60)
                                        End Sub
         Dim list As New MediaList With {.MediaId = 5}
         list.AddRange({Entry(1), Entry(2), Entry(0, True), Entry(3)})
@@ -48,6 +50,7 @@ Public Class MediaEngineTests
         Await WaitForAsync(Function() player.State.Status = PlayerStatus.eReady)
         Assert.Equal(PlayerStatus.eReady, player.State.Status)
         Assert.Equal({Action.eOpened, Action.eCued, Action.ePlaying, Action.eItemChanged, Action.ePlaying, Action.eCued, Action.ePlaying, Action.eClosed}, actions.Where(Function(a) a <= Action.eClosed).ToArray)
+        Assert.Equal({Action.OnPlayEnded, Action.Complete, Action.Ended}, actions.Where(Function(a) a = Action.OnPlayEnded OrElse a = Action.Complete OrElse a = Action.Ended).ToArray)
     End Function
 
     <Fact>

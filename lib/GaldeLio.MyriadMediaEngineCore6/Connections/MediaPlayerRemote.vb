@@ -36,10 +36,13 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             End Get
         End Property
 
-        ''' <summary>The id of the item the host's player holds, as it last told (Nothing once closed).</summary>
-        Public Overrides ReadOnly Property MediaId As Integer?
+        ''' <summary>The id of the list cued here (the pad's) while the host's player holds it.</summary>
+        Private _ListId As Integer?
+
+        ''' <summary>As a local player's: the id of the list cued here, else of the item the host's player holds, as it last told (0 once closed).</summary>
+        Public Overrides ReadOnly Property MediaId As Integer
             Get
-                Return State.MediaItem?.MediaId
+                Return If(State.MediaItem Is Nothing, 0, If(_ListId, State.MediaItem.MediaId))
             End Get
         End Property
 
@@ -57,6 +60,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
         ''' <summary>Cues the item on the host; the player is cued as soon as the host says so, so that no one else takes it.</summary>
         Public Overrides Async Function CueItemAsync(item As MediaItem, params As ItemParams) As Task(Of Boolean)
             LogReference = If(params?.LogReference, 0)
+            _ListId = Nothing
             Return Await CuedAsync(If(_Hub IsNot Nothing, Await InvokeAsync("CueItem", Reference, item, params),
                 (Await _Client.CueItemAsync(New PlayerItemRequest With {.PlayerReference = Reference, .MediaItemJson = JsonConvert.SerializeObject(item), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result))
         End Function
@@ -64,6 +68,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
         ''' <summary>Cues the list (the pad's) on the host, as an item.</summary>
         Public Overrides Async Function CueListAsync(list As MediaList, params As ItemParams) As Task(Of Boolean)
             LogReference = If(params?.LogReference, 0)
+            _ListId = list.MediaId
             Return Await CuedAsync(If(_Hub IsNot Nothing, Await InvokeAsync("CueList", Reference, list, params),
                 (Await _Client.CueListAsync(New CueListRequest With {.PlayerReference = Reference, .MediaListJson = JsonConvert.SerializeObject(list), .ItemParamsJson = JsonConvert.SerializeObject(params)})).Result))
         End Function
@@ -166,6 +171,7 @@ Namespace GaldeLio.MyriadMediaEngineCore6.Connections
             ' The item comes with MediaItemChanged and ItemCued; the action's is the list's summary.
             If e.Action = ActionEnum.eClosed Then
                 State.MediaItem = Nothing
+                _ListId = Nothing
                 RemotePosition = TimeSpan.Zero
             End If
             State.ClosingInProgress = ClosingActions.Contains(e.Action)

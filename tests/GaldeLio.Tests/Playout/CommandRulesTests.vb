@@ -68,6 +68,8 @@ Public Class CommandRulesTests
             Assert.Equal(verb = ProcessorBase.PlayersCommandTypeEnum.Play, Await Task.WhenAny(wait, Task.Delay(300)) Is wait)
             Assert.Same(wait, Await Task.WhenAny(wait, Task.Delay(5000)))
             Await player.CloseAsync()
+            ' An empty player's MediaId is 0, which the Players commands read as empty.
+            Assert.Equal(0, player.MediaId)
         Next
     End Function
 

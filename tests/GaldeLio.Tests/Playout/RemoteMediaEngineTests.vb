@@ -55,10 +55,17 @@ Public Class RemoteMediaEngineTests
         Assert.True(Await first.SeekPositionAsync(TimeSpan.FromSeconds(20), ActionSource.eUser))
         Assert.True(Await first.PlayAsync(ActionSource.eUser))
         Assert.True(Await WaitForAsync(Function() first.Position > TimeSpan.FromSeconds(20)))
+        ' The pad sees its list running on the host's player.
+        Dim pad As New MediaListPlayer With {.MediaList = list, .MediaPlayers = engine.MediaPlayers}
+        Assert.True(pad.IsListRunning)
         Assert.True(Await first.ReCueAsync(ActionSource.eUser))
         Assert.True(Await WaitForAsync(Function() first.State.Status = PlayerStatus.eCued AndAlso first.Position = TimeSpan.Zero))
         second.CurrentVolume = second.DefaultVolume
         Assert.True(Await second.CueItemAsync(Song, Nothing))
+        ' Stopping the pad's list closes the host's player that holds it, and no other.
+        Await pad.StopListAsync(MediaListPlayer.CloseItemLevelEnum.All, ActionSource.eUser)
+        Assert.True(Await WaitForAsync(Function() first.State.Status = PlayerStatus.eReady))
+        Assert.Equal(PlayerStatus.eCued, second.State.Status)
     End Function
 
     <Fact>
