@@ -70,6 +70,7 @@ Public Class ApplicationSettingsWindow
     ''' The dark background is hooked here because the window handle exists from this point.
     ''' </summary>
     Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+        MyBase.OnSourceInitialized(e)
         If TelerikMethods.Current.IsDarkTheme = True Then
             BackgroundColourManager.HookWindowForBackground(Me)
         End If
