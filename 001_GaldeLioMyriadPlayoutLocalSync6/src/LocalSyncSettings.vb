@@ -299,7 +299,7 @@ Public Class LocalSyncSettings
         If mediaSyncEl IsNot Nothing Then
             syncSettings = New LocalCacheProviderSettings
             ReadLocalCacheSettings(mediaSyncEl, syncSettings)
-            ReadMediaSyncItems(mediaSyncEl.Element("syncItems"), syncSettings)
+            If mediaSyncEl.Element("syncItems") IsNot Nothing Then ReadMediaSyncItems(mediaSyncEl.Element("syncItems"), syncSettings)
             providerType = SyncProvidersEnum.LocalCache
             foundT0Schema = True
         Else
