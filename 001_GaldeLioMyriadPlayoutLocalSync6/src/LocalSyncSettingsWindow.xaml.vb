@@ -459,6 +459,7 @@ Public Class LocalSyncSettingsWindow
             Dim progressWin As ProgressBarWindow = Nothing
             Try
                 progressWin = New ProgressBarWindow(New ProgressClass) With {.Owner = Me}
+                progressWin.Show()
                 progressWin.Progress.CurrentActionCaption = MyriadSyncCore6.My.Resources.SyncResources.ReadingLocalCacheEllipsisText
                 ' The UI thread resumes here once the ranges have been read, so the dialog stays
                 ' responsive while the database is queried.
@@ -468,8 +469,9 @@ Public Class LocalSyncSettingsWindow
                     Return
                 End If
             Catch ex As Exception
-                If progressWin IsNot Nothing Then progressWin.Close()
                 ReportError(MyriadSyncCore6.My.Resources.SyncResources.ReadingTheLocalCacheErrorText, ex, False)
+            Finally
+                If progressWin IsNot Nothing Then progressWin.Close()
             End Try
         End If
 
