@@ -54,12 +54,12 @@ Partial Public Class MainWindow
             NotifyPropertyChanged("SyncEngine")
         End With
 
+        'Startup
+        SyncAppContext.Current.SyncEngine.Startup(False)
+
         ' Run the minimise logic once at load, so a window that starts minimised goes to the tray
         ' and shows its balloon.
         MainWindow_StateChanged(Me, EventArgs.Empty)
-
-        'Startup
-        SyncAppContext.Current.SyncEngine.Startup(False)
         ___BRDebug.ExitMethod()
     End Sub
 
@@ -371,7 +371,7 @@ Partial Public Class MainWindow
         ' full display time.
         SystemTrayIcon.HideBalloonTip()
         SystemTrayIcon.ResetBalloonCloseTimer()
-        SystemTrayIcon.ShowBalloonTip(My.Application.Info.ProductName, text, icon)
+        SystemTrayIcon.ShowBalloonTip(title, text, icon)
     End Sub
 
 #End Region
@@ -383,6 +383,7 @@ Partial Public Class MainWindow
 #End Region
 
     Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+        MyBase.OnSourceInitialized(e)
         'Sorts the dark mode theme for the Telerik validation buttons
         If Common6.UI.TelerikMethods.Current.IsDarkTheme Then
             ' Only dark themes need the window background hooked.
