@@ -34,8 +34,13 @@ Public Class SyncDatabase
 
     Public Function OpenConnection() As SQLiteConnection
         Dim conn As New SQLiteConnection(ConnectionString)
-        conn.Open()
-        SetJournalMode(conn, SQLiteJournalModeEnum.Memory)
+        Try
+            conn.Open()
+            SetJournalMode(conn, SQLiteJournalModeEnum.Memory)
+        Catch
+            conn.Dispose()
+            Throw
+        End Try
         Return conn
     End Function
 
@@ -57,7 +62,7 @@ Public Class SyncDatabase
                 Dim strValue as String = ReadStringSetting("Sync.LastSyncDateUtc")
                 Dim value as Date = Nothing
                 If Date.TryParse(strValue, value) Then
-                    Return value
+                    Return Date.SpecifyKind(value, DateTimeKind.Utc)
                 End If
                 Return Nothing
             Catch ex As Exception
@@ -314,8 +319,13 @@ Public Class SyncDatabase
 
     Public Async Function OpenConnectionAsync() As Task(Of SQLiteConnection)
         Dim conn = New SQLiteConnection(ConnectionString)
-        Await DirectCast(conn, DbConnection).OpenAsync
-        SetJournalMode(conn, SQLiteJournalModeEnum.Memory)
+        Try
+            Await DirectCast(conn, DbConnection).OpenAsync
+            SetJournalMode(conn, SQLiteJournalModeEnum.Memory)
+        Catch
+            conn.Dispose()
+            Throw
+        End Try
         Return conn
     End Function
 
