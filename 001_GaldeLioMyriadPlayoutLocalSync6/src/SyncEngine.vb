@@ -159,11 +159,9 @@ Public Class SyncEngine
 
         If force OrElse _SyncProvider.Settings.AutoStart Then
             _SyncProvider.IsEnabled = True
+            ' Set only when the provider is enabled, so a later Startup(True) can still enable it.
+            _isRunning = True
         End If
-
-        ' Set even when AutoStart is off and the provider stays disabled, so a later Startup(True)
-        ' exits early until ShutdownAsync runs.
-        _isRunning = True
 
         ___BRDebug.ExitMethod2()
     End Sub
@@ -209,7 +207,7 @@ Public Class SyncEngine
                         Try
                             _WebAppHost = WebApp.Start(Of StartupWebApp)(_serviceAddress)
                         Catch ex2 As Exception
-                            ___BRDebug.ReportError(Localisation.My.Resources.GeneralResources.RequestWebListenerForHTTPRequestsErrorText, ex, silentMode)
+                            ___BRDebug.ReportError(Localisation.My.Resources.GeneralResources.RequestWebListenerForHTTPRequestsErrorText, ex2, silentMode)
                             Firewall.DisplayHttpServiceInformation(_runningPort)
                             ___BRDebug.ExitMethod2(, "retry Failed")
                             Return False
@@ -219,9 +217,10 @@ Public Class SyncEngine
                         Return False
                     End If
                 Else
-                    ' Declining skips the retry, and the method still reaches the final Return
-                    ' True with no host running.
+                    ' Declining skips the retry, and the method reports failure with no host running.
                     ___BRDebug.Append("User declined to try NETSH running automatically")
+                    ___BRDebug.ExitMethod2(, "Failed")
+                    Return False
                 End If
 
             Catch ex As Exception
