@@ -212,7 +212,8 @@ Partial Public MustInherit Class SyncProviderBase
             Try
                 syncGroup.Initialise(CType(Me, IMediaSyncGroupCallback))
             Catch ex As Exception
-
+                AddToLog(ex.Message, True)
+                ___BRDebug.AppendException2(ex)
             End Try
         Next
 
