@@ -29,6 +29,7 @@ Partial Public MustInherit Class SyncProviderBase
             deletedIds.AddRange(Await _deletedMedia.GetDeletedItemsAsync(uselastSyncDate, deletedBeforeUtc))
 
             ' Only keep deleted Media that came from this sync group
+            Dim totalCount = deletedIds.Count
             For i = deletedIds.Count - 1 To 0 Step -1
 
                 ' Walking the list from the end lets RemoveAt drop an entry without shifting the
@@ -38,7 +39,7 @@ Partial Public MustInherit Class SyncProviderBase
                     deletedIds.RemoveAt(i)
                 End If
 
-                CurrentProgress.CurrentActionProgress = CDbl(deletedIds.Count - i) / CDbl(deletedIds.Count) * 100
+                CurrentProgress.CurrentActionProgress = CDbl(totalCount - i) / CDbl(totalCount) * 100
             Next
 
         Catch ex As Exception
