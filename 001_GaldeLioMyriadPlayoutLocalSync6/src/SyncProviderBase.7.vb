@@ -32,6 +32,7 @@ Partial Public MustInherit Class SyncProviderBase
 
             FileTransferIsActive = True
 
+            Try
             'Phase 1: Bring the backup directory in sync.
             Dim seqDbRows As List(Of KeyValuePair(Of Integer, MediaTransportFile)) = Nothing
 
@@ -154,9 +155,10 @@ Partial Public MustInherit Class SyncProviderBase
 
             End Using
 
-            ' If an exception leaves the Using block, this line is not reached and the flag stays
-            ' True.
+            Finally
+            ' The flag is cleared even if an exception leaves the Using block.
             FileTransferIsActive = False
+            End Try
 
         End If
 
