@@ -28,9 +28,11 @@ Partial Public MustInherit Class SyncProviderBase
                 Next
             End Using
         Catch ex As Exception
-            ' Errors are only logged, so tracking is still reset and the change flag still set
-            ' even if some items were not stored.
+            ' Errors are logged and the method returns, so tracking is not reset and the change
+            ' flag is not set when some items were not stored.
             ___BRDebug.AppendException2(ex)
+            ___BRDebug.ExitMethod2(DebugMode.Exception, "")
+            Return
         End Try
 
         'reset change tracking
