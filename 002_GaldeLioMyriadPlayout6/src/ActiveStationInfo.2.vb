@@ -93,7 +93,7 @@ Partial Public Class ActiveStationInfo
 
 	Private Sub UpdateQaeCurrentItemStatus(qae As MyriadPlayoutCore6.QaeBase, item As MyriadPlayoutCore6.QaeBaseItem, forceUpdate As Boolean)
 
-		If item IsNot Nothing Then
+		If item IsNot Nothing AndAlso item.LogItem IsNot Nothing AndAlso _HardwareManager IsNot Nothing Then
 			With item
 				' Position updates arrive with forceUpdate False, so the lines are only resent
 				' when the item reference or its section differs from the cached pair. Mode
