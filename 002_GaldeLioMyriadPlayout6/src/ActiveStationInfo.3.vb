@@ -293,9 +293,9 @@ Partial Public Class ActiveStationInfo
         Me.AppCallback = appCallback
         Me.MyriadDatabase = database
         Me.StationInfo = station
-        Me.StationInfoViewModel = database.GetStationInfoViewModel(station.StationId)
         Me.MediaEngine = mediaEngine
         If database IsNot Nothing AndAlso station IsNot Nothing Then
+            Me.StationInfoViewModel = database.GetStationInfoViewModel(station.StationId)
             Me.MyriadLog = database.GetSharedPlayoutLog(station.StationId, silentMode)
             Select Case station.StationType
                 Case StationInfo.StationTypeEnum.Main
