@@ -273,6 +273,7 @@ Partial Public Class ActiveStationInfo
             _MetricsWatcher.TrackEvent("CheckScheduleAhead", Metrics.GetPropertiesFromPairsArray({"Success", success.ToString}), Nothing)
 
         Catch ex As Exception
+            DebugLog2.Append("CheckScheduleAhead failed: " & ex.ToString)
         Finally
             ' The progress bar is handed back here so it is released even when scheduling throws.
             If _AutoSchedulingProgress IsNot Nothing Then
