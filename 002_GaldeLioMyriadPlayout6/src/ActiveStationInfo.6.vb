@@ -36,15 +36,13 @@ Partial Public Class ActiveStationInfo
             Dim mns As MyriadNetworkStatus = TryCast(LA.Assignment, MyriadNetworkStatus)
 
             ' Only lines whose display matches and whose cached state differs are written, so
-            ' repeating a request does not resend it to the hardware.
-            If mns IsNot Nothing AndAlso (mns.Display = display And Not LA.State = newState) Then
+            ' repeating a steady request does not resend it to the hardware.
+            If mns IsNot Nothing AndAlso (mns.Display = display And (Not LA.State = newState OrElse newState = GaldeLio.HardCoreClient6.HardwareLineStateEnum.Flash)) Then
                 Await HardwareManager.SetHardwareLineAsync(LA.Address, newState, System.TimeSpan.FromSeconds(1))
 
-                ' Flash is never stored as the cached state, so a Flash request is sent again on
-                ' every call and the last steady state stays recorded.
-                If Not newState = GaldeLio.HardCoreClient6.HardwareLineStateEnum.Flash Then
-                    LA.State = newState
-                End If
+                ' A Flash request is sent again on every call, and the cached state records the
+                ' last request so a steady state after Flash is always sent.
+                LA.State = newState
             End If
         Next
 
