@@ -207,10 +207,14 @@ Partial Public Class ActiveStationInfo
                         ' Segue editor presses reuse log view commands: FadeNow jumps the log
                         ' to now, and AudioSourceRelease soft-deletes or restores the
                         ' highlighted item.
-                        DispatchService.InvokeAsync(Sub() logView.JumpToNowCommand.Execute(DelegateCommandCallerTypeEnum.HardwareEvent))
+                        If logView IsNot Nothing Then
+                            DispatchService.InvokeAsync(Sub() logView.JumpToNowCommand.Execute(DelegateCommandCallerTypeEnum.HardwareEvent))
+                        End If
 
                     Case SegEditorControl.ActionEnum.AudioSourceRelease
-                        DispatchService.InvokeAsync(Sub() logView.SoftDeleteRestoreItemCommand.Execute(logView.VisibleLogViewItems.HighlitItem))
+                        If logView IsNot Nothing Then
+                            DispatchService.InvokeAsync(Sub() logView.SoftDeleteRestoreItemCommand.Execute(logView.VisibleLogViewItems.HighlitItem))
+                        End If
 
                 End Select
             Case HardwareManagerBase.LineAssignmentTypeEnum.PreviewControl
