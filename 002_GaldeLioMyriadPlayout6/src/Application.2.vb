@@ -188,7 +188,7 @@ Partial Public Class Application
 
         Dim HeaderColor = Office2019Palette.Palette.ReadOnlyBackgroundColor
         Dim HeaderBrush = New SolidColorBrush(HeaderColor)
-        System.Windows.Application.Current.Resources("TabStripHeaderColor") = HeaderSelectedColor
+        System.Windows.Application.Current.Resources("TabStripHeaderColor") = HeaderColor
         System.Windows.Application.Current.Resources("TabStripHeaderBrush") = HeaderBrush
 
         Dim HeaderTextColor = Office2019Palette.Palette.MainForegroundColor
@@ -224,6 +224,7 @@ Partial Public Class Application
         ' A call made while a send is still running is dropped, not queued.
         If Not _SendStatsInProgress Then
             _SendStatsInProgress = True
+            Try
             ' The stopwatch is stopped here and restarted at the end, so it measures the time from
             ' the end of the last send to the start of the next one.
             _TimeSinceLastStatisticsStopwatch?.Stop()
@@ -389,7 +390,9 @@ Partial Public Class Application
             Else
                 _TimeSinceLastStatisticsStopwatch.Restart()
             End If
-            _SendStatsInProgress = False
+            Finally
+                _SendStatsInProgress = False
+            End Try
         End If
     End Sub
 
