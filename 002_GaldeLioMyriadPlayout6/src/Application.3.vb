@@ -496,6 +496,7 @@ Partial Public Class Application
 							If progressDialog IsNot Nothing Then
 								AddHandler mediaCopy.ScanAudioProgressEvent, New GaldeLio.Multimedia6.CopyAudioFileBase.ScanAudioProgressEventEventHandler(AddressOf progressDialog.OnAudioScanProgress)
 							End If
+							Try
 							' 20168-12-10 This will default to HALF the length of the recording IF no settings are passed through (this prevents the critical error)
 							Select Case mediaCopy.AutoFindExtroBydB(.MediaLocation, .MediaLength.End, My.Application.MyriadDatabase.DatabaseSettings.Media.AutoExtroThresholddB, .Levels?.CustomGaindB, autoExtroStart)
 								' A cancelled scan leaves the existing extro start unchanged.
@@ -508,6 +509,7 @@ Partial Public Class Application
 										.Extro.Start = autoExtroStart
 									End If
 							End Select
+							Finally
 							' The handler is detached before the window closes, so no progress
 							' events reach a closed window.
 							If progressDialog IsNot Nothing Then
@@ -517,6 +519,7 @@ Partial Public Class Application
 																		  progressDialog.Close()
 																	  End Sub)
 							End If
+							End Try
 
 						End Using
 					Catch ex As Exception
