@@ -133,10 +133,14 @@ Partial Public Class Application
                         updates.Settings.IncludeAlpha = True
                         updates.Settings.IncludeBeta = True
                         SparkleHandler.AppCastUrl = updates.Settings.GetAppCastUrl("00000000-0000-0000-0000-000000000000")
-                        Dim result = Await NetSparkleHelper.CheckForCurrentVersionTrackInAppCast(My.Application.Info.Version, SparkleHandler)
-
-                        updates.Settings.IncludeAlpha = False
-                        updates.Settings.IncludeBeta = False
+                        Dim result As NetSparkleHelper.CheckTrackResultEnum = NetSparkleHelper.CheckTrackResultEnum.None
+                        Try
+                            result = Await NetSparkleHelper.CheckForCurrentVersionTrackInAppCast(My.Application.Info.Version, SparkleHandler)
+                        Finally
+                            updates.Settings.IncludeAlpha = False
+                            updates.Settings.IncludeBeta = False
+                            SparkleHandler.AppCastUrl = updates.Settings.GetAppCastUrl("00000000-0000-0000-0000-000000000000")
+                        End Try
                         If result <> NetSparkleHelper.CheckTrackResultEnum.None Then
                             If updates.Settings.CheckFrequency < CheckFrequencyEnum.Daily Then updates.Settings.CheckFrequency = CheckFrequencyEnum.Daily
                             updates.Settings.IncludeAlpha = result = NetSparkleHelper.CheckTrackResultEnum.Alpha
