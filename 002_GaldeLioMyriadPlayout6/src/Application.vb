@@ -281,7 +281,7 @@ Partial Public Class Application
                 tileEngine.PadMediaList = Nothing
             End If
             If TypeOf viewTile Is IViewTileDirectory Then
-                DirectCast(viewTile, IViewTileDirectory).DirectoryDatabase = DirectoryDatabase
+                DirectCast(viewTile, IViewTileDirectory).DirectoryDatabase = Nothing
             End If
             If TypeOf viewTile Is IViewTileDatabase Then
                 DirectCast(viewTile, IViewTileDatabase).MyriadDatabase = Nothing
