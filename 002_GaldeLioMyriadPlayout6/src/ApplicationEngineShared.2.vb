@@ -146,6 +146,10 @@ Partial Public Class Application
 #If TRACE Then
                     Debug_ExitMethod("mediaEngine failed to create it's players")
 #End If
+                    If createPlayerType = MediaEngine.PlayerTypeEnum.Remote AndAlso _SharedCallbackHostGrpcServer IsNot Nothing Then
+                        Await _SharedCallbackHostGrpcServer.ShutdownAsync()
+                        _SharedCallbackHostGrpcServer = Nothing
+                    End If
                     Return False
                 End If
 
@@ -153,6 +157,10 @@ Partial Public Class Application
 #If TRACE Then
                     Debug_ExitMethod("mediaEngine failed to create it's recorders")
 #End If
+                    If createPlayerType = MediaEngine.PlayerTypeEnum.Remote AndAlso _SharedCallbackHostGrpcServer IsNot Nothing Then
+                        Await _SharedCallbackHostGrpcServer.ShutdownAsync()
+                        _SharedCallbackHostGrpcServer = Nothing
+                    End If
                     Return False
                 End If
 
