@@ -28,7 +28,7 @@ Partial Class Application
     ''' <summary>
     ''' Writes all the play logs to the the database
     ''' </summary>
-    Friend Shared Async Sub WritePlayLogsToDatabaseAsync(engine As MediaEngine)
+    Friend Shared Async Function WritePlayLogsToDatabaseAsync(engine As MediaEngine) As Task
         If My.Application?.MyriadDatabase Is Nothing OrElse engine Is Nothing Then Return
         Dim playLogs As List(Of PlayLogItem) = engine.GetPlayLogs(True)
         If playLogs Is Nothing OrElse playLogs.Count = 0 Then
@@ -97,7 +97,7 @@ Partial Class Application
 
             End Try
         Next
-    End Sub
+    End Function
 
     Private Async Function LoadMidiSupportAsync() As Task(Of Boolean)
         Dim connectionSettings = PlayoutSettings.Connections

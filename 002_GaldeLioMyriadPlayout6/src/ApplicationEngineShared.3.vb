@@ -129,7 +129,7 @@ Partial Public Class Application
         RemoveHandler me_.NewPlayLogsAvailableEvent, AddressOf NewPlayLogsAvailableEvent
         me_ = Nothing
 
-        WritePlayLogsToDatabaseAsync(engine)
+        Await WritePlayLogsToDatabaseAsync(engine)
 
         ' The shared gRPC callback server is shut down and the MediaEngine property cleared
         ' only when the application's own engine is terminated; other engines leave both in
