@@ -107,7 +107,7 @@ Partial Public Class Application
             End If
         End If
 
-        Dim autoRestartPubNotificationParams As NotificationParams = Manager.GetNotificationParams(NotificationTypeEnum.StationAutomationPassedReminderPublic, TempStation.StationInfo.StationName)
+        Dim autoRestartPubNotificationParams As NotificationParams = Manager.GetNotificationParams(NotificationTypeEnum.StationAutoRestartPublic, TempStation.StationInfo.StationName)
         _MyriadDatabase?.NotificationManager?.SendNotificationAsync(NotificationTypeEnum.StationAutoRestartPublic, CStr(TempStation.StationInfo.FamilySettingsStationId), autoRestartPubNotificationParams)
         Await DirectoryDatabase.AddEventAsync(New EventItem(2004, 2, "", DirectoryEventStatusEnum.Success))
         TempStation = Nothing
