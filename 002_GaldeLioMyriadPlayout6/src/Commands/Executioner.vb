@@ -260,7 +260,7 @@ Namespace Commands
       ' Needs at least one line left after the removal above. Spaces are stripped, so "const
       ' SCRIPT_VERSION = 6" matches in any case. The rest runs as one script, with no #if or
       ' inline handling.
-      If String.Equals(commandLines.First.Replace(" ", ""), "constSCRIPT_VERSION=6", StringComparison.InvariantCultureIgnoreCase) Then
+      If commandLines.Count > 0 AndAlso String.Equals(commandLines.First.Replace(" ", ""), "constSCRIPT_VERSION=6", StringComparison.InvariantCultureIgnoreCase) Then
         commandResult = Await PerformScriptCommandInternalAsync(ScriptTypeEnum.v6_p1, Join(commandLines.Skip(1).ToArray, vbCr))
         If setFinalResult Then
           Me.Result = commandResult
@@ -408,9 +408,9 @@ Namespace Commands
           Dim verb As String = ""
 
           If commandLine.Length > scope.Length Then
-            If openBracketindex > 0 Then
+            If openBracketindex > scope.Length Then
               verb = commandLine.Substring(scope.Length + 1, openBracketindex - (scope.Length + 1))
-            Else
+            ElseIf openBracketindex <= 0 Then
               verb = commandLine.Substring(scope.Length + 1)
             End If
           End If
