@@ -16,8 +16,7 @@ Namespace Commands
         ''' <summary>
         ''' Runs one scripted system command named by objectVerb, with its arguments in
         ''' parametersArray, and reports the outcome as a PerformResult; every branch returns, and
-        ''' failures come back as a result code and text rather than as exceptions, apart from the
-        ''' IsUserOrGroup branch, which has no guard of its own.
+        ''' failures come back as a result code and text rather than as exceptions.
         ''' </summary>
         Public Overrides Function HandleSystemCommand(objectVerb As String, parametersArray() As String) As PerformResult
 
@@ -139,7 +138,7 @@ Namespace Commands
                         Debug.Print("failed, command not supported in Myriad Cloud")
                         Return New PerformResult(PerformResult.ResultEnum.NotSupported, CommandResources.ThisCommandNotSupportedInMyriadCloudText)
                     End If
-                    If parametersArray.Count < 1 Then
+                    If parametersArray Is Nothing OrElse parametersArray.Count < 1 Then
                         Debug.Print("failed, missing LoginName")
                         Return New PerformResult(PerformResult.ResultEnum.MissingParameters, CommandResources.SystemParametersRequiredLoginNameText)
                     End If
