@@ -326,6 +326,11 @@ Partial Public Class Processor
                         Return New PerformResult(PerformResult.ResultEnum.Failed, CommandResources.PlayerVolumepercentageMustBe0To100Text)
                     End If
 
+                    If Player Is Nothing Then
+                        ___BRDebug.ExitMethod2(DebugMode.Commands, "failed, no player specified")
+                        Return New PerformResult(PerformResult.ResultEnum.Failed, CommandResources.NoPlayerSpecifiedText)
+                    End If
+
                     Player.CurrentVolume = volPercent
                     ___BRDebug.ExitMethod2(DebugMode.Commands, "success")
                     Return New PerformResult(PerformResult.ResultEnum.Successful)
@@ -351,6 +356,11 @@ Partial Public Class Processor
                         Else
                             Player = .MediaPlayers.Players(playerNumber)
                         End If
+                    End If
+
+                    If Player Is Nothing Then
+                        ___BRDebug.ExitMethod2(DebugMode.Commands, "failed, invalid player")
+                        Return New PerformResult(PerformResult.ResultEnum.InvalidParam, CommandResources.InvalidPlayerText)
                     End If
 
                     Dim previewMode As PlayerPreviewMode = Nothing
@@ -553,7 +563,7 @@ Partial Public Class Processor
                     Dim fadeDur As TimeSpan = TimeSpan.FromMilliseconds(Val(parametersArray(2)))
 
                     Dim volPercent As Single
-                    If Not Single.TryParse(parametersArray(3), volPercent) Then
+                    If Not Single.TryParse(parametersArray(3), volPercent) OrElse Not IsInRange(volPercent, 0, 100) Then
                         ___BRDebug.ExitMethod2(DebugMode.Commands, "failed, volumePercentage must be 0 to 100")
                         Return New PerformResult(PerformResult.ResultEnum.Failed, CommandResources.PlayerVolumepercentageMustBe0To100Text)
                     End If
@@ -757,7 +767,7 @@ Partial Public Class Processor
                     Dim fadeDur As TimeSpan = TimeSpan.FromMilliseconds(Val(parametersArray(3)))
 
                     Dim volPercent As Single
-                    If Not Single.TryParse(parametersArray(4), volPercent) Then
+                    If Not Single.TryParse(parametersArray(4), volPercent) OrElse Not IsInRange(volPercent, 0, 100) Then
                         ___BRDebug.ExitMethod2(DebugMode.Commands, "failed, volumePercentage must be 0 to 100")
                         Return New PerformResult(PerformResult.ResultEnum.Failed, CommandResources.PlayerVolumepercentageMustBe0To100Text)
                     End If
