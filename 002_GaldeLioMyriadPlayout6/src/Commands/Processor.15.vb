@@ -69,7 +69,12 @@ Namespace Commands
 
                     BooleanResult = _mixerInterface.ReadIsMicLive()
 
-                    Return New PerformResult(PerformResult.ResultEnum.execute_success, "", BooleanResult.IsSuccess)
+                    If BooleanResult.FailOrExceptionMessage() > "" Then
+                        ___BRDebug.ExitMethod2(DebugMode.Commands, "failed: " & BooleanResult?.FailOrExceptionMessage)
+                        Return New PerformResult(PerformResult.ResultEnum.execute_failed, BooleanResult?.FailOrExceptionMessage & "")
+                    End If
+
+                    Return New PerformResult(PerformResult.ResultEnum.execute_success, "", BooleanResult.Result)
 
                 Case ProcessorBase.MixerCommandTypeEnum.read_console_onstate, ProcessorBase.MixerCommandTypeEnum.read_console_pflstate,
                     ProcessorBase.MixerCommandTypeEnum.read_myriad_pflstate, ProcessorBase.MixerCommandTypeEnum.read_myriad_onstate
