@@ -99,9 +99,9 @@ Namespace Commands
                     End If
                     Dim hwAddress As New HardwareManager.LineAddress(Val(parametersArray(0)), Val(parametersArray(1)))
                     Dim pulseDuration As Single = 1
-                    ' The duration is in seconds and is parsed with the current culture. "0.5"
-                    ' gives a 500 ms pulse only where the period is the decimal separator.
-                    If Not Single.TryParse(parametersArray(2), pulseDuration) Then
+                    ' The duration is in seconds. The invariant format is tried first, so "0.5"
+                    ' gives a 500 ms pulse on any host; otherwise the current culture is used.
+                    If Not Single.TryParse(parametersArray(2), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, pulseDuration) AndAlso Not Single.TryParse(parametersArray(2), pulseDuration) Then
                         ___BRDebug.ExitMethod2(DebugMode.Debug, "failed, invalid duration: " & parametersArray(2), FUNCTION_NAME _
                                 , "D:\Developer\Repos\MyriadPlayout6\Shared\MyriadPlayoutEngineShared6\Commands\HardwareCommands.vb", 75)
                         Return New PerformResult(PerformResult.ResultEnum.NoParameters, CommandResources.InvalidHardwarePulseDurationText)
