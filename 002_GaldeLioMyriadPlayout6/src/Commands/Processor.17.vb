@@ -55,6 +55,10 @@ Namespace Commands
       Select Case qaeCommand
         Case QaeCommandTypeEnum.ChangeMode
           Dim newMode As DbCoreShared.QaeModeEnum = Nothing
+          If parametersArray.Count < 2 Then
+            BRDebug.ExitMethod("failed, not enough params")
+            Return New PerformResult(ResultEnum.InvalidParameters, String.Format(My.Resources.CommandResources.QaeInvalidQaeModeValidValuesAreColonText, GetValidQaeModesString()))
+          End If
           ' The second parameter is the mode name, matched without regard to case.
           If [Enum].TryParse(parametersArray(1), True, newMode) = False Then
             BRDebug.ExitMethod("failed, invalid mode: " & parametersArray(1))
@@ -155,7 +159,7 @@ Namespace Commands
 
           ' The command index is 1-based. For example "3" becomes 2, and with 4 items only 1 to 4
           ' are accepted.
-          Dim itemIndex As Integer = Val(parametersArray(1) - 1)
+          Dim itemIndex As Integer = Val(parametersArray(1)) - 1
           If Not IsInRange(itemIndex, 0, qae.ActiveItems.ItemsCount - 1) Then
             BRDebug.ExitMethod("failed, not a valid itemIndex")
             Return New PerformResult(ResultEnum.NoError, String.Format(My.Resources.CommandResources.ItemIndexNotValidCurrentValidValues1To0Text, qae.ActiveItems.ItemsCount))
@@ -186,7 +190,7 @@ Namespace Commands
           End If
 
           ' Same 1-based to 0-based conversion as ChangeChain, for example "1" becomes 0.
-          Dim itemIndex As Integer = Val(parametersArray(1) - 1)
+          Dim itemIndex As Integer = Val(parametersArray(1)) - 1
           If Not IsInRange(itemIndex, 0, qae.ActiveItems.ItemsCount - 1) Then
             BRDebug.ExitMethod("failed, not a valid itemIndex")
             Return New PerformResult(ResultEnum.NoError, String.Format(My.Resources.CommandResources.ItemIndexNotValidCurrentValidValues1To0Text, qae.ActiveItems.ItemsCount))
@@ -214,7 +218,7 @@ Namespace Commands
           End If
 
           ' Same 1-based to 0-based conversion as ChangeChain.
-          Dim itemIndex As Integer = Val(parametersArray(1) - 1)
+          Dim itemIndex As Integer = Val(parametersArray(1)) - 1
           If Not IsInRange(itemIndex, 0, qae.ActiveItems.ItemsCount - 1) Then
             BRDebug.ExitMethod("failed, not a valid itemIndex")
             Return New PerformResult(ResultEnum.NoError, String.Format(My.Resources.CommandResources.ItemIndexNotValidCurrentValidValues1To0Text, qae.ActiveItems.ItemsCount))
