@@ -63,7 +63,10 @@ Partial Public Class Processor
                         If parametersArray Is Nothing OrElse parametersArray.Count < 2 Then
                             Return New PerformResult(PerformResult.ResultEnum.NoParameters, CommandResources.ParametersRequiredStationText)
                         End If
-                        Dim windowState As TriState = [Enum].Parse(GetType(TriState), parametersArray(1), True)
+                        Dim windowState As TriState
+                        If Not [Enum].TryParse(parametersArray(1), True, windowState) Then
+                            Return New PerformResult(PerformResult.ResultEnum.ActionValueNotValid, CommandResources.InvalidDesignatorColonText + parametersArray(1))
+                        End If
                         segmentEditView.SetWindowState(windowState)
                         Return PerformResult.SuccessResult
 
@@ -180,8 +183,13 @@ Partial Public Class Processor
 
                     Case SegEditViewCommandTypeEnum.HotKey
 
+                        If parametersArray.Count < 2 Then
+                            Return New PerformResult(PerformResult.ResultEnum.NoParameters, CommandResources.ParametersRequiredStationText)
+                        End If
                         Dim key As String = parametersArray(1)
                 End Select
+
+                Return New PerformResult(PerformResult.ResultEnum.ActionValueNotValid, CommandResources.InvalidDesignatorColonText + objectVerb)
 
             End Function)
 
