@@ -238,7 +238,7 @@ Partial Public Class Processor
                         Return New PerformResult(PerformResult.ResultEnum.ParametersMissing, MyriadPlayoutCore6.My.Resources.CommandResources.PlayerParametersRequiredStationidPlayerindexText)
                     End If
                     Dim playerIndex = Val(Parameters(1))
-                    If playerIndex > padView.MediaListPlayer.MediaPlayers.NumberPlayers Then
+                    If playerIndex < 1 OrElse playerIndex > padView.MediaListPlayer.MediaPlayers.NumberPlayers Then
                         _MyDebugC.ExitMethod("failed, invalid playerIndex:" & playerIndex.ToString())
                         Return New PerformResult(PerformResult.ResultEnum.InvalidParameter, String.Format(MyriadPlayoutCore6.My.Resources.CommandResources.PlayerInvalidPlayerIndexColonText, playerIndex.ToString))
                     End If
