@@ -19,7 +19,9 @@ Partial Public Class Processor
         End If
 
         Dim infoViewCommand As MediaItemInfoViewCommandTypeEnum = Nothing
-        [Enum].TryParse(objectVerb, True, infoViewCommand)
+        If Not [Enum].TryParse(objectVerb, True, infoViewCommand) OrElse Not [Enum].IsDefined(GetType(MediaItemInfoViewCommandTypeEnum), infoViewCommand) Then
+            Return New PerformResult(PerformResult.ResultEnum.InvalidVerb, String.Format(MyriadPlayoutCore6.My.Resources.CommandResources.InvalidVerbColonText, objectVerb))
+        End If
 
         ' This check must come before index 0 is read for both the station id and the cart id.
         If parametersArray Is Nothing OrElse parametersArray.Count < 1 Then
