@@ -139,7 +139,7 @@ Namespace Commands
 
         Private WithEvents _SerialPort As SerialPort
         ''' <summary>
-        ''' StopSerialConnection does not clear this, so a partial line carries over into the next
+        ''' StopSerialConnection clears this, so a partial line does not carry over into the next
         ''' connection.
         ''' </summary>
         Private _SerialBuffer As String = ""
@@ -232,6 +232,7 @@ Namespace Commands
                     'Report no errors
                 End Try
             End If
+            Me._SerialBuffer = ""
 
 
         End Sub
@@ -290,6 +291,7 @@ Namespace Commands
         ''' </summary>
         Private ReadOnly _RunningCommands As New ObservableCollection(Of RunningCommandInfo)
         Private ReadOnly _VisibleRunningCommands As New ObservableCollection(Of RunningCommandInfo)
+        Private ReadOnly _RunningCommandsLock As New Object
 
         Public Sub New()
             MyBase.New
@@ -338,9 +340,12 @@ Namespace Commands
             End Select
 
             Dim commandToFind As Executioner = sender
-            Dim commandInfo As RunningCommandInfo = (From c In Me._RunningCommands
-                                                     Where c.Executioner Is commandToFind
-                                                     ).FirstOrDefault
+            Dim commandInfo As RunningCommandInfo
+            SyncLock Me._RunningCommandsLock
+                commandInfo = (From c In Me._RunningCommands
+                               Where c.Executioner Is commandToFind
+                               ).FirstOrDefault
+            End SyncLock
             ' Entries are matched by executioner reference. The completed empty executioners
             ' returned for blank commands are never tracked, so they end here.
             If commandInfo Is Nothing Then Exit Sub
@@ -382,10 +387,12 @@ Namespace Commands
                 ' With no dispatcher the lists are changed directly. Otherwise Invoke blocks this
                 ' executioner thread until the UI thread has removed the entry.
                 If My.Application?.Dispatcher Is Nothing Then
-                    Me._RunningCommands.Remove(commandInfo)
-                    ' HasVisibleRunningCommands is only raised when the entry was really in the
-                    ' visible list.
-                    If Me.VisibleRunningCommands.Remove(commandInfo) Then Me.NotifyPropertyChanged("HasVisibleRunningCommands")
+                    SyncLock Me._RunningCommandsLock
+                        Me._RunningCommands.Remove(commandInfo)
+                        ' HasVisibleRunningCommands is only raised when the entry was really in the
+                        ' visible list.
+                        If Me.VisibleRunningCommands.Remove(commandInfo) Then Me.NotifyPropertyChanged("HasVisibleRunningCommands")
+                    End SyncLock
 
                 Else
                     My.Application.Dispatcher.Invoke(
@@ -458,11 +465,13 @@ Namespace Commands
 
                     ___BRDebug.Append("Adding to UI (direct)", DebugMode.Detail, DebugIndent.None)
 
-                    Me._RunningCommands.Add(newCommandInfo)
-                    If addToVisible Then
-                        Me.VisibleRunningCommands.Add(newCommandInfo)
-                        Me.NotifyPropertyChanged("HasVisibleRunningCommands")
-                    End If
+                    SyncLock Me._RunningCommandsLock
+                        Me._RunningCommands.Add(newCommandInfo)
+                        If addToVisible Then
+                            Me.VisibleRunningCommands.Add(newCommandInfo)
+                            Me.NotifyPropertyChanged("HasVisibleRunningCommands")
+                        End If
+                    End SyncLock
 
                 Else
 
