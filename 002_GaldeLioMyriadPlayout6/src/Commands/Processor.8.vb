@@ -260,6 +260,12 @@ Namespace Commands
             myRecorderIndex = 1
           End If
 
+          If Not ModGeneral.IsInRange(myRecorderIndex, 1, myMediaEngine.MediaRecorders.NumberDevices) Then
+            ___BRDebug.ExitMethod2(DebugMe, "failed, invalid RecorderIndex:" & myRecorderIndex.ToString)
+            Return New PerformResult(PerformResult.ResultEnum.BadParameter,
+                                     String.Format(MyriadPlayoutCore6.My.Resources.CommandResources.RecorderInvalidRecorderindexColonText, myRecorderIndex))
+          End If
+
           Dim myRecorderX As MediaRecorderAudio = myMediaEngine.MediaRecorders.Devices(myRecorderIndex)
 
           ' Only the Available status is refused. Every other status goes on to edit the
