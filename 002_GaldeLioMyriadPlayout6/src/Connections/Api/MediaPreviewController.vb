@@ -72,6 +72,7 @@ Public Class MediaPreviewController
 
         Dim view = My.Application?.GetFirstViewTileOfType(Of MediaPreviewView)()
         If view Is Nothing Then
+            ___BRDebug.ExitMethod2(DebugMode.Normal, "There are no Media Preview Views currently visible", "OpenMediaItem", "D:\Developer\Repos\MyriadPlayout6\Shared\MyriadPlayoutEngineShared6\Connections\WebService\OpenAPI\MediaPreviewController.vb", 60)
             Return New BooleanResult With {.FailMessage = "There are no Media Preview Views currently visible"}
         End If
 
@@ -86,8 +87,16 @@ Public Class MediaPreviewController
 
             Dim ok As Boolean
             ' The view is a WPF element, so the open runs through the dispatcher. Its result comes
-            ' back through the captured ok.
-            Await DispatchService.InvokeAsyncFn(Async Sub() ok = Await view.OpenMediaAsync(mediaId))
+            ' back through the completion source, which is awaited before ok is read.
+            Dim openDone As New TaskCompletionSource(Of Boolean)()
+            Await DispatchService.InvokeAsyncFn(Async Sub()
+                                                    Try
+                                                        openDone.SetResult(Await view.OpenMediaAsync(mediaId))
+                                                    Catch openEx As Exception
+                                                        openDone.SetException(openEx)
+                                                    End Try
+                                                End Sub)
+            ok = Await openDone.Task
             Return New BooleanResult(ok)
 
         Catch ex As Exception
@@ -113,12 +122,22 @@ Public Class MediaPreviewController
 
         Dim view = My.Application?.GetFirstViewTileOfType(Of MediaPreviewView)()
         If view Is Nothing Then
+            ___BRDebug.ExitMethod2(DebugMode.Normal, "There are no Media Preview Views currently visible", "ClearMediaPreview", "D:\Developer\Repos\MyriadPlayout6\Shared\MyriadPlayoutEngineShared6\Connections\WebService\OpenAPI\MediaPreviewController.vb", 100)
             Return New BooleanResult With {.FailMessage = "There are no Media Preview Views currently visible"}
         End If
 
         Try
 
-            Await DispatchService.InvokeAsyncFn(Async Sub() Await view.ClearDetailsAsync(True))
+            Dim clearDone As New TaskCompletionSource(Of Boolean)()
+            Await DispatchService.InvokeAsyncFn(Async Sub()
+                                                    Try
+                                                        Await view.ClearDetailsAsync(True)
+                                                        clearDone.SetResult(True)
+                                                    Catch clearEx As Exception
+                                                        clearDone.SetException(clearEx)
+                                                    End Try
+                                                End Sub)
+            Await clearDone.Task
             Return New BooleanResult(True)
 
         Catch ex As Exception
