@@ -117,7 +117,7 @@ Namespace Connections.Api
 				quickPlayParams.Item = MyriadPlayout6.My.MyWpfExtension.Application.MyriadDatabase.Media.ReadItem(mediaId, True)
 			End If
 
-			If quickPlayParams.Item Is Nothing AndAlso quickPlayParams Is Nothing Then
+			If quickPlayParams Is Nothing OrElse quickPlayParams.Item Is Nothing Then
 				Return New IntegerResult(0, MyriadPlayoutCore6.My.Resources.PlayoutStringResources.NoMediaIdItemSpecifiedText)
 			End If
 
@@ -143,7 +143,7 @@ Namespace Connections.Api
 				quickPlayParams.Item = MyriadPlayout6.My.MyWpfExtension.Application.MyriadDatabase.Media.ReadItem(mediaId, True)
 			End If
 
-			If quickPlayParams.Item Is Nothing AndAlso quickPlayParams Is Nothing Then
+			If quickPlayParams Is Nothing OrElse quickPlayParams.Item Is Nothing Then
 				Return New IntegerResult(0, MyriadPlayoutCore6.My.Resources.PlayoutStringResources.NoMediaIdItemSpecifiedText)
 			End If
 
