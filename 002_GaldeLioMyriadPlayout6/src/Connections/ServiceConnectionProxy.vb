@@ -96,10 +96,11 @@ Namespace Connections
         ''' </summary>
         Private Async Function CheckConnectionAsync() As Task(Of Boolean)
             If String.IsNullOrWhiteSpace(_ServiceLocation) Then Return False
-            If _Connection Is Nothing Then
-                ' Handlers must be registered on the proxy before Start, so they are all set up
-                ' here while the connection is still new.
-                SyncLock _ConnectionLockObject
+            Dim newConnection As HubConnection = Nothing
+            ' Handlers must be registered on the proxy before Start, so they are all set up
+            ' here while the connection is still new.
+            SyncLock _ConnectionLockObject
+                If _Connection Is Nothing Then
                     Dim qsDic = New Dictionary(Of String, String)
                     qsDic("AppId") = My.Application?.Info?.AssemblyName
                     qsDic("authSecret") = "YOUR_AUTH_SECRET"
@@ -112,9 +113,12 @@ Namespace Connections
                     HubProxy.On(Of String, List(Of EventLogItem))(NameOf(IEncoderManager.NewLogEvents), AddressOf NewLogEventsNotification)
                     HubProxy.On(Of String, Boolean)(NameOf(IEncoderManager.IsStreamingChanged), AddressOf EncoderIsStreamingNotification)
                     HubProxy.On(Of String, EncoderInfo.EncoderStatus)(NameOf(IEncoderManager.StatusChanged), AddressOf EncoderStatusChangedNotification)
-                End SyncLock
+                    newConnection = _Connection
+                End If
+            End SyncLock
+            If newConnection IsNot Nothing Then
                 ' Start is awaited outside the lock because Await is not allowed inside SyncLock.
-                Await _Connection.Start()
+                Await newConnection.Start()
             End If
             Return True
         End Function
