@@ -37,6 +37,11 @@ Partial Public Class PlayoutManager
     Public Async Function ChangeStation(ByVal stationId As Integer) As Task(Of BooleanResult) Implements IPlayoutManager.ChangeStation
         Enter("newStation: {0}", stationId)
 
+        If Not IsAuthenticated() Then
+            [Exit](My.Resources.GeneralResources.NotAuthenticatedText)
+            Return New BooleanResult(False, My.Resources.GeneralResources.NotAuthenticatedText)
+        End If
+
         If MyWpfExtension.Application.PlayoutSettings.MultiStationEnabled Then
             [Exit]("Not Allowed in MultiStationEnabled mode")
             Return New BooleanResult(False, My.Resources.PlayoutStringResources.NotAllowedInMultistationModeText)
@@ -80,6 +85,7 @@ Partial Public Class PlayoutManager
             Return New BooleanResult(False, String.Format(My.Resources.PlayoutStringResources.Station0NotOpenedText, stationId))
         End If
         Final("Resolved Station :{0}", activeStationInfo.ToString)
+        stationId = activeStationInfo.StationInfo.StationId
 
         ' Check that the station has enabled this application
         Dim stationEnabler = Await MyWpfExtension.Application.MyriadDatabase.ReadStationEnablerCodeAsync(activeStationInfo.StationInfo.StationId, False, False, True)
