@@ -56,7 +56,6 @@ Partial Public Class PlayoutManager
                     If setsListItem IsNot Nothing Then
                         'there is no file to return - instead we will remake the requested set,
                         'populating it with the current items from the Network Set.
-                        ___BRDebug.ExitMethod2(DebugMode.Connections, "Returning  Sets", DebugName)
                         ' A Network Set has no file, so the set is rebuilt in memory with no
                         ' database, and a negative selected station id becomes 0.
                         Dim response As New FavouritesSet(DbCoreShared.FavouritesTypeEnum.NetworkSets, Nothing, Max(GetSelectedStationId(), 0), 0) With {
@@ -97,7 +96,11 @@ Partial Public Class PlayoutManager
 
             'return the set named
             Dim set1 As New FavouritesSet(setsType, My.Application.MyriadDatabase, Max(GetSelectedStationId(), 0))
-            Await set1.LoadFromFileAsync(setsListItem.Filename)
+            Dim loadResult As BooleanResult = Await set1.LoadFromFileAsync(setsListItem.Filename)
+            If loadResult?.Result = False Then
+                ___BRDebug.ExitMethod2(DebugMode.Connections, $"Favourites Set '{title}' could not be loaded", DebugName)
+                Return New ObjectResult(Of FavouritesSet)(Nothing, String.Format(MyriadDatabaseCore6.My.Resources.FavouritesResources.FavouritesSetValueNotFoundErrorText, title))
+            End If
             ___BRDebug.ExitMethod2(DebugMode.Connections, "Returning  Sets", DebugName)
             Return New ObjectResult(Of FavouritesSet)(set1)
         End If
