@@ -739,9 +739,9 @@ Public Class WebServiceHost
             ' In silent mode no prompt is shown and the firewall setup runs directly.
             If Not silentMode AndAlso Not Firewall.PromptForFirewallFix(baseAddress, everyoneGroupName) Then
                 BRDebug.Append("User declined to try NETSH running automatically")
-                ' Exit Try continues after End Try. The method then logs Started and returns True
-                ' with _WebAppHost still Nothing.
-                Exit Try
+                ' No listener is running, so the method returns False.
+                BRDebug.ExitMethod2(, "User declined firewall setup")
+                Return False
             End If
             ' Both the configured port and the fixed second port are handed to the firewall setup.
             Dim ports As New List(Of Integer) From {serviceConnections.ServiceHostHttpPort, 9181}
@@ -751,7 +751,7 @@ Public Class WebServiceHost
                     ' the HTTP service information for the configured port.
                     _WebAppHost = WebApp.Start(Of StartupWebApp)(serviceUrl)
                 Catch retryEx As Exception
-                    BRDebug.ReportError(Localisation.My.Resources.GeneralResources.RequestWebListenerForHTTPRequestsErrorText, ex, silentMode)
+                    BRDebug.ReportError(Localisation.My.Resources.GeneralResources.RequestWebListenerForHTTPRequestsErrorText, retryEx, silentMode)
                     Firewall.DisplayHttpServiceInformation(serviceConnections.ServiceHostHttpPort)
                     BRDebug.ExitMethod2(, "retry Failed")
                     Return False
@@ -891,6 +891,7 @@ Public Class WebServiceHost
     Private Async Sub SendQaeItemsToSubscribersAsync()
         Try
             If Await _QaeSendItemsActiveSemaphore.WaitAsync(10) Then
+                Try
                 ' The 200 ms delay holds the semaphore, so list changes arriving meanwhile fail
                 ' their 10 ms wait and are dropped. The snapshot below is read after the delay, so
                 ' it still includes them and a burst of changes becomes one send.
@@ -909,7 +910,6 @@ Public Class WebServiceHost
                     End If
                 End If
                 Dim sendItems = New QaeItems(items, False)
-                Try
                     ''get a dynamic type from the hub context
                     Dim playoutManagerHub As IHubContext(Of IPlayoutManagerCallback) = Microsoft.AspNet.SignalR.GlobalHost.ConnectionManager.GetHubContext(Of SignalR.PlayoutManager, IPlayoutManagerCallback)()
                     ''check: do we have a valid type?
