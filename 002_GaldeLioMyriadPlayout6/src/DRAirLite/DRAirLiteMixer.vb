@@ -444,7 +444,7 @@ Namespace DRAirLite
                             SetCtrlLed(n, ColorID.LED_OFF)
                         End If
                     Catch ex As Exception
-                        SetCtrlLed(n, If(e.FavouriteSet.FavouritesList(n), ColorID.LED_OFF))
+                        SetCtrlLed(n, ColorID.LED_OFF)
                     End Try
 
                 Next
@@ -461,7 +461,7 @@ Namespace DRAirLite
                             SetCtrlLed(n, ColorID.LED_OFF)
                         End If
                     Catch ex As Exception
-                        SetCtrlLed(n, If(e.FavouriteSet.FavouritesList(n), ColorID.LED_OFF))
+                        SetCtrlLed(n, ColorID.LED_OFF)
                     End Try
 
                 Next
@@ -601,7 +601,7 @@ Namespace DRAirLite
 
                 End If
 
-                Return New BooleanResult(True)
+                Return New BooleanResult(IsConnected)
             Catch ex As Exception
                 Dim msg = ReportError($"opening a connection to the D&R Mixer", ex, True)
                 Return New BooleanResult(msg, ex)
