@@ -78,7 +78,7 @@ Class DRAirenceMixer
             Buttons.Add(previousButton.ControlItem, previousButton)
 
             Dim previousStatus As New SegEditorStatus(SegEditorStatus.DisplayEnum.SegmentTimingText)
-            AddStatusDisplayLine(New OtherDeviceBase.StatusDisplayLine(Me, editStatus, previousButton, HardwareLineStateEnum.Disabled))
+            AddStatusDisplayLine(New OtherDeviceBase.StatusDisplayLine(Me, previousStatus, previousButton, HardwareLineStateEnum.Disabled))
 
             Dim linedFadeButton = New DRAirenceButton(NativeMethods.ControlEnum.SW_LED_21) With {.Actions = New OtherDeviceLineActions(New QaeControl(QaeControl.ActionEnum.LineVolUp)), .OnColor = NativeMethods.colors_t.GREEN, .OffColor = NativeMethods.colors_t.NONE}
             Buttons.Add(linedFadeButton.ControlItem, linedFadeButton)
