@@ -95,7 +95,18 @@ Public Class NativeMethods
     End Sub
 
     <DllImport(_myModuleName, EntryPoint:="airenceEnableLogging", CharSet:=CharSet.Ansi, CallingConvention:=CallingConvention.Cdecl)>
+    Private Shared Function _EnableLogging(state As Boolean) As IntPtr
+    End Function
+
     Public Shared Function EnableLogging(state As Boolean) As String
+        Dim resultString As String = Nothing
+
+        Dim strPointer As IntPtr = _EnableLogging(state)
+        If strPointer <> IntPtr.Zero Then
+            resultString = Marshal.PtrToStringAnsi(strPointer)
+        End If
+
+        Return resultString
     End Function
 
     <DllImport(_myModuleName, EntryPoint:="airenceGetLastError", CharSet:=CharSet.Auto, CallingConvention:=CallingConvention.Cdecl)>
