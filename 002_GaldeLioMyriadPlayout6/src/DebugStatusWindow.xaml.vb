@@ -122,6 +122,14 @@ Partial Public Class DebugStatusWindow
         End Sub
 
         ''' <summary>
+        ''' Releases the ListChanged and CurrentOCPItemsChanged handlers from the station's objects.
+        ''' </summary>
+        Friend Sub DetachFromStation()
+            _StationQaeItems = Nothing
+            _CurrentInformation = Nothing
+        End Sub
+
+        ''' <summary>
         ''' WithEvents means assigning a new object moves the CurrentOCPItemsChanged handler from
         ''' the old object to the new one.
         ''' </summary>
@@ -314,9 +322,13 @@ Partial Public Class DebugStatusWindow
         ' Restores the window if it was minimised.
         f.WindowState = WindowState.Normal
         f.BringIntoView()
+        f.Activate()
     End Sub
 
     Private Sub DebugStatusWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        For Each stationWrapper In AllStations
+            stationWrapper.DetachFromStation()
+        Next
         AllStations.Clear()
     End Sub
 End Class
