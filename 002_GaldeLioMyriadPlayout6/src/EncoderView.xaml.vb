@@ -119,9 +119,8 @@ Partial Public Class EncoderView
                     ' this also clears both proxies and detaches the WithEvents handlers from
                     ' the old connection.
                     BrEncoderServiceConnection = Nothing
-                Else
-                    ' This runs whenever the station changes, whether or not StartTile has
-                    ' been called.
+                ElseIf _IsStarted Then
+                    ' This runs whenever the station changes once StartTile has been called.
                     DoStartup()
                 End If
                 NotifyPropertyChanged("StationId") 'Must go after Startup as it could set this again
@@ -391,8 +390,8 @@ Partial Public Class EncoderView
             StopTile(False)
             Return False
         End If
-        ' The lock is applied first. A lock of 0 or more sets StationId, which can connect
-        ' straight away using the EncoderNumber already in place.
+        ' The lock is applied first. A lock of 0 or more sets StationId, which connects
+        ' straight away only if the tile is already started.
         LockToStationId = XmlFn.ReadSettingFromXml(Of Integer)(x, "lockToStationId", -1)
         EncoderNumber = XmlFn.ReadSettingFromXml(Of Integer)(x, "encoderNumber", 1)
         ShowStartStopButton = XmlFn.ReadSettingFromXml(Of Boolean)(x, "showStartStopButton", True)
