@@ -212,8 +212,6 @@ Partial Public Class HtmlDisplayView
         Dim XElement As New XElement("htmlDisplayViewSettings")
         XElement.Add(XmlFn.ToXElement(LockToStationId, "lockToStationId"))
         XElement.Add(XmlFn.ToXElementCData(_InitialUrl, "initialUrl"))
-        XElement.Add(">
-                   ")
 
         XElement.Add(XmlFn.ToXElement(_AutoRefreshInterval, "autoRefreshInterval"))
 
@@ -416,6 +414,7 @@ Partial Public Class HtmlDisplayView
     Public Async Function EnsureWebView2Async() As Task
 
         If _didWebView2Load Then Return
+        If _WebView2Control IsNot Nothing Then ShutdownWebView2()
 
         Try
             _WebView2Control = New Microsoft.Web.WebView2.Wpf.WebView2
