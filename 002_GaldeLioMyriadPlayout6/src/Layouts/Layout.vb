@@ -274,7 +274,7 @@ Public Class Layout
                 If Not headerInfoOnly Then
                     Try
                         Dim aElements = (From s In thisNode.Elements(XName.Get("screens", "http://schemas.galdelio.com/myriad/2016/windowLayout")).Elements(XName.Get("screen", "http://schemas.galdelio.com/myriad/2016/windowLayout"))
-                                         Order By s.@index
+                                         Order By Val(s.@index)
                                          Select s).ToList
                         ' Screens are appended to whatever the collection already holds. A screen
                         ' whose SetXml returns False is dropped without a report.
