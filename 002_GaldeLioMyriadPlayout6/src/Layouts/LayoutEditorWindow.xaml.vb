@@ -392,7 +392,7 @@ Public Class LayoutEditorWindow : Implements System.ComponentModel.INotifyProper
             ' AllMainWindows(index).ContainingPanel. So the count of main windows caps the number
             ' of screens. Example: with 2 main windows and screens 0 and 1, the new index 2 is
             ' refused.
-            Dim newScreenIndex As Integer = screens.LastOrDefault.Index + 1
+            Dim newScreenIndex As Integer = If(screens.LastOrDefault IsNot Nothing, screens.LastOrDefault.Index + 1, 0)
             If newScreenIndex >= My.Application.AllMainWindows.Count Then
                   MessageBox.Show(String.Format(PlayoutCoreResources.PlayoutStringResources.YouCannotAddAnotherScreenBecauseThisComputerOnlyHas0ScreensEnabledText, My.Application.AllMainWindows.Count), GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Warning)
                   Exit Sub
@@ -877,7 +877,10 @@ Public Class LayoutEditorWindow : Implements System.ComponentModel.INotifyProper
                               Try
                                     ' FileSystem.RenameFile takes a bare name, not a path, so only
                                     ' the file name part of the resolved path is passed. The file
-                                    ' stays in its current folder.
+                                    ' stays in its current folder. An existing file with the new
+                                    ' name is removed first, as the overwrite was confirmed.
+                                    Dim renameTarget As String = Path.Combine(Path.GetDirectoryName(oldLayout.Filename), Path.GetFileName(newFilename))
+                                    If File.Exists(renameTarget) AndAlso Not String.Equals(renameTarget, oldLayout.Filename, StringComparison.OrdinalIgnoreCase) Then File.Delete(renameTarget)
                                     My.Computer.FileSystem.RenameFile(oldLayout.Filename, Path.GetFileName(newFilename))
                                     oldLayout.Filename = newFilename
                                     Me.LayoutManager.ActiveLayout.Filename = oldLayout.Filename
