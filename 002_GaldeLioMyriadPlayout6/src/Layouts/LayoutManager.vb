@@ -322,12 +322,12 @@ Public Class LayoutManager
 
                 ' App layouts below the minimum version are only left out here. They are never
                 ' archived.
-                Dim tmpLayouts = ReadAllLayouts(appLayoutsPath).Layouts
+                Dim tmpLayouts = ReadAllLayouts(appLayoutsPath)?.Layouts
                 If tmpLayouts IsNot Nothing AndAlso tmpLayouts.Count > 0 Then
                     AllAppLayoutInfos.AddRange(tmpLayouts)
                 End If
                 'Copy xsd file(s) if any have been updated
-                For Each cFile In IO.Directory.GetFiles(appLayoutsPath, "*.xsd")
+                For Each cFile In If(tmpLayouts Is Nothing, New String() {}, IO.Directory.GetFiles(appLayoutsPath, "*.xsd"))
                     ' Each .xsd is copied when it is absent locally or when the app copy is newer.
                     ' Errors are swallowed per file, so one locked file does not stop the rest.
                     Try
@@ -346,7 +346,8 @@ Public Class LayoutManager
                 Next
 
                 ' Repeats until at least one local layout loads. When the folder has no usable
-                ' layout, the app layouts are copied in and the next pass reads them.
+                ' layout, the app layouts are copied in once and the next pass reads them.
+                Dim appLayoutsCopied As Boolean = False
                 Do While AllLocalLayoutInfos.Count <= 0
                     Dim foundLayouts = ReadAllLayouts(_LocalLayoutsPath)
                     If foundLayouts IsNot Nothing Then
@@ -382,6 +383,10 @@ Public Class LayoutManager
                                 MessageBox.Show(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.FollowingLayoutsWereNotCompatibleWithThisVersionMyriadHaveBeenMovedToText, localLayoutsArchivePath, vbLf, String.Join(vbCrLf, foundLayouts.RejectedFiles.ToArray), MyriadDatabaseCore6.My.Resources.DatabaseResources.DefaultMyriadLayoutsWillNowBeReInstalledText), GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
                             End If
                             'If there are no local layout files then copy any from the app path
+                            If appLayoutsCopied OrElse AllAppLayoutInfos.Count = 0 Then
+                                Exit Do
+                            End If
+                            appLayoutsCopied = True
                             report = $"No local files found, copying any found in app.path '{appLayoutsPath}'"
                             BRDebug.Append(report)
                             For Each cLayoutInfo As LayoutInfo In AllAppLayoutInfos
@@ -399,6 +404,8 @@ Public Class LayoutManager
                             End If
                             AllLocalLayoutInfos.AddRange(foundLayouts.Layouts)
                         End If
+                    Else
+                        Exit Do
                     End If
                 Loop
                 BRDebug.ExitMethod("Success")
