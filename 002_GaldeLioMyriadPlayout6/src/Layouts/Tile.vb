@@ -235,7 +235,9 @@ Namespace Layouts
 
       Dim ns As XNamespace = XNamespace.Get("http://schemas.galdelio.com/myriad/2016/windowLayout")
       Return New XElement(ns + "tile",
+                      If(Type IsNot Nothing,
                       New XAttribute("type", Type),
+                      Nothing),
                       New XAttribute("header", If(Header, "")),
                       If(RibbonIsMinimised,
                       New XAttribute("ribbonIsMinimised", RibbonIsMinimised),
