@@ -218,6 +218,8 @@ Partial Class MainWindow
                 Else
                     ' If no clock is returned, the test ends and reports the cycles completed so
                     ' far.
+                    _ClockLeakTestRunning = False
+                    TestClockButton.IsChecked = False
                     Exit While
                 End If
             End While
