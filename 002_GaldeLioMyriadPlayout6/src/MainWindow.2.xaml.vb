@@ -59,10 +59,10 @@ Partial Class MainWindow
 #Region " Properties - Implementation of IMainWindowBasic "
 
     Public Sub ProcessStationClosing(closingStation As ActiveStationInfo) Implements IMainWindow.ProcessStationClosing
-        ' Qae key bindings are disabled only when the closing station is the last entry of
-        ' ActiveStations, compared by reference. With no active stations LastOrDefault gives
-        ' Nothing, so only a Nothing argument matches.
-        If closingStation Is ActiveStations.LastOrDefault?.ActiveStationInfo Then DesktopAppShared.DisableQaeKeyBindings()
+        ' Qae key bindings are disabled only when the closing station is the only remaining
+        ' entry of ActiveStations, compared by reference. With no active stations LastOrDefault
+        ' gives Nothing, so only a Nothing argument matches.
+        If ActiveStations.Count <= 1 AndAlso closingStation Is ActiveStations.LastOrDefault?.ActiveStationInfo Then DesktopAppShared.DisableQaeKeyBindings()
     End Sub
 
     Public Sub ProcessStationClosed(stationId As Integer) Implements IMainWindow.ProcessStationClosed
@@ -268,7 +268,7 @@ Partial Class MainWindow
         If ActiveStations.Count > 0 Then
             ' Qae bindings are enabled after the application key bindings, and only when at
             ' least one station is open. ProcessStationClosing turns them off again when the
-            ' last entry in the list closes.
+            ' only remaining entry in the list closes.
             DesktopAppShared.EnableQaeKeyBindings()
         End If
 
