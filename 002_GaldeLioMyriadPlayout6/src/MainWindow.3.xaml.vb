@@ -32,6 +32,7 @@ Partial Friend Class MainWindow : Inherits Window : Implements INotifyPropertyCh
 #Region "Window Properties"
 
     Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+        MyBase.OnSourceInitialized(e)
         If TelerikMethods.Current.IsDarkTheme Then  ' Background colour needs to be set for dark themes to not flash white during the loading of a new window.  For Light themes using the white background causes the loading flash in colour contrast.
             BackgroundColourManager.HookWindowForBackground(Me)
         End If
