@@ -350,7 +350,7 @@ Partial Class MainWindow
         ' info, the id stays 0.
         If station?.ActiveStationInfo?.StationInfo IsNot Nothing Then
             stationId = station.ActiveStationInfo.StationInfo.StationId
-        ElseIf ActiveStations?.FirstOrDefault?.ActiveStationInfo IsNot Nothing Then
+        ElseIf ActiveStations?.FirstOrDefault?.ActiveStationInfo?.StationInfo IsNot Nothing Then
             stationId = ActiveStations.FirstOrDefault.ActiveStationInfo.StationInfo.StationId
         End If
         Dim vm As New Adverts.AdvertManagementWindow(My.Application.MyriadDatabase, stationId)
