@@ -94,8 +94,8 @@ Partial Friend Class MainWindow
                 My.Application.AddEventToDirectoryAsync(New EventItem(CInt(DirectoryEventClassificationEnum.System), CInt(DirectoryEventSubClassificationEnum.StationSettings), String.Empty, DirectoryEventStatusEnum.Debug))
             End If
             For Each activeStation1 In ActiveStations
-                If activeStation1 IsNot Nothing Then
-                    app.MyriadDatabase.ScheduleStorage.ReadStationsItemCounts(stationId, False)
+                If activeStation1?.ActiveStationInfo IsNot Nothing Then
+                    app.MyriadDatabase.ScheduleStorage.ReadStationsItemCounts(activeStation1.ActiveStationInfo.StationInfo.FamilyStationId, False)
                 End If
             Next
         End If
