@@ -220,7 +220,10 @@ Public Class MediaCommandEditor
         If loadWebView Then
             Me.IsEditorLoading = True
 
-            ' Disposes any control left over from an earlier failed attempt.
+            ' Removes and disposes any control left over from an earlier failed attempt.
+            If Me._WebView2Control IsNot Nothing Then
+                Me._parentElement.Children.Remove(Me._WebView2Control)
+            End If
             Me._WebView2Control?.Dispose()
 
             Try
@@ -291,7 +294,11 @@ Public Class MediaCommandEditor
         ' Blank or whitespace-only text passes through unchanged, and Nothing is sent as "".
         If Not String.IsNullOrWhiteSpace(text) Then
             ' CRLF and lone CR are both turned into LF before splitting.
-            Dim lines As String() = text.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Split(vbLf)
+            Dim normalized As String = text.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
+            If normalized.EndsWith(vbLf, StringComparison.Ordinal) Then
+                normalized = normalized.Substring(0, normalized.Length - 1)
+            End If
+            Dim lines As String() = normalized.Split(vbLf)
             text = ""
             For Each line As String In lines
                 ' Drops the version line whatever its spacing or case. For example, "  Const
