@@ -107,6 +107,7 @@ Partial Public Class MediaPreviewView
                         'If the start is zero then its just an end setting
                         sentTimings.Start = endTime
                     ElseIf sender.TimingParam = TimingParamEnum.Segue AndAlso startTime <> TimeSpan.Zero _
+                        AndAlso sender.MediaTiming.OverallMediaLength IsNot Nothing _
                         AndAlso IsTimeNear(endTime, sender.MediaTiming.OverallMediaLength.End, 0.5) Then
                         'If the start is not zero and we are at the end, then its just an end setting
                         sentTimings.End = startTime
@@ -129,7 +130,7 @@ Partial Public Class MediaPreviewView
                 If sender.MediaTiming.TimingType = MediaItemTimingPointsEnum.Intro Then
                     ' Each Intro field that still equalled the old start follows the new start.
                     ' Fields that were set to something else keep their values.
-                    If MediaItem.Intro.End.Equals(wasIntroOrStart) Then MediaItem.Intro.SetStartAndEnd(sentTimings.Start, sentTimings.Start)
+                    If MediaItem.Intro.End.Equals(wasIntroOrStart) Then MediaItem.Intro.End = sentTimings.Start
 
                     If MediaItem.Intro.Start.Equals(wasIntroOrStart) Then
                         MediaItem.Intro.Start = sentTimings.Start
@@ -395,9 +396,9 @@ Partial Public Class MediaPreviewView
             Case SmoothEditZoomModeEnum.ToSelection
                 WaveFormDisplay.ZoomToSelection(True)
             Case SmoothEditZoomModeEnum.ToSelectionStart
-                WaveFormDisplay.ZoomToSelectionEnd(True)
-            Case SmoothEditZoomModeEnum.ToSelectionEnd
                 WaveFormDisplay.ZoomToSelectionStart(True)
+            Case SmoothEditZoomModeEnum.ToSelectionEnd
+                WaveFormDisplay.ZoomToSelectionEnd(True)
         End Select
     End Sub
 
