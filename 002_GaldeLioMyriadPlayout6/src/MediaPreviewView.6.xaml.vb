@@ -28,10 +28,9 @@ Partial Public Class MediaPreviewView
 
                 ts = Me.MediaItem.Intro.End
                 If ts.Equals(e.OldValue) Then
-                    ' When the intro end matches the old value, start and end are both moved to
-                    ' the new value, so the start check below then no longer matches the old
-                    ' value.
-                    Me.MediaItem.Intro.SetStartAndEnd(e.NewValue, e.NewValue)
+                    ' When the intro end matches the old value, the end is moved to the new value,
+                    ' and the start moves with it only when it also matches the old value.
+                    Me.MediaItem.Intro.SetStartAndEnd(If(Me.MediaItem.Intro.Start.Equals(e.OldValue), e.NewValue, Me.MediaItem.Intro.Start), e.NewValue)
                 End If
 
                 ts = Me.MediaItem.Intro.Start
