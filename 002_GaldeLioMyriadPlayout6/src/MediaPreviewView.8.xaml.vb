@@ -147,7 +147,7 @@ Partial Public Class MediaPreviewView
             End If
 
         Catch ex As Exception
-
+            Debug.ReportError("cueing a media item into the player", ex, True, True)
         Finally
             _CueingSemaphore.Release()
         End Try
