@@ -211,7 +211,11 @@ Partial Public Class MediaPreviewWindow
         ProcessHwLineAssignmentEventAsync(e.Assignment, e.IsOn, True, e.SourceReference)
     End Sub
     Private Sub ProcessHwLineAssignmentEventAsync(assignment As LineAssignmentBase, isOn As Boolean, triggerOnClear As Boolean, sourceReference As String)
-        ' Hardware events can arrive off the UI thread, so IsActive is read through the
+        If Not Me.Dispatcher.CheckAccess() Then
+            Me.Dispatcher.Invoke(Sub() ProcessHwLineAssignmentEventAsync(assignment, isOn, triggerOnClear, sourceReference))
+            Exit Sub
+        End If
+        ' Hardware events can arrive off the UI thread, so the handling runs through the
         ' Dispatcher. Only the focused preview window reacts to control lines.
         If Not Me.Dispatcher.Invoke(Function() Me.IsActive) Then
             Exit Sub
