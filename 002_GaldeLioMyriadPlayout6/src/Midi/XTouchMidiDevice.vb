@@ -368,8 +368,6 @@ Public Class XTouchMidiDevice
 					_ProcessingMessageSemaphore.Release()
 				End If
 			End Try
-		ElseIf Not TypeOf e.MidiEvent Is NoteEvent AndAlso TypeOf e.MidiEvent Is PitchWheelChangeEvent AndAlso IsInRange(e.MidiEvent.Channel, 1, _MidiDeviceChannels.Count) Then
-			_MidiDeviceChannels(e.MidiEvent.Channel - 1).FaderPositionChanged(e.MidiEvent)
 		End If
 	End Sub
 
