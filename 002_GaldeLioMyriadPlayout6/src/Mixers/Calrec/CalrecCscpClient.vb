@@ -212,12 +212,16 @@ Public Class CalrecCscpClient
 
     Private Async Function ConnectionLoopAsync(token As CancellationToken) As Task
         While Not token.IsCancellationRequested
+            Dim tcp As New TcpClient()
+            Dim stream As NetworkStream = Nothing
             Try
-                _tcp = New TcpClient()
+                _tcp = tcp
                 ' ConnectAsync takes no token, so a cancellation is only noticed after the connect
                 ' attempt ends.
-                Await _tcp.ConnectAsync(_host, _port)
-                _stream = _tcp.GetStream()
+                Await tcp.ConnectAsync(_host, _port)
+                token.ThrowIfCancellationRequested()
+                stream = tcp.GetStream()
+                _stream = stream
 
                 ' This is sent before Connected is raised, so handlers find the stream already
                 ' set. A failure here counts as a lost connection and triggers a retry.
@@ -231,14 +235,14 @@ Public Class CalrecCscpClient
                 RaiseEvent ProtocolError($"Calrec connection lost: {ex.Message}")
             Finally
                 Try
-                    _stream?.Close()
-                    _tcp?.Close()
+                    stream?.Close()
+                    tcp.Close()
                 Catch
                 End Try
                 ' Clearing these makes IsConnected false and makes SendCommandAsync throw until
                 ' the next connect succeeds.
-                _stream = Nothing
-                _tcp = Nothing
+                Interlocked.CompareExchange(_stream, Nothing, stream)
+                Interlocked.CompareExchange(_tcp, Nothing, tcp)
             End Try
 
             If token.IsCancellationRequested Then Exit While
@@ -282,7 +286,8 @@ Public Class CalrecCscpClient
     Private Async Function SendCommandAsync(command As UShort, data As Byte()) As Task
         ' The check runs before taking the lock. The connection loop sets _stream to Nothing
         ' between attempts, so commands sent while reconnecting fail here.
-        If _stream Is Nothing Then
+        Dim stream As NetworkStream = _stream
+        If stream Is Nothing Then
             Throw New InvalidOperationException("Not connected.")
         End If
 
@@ -307,7 +312,7 @@ Public Class CalrecCscpClient
             }
             frame.AddRange(data)
             frame.Add(CalculateChecksum(cmdMsb, cmdLsb, data))
-            Await _stream.WriteAsync(frame.ToArray(), 0, frame.Count)
+            Await stream.WriteAsync(frame.ToArray(), 0, frame.Count)
         Finally
             _sendLock.Release()
         End Try
