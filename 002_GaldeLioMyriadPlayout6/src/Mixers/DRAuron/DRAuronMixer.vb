@@ -481,6 +481,12 @@ Public Class DRAuronMixer
                         Exit Do
                     End If
                 Catch Ex As Exception
+                    If TcpClient.Connected Then
+                        StopConnection()
+                        TcpClient.Dispose()
+                        ProgressWindow?.Close()
+                        Throw
+                    End If
                 End Try
 
                 ' The progress window appears only for a first connection, after the first failed
@@ -513,6 +519,7 @@ Public Class DRAuronMixer
             ' The thrown timeout reaches the outer Catch, which arms the reconnect timer. So a
             ' failed first connection also keeps retrying every 5 seconds.
             If _EmberClient Is Nothing Then
+                TcpClient.Dispose()
                 Throw New TimeoutException(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.ConnectionAttemptToDRAuronMixerTimedOutText)
             End If
 
