@@ -462,6 +462,7 @@ Namespace Mixers.Wheatstone
             ' The response is awaited but not used. A failed send is reported through ReportError
             ' inside the send method.
             Await SendMessageAndReadResponseAsync("<>")
+            _KeepAliveTimer?.Start()
         End Sub
 
 #End Region
