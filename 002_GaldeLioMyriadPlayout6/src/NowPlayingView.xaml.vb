@@ -431,6 +431,7 @@ Public Class NowPlayingView
     Private Sub FillWithCurrentItem(item As NowPlayingEditorItem)
         If item Is Nothing Then Return
         Dim activeinfo = ActiveStationInfo
+        If activeinfo Is Nothing Then Return
         Dim connection = MyriadConnectionBase.GetStationCurrentInfo(activeinfo.StationInfo.StationId)
         If connection Is Nothing Then
             MessageBox.Show(MyriadDatabaseCore6.My.Resources.DatabaseResources.NowPlayingInformationForThisStationCouldNotBeFoundText, GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
@@ -447,9 +448,8 @@ Public Class NowPlayingView
                                   ?.MyriadLog _
                                   ?.GetNewLogItemFromMediaItem(New MediaItem)
                 Else
-                    ' This assigns the list entry itself, unlike the change handler, which assigns
-                    ' DeepCopy results.
-                    item.LogItem = .CurrentOcpLogItems.Skip(item.ItemIndex).FirstOrDefault
+                    ' This assigns a DeepCopy of the list entry, like the change handler.
+                    item.LogItem = .CurrentOcpLogItems.Skip(item.ItemIndex).FirstOrDefault?.DeepCopy
                 End If
 
             End SyncLock
@@ -542,6 +542,7 @@ Public Class NowPlayingView
 
                             'Always return the current OCP items
                             If Not .CurrentOcpLogItems.Count > 1 Then
+                                If .CurrentOcpLogItems.Count = 0 Then .CurrentOcpLogItems.Add(New LogItem With {.MediaItem = New MediaItem})
                                 .CurrentOcpLogItems.Add(NextToPlayItem.LogItem)
                             Else
                                 .CurrentOcpLogItems(1) = NextToPlayItem.LogItem
