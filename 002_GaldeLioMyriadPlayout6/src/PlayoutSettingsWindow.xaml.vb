@@ -518,7 +518,7 @@ Partial Friend Class PlayoutSettingsWindow
             ' to solve flash white on load for dark theme
             BackgroundColourManager.HookWindowForBackground(Me)
         End If
-
+        MyBase.OnSourceInitialized(e)
     End Sub
 
     Private Sub PlayoutSettingsWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
@@ -889,6 +889,7 @@ Partial Friend Class PlayoutSettingsWindow
                         UpdateStationName()
                     End If
                     cursor.DisableCursorOverride = False
+                    myriaddb.CloseDatabase()
                 End If
             End Using
         Else
@@ -928,6 +929,7 @@ Partial Friend Class PlayoutSettingsWindow
                             Stations.Add(selectedStation)
                         Next
                     End If
+                    .CloseDatabase()
                     ' Also reached when ReadStationInfosAsync returns Nothing; the list is then
                     ' empty and UpdateStationName shows the unknown text.
                     UpdateStationName()
@@ -1159,7 +1161,7 @@ EventItem.IdFields.SettingsType.MediaEngine, item.StationInfo.ToString, "", Dire
                 ' Connect to the Console as a 2 stage process - create the S101 connection window to the Console and then Ember+ communications over the open connection
 
                 ' Create an S101 connection as a TCP socket
-                Dim client As New TcpClient()
+                Using client As New TcpClient()
                 ' Task.Wait(10000) is synchronous, so the window does not respond for up to 10
                 ' seconds. A timeout returns False and shows the message. A refused or failed
                 ' connection makes Wait throw AggregateException, which the catch below unwraps.
@@ -1201,6 +1203,7 @@ EventItem.IdFields.SettingsType.MediaEngine, item.StationInfo.ToString, "", Dire
                     End Using
 
                 End Using
+                End Using
             Catch ex As AggregateException
                 ' Wait wraps connection errors in AggregateException; the inner exception is
                 ' reported so the message names the underlying error.
@@ -1228,7 +1231,7 @@ EventItem.IdFields.SettingsType.MediaEngine, item.StationInfo.ToString, "", Dire
                 ' Connect to the Console as a 2 stage process - create the S101 connection window to the Console and then Ember+ communications over the open connection
 
                 ' Create an S101 connection as a TCP socket
-                Dim client As New TcpClient()
+                Using client As New TcpClient()
                 ' Same 10-second wait, exception unwrapping and button restore as the DHD test.
                 If Not client.ConnectAsync(DRAuronMixerConnectionSettings.Host, DRAuronMixerConnectionSettings.Port).Wait(10000) Then
                     MessageBox.Show(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.MyriadCouldNotConnectToDRAuronUnitOnThatAddressText, GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Error)
@@ -1264,6 +1267,7 @@ EventItem.IdFields.SettingsType.MediaEngine, item.StationInfo.ToString, "", Dire
                         End If
                     End Using
 
+                End Using
                 End Using
             Catch ex As AggregateException
                 ReportError(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.ConnectingToDrauronConsoleToReadChannelsListText, ex.InnerException, False, False)
