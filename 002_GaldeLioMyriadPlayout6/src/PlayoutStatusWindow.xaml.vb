@@ -114,6 +114,7 @@ Friend Class PlayoutStatusWindow
         ' Restore a minimised window before bringing it forward.
         look.WindowState = WindowState.Normal
         look.BringIntoView()
+        look.Activate()
     End Sub
 
 End Class
