@@ -121,7 +121,9 @@ Public Class SRMMixer
     ''' </summary>
     Private Sub SendToMixer(sendString As String)
         If _SerialPort IsNot Nothing Then
-            _SendMessageQueue.Enqueue(sendString)
+            SyncLock _SendMessageQueue
+                _SendMessageQueue.Enqueue(sendString)
+            End SyncLock
             _SendTimer.Start()
         End If
     End Sub
@@ -136,7 +138,10 @@ Public Class SRMMixer
         Try
             ' Dequeue on an empty queue throws InvalidOperationException, which the outer handler
             ' catches, so an idle tick does nothing.
-            Dim sendstring As String = _SendMessageQueue.Dequeue
+            Dim sendstring As String
+            SyncLock _SendMessageQueue
+                sendstring = _SendMessageQueue.Dequeue
+            End SyncLock
             Try
                 If _SerialPort IsNot Nothing AndAlso _SerialPort.IsOpen Then
                     _SerialPort.WriteLine(sendstring)
@@ -144,9 +149,11 @@ Public Class SRMMixer
             Catch ex As Exception
                 ' Ignore any errors writing to the port to prevent hanging the thread
             End Try
-            If HasItems(_SendMessageQueue) Then
-                _SendTimer.Start()
-            End If
+            SyncLock _SendMessageQueue
+                If HasItems(_SendMessageQueue) Then
+                    _SendTimer.Start()
+                End If
+            End SyncLock
         Catch ex As InvalidOperationException
         Catch ex As Exception
 
@@ -221,7 +228,7 @@ Public Class SRMMixer
                 valueString = recieveString.Substring(2)
             End If
             ' The first two characters are the command and the rest is its value.
-            Select Case recieveString.Substring(0, 2).ToUpper
+            Select Case Left(recieveString, 2).ToUpper
                 Case "!B"
                     Select Case valueString.Length
                         ' Each channel has one hex digit, and a set &H8 bit means the fader is
@@ -331,6 +338,7 @@ Public Class SRMMixer
                     End If
                     _SerialPort = Nothing
                 End If
+                _SendTimer.Dispose()
             End If
         End If
         ' This is set even when called with disposing False, so later calls do nothing.
