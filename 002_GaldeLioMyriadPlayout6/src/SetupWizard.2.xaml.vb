@@ -284,6 +284,7 @@ Partial Friend Class SetupWizard
         ' does not reset the radio buttons, and it does not read the command-line arguments
         ' again.
         LoadSettings(False)
+        If ImportSQLSettings AndAlso Not ImportFileLocations Then DataLocation = ""
 
         MessageBox.Show(My.Resources.SetupWizardResources.YourSettingsHaveBeenImportedReviewTheseCompleteSetupWizardText,
                         GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Information)
@@ -392,6 +393,7 @@ Partial Friend Class SetupWizard
 
 
     Protected Overrides Sub OnSourceInitialized(ByVal e As EventArgs)
+        MyBase.OnSourceInitialized(e)
         ' The dark-theme background hook runs when the window's source is initialised. That is
         ' the first point at which the window has a native handle.
         If TelerikMethods.Current.IsDarkTheme Then GaldeLio.Common6.UI.BackgroundColourManager.HookWindowForBackground(Me)
