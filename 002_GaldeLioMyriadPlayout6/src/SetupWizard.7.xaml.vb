@@ -45,7 +45,7 @@ Partial Friend Class SetupWizard
         _Progress.AddAction(MyriadDatabaseCore6.My.Resources.SetupWizardResources.InstallingLocaldbEngineText)
         Dim InstallWatch = Stopwatch.StartNew()
         Try
-            Dim LocalDBInstallProcess As New Process
+            Using LocalDBInstallProcess As New Process
             LocalDBInstallProcess.StartInfo.FileName = "msiexec.exe"
             LocalDBInstallProcess.StartInfo.Arguments = "/passive /i """ & InstallerPath & """ IACCEPTSQLLOCALDBLICENSETERMS=YES"
             If LocalDBInstallProcess.Start() Then
@@ -60,8 +60,12 @@ Partial Friend Class SetupWizard
                     Return False
                 End If
             End If
+            End Using
         Catch ex As Exception
-
+            _Progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Error
+            ReportError(MyriadDatabaseCore6.My.Resources.SetupWizardResources.InstallingLocaldbEngineText, ex, False)
+            ExitMethod2(DebugMode.Setup, "LocalDB Installation failed")
+            Return False
         End Try
         InstallWatch.Stop()
         _WindowMetrics.TrackMetric("LocalDBInstallDuration", InstallWatch.ElapsedMilliseconds, Metric_Props)
