@@ -259,6 +259,8 @@ Partial Friend Class SetupWizard
 
         End With
 
+        cts.Cancel()
+
       End If
 
       pConfigure.Progress = 100
