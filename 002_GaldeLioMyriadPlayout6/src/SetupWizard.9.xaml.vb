@@ -42,7 +42,10 @@ Partial Class SetupWizard
                 Try
                     ' Task.Run keeps the window responsive while the directory database opens. A
                     ' False result means stay on this page.
-                    If Not Await Task.Run(Function() .OpenDatabaseAsync()) Then Return False
+                    If Not Await Task.Run(Function() .OpenDatabaseAsync()) Then
+                        _DirectoryDatabase = Nothing
+                        Return False
+                    End If
 
                     Try
                         Await _DirectoryDatabase.CreateContactForWindowsLoginAsync(False)
@@ -50,12 +53,15 @@ Partial Class SetupWizard
                     Catch ex As Exception
                         ReportError(MyriadDatabaseCore6.My.Resources.SetupWizardResources.CreatingANewAccountInTheSecurityDatabaseErrorText, ex, False)
                         ExitMethod2(DebugMode.Problem, "couldn't create user account")
+                        Dim closeTask As Task = _DirectoryDatabase.CloseDatabaseAsync(True)
+                        _DirectoryDatabase = Nothing
                         Return False
                     End Try
 
                 Catch ex As Exception
-
+                    ReportError(MyriadDatabaseCore6.My.Resources.SetupWizardResources.CreatingANewAccountInTheSecurityDatabaseErrorText, ex, False)
                     ExitMethod2(DebugMode.Problem, "directory failure")
+                    _DirectoryDatabase = Nothing
                     Return False
                 End Try
             End With
@@ -184,7 +190,7 @@ Partial Class SetupWizard
 
                     Dim writeResult As IntegerResult = Await _MyriadDatabase.WriteNewStationExportAsync(SelectedStationExportSettings)
                     If writeResult?.FailOrExceptionMessage > "" Then
-
+                        MessageBox.Show(writeResult.FailOrExceptionMessage, GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Warning)
                     End If
 
                 End If
