@@ -282,13 +282,13 @@ Partial Class SetupWizard
 
                ' Reading AvailableLocalDrives here runs its one-time default, which picks the
                ' largest drive and sets DataLocation through SelectedLocalDrive. Doing this first
-               ' means the registry value written on the next lines overrides that default. If
+               ' means a non-empty registry value written on the next lines overrides that default. If
                ' the order were reversed, the first later read of the drive list would replace
                ' the older-version location.
                Dim locations = AvailableLocalDrives
                Dim v4DataLocation As String
                v4DataLocation = BRRegistry.ReadString(BRRegistry.HiveConstants.HKEY_LOCAL_MACHINE, keyPath, "Data", "")
-               DataLocation = v4DataLocation
+               If v4DataLocation > "" Then DataLocation = v4DataLocation
                ' Any non-empty stored path counts as existing settings. Comparing a Nothing or
                ' empty string with "" gives False.
                HasMyriadv4Settings = (v4DataLocation > "")
