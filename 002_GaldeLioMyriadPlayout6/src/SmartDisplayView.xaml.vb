@@ -228,7 +228,7 @@ Partial Public Class SmartDisplayView
     ''' Any failure reading the state is ignored so that auto update below still starts.
     ''' </summary>
     Private Async Function GetLineStateAndUpdateDisplayAsync() As Task
-        If _ViewModel.HardwareLineAddress.HasValidLineSettings AndAlso _HardwareManager IsNot Nothing Then
+        If _ViewModel.HardwareLineAddress IsNot Nothing AndAlso _ViewModel.HardwareLineAddress.HasValidLineSettings AndAlso _HardwareManager IsNot Nothing Then
             Try
                 Dim lineStateEnum = Await _HardwareManager.GetHardwareLineStateAsync(_ViewModel.HardwareLineAddress)
                 Dim isOn = (lineStateEnum = GaldeLio.HardCoreClient6.HardwareLineStateEnum.[On])
