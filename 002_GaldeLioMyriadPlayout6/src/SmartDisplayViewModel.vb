@@ -1154,7 +1154,7 @@ Public Class SmartDisplayViewModel
         If Not Await _UpdateInProgressSemaphore.WaitAsync(TimeSpan.FromSeconds(5)) Then Exit Function
         Try
             Dim httpVal As String = ""
-            Dim requestMessage = New HttpRequestMessage(HttpMethod.Get, Me.TextSourceUrl)
+            Using requestMessage = New HttpRequestMessage(HttpMethod.Get, Me.TextSourceUrl)
             If Me.TextSourceUrlUseBasicAuth Then
                 ' The credentials are "username:password" in ASCII, Base64-encoded. They are set
                 ' on this request only, not on the shared client.
@@ -1164,7 +1164,7 @@ Public Class SmartDisplayViewModel
             End If
 
 
-            Dim response As HttpResponseMessage = Await WebUtilitiesShared.SharedHttpClient.SendAsync(requestMessage)
+            Using response As HttpResponseMessage = Await WebUtilitiesShared.SharedHttpClient.SendAsync(requestMessage)
             ' A non-success status throws here. The catch below shows the general error text, with
             ' the exception message as tooltip.
             response.EnsureSuccessStatusCode()
@@ -1222,6 +1222,8 @@ Public Class SmartDisplayViewModel
             Else
                 Me.TextValue = httpVal
             End If
+            End Using
+            End Using
 
 
         Catch ex As Exception
