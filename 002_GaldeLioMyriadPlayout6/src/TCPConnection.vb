@@ -385,30 +385,32 @@ Public Class TCPConnection
                     ExitMethod2(logLevel, "Already connecting/connected")
                     Exit Sub
                 End If
-                'If not connected, but matches the connection description do a stop/start
-                StopConnection()
             End If
+            'If not connected, or the connection description differs, do a stop/start
+            StopConnection()
         End If
         _RemoteComputerAddress = computerAddress
         _RemoteComputerPort = computerPort
         Dim wasConnectedAtLeastOnce = False
-        ' Each start gets a new token source; StopConnection cancels only the latest one.
-        _CancelationTokenSource = New CancellationTokenSource()
+        ' Each start gets a new token source; StopConnection cancels only the latest one, and
+        ' this loop keeps its own, so a stopped loop ends rather than reading a newer connection.
+        Dim cancelationTokenSource As New CancellationTokenSource()
+        _CancelationTokenSource = cancelationTokenSource
         ' After each network loop ends, reconnect until cancelled. A failed connect ends the whole
         ' method without further retries.
         Do
-            If Await DoConnectAsync(_CancelationTokenSource.Token, silentMode) Then
+            If Await DoConnectAsync(cancelationTokenSource.Token, silentMode) Then
                 wasConnectedAtLeastOnce = True
             Else
                 ExitMethod2(logLevel, "Failed to connect, Result:False")
                 Exit Sub
             End If
 
-            Await DoNetworkLoopAsync(_CancelationTokenSource.Token)
-        Loop Until _CancelationTokenSource.IsCancellationRequested
+            Await DoNetworkLoopAsync(cancelationTokenSource.Token)
+        Loop Until cancelationTokenSource.IsCancellationRequested
 
         ' If cancellation left the link open, close it here so Disconnected is raised.
-        If _Status >= StatusEnum.Connected Then
+        If _Status >= StatusEnum.Connected AndAlso cancelationTokenSource Is _CancelationTokenSource Then
             CloseNetConnection()
         End If
         ExitMethod2(logLevel, $"Was connected at least once, Result:{wasConnectedAtLeastOnce}")
@@ -433,6 +435,7 @@ Public Class TCPConnection
         _NetworkBuffer = "" 'Reset the buffer
         ' The client is IPv4 only. NoDelay disables Nagle batching so short commands go out
         ' immediately.
+        _TcpClient?.Close()
         _TcpClient = New TcpClient(AddressFamily.InterNetwork) With {.ReceiveBufferSize = Me.ReceiveBufferSize, .NoDelay = True}
 
         Status = StatusEnum.Connecting
@@ -564,7 +567,7 @@ Public Class TCPConnection
                     AddToNetworkBuffer(rawString)
                 Else ' read 0, server terminated connection
                     ___BRDebug.Append("Read zero bytes from network stream - server terminated connection?")
-                    CloseNetConnection()
+                    If Not ct.IsCancellationRequested Then CloseNetConnection()
                     Exit Do
                 End If
             Catch ode As ObjectDisposedException
@@ -574,7 +577,7 @@ Public Class TCPConnection
             Catch socketException As SocketException
                 Dim logString = "Failed to read data from stream (socketException) " & socketException.NativeErrorCode.ToString
                 ___BRDebug.Append(logString) 'Prefix required as actual log occurs on different thread so that stream is not blocked
-                CloseNetConnection()
+                If Not ct.IsCancellationRequested Then CloseNetConnection()
                 ' These codes are expected drops and are not reported. Every other socket error is
                 ' reported after the connection is closed.
                 Select Case socketException.NativeErrorCode
@@ -588,7 +591,7 @@ Public Class TCPConnection
             Catch generalException As Exception
                 Dim logString = "Failed to read data from stream (generalException) " & generalException.ToString
                 ___BRDebug.Append(logString) 'Prefix required as actual log occurs on different thread so that stream is not blocked
-                CloseNetConnection()
+                If Not ct.IsCancellationRequested Then CloseNetConnection()
                 ReportError(Nothing, String.Format(My.Resources.GeneralResources.GeneralExceptionWhileConnectedTo01Text, _RemoteComputerAddress, _RemoteComputerPort), generalException, True)
                 ExitMethod2(logLevel, "General exception")
                 Return False
@@ -664,7 +667,7 @@ Public Class TCPConnection
             Else
                 ' Matching ignores case, so a closing tag such as "</REPLY>" also ends a "<Reply"
                 ' message.
-                Dim position As Integer = _NetworkBuffer.IndexOf(useIndicator, StringComparison.InvariantCultureIgnoreCase)
+                Dim position As Integer = _NetworkBuffer.IndexOf(useIndicator, StringComparison.OrdinalIgnoreCase)
                 If position < 0 Then
                     Exit Do ' no match
                 Else
@@ -693,7 +696,7 @@ Public Class TCPConnection
                     Dim ackType = out.Substring(0, spacePos).ToUpper
                     If ackType = "+CONNECTED" Then ' the SQAudio reply to "NET AUDIO CONNECT [LISTEN](0,1)"
                         ' This is the text after the first space of the reply.
-                        ServerInformation = out.Substring(spacePos + 1) ' it contains version & ready for play info.
+                        ServerInformation = If(spacePos < out.Length, out.Substring(spacePos + 1), "") ' it contains version & ready for play info.
                         RaiseEvent ServerInformationRecieved(Me, Nothing)
                     End If
                     RaiseEvent MessageReceived(Me, New MessageEventArgs(out))
