@@ -798,14 +798,19 @@ Public Class XKeysDevice
                                     ' DoShuttleFinish runs. The handler is then cleared, so the
                                     ' next movement finds its target again.
                                     Case 0 'not shuttling
+                                        Interlocked.Exchange(_CurrentShuttlePositionValue, 0)
                                         _ShuttleTimer?.Stop()
                                         currentHandler.DoShuttleFinish()
                                         _CurrentShuttleHandler = Nothing
                                 End Select
                             End If
                         End If
-                    Catch
-
+                    Catch ex As Exception
+                        ReportError("handling the jog or shuttle", ex)
+                        _ShuttleTimer?.Stop()
+                        Interlocked.Exchange(_CurrentShuttlePositionValue, 0)
+                        Interlocked.Exchange(_CurrentShuttleDeviceValue, 0)
+                        _CurrentShuttleHandler = Nothing
                     End Try
                 Else
                     ' With no movement and both wheels at rest, the stored target is dropped so it
@@ -1042,6 +1047,12 @@ Public Class XKeysDevice
                 _MetricsWatcher.TrackEvent("Startup", metricsStringValues, metricsNumericValues)
                 _MetricsWatcher.TrackException(ex, "XKeys Startup", metricsStringValues, metricsNumericValues)
                 ReportError("connecting to the Pie Device", ex)
+                Try
+                    device.CloseInterface()
+                Catch
+                    'could have been unplugged in error condition
+                End Try
+                _PieDevice = Nothing
 
                 ExitMethod("Failed due to exception")
                 Return False
