@@ -39,6 +39,7 @@ Public Class Helpers
         Try
             Process.Start(url)
         Catch ex As Exception
+            System.Diagnostics.Trace.TraceError("Failed to open url '" & url & "': " & ex.ToString())
         End Try
     End Sub
 
@@ -57,6 +58,7 @@ Public Class Helpers
         Try
             Process.Start(HelpUrl)
         Catch ex As Exception
+            System.Diagnostics.Trace.TraceError("Failed to open help url '" & HelpUrl & "': " & ex.ToString())
         End Try
     End Sub
 
