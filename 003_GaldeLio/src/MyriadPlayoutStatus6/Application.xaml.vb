@@ -130,6 +130,7 @@ Public Class Application
 
 #End Region
         Private Async Sub _AppTimer_Elapsed(sender As Object, e As ElapsedEventArgs) Handles _AppTimer.Elapsed
+            Try
             If _TimeSinceLastStatisticsStopwatch Is Nothing OrElse
                 _TimeSinceLastStatisticsStopwatch.Elapsed > STATS_INTERVAL Then
 
@@ -150,7 +151,11 @@ Public Class Application
                 Await CleanupAsync()
             End If
 
-            _AppTimer.Start()
+            Catch ex As Exception
+                Append(ex.ToString())
+            Finally
+                _AppTimer.Start()
+            End Try
         End Sub
 
 
