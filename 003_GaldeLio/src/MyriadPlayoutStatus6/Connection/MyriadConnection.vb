@@ -105,10 +105,11 @@ Namespace MyriadPlayoutStatus6.Connection
 
 				'now trap v5 server information string:
 				Dim BrPos = SIRes.IndexOf(" v", StringComparison.InvariantCultureIgnoreCase)
-				' A match at position 0 is excluded. When found, this overrides the result above,
+				' A match at position 0, or one not followed by a digit, is excluded. When found,
+				' this overrides the result above,
 				' e.g. "Server v5.0.3" gives "v5.0.3" and parses as 5.0.3. Any trailing text makes
 				' TryParse fail, which leaves MyriadVersion unchanged.
-				If BrPos > 0 Then
+				If BrPos > 0 AndAlso BrPos + 2 < SIRes.Length AndAlso Char.IsDigit(SIRes(BrPos + 2)) Then
 					ConnectionString = SIRes.Substring(BrPos + 1)
 					Dim V As New Version
 					If Version.TryParse(ConnectionString.Substring(1), V) Then
