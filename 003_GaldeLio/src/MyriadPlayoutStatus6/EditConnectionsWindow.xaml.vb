@@ -88,6 +88,14 @@ Public Class EditConnectionsWindow
 			.ConnectionSettings = EditedSettings
 			}
 			If wind.ShowDialog() Then
+				Dim Existing As Connection.Settings = Me._Connections.
+					FirstOrDefault(Function(i) i IsNot settings AndAlso i.ComputerAddress.Equals(EditedSettings.ComputerAddress, StringComparison.CurrentCultureIgnoreCase))
+				If Existing IsNot Nothing Then
+					Me.SelectedConnection = Existing 'select it instead
+					Me.ConnectionsListView.ScrollIntoView(Existing)
+					MessageBox.Show(String.Format(Localisation.My.Resources.GeneralResources.ValueAlreadyInComputersListText, Existing.Caption), GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Information)
+					Return
+				End If
 				'and if it's changed, then update the original
 				settings.Caption = EditedSettings.Caption
 				settings.ComputerAddress = EditedSettings.ComputerAddress
