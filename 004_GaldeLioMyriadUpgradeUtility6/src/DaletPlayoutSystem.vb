@@ -355,10 +355,12 @@ WHERE titles.title_type_id=1"
                                 ' Progress comes from the row's ID position within the requested
                                 ' range, not from a row count. For example, with a range of 1000
                                 ' to 1999, ID 1500 gives 100 * 500 / 1000 = 50%.
-                                Dim percent = 100 * (CDbl(daletId - params.StartMediaID) / CDbl(params.EndMediaID - params.StartMediaID + 1))
-                                If Math.Round(percent) <> lastPercent Then
-                                    lastPercent = CInt(percent)
-                                    source.Progress.CurrentActionProgress = lastPercent
+                                If startMediaID > 0 AndAlso endMediaID > 0 Then
+                                    Dim percent = 100 * (CDbl(daletId - startMediaID) / CDbl(endMediaID - startMediaID + 1))
+                                    If Math.Round(percent) <> lastPercent Then
+                                        lastPercent = CInt(percent)
+                                        source.Progress.CurrentActionProgress = lastPercent
+                                    End If
                                 End If
                                 ' Yields so the progress display can repaint between rows.
                                 Await Task.Yield
@@ -482,7 +484,7 @@ WHERE titles.title_type_id=1"
 
                                 End If
 
-                                Dim result2 As MessageBoxResult = HelperWpf.TopMostMessageBox.Show(String.Format(String.Format("The file '{0}' could not be found, do you want to check a different folder?", targetFile), New Object() {}), ___BRGeneral.GetApplicationTitle, MessageBoxButton.YesNoCancel, MessageBoxImage.Question, MessageBoxResult.Yes)
+                                Dim result2 As MessageBoxResult = HelperWpf.TopMostMessageBox.Show(String.Format("The file '{0}' could not be found, do you want to check a different folder?", targetFile), ___BRGeneral.GetApplicationTitle, MessageBoxButton.YesNoCancel, MessageBoxImage.Question, MessageBoxResult.Yes)
                                 Select Case result2
                                     ' No goes on to attempt the import with the path as it stands.
                                     Case MessageBoxResult.No
