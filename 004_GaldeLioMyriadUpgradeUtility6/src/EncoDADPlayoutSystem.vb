@@ -46,10 +46,10 @@ Public Class EncoDADPlayoutSystem
       Const idIncrement As Double = 100000
       Dim maxMediaID = My.Application.MyriadDatabase.MaxMediaId
       If lastCut > maxMediaID Then
-        ' Rounds up to the next multiple of 100000, minus one. For example, a last cut of 123456
+        ' Rounds up to the next multiple of 100000 above the last cut, minus one. For example, a last cut of 123456
         ' gives 200000 - 1 = 199999. A result outside Integer range throws, and the catch below
         ' reports it.
-        Dim newMaximum = CInt(Math.Ceiling(lastCut / idIncrement) * idIncrement - 1)
+        Dim newMaximum = CInt((Math.Floor(lastCut / idIncrement) + 1) * idIncrement - 1)
         Dim messageBoxResult = HelperWpf.TopMostMessageBox.Show($"The last Cut ID is {lastCut} which is higher than the maximum Myriad Media ID. Do you want your maximum Mediawall ID increasing to {newMaximum} to allow all Enco DAD Cuts to be imported?" & vbCrLf & vbCrLf & "You will need to restart all other Myriad applications to recognise the new higher limit.", General.GetApplicationTitle, MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
         ' No keeps the current limit and still continues, so higher cuts may fall outside it.
         ' Cancel abandons the whole source selection.
