@@ -270,11 +270,14 @@ Public Class MainWindow
     End Function
 
     ''' <summary>
-    ''' Only a running import disables Start Upgrade. Outstanding v4 issues are checked inside
-    ''' ImportV4AudioWallAsync instead.
+    ''' A running import disables Start Upgrade, as does a Myriad4 source with no v4 system
+    ''' configured. Outstanding v4 issues are checked inside ImportV4AudioWallAsync instead.
     ''' </summary>
     Private Function CanStartUpgrade() As Boolean
         If _ImportActive Then
+            Return False
+        End If
+        If Me.SelectedSourceSystem = SourceSystemEnum.Myriad4 AndAlso Me.Myriad4 Is Nothing Then
             Return False
         End If
 
@@ -602,18 +605,11 @@ Public Class MainWindow
         If importResult.Result Then
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
                                           "AudioWallImport",
-                                          $"Finished import of v4 AudioWall Categories ({importResult.Result} imported)")
-            If importResult.Result = 1 Then
-                MessageBox.Show($"{importResult.Result.ToString} Category from the v4 AudioWall was imported",
-                                GetApplicationTitle(),
-                                MessageBoxButton.OK,
-                                MessageBoxImage.Information)
-            Else
-                MessageBox.Show($"{importResult.Result.ToString} Categories from the v4 AudioWall were imported",
-                                GetApplicationTitle(),
-                                MessageBoxButton.OK,
-                                MessageBoxImage.Information)
-            End If
+                                          "Finished import of v4 AudioWall Categories")
+            MessageBox.Show("The Categories from the v4 AudioWall were imported",
+                            GetApplicationTitle(),
+                            MessageBoxButton.OK,
+                            MessageBoxImage.Information)
         Else
             MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
                                           "AudioWallImport",
@@ -685,16 +681,24 @@ Public Class MainWindow
                 My.Application.MyriadDatabase
 
         Dim importResult As Boolean = False
-        ' The Using block disposes the connection to the v4 database once the settings import
-        ' finishes or throws.
-        Using sc As SqlClient.SqlConnection =
-                New SqlClient.SqlConnection($"{sqlconn}Initial Catalog='{station}';")
-            Await sc.OpenAsync()
-            importResult = Await Myriad4.ImportDatabaseSettingsAsync(sc, sdb)
-        End Using
-
-        progressBarWindow.Close()
-        progressBarWindow = Nothing
+        Try
+            ' The Using block disposes the connection to the v4 database once the settings import
+            ' finishes or throws.
+            Using sc As SqlClient.SqlConnection =
+                    New SqlClient.SqlConnection($"{sqlconn}Initial Catalog='{station}';")
+                Await sc.OpenAsync()
+                importResult = Await Myriad4.ImportDatabaseSettingsAsync(sc, sdb)
+            End Using
+        Catch ex As Exception
+            BRDebug.ReportError("importing the v4 Station Database Settings",
+                                ex,
+                                False)
+        Finally
+            progressBarWindow.Close()
+            progressBarWindow = Nothing
+            _ImportActive = False
+            Me.StartUpgradeCommand.RaiseCanExecuteChanged()
+        End Try
 
         MediaEngCoreShared.AppLog.Add(AppLogItemStruct.SourceTypeEnum.Application,
                                       "DatabaseImport",
@@ -835,14 +839,24 @@ Public Class MainWindow
         importParams.EndMediaID = Me.ImportAudioWallEndCart
         importParams.CancellationToken = cts.Token
 
-        Dim importResult As Task(Of Integer) =
-                Me.Myriad4.ImportMediaItemsAsync(Me,
-                                                 Me.SourcePlayoutDataSource,
-                                                 importParams,
-                                                 My.Application.CmdLineSilent)
-        Await importResult
-        progressBarWindow.Close()
-        progressBarWindow = Nothing
+        Dim importResult As Task(Of Integer) = Nothing
+        Try
+            importResult =
+                    Me.Myriad4.ImportMediaItemsAsync(Me,
+                                                     Me.SourcePlayoutDataSource,
+                                                     importParams,
+                                                     My.Application.CmdLineSilent)
+            Await importResult
+        Catch ex As Exception
+            BRDebug.ReportError("importing the v4 AudioWall",
+                                ex,
+                                silentMode)
+            Return False
+        Finally
+            progressBarWindow.Close()
+            progressBarWindow = Nothing
+            Me.ImportActive = False
+        End Try
 
         ' A negative count means the import was cancelled. Zero or more is the number of carts
         ' imported and counts as success.
@@ -896,6 +910,7 @@ Public Class MainWindow
                     Not TypeOf dataSource Is FortyTwoNetPlayoutSystem.ImportDataSourceInfoFortyTwoNet Then
                     Exit Function
                 End If
+                Me.SourcePlayoutDataSource = dataSource
 
             End If
 
@@ -1184,6 +1199,7 @@ Public Class MainWindow
                     Not TypeOf dataSource Is DaletPlayoutSystem.ImportDataSourceInfoDalet Then
                     Exit Function
                 End If
+                Me.SourcePlayoutDataSource = dataSource
             End If
 
             daletSystem = daletSource
@@ -1272,6 +1288,7 @@ Public Class MainWindow
                     Not TypeOf dataSource Is PlayoutOnePlayoutSystem.ImportDataSourceInfoPlayoutOne Then
                     Exit Function
                 End If
+                Me.SourcePlayoutDataSource = dataSource
             End If
 
             platformSystem = platformSource
@@ -1302,12 +1319,13 @@ Public Class MainWindow
             End With
             If Not Await platformSystem.ImportAttributeNamesAsync(Me,
                                                                   Me.SourcePlayoutDataSource) Then
-                MessageBox.Show("Do you want to continue with starting the import of Playout One's audio items?",
-                                GetApplicationTitle,
-                                MessageBoxButton.YesNo,
-                                MessageBoxImage.Question,
-                                MessageBoxResult.No)
-                Exit Function
+                If MessageBox.Show("Do you want to continue with starting the import of Playout One's audio items?",
+                                   GetApplicationTitle,
+                                   MessageBoxButton.YesNo,
+                                   MessageBoxImage.Question,
+                                   MessageBoxResult.No) <> MessageBoxResult.Yes Then
+                    Exit Function
+                End If
             End If
             ' 'Import everything' means 1 to MaxMediaId; for example, a MaxMediaId of 9999 gives 1
             ' to 9999. Otherwise the typed range is used as it stands.
@@ -1374,6 +1392,7 @@ Public Class MainWindow
                     Not TypeOf dataSource Is ImportDataSourceInfoEncoDAD Then
                     Exit Function
                 End If
+                Me.SourcePlayoutDataSource = dataSource
             End If
 
             platformSystem = encobject
@@ -1464,12 +1483,13 @@ Public Class MainWindow
             End With
             If Not Await platformSystem.ImportAttributeNamesAsync(Me,
                                                                   Me.SourcePlayoutDataSource) Then
-                MessageBox.Show("Do you want to continue with starting the import of Enco DAD's cuts?",
-                                GetApplicationTitle,
-                                MessageBoxButton.YesNo,
-                                MessageBoxImage.Question,
-                                MessageBoxResult.No)
-                Exit Function
+                If MessageBox.Show("Do you want to continue with starting the import of Enco DAD's cuts?",
+                                   GetApplicationTitle,
+                                   MessageBoxButton.YesNo,
+                                   MessageBoxImage.Question,
+                                   MessageBoxResult.No) <> MessageBoxResult.Yes Then
+                    Exit Function
+                End If
             End If
 
             Dim importParams As New SourcePlayoutSystemBase.ImportMediaParams()
@@ -1538,6 +1558,7 @@ Public Class MainWindow
                     Not TypeOf dataSource Is PlayItLivePlayoutSystem.ImportDataSourceInfoPlayItLive Then
                     Exit Function
                 End If
+                Me.SourcePlayoutDataSource = dataSource
             End If
 
             platformSystem = platformSource
@@ -1564,12 +1585,13 @@ Public Class MainWindow
             End With
             If Not Await platformSystem.ImportAttributeNamesAsync(Me,
                                                                   Me.SourcePlayoutDataSource) Then
-                MessageBox.Show("Do you want to continue with starting the import of PlayIt Live's audio items?",
-                                GetApplicationTitle,
-                                MessageBoxButton.YesNo,
-                                MessageBoxImage.Question,
-                                MessageBoxResult.No)
-                Exit Function
+                If MessageBox.Show("Do you want to continue with starting the import of PlayIt Live's audio items?",
+                                   GetApplicationTitle,
+                                   MessageBoxButton.YesNo,
+                                   MessageBoxImage.Question,
+                                   MessageBoxResult.No) <> MessageBoxResult.Yes Then
+                    Exit Function
+                End If
             End If
             Dim importResult As Integer =
                     Await platformSystem.ImportMediaItemsAsync(Me,
