@@ -112,7 +112,7 @@ Public Class Myriadv4PlayoutSystem
             ' the progress. After that, updates happen at most once a second. For example,
             ' with start 101 and end 300, itemCount is 200, and cart 150 shows 100 * (50 /
             ' 200) = 25 percent.
-            If (Date.UtcNow - nextUpdate) >= TimeSpan.FromSeconds(1) Then
+            If sourceBase.Progress IsNot Nothing AndAlso (Date.UtcNow - nextUpdate) >= TimeSpan.FromSeconds(1) Then
                 nextUpdate = Date.UtcNow
                 sourceBase.Progress.CurrentActionProgress = 100 * ((cartNumber - startCartNumber + 1) / itemCount)
                 sourceBase.Progress.CurrentActionCaption = $"Importing cart {cartNumber} ({cartNumber - startCartNumber + 1} of {itemCount})"
