@@ -133,10 +133,10 @@ Public Class PlayItLivePlayoutSystem
     Try
       NewMaterialCount = Await source.SourceDatabase.ImportMediaItemsAsync(params.StartMediaID, params.EndMediaID, sourceBase.Progress, silentMode)
       ' -1 means the source held no tracks and 0 means none were imported. Each gets its own
-      ' message.
-      If NewMaterialCount = -1 Then
+      ' message, except in silent mode.
+      If Not silentMode AndAlso NewMaterialCount = -1 Then
         TopMostMessageBox.Show("There are no Tracks in the PlayIt Live database, so there is nothing to import.", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Information)
-      ElseIf NewMaterialCount = 0 Then
+      ElseIf Not silentMode AndAlso NewMaterialCount = 0 Then
         TopMostMessageBox.Show("Although there are Tracks in the PlayIt Live database, none were successfully imported.", GetApplicationTitle(), MessageBoxButton.OK, MessageBoxImage.Information)
       End If
     Catch ex As Exception
