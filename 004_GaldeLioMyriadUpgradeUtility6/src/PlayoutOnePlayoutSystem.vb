@@ -296,6 +296,9 @@ ORDER BY Category.[Order]"
                                         End Select
                                 End Select
 
+                                If info.CategoryMappings.ContainsKey(categoryID) Then
+                                    Continue Do
+                                End If
                                 ' A match needs the same item type and either a case-insensitive
                                 ' name match or an exact match with spaces turned into hyphens,
                                 ' e.g. "Power Hits" to "Power-Hits".
@@ -544,13 +547,13 @@ Do you want the Upgrade tool to continue importing files it can find in that fol
                                     With .Settings
                                         Dim totalLength = DatabaseMethods.SafeItem(rdr, "TotalLengthMs", 0)
                                         Dim originalMediaStart = DatabaseMethods.SafeItem(rdr, "MediaStartMs", -1)
-                                        Dim originalMediaEnd = DatabaseMethods.SafeItem(rdr, "MediaEndMs", -1)
-                                        ' Source nulls read as -1, so the trim is forced when
+                                        Dim originalMediaEnd = DatabaseMethods.SafeItem(rdr, "MediaEndMs", totalLength)
+                                        ' A null start reads as -1 and a null end as the length, so the trim is forced when
                                         ' there is a start trim or when the end trim falls short
                                         ' of the length. For example, TrimIn 0, TrimOut 180000 and
                                         ' Length 185000 gives 0–180000 ms.
                                         If originalMediaStart >= 0 OrElse originalMediaEnd < totalLength Then
-                                            .ForceMediaLength = New MediaTiming(TimeSpan.FromMilliseconds(originalMediaStart), TimeSpan.FromMilliseconds(originalMediaEnd))
+                                            .ForceMediaLength = New MediaTiming(TimeSpan.FromMilliseconds(Math.Max(0, originalMediaStart)), TimeSpan.FromMilliseconds(originalMediaEnd))
                                         End If
 
                                         .ForceItemTitle = DatabaseMethods.SafeItem(rdr, "ItemTitle", "")
