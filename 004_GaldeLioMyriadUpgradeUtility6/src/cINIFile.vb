@@ -214,15 +214,15 @@ Public Class cINIFile
         ' VB evaluates the For bound once, so the section is read a single time. The API
         ' returns a character count, doubled here to get bytes. A missing or empty section
         ' gives 0 and the loop does not run.
-        For LoopIdx = 0 To (NativeMethods.GetPrivateProfileSection(Section, p, 10000, _Filename) * 2) - 1
-            Result &= Convert.ToChar(Marshal.ReadByte(p, LoopIdx))
+        For LoopIdx = 0 To (NativeMethods.GetPrivateProfileSection(Section, p, 10000, _Filename) * 2) - 1 Step 2
+            Result &= ChrW(Marshal.ReadInt16(p, LoopIdx))
 
         Next LoopIdx
 
         Dim LinBuf As Byte()
         ReDim LinBuf(20000 * Marshal.SizeOf(Of Char))
-        LinBuf = System.Text.Encoding.Convert(Encoding.Unicode, Encoding.ASCII, Encoding.Default.GetBytes(Result))
-        Result = System.Text.Encoding.Default.GetString(LinBuf)
+        LinBuf = System.Text.Encoding.Unicode.GetBytes(Result)
+        Result = System.Text.Encoding.Unicode.GetString(LinBuf)
         ' Freed only after every byte has been copied out of the buffer.
         Marshal.FreeHGlobal(p)
 
@@ -234,7 +234,7 @@ Public Class cINIFile
     Private Sub Flush()
         'Windows flushes read and write INI changes once per minute. Sometimes this lag has been too great
         'For example, when an INI entry is written by a program, then immediately afterwards an application that uses it is launched
-        NativeMethods.WritePrivateProfileString(0, 0, 0, "")
+        NativeMethods.WritePrivateProfileString(Nothing, Nothing, Nothing, _Filename)
     End Sub
 
     ''' <summary>
