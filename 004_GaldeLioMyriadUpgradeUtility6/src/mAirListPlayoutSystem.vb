@@ -105,7 +105,7 @@ Public Class mAirListPlayoutSystem
             Else
                 ' Rounds the track count up to the next whole 100000 and subtracts one, so 123456
                 ' tracks gives a new limit of 199999.
-                Dim NewMaxMediaID As Integer = CInt(Math.Ceiling(result / 100000) * 100000 - 1)
+                Dim NewMaxMediaID As Integer = CInt((Math.Floor(result / 100000) + 1) * 100000 - 1)
                 Dim res As MessageBoxResult = HelperWpf.TopMostMessageBox.Show($"There are {result} Tracks in this {importInfo.Caption} database, which is higher than the maximum Myriad Media ID. Do you want your maximum MediaWall ID increasing to {NewMaxMediaID} to allow all {importInfo.Caption} Tracks to be imported?" & vbCrLf & vbCrLf &
                                     $"You will need to restart all other Myriad applications to recognise the new higher limit.", GetApplicationTitle, MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
                 ' Yes raises and saves the limit, No carries on with the current limit, and Cancel
