@@ -65,10 +65,10 @@ Namespace Connections.GrpcConnections
         Try
           Call EventStreamClients.Remove(myClient)
           Await myClient.ShutdownAsync()
-          EngineHostManager.DecrementClientCount()
         Catch ex As Exception
-
+          ReportError("during SetupCallbackEventsConnection shutdown", ex, True)
         Finally
+          EngineHostManager.DecrementClientCount()
           EventStreamClientsSemaphore.Release()
 
         End Try
