@@ -103,12 +103,17 @@ Namespace Connections.GrpcConnections
 			Await EventStreamClientsSemaphore.WaitAsync()
 			Try
 				For Each _client As MediaEngineGrpcClient In EventStreamClients
-					Await _client.ShutdownAsync()
-					_client.Dispose()
+					Try
+						Await _client.ShutdownAsync()
+					Catch
+						'dont care
+					Finally
+						_client.Dispose()
+					End Try
 				Next
 
-				' This is reached only if every client shuts down without throwing; otherwise the
-				' remaining clients stay in the list.
+				' This is reached even when a client throws while shutting down, so the list is
+				' always cleared.
 				EventStreamClients.Clear()
 			Catch
 				'dont care
