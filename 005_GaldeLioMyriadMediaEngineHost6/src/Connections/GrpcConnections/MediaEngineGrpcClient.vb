@@ -40,8 +40,14 @@ Namespace Connections.GrpcConnections
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    Private Sub _Engine_NewPlayLogsAvailableEvent(sender As MediaEngine, e As MediaEngine.NewPlayLogsAvailableEventArgs) Handles _Engine.NewPlayLogsAvailableEvent
-      _GrpcCallbackClient?.NewPlayLogsAvailable(New NewPlayLogsRequest With {.NumberPlayLogs = e.Count})
+    Private Async Sub _Engine_NewPlayLogsAvailableEvent(sender As MediaEngine, e As MediaEngine.NewPlayLogsAvailableEventArgs) Handles _Engine.NewPlayLogsAvailableEvent
+      Dim Client As MediaEngineCallback.MediaEngineCallbackClient = _GrpcCallbackClient
+      If Client Is Nothing Then Return
+      Try
+        Await Client.NewPlayLogsAvailableAsync(New NewPlayLogsRequest With {.NumberPlayLogs = e.Count})
+      Catch ex As Exception
+        ___BRDebug.ReportError("notifying the callback client of new play logs", ex, True)
+      End Try
     End Sub
 
     ''' <summary>
@@ -49,8 +55,14 @@ Namespace Connections.GrpcConnections
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    Private Sub _Engine_FallbackListStateChanged(sender As MediaEngine, e As MediaEngine.FallbackStateChangedArgs) Handles _Engine.FallbackListStateChanged
-      _GrpcCallbackClient?.FallbackListStateChanged(New FallbackListStateChangedRequest With {.IsRunning = e.IsRunning})
+    Private Async Sub _Engine_FallbackListStateChanged(sender As MediaEngine, e As MediaEngine.FallbackStateChangedArgs) Handles _Engine.FallbackListStateChanged
+      Dim Client As MediaEngineCallback.MediaEngineCallbackClient = _GrpcCallbackClient
+      If Client Is Nothing Then Return
+      Try
+        Await Client.FallbackListStateChangedAsync(New FallbackListStateChangedRequest With {.IsRunning = e.IsRunning})
+      Catch ex As Exception
+        ___BRDebug.ReportError("notifying the callback client of the fallback list state", ex, True)
+      End Try
     End Sub
 
 #End Region
@@ -147,7 +159,7 @@ Namespace Connections.GrpcConnections
           If Net.IPAddress.TryParse(CallbackAddress, IPAddr) = False Then
             Return New BooleanResult() With {.FailMessage = My.Resources.MediaResources.CouldNotDetermineConnectingClientsAddressErrorText}
           End If
-          CallbackAddress = IPAddr.ToString
+          CallbackAddress = "[" & IPAddr.ToString & "]"
         Case Else
           CallbackAddress = _Context.Peer.Split(":"c)(1)
       End Select
