@@ -23,6 +23,7 @@ Namespace Connections
       ' Configure the data serialization (using payload reader/writer for proper serialization)
       Dim Serialize As JsonSerializer = DirectCast(GlobalHost.DependencyResolver.GetService(GetType(JsonSerializer)), JsonSerializer)
       Serialize.TypeNameHandling = TypeNameHandling.Auto
+      Serialize.Binder = New AppTypeBinder()
       GlobalHost.DependencyResolver.Register(GetType(JsonSerializer), Function() Serialize)
 
       ' Configure WebApi for start url 
@@ -38,6 +39,32 @@ Namespace Connections
       GlobalHost.Configuration.MaxIncomingWebSocketMessageSize = Nothing
 
     End Sub
+
+    ''' <summary>
+    ''' Resolves type metadata only to types of this program and its GaldeLio libraries (and generic
+    ''' collections of them)
+    ''' </summary>
+    Private Class AppTypeBinder
+      Inherits Newtonsoft.Json.Serialization.DefaultSerializationBinder
+
+      Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+        Dim T As Type = MyBase.BindToType(assemblyName, typeName)
+        If T Is Nothing OrElse Not IsAllowed(T) Then Throw New JsonSerializationException("Type not permitted: " & typeName)
+        Return T
+      End Function
+
+      Private Shared Function IsAllowed(t As Type) As Boolean
+        If t.IsArray Then Return IsAllowed(t.GetElementType())
+        If t.IsPrimitive OrElse t Is GetType(String) OrElse t Is GetType(Decimal) OrElse t Is GetType(DateTime) OrElse t Is GetType(Guid) Then Return True
+        If t.IsGenericType Then
+          For Each A As Type In t.GetGenericArguments()
+            If Not IsAllowed(A) Then Return False
+          Next
+          If t.Assembly Is GetType(Object).Assembly AndAlso t.Namespace = "System.Collections.Generic" Then Return True
+        End If
+        Return t.Assembly.GetName().Name.StartsWith("GaldeLio")
+      End Function
+    End Class
 
   End Class
 
