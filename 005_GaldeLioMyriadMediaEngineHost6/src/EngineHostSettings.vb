@@ -166,7 +166,15 @@ Public Class EngineHostSettings
                     xElement = System.Xml.Linq.XDocument.Load(fs)
                 End Using
 
+            Catch ex As System.Xml.XmlException
+                ' A file that cannot be parsed is replaced by a new document, as LoadProfile uses
+                ' the defaults for it.
             Catch ex As Exception
+
+                ___BRDebug.ReportError(String.Format(My.Resources.MediaResources.SavingTheEngineHostSettingsToValueErrorText, _SettingsFilename), ex, False)
+
+                Return False
+
             End Try
 
         End If
