@@ -56,7 +56,7 @@ Public Class EngineHostStatusWindow
         unknown.Show()
         ' Restores the window if it was minimised.
         unknown.WindowState = Windows.WindowState.Normal
-        unknown.BringIntoView()
+        unknown.Activate()
 
     End Sub
 
