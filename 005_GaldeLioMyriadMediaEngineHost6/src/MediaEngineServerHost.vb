@@ -287,7 +287,7 @@ Public Class MediaEngineServerHost
 
 		ClearFallbackMediaList()
 
-		Dim player = _MediaEngine.MediaPlayers.GetPlayerByMediaId(-99, 0, MediaPlayerState.StatusEnum.eAny)
+		Dim player = _MediaEngine?.MediaPlayers?.GetPlayerByMediaId(-99, 0, MediaPlayerState.StatusEnum.eAny)
 		If player IsNot Nothing Then
 			Await player.CloseAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eNone)
 		End If
