@@ -406,6 +406,7 @@ Public Class LocalSyncSettingsWindow
     End Sub
 
     Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+        MyBase.OnSourceInitialized(e)
         If TelerikMethods.Current.IsDarkTheme Then Common6.UI.BackgroundColourManager.HookWindowForBackground(Me)
     End Sub
 
