@@ -139,6 +139,7 @@ Public Class SyncItemsWindow
 		HelperWpf.RemoveWindowControlBoxes(Me)
 	End Sub
 	Protected Overrides Sub OnSourceInitialized(e As System.EventArgs)
+		MyBase.OnSourceInitialized(e)
 		If TelerikMethods.Current.IsDarkTheme Then
 			BackgroundColourManager.HookWindowForBackground(Me)
 		End If
