@@ -71,6 +71,7 @@ Public Class SyncReportWindow
 	''' OnSourceInitialized is the first point at which the window has a native handle.
 	''' </summary>
 	Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+		MyBase.OnSourceInitialized(e)
 		If TelerikMethods.Current.IsDarkTheme Then
 			BackgroundColourManager.HookWindowForBackground(Me)
 		End If
