@@ -81,6 +81,7 @@ Partial Public Class AutoRestartWindow
     End Sub
 
     Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+        MyBase.OnSourceInitialized(e)
 
         If Common6.UI.TelerikMethods.Current.IsDarkTheme = True Then
             Common6.UI.BackgroundColourManager.HookWindowForBackground(Me)
