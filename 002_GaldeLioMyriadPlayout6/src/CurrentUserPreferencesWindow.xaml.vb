@@ -373,6 +373,7 @@ Implements INotifyPropertyChanged
     End Sub
 
     Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+        MyBase.OnSourceInitialized(e)
         ' The background hook is attached only when the current Telerik theme is dark.
         If TelerikMethods.Current.IsDarkTheme = True Then BackgroundColourManager.HookWindowForBackground(Me)
     End Sub
