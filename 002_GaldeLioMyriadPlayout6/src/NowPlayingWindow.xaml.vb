@@ -29,6 +29,7 @@ Public Class NowPlayingWindow
     End Sub
 
     Protected Overrides Sub OnSourceInitialized(ByVal e As EventArgs)
+        MyBase.OnSourceInitialized(e)
         ' The background hook is applied only under the dark theme.
         If TelerikMethods.Current.IsDarkTheme Then BackgroundColourManager.HookWindowForBackground(Me)
     End Sub
