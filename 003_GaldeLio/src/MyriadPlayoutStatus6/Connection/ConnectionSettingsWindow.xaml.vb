@@ -35,6 +35,7 @@ Namespace MyriadPlayoutStatus6.Connection
 
 #Region " Flicker Control "
 		Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+			MyBase.OnSourceInitialized(e)
 			If Common6.UI.TelerikMethods.Current.IsDarkTheme = True Then
 				Common6.UI.BackgroundColourManager.HookWindowForBackground(Me)
 			End If
