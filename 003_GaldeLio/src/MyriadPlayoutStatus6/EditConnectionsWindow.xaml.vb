@@ -155,6 +155,7 @@ Public Class EditConnectionsWindow
 	End Sub
 
 	Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+		MyBase.OnSourceInitialized(e)
 		If TelerikMethods.Current.IsDarkTheme Then
 			GaldeLio.Common6.UI.BackgroundColourManager.HookWindowForBackground(Me)
 		End If
