@@ -99,6 +99,7 @@ Public Class MainWindow
     ''' This runs once the window handle exists. The background is hooked only under a dark theme.
     ''' </summary>
     Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+        MyBase.OnSourceInitialized(e)
         If Common6.UI.TelerikMethods.Current.IsDarkTheme Then
             Common6.UI.BackgroundColourManager.HookWindowForBackground(Me)
         End If
