@@ -50,6 +50,7 @@ Public Class EncoDADGroupMappingWindow : Inherits System.Windows.Window : Implem
 
 #Region " Window Overrides "
   Protected Overrides Sub OnSourceInitialized(ByVal e As System.EventArgs)
+    MyBase.OnSourceInitialized(e)
 
     ' OnSourceInitialized runs once the window handle exists, so the dark-theme background hook is
     ' attached there rather than in the constructor.
