@@ -20,6 +20,7 @@ Public Class SelectSystemWindow
     ''' #Region " Event Delegates and Handlers "
 
     Protected Overrides Sub OnSourceInitialized(ByVal e As System.EventArgs)
+        MyBase.OnSourceInitialized(e)
         ' Runs here because the window handle first exists at this point. The hook applies
         ' only under the dark theme.
         If TelerikMethods.Current.IsDarkTheme Then
