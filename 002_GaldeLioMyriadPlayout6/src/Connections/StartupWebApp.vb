@@ -19,6 +19,7 @@ Namespace Connections
 
             Dim serializer As JsonSerializer = DirectCast(GlobalHost.DependencyResolver.GetService(GetType(JsonSerializer)), JsonSerializer)
             serializer.TypeNameHandling = TypeNameHandling.Auto
+            serializer.Binder = New ProgramTypesBinder()
             GlobalHost.DependencyResolver.Register(GetType(JsonSerializer), Function() serializer)
 
             Dim config As New HttpConfiguration()
@@ -47,6 +48,19 @@ Namespace Connections
                     types = ex.Types
                 End Try
                 Return types.Where(Function(t) t IsNot Nothing AndAlso t.Namespace = GetType(Api.SystemController).Namespace AndAlso t.Name.EndsWith("Controller")).ToList()
+            End Function
+        End Class
+
+        ''' <summary>A type named in a hub message resolves only to the program's own (GaldeLio) types.</summary>
+        Private Class ProgramTypesBinder
+            Inherits Serialization.DefaultSerializationBinder
+
+            Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+                Dim resolved As Type = MyBase.BindToType(assemblyName, typeName)
+                If Not resolved.Assembly.GetName.Name.StartsWith("GaldeLio") Then
+                    Throw New JsonSerializationException("Type not allowed: " & typeName)
+                End If
+                Return resolved
             End Function
         End Class
 
