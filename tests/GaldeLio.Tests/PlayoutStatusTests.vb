@@ -35,6 +35,12 @@ Public Class PlayoutStatusTests
                 connection.ComparisonVersion = Nothing
                 Assert.Equal(MyriadConnection.ComparedToVersionResultEnum.NoComparison, connection.ComparedToVersionResult)
 
+                ' Version= after another word is not taken for an older computer's " v<version>".
+                hello = Encoding.ASCII.GetBytes("+CONNECTED Ready=1 Version=6.1.3" & vbCr)
+                Await server.GetStream.WriteAsync(hello, 0, hello.Length)
+                Assert.True(Await WaitForAsync(Function() connection.MyriadVersionString = "v6.1.3"))
+                Assert.Equal("v6.1.3", connection.ConnectionString)
+
                 ' An older computer reports " v<version>" instead of Version=.
                 hello = Encoding.ASCII.GetBytes("+CONNECTED Myriad v5.0.3" & vbCr)
                 Await server.GetStream.WriteAsync(hello, 0, hello.Length)
