@@ -218,10 +218,10 @@ Public Class mAirListPlayoutSystem
                                                                              )
 
             ' The source database reports -1 when it has no tracks and 0 when none imported, and
-            ' either value is returned unchanged after the message.
-            If importResult = -1 Then
+            ' either value is returned unchanged after the message, which silent mode leaves out.
+            If Not silentMode AndAlso importResult = -1 Then
                 HelperWpf.TopMostMessageBox.Show($"There are no Tracks in the {source.Caption} database, so there is nothing to import.", GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
-            ElseIf importResult = 0 Then
+            ElseIf Not silentMode AndAlso importResult = 0 Then
                 HelperWpf.TopMostMessageBox.Show($"Although there are Tracks in the {source.Caption} database, none were successfully imported.", GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
             End If
 
