@@ -111,10 +111,11 @@ Public Class EncoDADPlayoutSystem
     Try
 
       importResult = Await sourceInfo.SourceDatabase.ImportMediaItemsAsync(params.StartMediaID, params.EndMediaID, sourceBase.Progress, silentMode)
-      ' -1 means the source has no tracks. 0 means tracks exist but none imported.
-      If importResult = -1 Then
+      ' -1 means the source has no tracks. 0 means tracks exist but none imported. Silent mode
+      ' shows neither message.
+      If Not silentMode AndAlso importResult = -1 Then
         HelperWpf.TopMostMessageBox.Show("There are no Tracks in the Enco DAD database, so there is nothing to import.", General.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
-      ElseIf importResult = 0 Then
+      ElseIf Not silentMode AndAlso importResult = 0 Then
         HelperWpf.TopMostMessageBox.Show("Although there are Tracks in the Enco DAD database, none were successfully imported.", General.GetApplicationTitle, MessageBoxButton.OK, MessageBoxImage.Information)
       End If
 
