@@ -66,11 +66,11 @@ Public Class DaletPlayoutSystem
                                 ' Myriad limit alone.
                                 Dim maxDaletID As Integer = Await command.ExecuteScalarAsync
                                 If maxDaletID <> 0 AndAlso maxDaletID > My.Application.MyriadDatabase.MaxMediaId Then
-                                    ' Rounds up to the next whole 100000 and subtracts one, so the
-                                    ' new limit ends in 99999. For example, a highest title ID of
-                                    ' 123456 gives ceiling(1.23456) = 2, and 2 * 100000 - 1 =
+                                    ' Takes the next whole 100000 above the ID and subtracts one, so
+                                    ' the new limit ends in 99999. For example, a highest title ID of
+                                    ' 123456 gives floor(1.23456) + 1 = 2, and 2 * 100000 - 1 =
                                     ' 199999.
-                                    Dim newMediaId As Integer = CInt(Math.Ceiling(maxDaletID / 100000) * 100000 - 1)
+                                    Dim newMediaId As Integer = CInt((Math.Floor(maxDaletID / 100000) + 1) * 100000 - 1)
                                     Dim result = HelperWpf.TopMostMessageBox.Show(String.Format("The highest Dalet title ID number is {0} which is higher than the maximum Myriad Media ID. Do you want your maximum Mediawall ID increasing to {1} to allow all Dalet items to be imported?" & vbNewLine + vbNewLine + "You will need to restart all other Myriad applications to recognise the new higher limit.", maxDaletID, newMediaId), ___BRGeneral.GetApplicationTitle, MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
                                     Select Case result
                                         Case MessageBoxResult.Cancel
@@ -110,7 +110,7 @@ Public Class DaletPlayoutSystem
                             Using command As DbCommand = New SACommand("SELECT first title_id FROM [dalet_group].[titles] order by title_id desc", connection)
                                 Dim maxDaletID As Integer = Await command.ExecuteScalarAsync
                                 If maxDaletID <> 0 AndAlso maxDaletID > My.Application.MyriadDatabase.MaxMediaId Then
-                                    Dim newMediaId As Integer = CInt(Math.Ceiling(maxDaletID / 100000) * 100000 - 1)
+                                    Dim newMediaId As Integer = CInt((Math.Floor(maxDaletID / 100000) + 1) * 100000 - 1)
                                     Dim result = HelperWpf.TopMostMessageBox.Show(String.Format("The highest Dalet title ID number is {0} which is higher than the maximum Myriad Media ID. Do you want your maximum Mediawall ID increasing to {1} to allow all Dalet items to be imported?" & vbNewLine + vbNewLine + "You will need to restart all other Myriad applications to recognise the new higher limit.", maxDaletID, newMediaId), ___BRGeneral.GetApplicationTitle, MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
                                     Select Case result
                                         Case MessageBoxResult.Cancel
