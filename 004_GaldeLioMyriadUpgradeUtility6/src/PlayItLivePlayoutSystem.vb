@@ -65,9 +65,9 @@ Public Class PlayItLivePlayoutSystem
       End Using
     End Using
     If nTracks > My.Application.MyriadDatabase.MaxMediaId Then
-      ' The "/" operator gives a Double, so Ceiling rounds up to the next whole 100,000, and one
-      ' is taken off. For example, 123,456 tracks give 199,999.
-      Dim NewMaxValue As Int32 = CInt(Math.Ceiling(nTracks / 100000) * 100000 - 1)
+      ' The "/" operator gives a Double, so Floor plus one gives the next whole 100,000 above the
+      ' count, and one is taken off. For example, 123,456 tracks give 199,999.
+      Dim NewMaxValue As Int32 = CInt((Math.Floor(nTracks / 100000) + 1) * 100000 - 1)
       Dim response As MessageBoxResult = TopMostMessageBox.Show(String.Format("There are {0} Tracks in this PlayIt Live database, which is higher than the maximum Myriad Media ID. Do you want your maximum Mediawall ID increasing to {1} to allow all PlayIt Live Tracks to be imported?" & ControlChars.NewLine & ControlChars.NewLine &
         "You will need to restart all other Myriad applications to recognise the new higher limit.", nTracks, NewMaxValue),
         GetApplicationTitle(),
