@@ -34,6 +34,8 @@ Partial Public Class PlayoutManager
             ' Stop sending events
             Dim stationId = Me.GetSelectedStationId()
             BRDebug.Append(DebugMode.Verbose, $"Resolved SelectedStationId: '{stationId}'")
+            ' As in MediaEngineStartEvents, no selected station means the first active station.
+            If stationId < 0 Then stationId = My.MyWpfExtension.Application.ActiveStations.Keys.FirstOrDefault
             Try
 
                 Await Me.Groups.Remove(Me.Context.ConnectionId, SharedFn.GetMediaEngineGroupName(stationId, False))
