@@ -147,7 +147,11 @@ Public Class FavouritesController
             ' A fresh set is built and loaded from the list item's file on every call, using the
             ' favourites model's database and station.
             Dim set1 As New FavouritesSet(setsType, .MyriadDatabase, .StationId)
-            Await set1.LoadFromFileAsync(shortSetItem.Filename)
+            Dim loadResult As BooleanResult = Await set1.LoadFromFileAsync(shortSetItem.Filename)
+            If loadResult?.Result = False Then
+                BRDebug.ExitMethod("Set could not be loaded")
+                Return New ObjectResult(Of FavouritesSet)(Nothing, String.Format(MyriadDatabaseCore6.My.Resources.FavouritesResources.FavouritesSetValueNotFoundErrorText, title))
+            End If
             BRDebug.ExitMethod("Returning  Sets")
             Return New ObjectResult(Of FavouritesSet)(set1)
         End With
