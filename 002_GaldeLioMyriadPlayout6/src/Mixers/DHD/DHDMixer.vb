@@ -314,6 +314,12 @@ Namespace Mixers.DHD
 						End If
 					Catch ex As Exception
 						' We will just handle the timer approach
+						If tcpClient.Connected Then
+							StopConnection()
+							tcpClient.Dispose()
+							connectionWindow?.Close()
+							Throw
+						End If
 					End Try
 
 					' The progress window is shown only for a first connection, and only after an
@@ -342,6 +348,7 @@ Namespace Mixers.DHD
 				' Reaching here without a client means the loop ran out of time. The throw lands
 				' in the Catch block below.
 				If _EmberClient Is Nothing Then
+					tcpClient.Dispose()
 					Throw New TimeoutException(PlayoutStringResources.ConnectionAttemptToDhdConsoleTimedOutText)
 				End If
 
