@@ -99,6 +99,7 @@ Friend Class PlayoutStatusWindow
         If TelerikMethods.Current.IsDarkTheme Then
             BackgroundColourManager.HookWindowForBackground(Me)
         End If
+        MyBase.OnSourceInitialized(e)
     End Sub
 
     Public Shared Property DisplayCommand As DelegateCommand(Of Window) = New DelegateCommand(Of Window)(AddressOf ExecuteDisplay)
