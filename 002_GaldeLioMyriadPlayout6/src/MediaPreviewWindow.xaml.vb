@@ -22,6 +22,7 @@ Partial Public Class MediaPreviewWindow
         If TelerikMethods.Current.IsDarkTheme Then
             Common6.UI.BackgroundColourManager.HookWindowForBackground(Me)
         End If
+        MyBase.OnSourceInitialized(e)
     End Sub
 
     Public Sub New(ByVal database As MyriadDatabase, ByVal stationId As Integer, ByVal mediaId As Integer?, ByVal appCallback As IAppCallback)
