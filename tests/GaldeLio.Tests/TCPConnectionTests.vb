@@ -67,4 +67,64 @@ Public Class TCPConnectionTests
         Assert.Equal(TCPConnection.StatusEnum.Disconnected, connection.Status)
         Assert.False(disconnected)
     End Function
+
+    <Fact>
+    Public Async Function DefaultTerminatorSplitsMessagesAndABareConnectedKeepsTheLink() As Task
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim connection As New TCPConnection(False)
+        Dim received As New List(Of String)
+        AddHandler connection.MessageReceived, Sub(sender, e)
+                                                    SyncLock received
+                                                        received.Add(e.MessageText)
+                                                    End SyncLock
+                                                End Sub
+        Try
+            connection.StartConnectionAsync("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port, True)
+            Using server = Await listener.AcceptTcpClientAsync()
+                Dim hello = Encoding.ASCII.GetBytes("+CONNECTED" & vbNullChar & "STATUS OK" & vbNullChar)
+                Await server.GetStream().WriteAsync(hello, 0, hello.Length)
+
+                Assert.True(Await WaitForAsync(Function() received.Count >= 2))
+                Assert.Equal({"+CONNECTED", "STATUS OK"}, received.ToArray)
+                Assert.Equal("", connection.ServerInformation)
+                Assert.Equal(TCPConnection.StatusEnum.Connected, connection.Status)
+                connection.StopConnection()
+            End Using
+        Finally
+            connection.StopConnection()
+            listener.Stop()
+        End Try
+    End Function
+
+    <Fact>
+    Public Async Function StartingForAnotherPortMovesAnEstablishedConnection() As Task
+        Dim first As New TcpListener(IPAddress.Loopback, 0)
+        Dim second As New TcpListener(IPAddress.Loopback, 0)
+        first.Start()
+        second.Start()
+        Dim connection As New TCPConnection(False)
+        Try
+            connection.StartConnectionAsync("127.0.0.1", CType(first.LocalEndpoint, IPEndPoint).Port, True)
+            Using oldServer = Await first.AcceptTcpClientAsync()
+                Assert.True(Await WaitForAsync(Function() connection.Status = TCPConnection.StatusEnum.Connected))
+
+                connection.StartConnectionAsync("127.0.0.1", CType(second.LocalEndpoint, IPEndPoint).Port, True)
+                Dim accepting = second.AcceptTcpClientAsync()
+                Assert.Same(accepting, Await Task.WhenAny(accepting, Task.Delay(5000)))
+                Using newServer = Await accepting
+                    Assert.True(Await WaitForAsync(Function() connection.Status = TCPConnection.StatusEnum.Connected))
+                    Assert.True(Await connection.SendMessageAsync("PING", True, CancellationToken.None))
+                    Dim buffer(15) As Byte
+                    Dim count = Await newServer.GetStream().ReadAsync(buffer, 0, buffer.Length)
+                    Assert.Equal("PING" & vbNullChar, Encoding.ASCII.GetString(buffer, 0, count))
+                    connection.StopConnection()
+                End Using
+            End Using
+        Finally
+            connection.StopConnection()
+            first.Stop()
+            second.Stop()
+        End Try
+    End Function
 End Class
