@@ -71,7 +71,8 @@ Public Class MixerTests
         Dim mixer As New SRMMixer(engine, New HardwareManager)
         mixer.Initialise()
 
-        For Each reply In {"SER:0042", "UID:A1B2", "VER:3.11", ""}
+        ' A one-character line, as line noise gives, is passed over.
+        For Each reply In {"SER:0042", "UID:A1B2", "VER:3.11", "", "!"}
             mixer.MessageFromMixer(reply)
         Next
         Assert.Equal({"0042", "A1B2", "3.11"}, {mixer.MixerSerialNumber, mixer.MixerUID, mixer.MixerFWVersion})
