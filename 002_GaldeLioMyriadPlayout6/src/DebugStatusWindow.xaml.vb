@@ -282,6 +282,7 @@ Partial Public Class DebugStatusWindow
     ''' </summary>
     ''' <param name="e"></param>
     Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+        MyBase.OnSourceInitialized(e)
         ' The background hook is attached only when the dark theme is active.
         If TelerikMethods.Current.IsDarkTheme Then
             BackgroundColourManager.HookWindowForBackground(Me)
