@@ -915,6 +915,7 @@ Public Class LayoutEditorWindow : Implements System.ComponentModel.INotifyProper
       End Sub
 
       Protected Overrides Sub OnSourceInitialized(e As EventArgs)
+            MyBase.OnSourceInitialized(e)
             If TelerikMethods.Current.IsDarkTheme Then BackgroundColourManager.HookWindowForBackground(Me)
       End Sub
 
