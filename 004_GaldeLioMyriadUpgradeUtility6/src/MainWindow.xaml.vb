@@ -144,6 +144,7 @@ Public Class MainWindow
     ''' The background hook needs the window handle, which exists from this point on.
     ''' </summary>
     Protected Overrides Sub OnSourceInitialized(ByVal e As EventArgs)
+        MyBase.OnSourceInitialized(e)
         If TelerikMethods.Current.IsDarkTheme Then
             BackgroundColourManager.HookWindowForBackground(Me)
         End If
