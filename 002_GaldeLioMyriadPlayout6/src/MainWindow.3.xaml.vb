@@ -305,7 +305,7 @@ Partial Friend Class MainWindow : Inherits Window : Implements INotifyPropertyCh
                         NowPlayingWin.WindowState = WindowState.Normal
                     End If
                     NowPlayingWin.BringIntoView()
-                    NowPlayingWin.Focus()
+                    NowPlayingWin.Activate()
                 Catch ex As Exception
                 End Try
             Else
