@@ -122,12 +122,8 @@ Partial Public Class Application
             Exit Function
         End If
 
-        ' The local copy is cleared after unhooking, while the engine parameter is still used
-        ' below to write the play logs.
-        Dim me_ As MediaEngine = engine
-        Await me_.TerminatePlayersAsync()
-        RemoveHandler me_.NewPlayLogsAvailableEvent, AddressOf NewPlayLogsAvailableEvent
-        me_ = Nothing
+        Await engine.TerminatePlayersAsync()
+        RemoveHandler engine.NewPlayLogsAvailableEvent, AddressOf NewPlayLogsAvailableEvent
 
         Await WritePlayLogsToDatabaseAsync(engine)
 
