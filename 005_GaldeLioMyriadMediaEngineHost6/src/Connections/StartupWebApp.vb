@@ -48,17 +48,17 @@ Namespace Connections
       Inherits Newtonsoft.Json.Serialization.DefaultSerializationBinder
 
       Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
-        Dim T As Type = MyBase.BindToType(assemblyName, typeName)
-        If T Is Nothing OrElse Not IsAllowed(T) Then Throw New JsonSerializationException("Type not permitted: " & typeName)
-        Return T
+        Dim resolved As Type = MyBase.BindToType(assemblyName, typeName)
+        If resolved Is Nothing OrElse Not IsAllowed(resolved) Then Throw New JsonSerializationException("Type not permitted: " & typeName)
+        Return resolved
       End Function
 
       Private Shared Function IsAllowed(t As Type) As Boolean
         If t.IsArray Then Return IsAllowed(t.GetElementType())
         If t.IsPrimitive OrElse t Is GetType(String) OrElse t Is GetType(Decimal) OrElse t Is GetType(DateTime) OrElse t Is GetType(Guid) Then Return True
         If t.IsGenericType Then
-          For Each A As Type In t.GetGenericArguments()
-            If Not IsAllowed(A) Then Return False
+          For Each argument As Type In t.GetGenericArguments()
+            If Not IsAllowed(argument) Then Return False
           Next
           If t.Assembly Is GetType(Object).Assembly AndAlso t.Namespace = "System.Collections.Generic" Then Return True
         End If
