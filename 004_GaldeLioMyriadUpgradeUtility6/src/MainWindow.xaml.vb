@@ -715,10 +715,6 @@ Public Class MainWindow
                             MessageBoxButton.OK,
                             MessageBoxImage.Information)
         End If
-
-        _ImportActive = False
-        Me.StartUpgradeCommand.RaiseCanExecuteChanged()
-
     End Sub
 
     ''' <summary>
@@ -883,9 +879,6 @@ Public Class MainWindow
                                           "AudioWallImport",
                                           "Import of v4 AudioWall cancelled")
         End If
-
-        Me.ImportActive = False
-        Me.StartUpgradeCommand.RaiseCanExecuteChanged()
 
         Return importResult.Result >= 0
     End Function
