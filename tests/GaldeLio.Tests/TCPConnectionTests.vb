@@ -6,12 +6,14 @@ Imports GaldeLio.MyriadPlayout6
 
 Public Class TCPConnectionTests
 
-    <Fact>
-    Public Async Function ReceivesServerInformationAndMessagesAndSends() As Task
+    <Theory>
+    <InlineData(vbCr, "+CONNECTED Version=6.1.2", "Version=6.1.2")>
+    <InlineData(vbNullChar, "+CONNECTED", "")>
+    Public Async Function ReceivesServerInformationAndMessagesAndSends(terminator As String, connected As String, information As String) As Task
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        Dim connection As New TCPConnection(False) With {.MessageTerminator = vbCr}
+        Dim connection As New TCPConnection(False) With {.MessageTerminator = terminator}
         Dim received As New List(Of String)
         AddHandler connection.MessageReceived, Sub(sender, e)
                                                     SyncLock received
@@ -22,18 +24,18 @@ Public Class TCPConnectionTests
             connection.StartConnectionAsync("127.0.0.1", port, True)
             Using server = Await listener.AcceptTcpClientAsync()
                 Dim stream = server.GetStream()
-                Dim hello = Encoding.ASCII.GetBytes("+CONNECTED Version=6.1.2" & vbCr & "STATUS OK" & vbCr)
+                Dim hello = Encoding.ASCII.GetBytes(connected & terminator & "STATUS OK" & terminator)
                 Await stream.WriteAsync(hello, 0, hello.Length)
 
                 Assert.True(Await WaitForAsync(Function() received.Count >= 2))
-                Assert.Equal("Version=6.1.2", connection.ServerInformation)
-                Assert.Equal({"+CONNECTED Version=6.1.2", "STATUS OK"}, received.ToArray)
+                Assert.Equal(information, connection.ServerInformation)
+                Assert.Equal({connected, "STATUS OK"}, received.ToArray)
                 Assert.Equal(TCPConnection.StatusEnum.Connected, connection.Status)
 
                 Assert.True(Await connection.SendMessageAsync("PING", True, CancellationToken.None))
                 Dim buffer(15) As Byte
                 Dim count = Await stream.ReadAsync(buffer, 0, buffer.Length)
-                Assert.Equal("PING" & vbCr, Encoding.ASCII.GetString(buffer, 0, count))
+                Assert.Equal("PING" & terminator, Encoding.ASCII.GetString(buffer, 0, count))
                 ' Stopped while the server still holds the link, so the client does not reconnect
                 ' to the listener when the server side closes.
                 connection.StopConnection()
@@ -66,35 +68,6 @@ Public Class TCPConnectionTests
         connection.StopConnection()
         Assert.Equal(TCPConnection.StatusEnum.Disconnected, connection.Status)
         Assert.False(disconnected)
-    End Function
-
-    <Fact>
-    Public Async Function DefaultTerminatorSplitsMessagesAndABareConnectedKeepsTheLink() As Task
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim connection As New TCPConnection(False)
-        Dim received As New List(Of String)
-        AddHandler connection.MessageReceived, Sub(sender, e)
-                                                    SyncLock received
-                                                        received.Add(e.MessageText)
-                                                    End SyncLock
-                                                End Sub
-        Try
-            connection.StartConnectionAsync("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port, True)
-            Using server = Await listener.AcceptTcpClientAsync()
-                Dim hello = Encoding.ASCII.GetBytes("+CONNECTED" & vbNullChar & "STATUS OK" & vbNullChar)
-                Await server.GetStream().WriteAsync(hello, 0, hello.Length)
-
-                Assert.True(Await WaitForAsync(Function() received.Count >= 2))
-                Assert.Equal({"+CONNECTED", "STATUS OK"}, received.ToArray)
-                Assert.Equal("", connection.ServerInformation)
-                Assert.Equal(TCPConnection.StatusEnum.Connected, connection.Status)
-                connection.StopConnection()
-            End Using
-        Finally
-            connection.StopConnection()
-            listener.Stop()
-        End Try
     End Function
 
     <Fact>
