@@ -79,7 +79,8 @@ Namespace Connections.SignalR
 			Implements IPlayoutManager.AuthenticateWithApplicationType
 			Await Task.CompletedTask
 
-			' Set the state to say the client is authenticated
+			' Record on the server that the client is authenticated, and tell the client in its state
+			AuthenticatedConnections(Me.Context.ConnectionId) = True
 			Me.Clients.CallerState.IsAuthenticated = True
 			Me.Clients.CallerState.UserName = username
 			Me.Clients.CallerState.ApplicationType = appType

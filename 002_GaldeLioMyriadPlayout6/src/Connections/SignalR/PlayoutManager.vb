@@ -19,6 +19,8 @@ Namespace Connections.SignalR
 
 		Private Shared ReadOnly SplitPlayers As New ConcurrentDictionary(Of String, RemoteSplitPlayer)
 
+		Private Shared ReadOnly AuthenticatedConnections As New ConcurrentDictionary(Of String, Boolean)
+
 		Public Overrides Function OnConnected() As Task
 			Return MyBase.OnConnected()
 		End Function
@@ -26,6 +28,7 @@ Namespace Connections.SignalR
 		Public Overrides Function OnDisconnected(stopCalled As Boolean) As Task
 			Try
 				Dim contextId As String = Context.ConnectionId
+				AuthenticatedConnections.TryRemove(contextId, Nothing)
 				My.Application.SharedWebServiceHost.RemoveConnection(contextId)
 				For Each activeStation As ActiveStationInfo In My.Application.ActiveStations.Values
 					If TypeOf (activeStation.SplitManager) Is SplitManager Then
@@ -141,7 +144,7 @@ Namespace Connections.SignalR
 		End Function
 
 		Public Overrides Function IsAuthenticated() As Boolean
-			Return Clients.CallerState.IsAuthenticated = True
+			Return AuthenticatedConnections.ContainsKey(Context.ConnectionId)
 		End Function
 
 		Public Function GetCurrentUser() As ObjectResult(Of MyriadUser) Implements IPlayoutManager.GetCurrentUser
