@@ -495,7 +495,8 @@ Partial Public Class HtmlDisplayView
 
         Try
 
-            ' Cancel navigation if we are using a myriad:// scheme and handle it within our code 
+            ' Cancel navigation if we are using a myriad:// scheme and handle it within our code,
+            ' when the page that asks is on the site of the view's initial url
 
             Dim mUri = New Uri(e.Uri)
             If mUri.Scheme.Equals("myriad", StringComparison.InvariantCultureIgnoreCase) Then
@@ -506,7 +507,8 @@ Partial Public Class HtmlDisplayView
 
                 e.Cancel = True
 
-                If Not args.Cancel AndAlso MyriadDatabase IsNot Nothing Then
+                If Not args.Cancel AndAlso MyriadDatabase IsNot Nothing AndAlso New Uri(_WebView2Control.CoreWebView2.Source).GetLeftPart(UriPartial.Authority).
+                        Equals(New Uri(InitialUrl).GetLeftPart(UriPartial.Authority), StringComparison.InvariantCultureIgnoreCase) Then
                     If args.Url.StartsWith("Players/", StringComparison.InvariantCultureIgnoreCase) Then
                         Call ProcessPlayersAppLink(args)
                     ElseIf args.Url.StartsWith("Media/", StringComparison.InvariantCultureIgnoreCase) Then
