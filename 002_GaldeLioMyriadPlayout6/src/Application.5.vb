@@ -252,6 +252,7 @@ Partial Public Class Application
 
                             'immediately logout
                             Await Me.DirectoryDatabase.LogoutAsync()
+                            Me.IsLoginProcessActive = False
                             Debug.ExitMethod("User does not have access to the Myriad Database")
 
                             Return False
@@ -292,6 +293,7 @@ Partial Public Class Application
                                 AddEventToDirectoryAsync(eventItem)
 
                                 Await Me.DirectoryDatabase.LogoutAsync()
+                                Me.IsLoginProcessActive = False
                                 Debug.ExitMethod("User does not have access to any of the open stations")
 
                                 Return False
