@@ -120,11 +120,11 @@ Partial Public Class Application
                                     .IsSendingInformationUpdatesEnabled = (hardwareLine.State = GaldeLio.HardCoreClient6.HardwareLineStateEnum.On)
                                 Case MyriadPlayoutCore6.Hardware.OACControl.ActionEnum.Enabled
                                     If hardwareLine.State = GaldeLio.HardCoreClient6.HardwareLineStateEnum.On Then
-                                        .IsSendingInformationUpdatesEnabled = False
+                                        .IsSendingInformationUpdatesEnabled = True
                                     End If
                                 Case MyriadPlayoutCore6.Hardware.OACControl.ActionEnum.Disable
                                     If hardwareLine.State = GaldeLio.HardCoreClient6.HardwareLineStateEnum.On Then
-                                        .IsSendingInformationUpdatesEnabled = True
+                                        .IsSendingInformationUpdatesEnabled = False
                                     End If
                                 Case Else
                                     'do nothing
