@@ -120,7 +120,7 @@ Namespace Commands
                         Debug.Print("failed, command not supported in Myriad Cloud")
                         Return New PerformResult(PerformResult.ResultEnum.NotSupported, CommandResources.ThisCommandNotSupportedInMyriadCloudText)
                     End If
-                    Dim result As Boolean = My.Application.CurrentUser Is Nothing
+                    Dim result As Boolean = My.Application.CurrentUser IsNot Nothing
                     Debug.Print($"result: {result.ToString}")
                     Return New PerformResult(PerformResult.ResultEnum.OK, result:=result)
 
