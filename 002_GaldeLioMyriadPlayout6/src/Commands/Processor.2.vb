@@ -71,15 +71,15 @@ Partial Public Class Processor
 
                 result = logView.JumpToAsync(jumpDateTime).GetAwaiter().GetResult()
 
-            ' Minutes 0-29 go to the start of the current hour, and 30-59 to the start of the
-            ' next. For example, 10:20 goes to 10:00 and 10:45 goes to 11:00. At 23:45,
+            ' Minutes 0-29 go to half past the current hour, and 30-59 to the start of the
+            ' next. For example, 10:20 goes to 10:30 and 10:45 goes to 11:00. At 23:45,
             ' AddHours(24) rolls over to midnight of the next day.
             Case LogViewCommandTypeEnum.JumpToNextHalfHour
 
                 Dim jumpDateTime As Date = Date.Now
 
                 If jumpDateTime.Minute < 30 Then
-                    jumpDateTime = jumpDateTime.Date.AddHours(jumpDateTime.Hour)
+                    jumpDateTime = jumpDateTime.Date.AddHours(jumpDateTime.Hour).AddMinutes(30)
                 Else
                     jumpDateTime = jumpDateTime.Date.AddHours(jumpDateTime.Hour + 1)
                 End If
