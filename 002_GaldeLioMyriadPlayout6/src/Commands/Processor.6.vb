@@ -300,7 +300,7 @@ Partial Public Class Processor
 
                                 ' This replaces only the first now-playing item and keeps any
                                 ' later ones, unlike SetNowPlaying, which replaces the whole list.
-                                SyncLock CurrentInfo.CurrentOcpLogItems
+                                SyncLock CurrentInfo.CurrentOcpLogItemsLock
                                     If CurrentInfo.CurrentOcpLogItems.Count = 0 Then
                                         CurrentInfo.CurrentOcpLogItems.Add(Item)
                                     Else
