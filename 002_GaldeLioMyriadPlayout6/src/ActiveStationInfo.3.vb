@@ -163,9 +163,9 @@ Partial Public Class ActiveStationInfo
     Public ReadOnly Property EnabledExternalConnections As ObservableCollection(Of MyriadConnectionBase)
         Get
             If _ExternalConnections Is Nothing Then Return Nothing
-            ' Each read builds a new collection, so adding to or removing from the result does
-            ' not change _ExternalConnections.
-            Return New ObservableCollection(Of MyriadConnectionBase)(_ExternalConnections)
+            ' Each read builds a new collection of the connections whose settings are enabled, so
+            ' adding to or removing from the result does not change _ExternalConnections.
+            Return New ObservableCollection(Of MyriadConnectionBase)(_ExternalConnections.Where(Function(c) c.Settings.EffectiveEnabled))
         End Get
     End Property
 
