@@ -19,7 +19,8 @@ Public Class AxiaMixer
 #End Region
 
 #Region "MixerInterface"
-	Private ReadOnly _NumberChannels As Int16 = 16
+	' Channel 0 is unused: the console's channels 1 to 16 are the players' references.
+	Private ReadOnly _NumberChannels As Int16 = 17
    Public Overrides ReadOnly Property NumberChannels() As Int16
       Get
          Return _NumberChannels
@@ -64,7 +65,7 @@ Public Class AxiaMixer
 	Private Sub _MediaEngine_PreviewActionEvent(sender As MediaEngine, player As MediaPlayerBase, e As MediaPlayerState.PlayerEventArgs) Handles _MediaEngine.PreviewActionEvent
 		With player
 			' FirstMyriadChannel is 1, so the index equals the player reference. Player 3 gives
-			' index 3, and player 16 gives 16, which falls outside 0 to 15 and is skipped.
+			' index 3, and player 16 gives 16.
 			Dim channelIndex As Integer = FirstMyriadChannel + .Reference - 1
 			If ModGeneral.IsInRange(channelIndex, 0, NumberChannels - 1) Then
 				Select Case e.Action

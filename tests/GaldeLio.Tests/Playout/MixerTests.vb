@@ -8,8 +8,8 @@ Imports PlayerStatus = GaldeLio.MyriadMediaEngineCore6.MediaPlayerState.StatusEn
 
 ''' <summary>The consoles the playout follows, each against a listener on this machine.</summary>
 Public Class MixerTests
-    Private Shared Async Function CreateEngineAsync() As Task(Of MediaEngine)
-        Dim engine As New MediaEngine With {.Settings = New MediaEngineSettings}
+    Private Shared Async Function CreateEngineAsync(Optional numberPlayers As Integer = 4) As Task(Of MediaEngine)
+        Dim engine As New MediaEngine With {.Settings = New MediaEngineSettings With {.NumberPlayers = numberPlayers}}
         Await engine.CreatePlayersAsync(MediaEngine.PlayerTypeEnum.eStandard, True)
         Return engine
     End Function
@@ -28,7 +28,7 @@ Public Class MixerTests
 
     <Fact>
     Public Async Function AxiaGpoOpensAndClosesTheFaderOfAPlayerAndLampsFollow() As Task
-        Dim engine = Await CreateEngineAsync()
+        Dim engine = Await CreateEngineAsync(16)
         Dim player = engine.MediaPlayers.Players(2)
         Await player.CueItemAsync(New MediaItem With {.MediaId = 7, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
         Dim listener As New TcpListener(IPAddress.Loopback, 93)
@@ -56,6 +56,10 @@ Public Class MixerTests
                 Assert.Contains("GPI 2 xxLxx", Await ReadUntilAsync(reader, Function(l) l = "GPI 2 xxLxx"))
                 Await writer.WriteLineAsync("GPO 2 HHLHH")
                 Assert.True(Await WaitForAsync(Function() mixer.ReadMyriadChannelPFL(2).Result))
+
+                ' The sixteenth player has its own channel on a sixteen-channel console.
+                engine.MediaPlayers.Players(16).PreviewMode = True
+                Assert.Contains("GPI 16 xxLxx", Await ReadUntilAsync(reader, Function(l) l = "GPI 16 xxLxx"))
             End Using
         Finally
             mixer.StopConnectionAsync().Wait()
