@@ -63,7 +63,7 @@ Partial Friend Class SetupWizard
     ''' <param name="e">The <see cref="System.ComponentModel.AsyncCompletedEventArgs"/> instance containing the event data.</param>
     Private Sub _WebClient_DownloadFileCompleted(ByVal sender As Object,
                                                  ByVal e As System.ComponentModel.AsyncCompletedEventArgs) Handles _WebClient.DownloadFileCompleted
-        _Progress.CurrentActionSuccess = ProgressItem.SuccessEnum.Success
+        _Progress.CurrentActionSuccess = IIf(e.Error Is Nothing AndAlso Not e.Cancelled, ProgressItem.SuccessEnum.Success, ProgressItem.SuccessEnum.Error)
     End Sub
 
     ''' <summary>
