@@ -26,9 +26,9 @@ Partial Friend Class SetupWizard
             _WebClient = New Net.WebClient
             Dim DownloadURL As String = ""
             If Environment.Is64BitOperatingSystem Then
-                DownloadURL = "http://downloads.example/SQLLocDB16"
+                DownloadURL = "https://downloads.example/SQLLocDB16"
             Else
-                DownloadURL = "http://downloads.example/SQLLocDB12"
+                DownloadURL = "https://downloads.example/SQLLocDB12"
             End If
 
             Try
