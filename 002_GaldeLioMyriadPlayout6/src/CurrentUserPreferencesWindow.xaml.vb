@@ -349,10 +349,10 @@ Implements INotifyPropertyChanged
         End If
 
         ' Save the user preferences
-        _CurrentUser.Preferences.SavePreferences(False)
+        _CurrentUser?.Preferences?.SavePreferences(False)
 
         ' Notify the preference settings have been customised
-        _CurrentUser.TriggerPreferencesCustomised(EventArgs.Empty)
+        _CurrentUser?.TriggerPreferencesCustomised(EventArgs.Empty)
 
         ' Finish up
         _WindowWatcher.UserClickedOk()
