@@ -1367,14 +1367,15 @@ Public Class LocalCacheProvider
                 'Check DB is still available or abort
                 If Await SyncEngine.MyriadDatabase.FileLocations.SqlConnectionSettings.TestServerConnectionAsync(30, True) = False Then
                     serverUnreachable = True
-
-                    AddToLog(String.Format(SyncResources.CouldNotReadMediaItemValueFromMyriadDatabaseText, sourceMediaId) & If(serverUnreachable, SyncResources.ColonServerUnreachableText, ""), True)
-                    mediaRow("Status") = ItemSyncStatusEnum.Pending
-
-                    adapter.Update(localData)
-
-                    Exit Try
                 End If
+
+                AddToLog(String.Format(SyncResources.CouldNotReadMediaItemValueFromMyriadDatabaseText, sourceMediaId) & If(serverUnreachable, SyncResources.ColonServerUnreachableText, ""), True)
+                mediaRow("Status") = ItemSyncStatusEnum.Pending
+                bSyncMediaLine = False
+
+                adapter.Update(localData)
+
+                Exit Try
             End If
 
             ' A negative TotalLength puts the item into the grace-period state
