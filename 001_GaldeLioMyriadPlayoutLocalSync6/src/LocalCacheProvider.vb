@@ -1601,7 +1601,7 @@ Public Class LocalCacheProvider
 
             Dim nowTime As Date = Date.UtcNow
 
-            bSyncMediaLine = (actionCounter = totalActionCount)
+            bSyncMediaLine = bSyncMediaLine AndAlso actionCounter = totalActionCount AndAlso filesCollection.Count = 0 AndAlso Not ct.IsCancellationRequested
 
             If bSyncMediaLine Then
                 mediaRow("LastSyncedUtc") = nowTime
