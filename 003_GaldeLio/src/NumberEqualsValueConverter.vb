@@ -49,12 +49,12 @@ Public Class NumberEqualsValueConverter
     End Function
 
     ''' <summary>
-    ''' When the value is True, the parameter is written back. Any other Boolean writes 0, so radio
-    ''' buttons can share one numeric property.
+    ''' When the value is True, the parameter is written back. Any other Boolean writes nothing, so
+    ''' radio buttons can share one numeric property.
     ''' </summary>
     Public Function ConvertBack(value As Object, targetType As System.Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
         If Not value.Equals(True) Then
-            Return 0
+            Return Binding.DoNothing
         Else
             Return parameter
         End If
