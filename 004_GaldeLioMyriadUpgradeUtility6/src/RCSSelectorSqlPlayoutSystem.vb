@@ -760,7 +760,7 @@ WHERE  (ProgramElement.programElementID<>0)"
                   .ForcePublisher = DatabaseMethods.SafeItem(dataReader, "Publishers", "")
                   .ForceRecordLabel = DatabaseMethods.SafeItem(dataReader, "RecordLabel", "")
                   .ForceRecordingNumber = DatabaseMethods.SafeItem(dataReader, "RecordNumber", "")
-                  .ForceCopyrightTitle = DatabaseMethods.SafeItem(dataReader, "CopyrightTitle", "")
+                  .ForceCopyrightTitle = DatabaseMethods.SafeItem(Of String)(dataReader, "CopyrightTitle", Nothing)
 
                 End With
 
