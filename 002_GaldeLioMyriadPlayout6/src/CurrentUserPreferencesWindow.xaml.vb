@@ -169,11 +169,11 @@ Implements INotifyPropertyChanged
                         PlayerPreferences.ShowWaveForm = .ShowWaveForm
                         PlayerPreferences.ShowMediaId = .ShowMediaId
                     End With
+                End If
 
-                    ' Recorders
+                ' Recorder Preferences
+                If .Recorders IsNot Nothing Then
                     With .Recorders
-                        ' Recorder values are read only inside the Players check. Saving, by
-                        ' contrast, checks Recorders on its own.
                         RecorderPreferences.UseLevelTrigger = .UseLevelTrigger
                         RecorderPreferences.LevelTriggerPercent = .LevelTriggerPercent
                         RecorderPreferences.ShowVuBars = .ShowVuBars
