@@ -184,6 +184,38 @@ Public Class MixerTests
     End Function
 
     <Fact>
+    Public Async Function CalrecWithoutMicsFollowsPlayerOneAgainAfterAStopAndASecondStart() As Task
+        Dim engine = Await CreateEngineAsync()
+        Dim player = engine.MediaPlayers.Players(1)
+        Await player.CueItemAsync(New MediaItem With {.MediaId = 10, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim mixer As New Mixers.Calrec.CalrecMixer(engine, New HardwareManager) With {
+            .ConnectionSettings = $"{{""Host"":""127.0.0.1"",""Port"":{port},""MicChannelIdentifiers"":[],""MyriadChannelIdentifiers"":[{{""Identifier"":""6""}}]}}"}
+        mixer.Behaviour.ForceUseFaderStart = True
+        Try
+            mixer.Initialise()
+            ' Each connection: the fader is raised before its on state is known, then switched on.
+            For Each level As Byte In {2, 5}
+                Assert.True((Await mixer.StartConnectionAsync(False)).Result)
+                Using console = Await listener.AcceptTcpClientAsync()
+                    For Each sent In {CscpFrame(&H80, 0, 0, 6, 0, level), CscpFrame(&H80, 1, 0, 6, 1)}
+                        Await console.GetStream.WriteAsync(sent, 0, sent.Length)
+                    Next
+                    Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying))
+                    Assert.Equal(CDbl(level), mixer.ReadMyriadChannelFaderPosition(1).Result)
+                End Using
+                Await mixer.StopConnectionAsync()
+                Await player.PauseAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eUser)
+            Next
+        Finally
+            mixer.StopConnectionAsync().Wait()
+            listener.Stop()
+        End Try
+    End Function
+
+    <Fact>
     Public Async Function WheatstoneLampsShowEachPlayAndPauseOfThePlayer() As Task
         Dim engine = Await CreateEngineAsync()
         Dim player = engine.MediaPlayers.Players(1)

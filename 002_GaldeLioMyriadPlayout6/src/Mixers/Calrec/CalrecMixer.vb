@@ -96,8 +96,8 @@ Public Class CalrecMixer
                 If HasItems(_ConnectionSettings.MyriadChannelIdentifiers) Then
                     ' Myriad channels follow the mic channels in one shared index space. For
                     ' example, 2 mic identifiers and 3 Myriad identifiers give mics at 0 to 1,
-                    ' Myriad channels at 2 to 4, and NumberChannels 5.
-                    _FirstMyriadChannel = FirstMicChannel + NumberMicChannels
+                    ' Myriad channels at 2 to 4, and NumberChannels 5. With no mics they start at 0.
+                    _FirstMyriadChannel = NumberMicChannels
                     _NumberMyriadChannels = _ConnectionSettings.MyriadChannelIdentifiers.Count
                 Else
                     _FirstMyriadChannel = -1
@@ -277,9 +277,9 @@ Public Class CalrecMixer
     Private Sub _Mixer_FaderLevelChanged(fader As CalrecFaderState, level As Integer) Handles _Mixer.FaderLevelChanged
         ' A level of zero or less counts as a closed fader, and any positive level counts as open.
         If level > 0 Then
-            FaderOpened(fader.MyriadMixerChannelIndex, level, fader.IsOn.Value)
+            FaderOpened(fader.MyriadMixerChannelIndex, level, fader.IsOn.GetValueOrDefault)
         Else
-            FaderClosed(fader.MyriadMixerChannelIndex, False, fader.IsOn.Value)
+            FaderClosed(fader.MyriadMixerChannelIndex, False, fader.IsOn.GetValueOrDefault)
         End If
 
         ' Determine whether lines need to be flashed or unflashed
@@ -328,7 +328,7 @@ Public Class CalrecMixer
 
         For i As Integer = 0 To NumberChannels - 1
             Dim state As ChannelState = ChannelStates(i)
-            ProcessFaderStateChangeNotification(i, ChannelState.FaderStateFlags.Open)
+            ProcessFaderStateChangeNotification(i, ChannelState.FaderStateFlags.Closed)
             state.LedColor = ChannelState.LedColorEnum.Off
             state.FaderStateRecieved = False
         Next
@@ -364,27 +364,34 @@ Public Class CalrecMixer
     Private _Connecting As New SemaphoreSlim(1)
     ''' <summary>
     ''' Runs on every connect and reconnect, requesting the current state of each configured fader
-    ''' so the cache matches the console. Blank identifiers are skipped in both loops.
+    ''' so the cache matches the console. Blank identifiers are skipped in both loops. A failed
+    ''' send, or a client stopped meanwhile, is reported and never escapes this Async Sub handler.
     ''' </summary>
     Private Async Sub _Mixer_Connected() Handles _Mixer.Connected
         Dim myIsFirstConnection As Boolean = _IsFirstConnection
         _IsFirstConnection = False
 
-        For myIndex As Integer = 0 To _ConnectionSettings.MicChannelIdentifiers.Count - 1
-            Dim myChannelIdentifier = _ConnectionSettings.MicChannelIdentifiers(myIndex)
-            If String.IsNullOrWhiteSpace(myChannelIdentifier?.Identifier) Then Continue For
-            Await _Mixer.ReadFaderStateAsync(Val(myChannelIdentifier.Identifier))
-        Next
-        For myIndex As Integer = 0 To _ConnectionSettings.MyriadChannelIdentifiers.Count - 1
-            Dim myChannelIdentifier = _ConnectionSettings.MyriadChannelIdentifiers(myIndex)
-            If String.IsNullOrWhiteSpace(myChannelIdentifier?.Identifier) Then Continue For
-            ' Only on the first connection are the Myriad channels switched off before their state
-            ' is read, so playout starts with every player channel closed.
-            If myIsFirstConnection Then
-                Await _Mixer.SetFaderChannelOnAsync(Val(myChannelIdentifier?.Identifier), False).ConfigureAwait(True)
-            End If
-            Await _Mixer.ReadFaderStateAsync(Val(myChannelIdentifier?.Identifier))
-        Next
+        Try
+            For myIndex As Integer = 0 To _ConnectionSettings.MicChannelIdentifiers.Count - 1
+                Dim myChannelIdentifier = _ConnectionSettings.MicChannelIdentifiers(myIndex)
+                If String.IsNullOrWhiteSpace(myChannelIdentifier?.Identifier) Then Continue For
+                Await _Mixer.ReadFaderStateAsync(Val(myChannelIdentifier.Identifier))
+            Next
+            For myIndex As Integer = 0 To _ConnectionSettings.MyriadChannelIdentifiers.Count - 1
+                Dim myChannelIdentifier = _ConnectionSettings.MyriadChannelIdentifiers(myIndex)
+                If String.IsNullOrWhiteSpace(myChannelIdentifier?.Identifier) Then Continue For
+                ' Only on the first connection are the Myriad channels switched off before their state
+                ' is read, so playout starts with every player channel closed.
+                If myIsFirstConnection Then
+                    Await _Mixer.SetFaderChannelOnAsync(Val(myChannelIdentifier?.Identifier), False).ConfigureAwait(True)
+                End If
+                Await _Mixer.ReadFaderStateAsync(Val(myChannelIdentifier?.Identifier))
+            Next
+
+        Catch ex As Exception
+            ___BRDebug.ReportError("reading the Calrec fader states", ex, True, False)
+
+        End Try
     End Sub
 
     Public Overrides Async Function StartConnectionAsync(isReconnecting As Boolean) As Task(Of BooleanResult)
@@ -411,6 +418,8 @@ Public Class CalrecMixer
             ' client's GetFaderState.
             _Mixer = New CalrecCscpClient()
             MicLiveActive = False
+            _MicChannels.Clear()
+            _MyriadChannels.Clear()
             For myIndex As Integer = 0 To _ConnectionSettings.MicChannelIdentifiers.Count - 1
                 Dim myChannelIdentifier As MixerChannelIdentifier = _ConnectionSettings.MicChannelIdentifiers(myIndex)
                 If String.IsNullOrWhiteSpace(myChannelIdentifier?.Identifier) Then Continue For
