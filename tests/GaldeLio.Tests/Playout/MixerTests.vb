@@ -184,15 +184,15 @@ Public Class MixerTests
     End Function
 
     <Fact>
-    Public Async Function CalrecWithoutMicsFollowsPlayerOneAgainAfterAStopAndASecondStart() As Task
+    Public Async Function CalrecWithoutMicsAndABlankFirstFaderFollowsPlayerTwoAgainAfterAStopAndASecondStart() As Task
         Dim engine = Await CreateEngineAsync()
-        Dim player = engine.MediaPlayers.Players(1)
+        Dim player = engine.MediaPlayers.Players(2)
         Await player.CueItemAsync(New MediaItem With {.MediaId = 10, .Duration = TimeSpan.FromMinutes(1)}, Nothing)
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
         Dim mixer As New Mixers.Calrec.CalrecMixer(engine, New HardwareManager) With {
-            .ConnectionSettings = $"{{""Host"":""127.0.0.1"",""Port"":{port},""MicChannelIdentifiers"":[],""MyriadChannelIdentifiers"":[{{""Identifier"":""6""}}]}}"}
+            .ConnectionSettings = $"{{""Host"":""127.0.0.1"",""Port"":{port},""MicChannelIdentifiers"":[],""MyriadChannelIdentifiers"":[{{""Identifier"":""""}},{{""Identifier"":""6""}}]}}"}
         mixer.Behaviour.ForceUseFaderStart = True
         Try
             mixer.Initialise()
@@ -204,7 +204,7 @@ Public Class MixerTests
                         Await console.GetStream.WriteAsync(sent, 0, sent.Length)
                     Next
                     Assert.True(Await WaitForAsync(Function() player.State.Status = PlayerStatus.ePlaying))
-                    Assert.Equal(CDbl(level), mixer.ReadMyriadChannelFaderPosition(1).Result)
+                    Assert.Equal(CDbl(level), mixer.ReadMyriadChannelFaderPosition(2).Result)
                 End Using
                 Await mixer.StopConnectionAsync()
                 Await player.PauseAsync(MediaPlayerState.PlayerEventArgs.ActionSourceEnum.eUser)

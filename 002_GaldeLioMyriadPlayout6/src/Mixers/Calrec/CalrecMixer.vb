@@ -118,7 +118,7 @@ Public Class CalrecMixer
 
     Public Overrides Function ReadMyriadChannelPFL(playerNumber As Integer) As BooleanResult
         ' Player numbers are 1-based. Player N is the Nth entry of _MyriadChannels, which holds
-        ' only the non-blank identifiers in configuration order.
+        ' the identifiers in configuration order, with Nothing for a blank one.
         If Not IsInRange(playerNumber, 1, _MyriadChannels.Count) Then
             Return New BooleanResult(False) With {.FailMessage = PlayoutStringResources.InvalidPlayerNumberText}
         End If
@@ -270,7 +270,7 @@ Public Class CalrecMixer
             ' Nullable comparisons with no value give Nothing, which AndAlso treats as False. Mics
             ' whose state has not been reported therefore never count as live. MicLiveActive is
             ' True while any mic is on with a level above zero.
-            MicLiveActive = _MicChannels.Any(Function(c) c.IsOn = True AndAlso c.Level > 0 AndAlso c.IsOn)
+            MicLiveActive = _MicChannels.Any(Function(c) c IsNot Nothing AndAlso c.IsOn = True AndAlso c.Level > 0 AndAlso c.IsOn)
         End If
     End Sub
 
@@ -286,7 +286,7 @@ Public Class CalrecMixer
         If fader.IsMicChannel = True Then
             ' This recomputes live state from every mic, not just the changed fader, so closing
             ' one mic leaves MicLiveActive True while another is still open.
-            MicLiveActive = _MicChannels.Any(Function(c) c.IsOn = True AndAlso c.Level > 0 AndAlso c.IsOn)
+            MicLiveActive = _MicChannels.Any(Function(c) c IsNot Nothing AndAlso c.IsOn = True AndAlso c.Level > 0 AndAlso c.IsOn)
         End If
     End Sub
 
@@ -422,7 +422,11 @@ Public Class CalrecMixer
             _MyriadChannels.Clear()
             For myIndex As Integer = 0 To _ConnectionSettings.MicChannelIdentifiers.Count - 1
                 Dim myChannelIdentifier As MixerChannelIdentifier = _ConnectionSettings.MicChannelIdentifiers(myIndex)
-                If String.IsNullOrWhiteSpace(myChannelIdentifier?.Identifier) Then Continue For
+                If String.IsNullOrWhiteSpace(myChannelIdentifier?.Identifier) Then
+                    ' A blank identifier keeps its entry, so later channels keep their number.
+                    _MicChannels.Add(Nothing)
+                    Continue For
+                End If
                 Dim myFaderState As CalrecFaderState = _Mixer.GetFaderState(myChannelIdentifier?.Identifier)
                 myFaderState.IsMicChannel = True
                 ' MyriadMixerChannelIndex uses the position in the configuration, not in
@@ -433,7 +437,11 @@ Public Class CalrecMixer
             Next
             For myIndex As Integer = 0 To _ConnectionSettings.MyriadChannelIdentifiers.Count - 1
                 Dim myChannelIdentifier As MixerChannelIdentifier = _ConnectionSettings.MyriadChannelIdentifiers(myIndex)
-                If String.IsNullOrWhiteSpace(myChannelIdentifier?.Identifier) Then Continue For
+                If String.IsNullOrWhiteSpace(myChannelIdentifier?.Identifier) Then
+                    ' A blank identifier keeps its entry, so later channels keep their number.
+                    _MyriadChannels.Add(Nothing)
+                    Continue For
+                End If
                 Dim myFaderState As CalrecFaderState = _Mixer.GetFaderState(myChannelIdentifier?.Identifier)
                 myFaderState.MyriadMixerChannelIndex = FirstMyriadChannel + myIndex
                 _MyriadChannels.Add(myFaderState)

@@ -358,8 +358,8 @@ Namespace Mixers.DHD
 
 				For micChannel = 0 To _ConnectionSettings.MicChannelIdentifiers.Count - 1
 					With _ConnectionSettings.MicChannelIdentifiers(micChannel)
-						' A blank identifier is skipped. Later mics still keep their configured
-						' slot number, because MixerChannelNumber uses the loop index.
+						' A blank or unknown identifier is skipped, and its list entry stays
+						' empty, so later mics keep their configured slot and list position.
 						If Not String.IsNullOrWhiteSpace(?.Identifier) Then
 							Dim dhdChannel = FindDHDDeviceChannelByIdentifier(.Identifier)
 							If dhdChannel IsNot Nothing Then
@@ -385,6 +385,7 @@ Namespace Mixers.DHD
 							End If
 						End If
 					End With
+					If _MicChannels.Count = micChannel Then _MicChannels.Add(Nothing)
 				Next
 
 				For myriadChannel = 0 To _ConnectionSettings.MyriadChannelIdentifiers.Count - 1
@@ -414,6 +415,7 @@ Namespace Mixers.DHD
 							End If
 						End If
 					End With
+					If _MyriadChannels.Count = myriadChannel Then _MyriadChannels.Add(Nothing)
 				Next
 
 				___BRDebug.ExitMethod("Success")
