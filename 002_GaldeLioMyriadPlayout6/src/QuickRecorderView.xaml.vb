@@ -977,7 +977,8 @@ EndFunction:
                                 ' Opus is written in two passes. The editor first saves 16-bit PCM
                                 ' WAV to a temp file. NAudio then encodes that file at 48 kHz,
                                 ' with the item's channels and bit rate, into the media location.
-                                ' The progress bar is hidden even when encoding throws.
+                                ' The progress bar is hidden even when encoding throws. A failed
+                                ' encode is reported and saves nothing to the database.
                                 Dim Wav1 As String = GetTempFilename(_TemporaryPathOverride, "wav")
                                 _AxEditor.Editor.FileFormat.SetFormatPCM(.AudioFormat.SampleRate, .AudioFormat.Channels, CType(16, BitsPerSampleConstants))
                                 _AxEditor.Editor.Save(Wav1, False, CType(1, FormatTypeConstants))
@@ -988,8 +989,13 @@ EndFunction:
                                         .DestinationFormat = New AudioFormat(AudioFormat.FormatTypeEnum.opus, AudioFormat.SamplerateEnum.rate48000, MediaItem1.AudioFormat.Channels, CType(MediaItem1.AudioFormat.BitRate, AudioFormat.BitRateEnum))
                                     }
 
-                                    _CopyAudioFile.CopyAudioFile(Wav1, .MediaLocation, Params, False)
+                                    If _CopyAudioFile.CopyAudioFile(Wav1, .MediaLocation, Params, False) <> CopyResultEnum.success Then
+                                        _IsSaving = False
+                                        ReportError(String.Format(PlayoutStringResources.SavingTheMediaItemValueErrorText, MediaItem1.ToString()), Nothing, False)
+                                        Return False
+                                    End If
                                 Catch ex As Exception
+                                    _IsSaving = False
                                     Throw
                                 Finally
                                     _CopyAudioFile = Nothing
@@ -1268,11 +1274,10 @@ EndFunction:
         Return _AxEditor.Editor.Position.TotalSamples > 0
     End Function
     Private Sub PlayPauseToggle()
-        ' check if near the end;
         With _AxEditor.Editor.Position
-            ' Play, pause and continue do nothing while the cursor is within the last ten seconds
-            ' of audio. With less than ten seconds in the buffer, this condition is never true.
-            If .CurrentPosition < .TotalSamples - .SecToSamples(10) Then
+            ' Play, pause and continue work wherever the cursor is, also in the last ten seconds
+            ' of audio and in a clip shorter than that.
+            If .TotalSamples > 0 Then
                 Select Case _AxEditor.Status
                     Case PSQAudioEditorAx.PSQAudioEditorStatus.playing
                         Try
