@@ -21,6 +21,8 @@ Namespace Connections.SignalR
         Private ReadOnly Property MetricsWatcher As New ObjectWatcher(Me)
 
         Private Shared _ClientCount As Integer
+        ''' <summary>The SignalR connections counted, so a reconnect without a disconnect is counted once.</summary>
+        Private Shared ReadOnly _CountedConnectionIds As New Concurrent.ConcurrentDictionary(Of String, Boolean)
 
         Friend Shared Function GetClientCount() As Integer
             Return EngineHostManager._ClientCount
@@ -42,17 +44,17 @@ Namespace Connections.SignalR
 
 
         Public Overrides Function OnConnected() As Task
-            IncrementClientCount()
+            If _CountedConnectionIds.TryAdd(Context.ConnectionId, True) Then IncrementClientCount()
             Return MyBase.OnConnected()
         End Function
 
         Public Overrides Function OnReconnected() As Task
-            IncrementClientCount()
+            If _CountedConnectionIds.TryAdd(Context.ConnectionId, True) Then IncrementClientCount()
             Return MyBase.OnReconnected()
         End Function
 
         Public Overrides Function OnDisconnected(stopCalled As Boolean) As Task
-            DecrementClientCount()
+            If _CountedConnectionIds.TryRemove(Context.ConnectionId, Nothing) Then DecrementClientCount()
             Return MyBase.OnDisconnected(stopCalled)
         End Function
 
