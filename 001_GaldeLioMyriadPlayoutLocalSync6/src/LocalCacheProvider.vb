@@ -833,9 +833,11 @@ Public Class LocalCacheProvider
                     allServerMedia = allServerMedia.Distinct.ToList
                 Else
                     Dim syncNowMedia As New List(Of MediaItemModifiedInfo)
-                    For Each mediaId In _syncNowItems
-                        syncNowMedia.Add(New MediaItemModifiedInfo With {.MediaId = mediaId})
-                    Next
+                    SyncLock _lock
+                        For Each mediaId In _syncNowItems
+                            syncNowMedia.Add(New MediaItemModifiedInfo With {.MediaId = mediaId})
+                        Next
+                    End SyncLock
 
                     allServerMedia = syncNowMedia
 
@@ -983,7 +985,9 @@ Public Class LocalCacheProvider
                                         syncThisMediaFile = syncThisMediaFile AndAlso Not _invalidatedItems.Contains(mediaItem("MediaId"))
 
                                         'We are syncing now so it no longer needs a sync on request
-                                        _syncNowItems.Remove(mediaItem("MediaId"))
+                                        SyncLock _lock
+                                            _syncNowItems.Remove(mediaItem("MediaId"))
+                                        End SyncLock
 
                                         If syncThisMediaFile Then
                                             'Check and sync the files of this media item
