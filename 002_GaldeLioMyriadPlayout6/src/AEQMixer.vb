@@ -221,7 +221,7 @@ Public Class AEQMixer
 				Dim message As String = Encoding.ASCII.GetString(result.Buffer)
 
 				If message > "" Then
-					If Not message.StartsWith("AEQ_RUN:", StringComparison.CurrentCultureIgnoreCase) Then Exit Do
+					If Not message.StartsWith("AEQ_RUN:", StringComparison.CurrentCultureIgnoreCase) Then Continue Do
 
 					Dim favouriteNumber As Short = Asc(message.Substring(8, 1))
 					If CByte(Asc(message.Substring(9, 1)) <> 0) Then

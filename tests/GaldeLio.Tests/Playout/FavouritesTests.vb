@@ -25,9 +25,10 @@ Public Class FavouritesTests
             mixer.Initialise()
             Assert.True((Await mixer.StartConnectionAsync(False)).Result)
             Using udp As New UdpClient
-                ' Favourite 2 is empty and plays nothing; favourite 3 plays on the first free player.
-                For Each favourite In {2, 3}
-                    Dim message = Encoding.ASCII.GetBytes("AEQ_RUN:" & ChrW(favourite) & ChrW(1))
+                ' Another broadcast is passed over; favourite 2 is empty and plays nothing; favourite 3
+                ' plays on the first free player.
+                For Each sent In {"OTHER", "AEQ_RUN:" & ChrW(2) & ChrW(1), "AEQ_RUN:" & ChrW(3) & ChrW(1)}
+                    Dim message = Encoding.ASCII.GetBytes(sent)
                     Await udp.SendAsync(message, message.Length, New IPEndPoint(IPAddress.Loopback, 2001))
                 Next
             End Using
